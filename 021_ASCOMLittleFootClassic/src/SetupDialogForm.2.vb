@@ -1,0 +1,4 @@
+Partial Public Class SetupDialogForm
+    Inherits System.Windows.Forms.Form
+
+End Class
