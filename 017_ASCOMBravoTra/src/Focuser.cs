@@ -728,7 +728,6 @@ namespace ASCOM.BravoTra
                 // SerialPortReadTimeout on connect, expires. A timeout is caught below and turned
                 // into an empty string.
                 tresp = objSerial.ReceiveTerminated("#");
-                Sermutex.ReleaseMutex();
                 tl.LogMessage(S, "success");
                 tl.LogMessage(S, "raw response: "
                                 + tresp);
@@ -737,6 +736,7 @@ namespace ASCOM.BravoTra
                 // ":1234#" becomes "1234". A reply shorter than two characters throws here and is
                 // reported as an empty string, the same as a timeout.
                 tresp = tresp.Substring(1, tresp.Length - 2);
+                Sermutex.ReleaseMutex();
                 tl.LogMessage(S, "returning: " + tresp);
                 return tresp;
             }
