@@ -1305,6 +1305,17 @@ namespace ASCOM.jalvanor
                     CommandString("P6:0", true);
                 }
             }
+            else if (id == 6 && model == 3)
+            {
+                if (state)
+                {
+                    CommandString("P7:255", true);
+                }
+                else
+                {
+                    CommandString("P7:0", true);
+                }
+            }
             else if (id == 6 && model > 0)
             {
                 if (state)
