@@ -363,12 +363,12 @@ Public Class Camera
             End If
             Dim i, ndx, j, b As Integer
             Dim ImageHalf(,) As Integer
-            ReDim ImageHalf(m_iNumY - 1, m_iNumX - 1)
+            ReDim ImageHalf(m_iNumX - 1, m_iNumY - 1)
 
             ndx = 0
             ' Only 2x2 binning calls BinImage. At bin 1 the buffer is cropped as it stands.
             If (m_iBinX = 2) Then
-                BinImage(bImage(0), 1024, 768)
+                BinImage(bImage(0), 2048, 1536)
             End If
 
             For j = 0 To m_iNumY - 1
@@ -388,10 +388,10 @@ Public Class Camera
             Next j
             ndx = 0
             ' Each element gets one buffer byte, so values run from 0 to 255. The array is
-            ' indexed (Y, X) as dimensioned above.
-            For i = 0 To m_iNumX - 1
-                For j = 0 To m_iNumY - 1
-                    ImageHalf(j, i) = bImage(ndx)
+            ' indexed (X, Y) as dimensioned above.
+            For j = 0 To m_iNumY - 1
+                For i = 0 To m_iNumX - 1
+                    ImageHalf(i, j) = bImage(ndx)
                     ndx = ndx + 1
                 Next
             Next
@@ -406,7 +406,7 @@ Public Class Camera
             End If
             Dim i, ndx, j, b As Integer
             Dim ImageHalfVariant(,) As Integer
-            ReDim ImageHalfVariant(m_iNumY - 1, m_iNumX - 1)
+            ReDim ImageHalfVariant(m_iNumX - 1, m_iNumY - 1)
             ndx = 0
             If (m_iBinX = 2) Then
                 BinImage(bImage(0), 2048, 1536)
@@ -426,9 +426,9 @@ Public Class Camera
                 Next
             Next j
             ndx = 0
-            For i = 0 To m_iNumX - 1
-                For j = 0 To m_iNumY - 1
-                    ImageHalfVariant(j, i) = bImage(ndx)
+            For j = 0 To m_iNumY - 1
+                For i = 0 To m_iNumX - 1
+                    ImageHalfVariant(i, j) = bImage(ndx)
                     ndx = ndx + 1
                 Next
             Next
