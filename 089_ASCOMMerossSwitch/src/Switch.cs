@@ -377,9 +377,10 @@ namespace ASCOM.Meross.Switch
                 TimeSpan age = DateTime.UtcNow - cachedStateTimestampUtc[id];
                 if (age.TotalMilliseconds > DefaultCacheMilliseconds)
                 {
-                    // Clearing the flag here means a later failed read cannot fall back to this
-                    // entry.
-                    cachedStateValid[id] = false;
+                    // The flag is cleared only past ErrorRetryMilliseconds, so a later failed read
+                    // can still fall back to this entry until then.
+                    if (age.TotalMilliseconds > ErrorRetryMilliseconds)
+                        cachedStateValid[id] = false;
                     state = false;
                     return false;
                 }

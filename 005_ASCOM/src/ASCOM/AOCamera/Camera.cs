@@ -616,9 +616,9 @@ namespace ASCOM.AOCamera
             get
             {
                 int v = GetCtrl(cameraID, AOCameraWrapper.AOCameraCtrlID.AO_CAMERA_CTRL_ID_BITDEPTH, "FullWellCapacity");
-                // 2 << v is 2^(v+1), so a bit depth of 12 gives 8192. That figure is then scaled
-                // by ElectronsPerADU.
-                int max = 2 << v;
+                // 1 << v is 2^v, the ADU count of the bit depth: 12 bits give 4096. That figure is
+                // then scaled by ElectronsPerADU.
+                int max = 1 << v;
                 tl.LogMessage("FullWellCapacity Get", (ElectronsPerADU * max).ToString());
                 return ElectronsPerADU * max;
             }

@@ -423,7 +423,7 @@ namespace ASCOM.GarriRia
             set
             {
                 tl.LogMessage("TempComp Set", "Not implemented");
-                throw new PropertyNotImplementedException("TempComp", false);
+                throw new PropertyNotImplementedException("TempComp", true);
             }
         }
 
