@@ -22,8 +22,8 @@ int32_t SetWindowPos(intptr_t hwnd, intptr_t after, int32_t x, int32_t y, int32_
    message as an X ClientMessage of type _SWF_PostMessageAtom (data: window, message, wParam, lParam) sent to a
    window of the loop's thread, and its GetMessage ends the loop on WM_QUIT. The stand-in sends that event over an
    X connection of its own (libxcb, raw protocol requests) to each top-level window that this process owns, the
-   owner's process id coming from the X-Resource extension. FALSE when the thread does not exist or this process
-   has no window on the display. */
+   owner's process id coming from the X-Resource extension (X knows processes, not threads: a local server's
+   windows are all its main thread's). FALSE when the thread does not exist or this process has no window. */
 typedef struct { size_t count; void *extension; uint8_t opcode, isvoid; } XRequest;
 static struct { const char *name; int id; } x_resource = { "X-Resource", 0 };
 static unsigned (*x_send)(void *, int, struct iovec *, const XRequest *);

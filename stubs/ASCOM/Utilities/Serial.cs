@@ -8,7 +8,7 @@
 // LD_PRELOAD=bin/libptyserial.so (stubs/native/ptyserial.c) so that SerialPort opens one.
 // Text goes out and comes in as ISO-8859-1, one byte a character, so every byte value passes.
 // A reader thread queues what arrives; a read that gets no (complete) answer within ReceiveTimeoutMs
-// throws System.TimeoutException.
+// throws System.TimeoutException (its message starts "Timed out", which drivers test for).
 using System;
 using System.Collections.Concurrent;
 using System.IO;
@@ -171,7 +171,7 @@ namespace ASCOM.Utilities
         {
             CheckConnected();
             int ms = Math.Max(0, (int)(deadline - DateTime.UtcNow).TotalMilliseconds);
-            if (!input.TryTake(out byte b, ms)) throw new TimeoutException("Serial port " + portName + ": no answer within " + ReceiveTimeoutMs + " ms");
+            if (!input.TryTake(out byte b, ms)) throw new TimeoutException("Timed out: serial port " + portName + " gave no answer within " + ReceiveTimeoutMs + " ms");
             return b;
         }
 

@@ -3,7 +3,7 @@ using System.Threading;
 
 namespace ASCOM.LocalServer
 {
-    class GarbageCollection
+    partial class GarbageCollection
     {
         private readonly int _interval;
 
