@@ -416,7 +416,7 @@ namespace ASCOM.ArcoEsatto
         {
             if (disposing)
             {
-                
+                Settings.Default.PropertyChanged -= Default_PropertyChanged;
                 if (components != null)
                 {
                     components.Dispose();

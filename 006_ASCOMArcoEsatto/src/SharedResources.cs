@@ -1346,14 +1346,14 @@ namespace ASCOM.ArcoEsatto
         }
 
         /// <summary>
-        /// Model names are matched as the device sends them, with no case change. An unknown model
-        /// gives 0.
+        /// Model names are matched in lower case, since the parsed reply comes upper-cased. An
+        /// unknown model gives 0.
         /// </summary>
         public static float Rotator_StepSize(bool isSec)
         {
             string rotType = CmdSerial("get*MOT2*CAL_MODEL", isSec, true);
             float res;
-            switch (rotType)
+            switch (rotType.ToLower())
             {
                 case "arco2":
                     res = 0.79369044f;

@@ -91,10 +91,10 @@ namespace ASCOM.ArcoEsatto
         /// </summary>
         public void SetupDialog()
         {
-            bool isFocuConn = SharedResources.SharedSerial.Connected;
+            bool isFocuConn = SharedResources.PrimarySerial.IsOpen;
 
             // The using block disposes the form once the modal dialog returns.
-            using (MultiTab F = new MultiTab())
+            using (MultiTab F = new MultiTab(false))
             {
                 F.Text = "JALLETIX ASCOM Focuser v" + SharedResources.driverVersion.ToString().Replace(',', '.');
                 F.ShowDialog();
@@ -209,7 +209,7 @@ namespace ASCOM.ArcoEsatto
             bool res;
             // Unlike the other device queries, this one runs without CheckConnected, because it is
             // issued while the driver flag is still false.
-            string calibrat = SharedResources.CmdSerial("get*LEDBLINKSTATUS", true, false);
+            string calibrat = SharedResources.CmdSerial("get*LEDBLINKSTATUS", false, true);
 
             // Any reply that does not contain "calrestart_" in any letter case counts as
             // calibrated, so an empty or unexpected reply is treated as calibrated.
@@ -232,7 +232,7 @@ namespace ASCOM.ArcoEsatto
 
                 // The shared link is opened before the calibration query, because IsFocuCalib
                 // talks to the unit over that link.
-                SharedResources.Connected = true;
+                SharedResources.Com_SetConnected(true, false);
 
                 if (IsFocuCalib() == false) //Focus not Calibrated
                 {
@@ -243,7 +243,7 @@ namespace ASCOM.ArcoEsatto
                     // open.
                     SharedResources.isFocuserConnected = false;
 
-                    SharedResources.Connected = false;
+                    SharedResources.Com_SetConnected(false, false);
 
                 }
                 else
@@ -254,9 +254,9 @@ namespace ASCOM.ArcoEsatto
             }
             else
             {
-                // Only the shared link is closed here; isFocuserConnected is left unchanged on
-                // this path.
-                SharedResources.Connected = false;
+                // Closing the shared link also clears the focuser and rotator flags of the
+                // primary device.
+                SharedResources.Com_SetConnected(false, false);
                 SharedResources.tl.LogMessage("Focuser/Connected-set", "disconnecting entire COM");
             }
         }
@@ -384,7 +384,7 @@ namespace ASCOM.ArcoEsatto
                 bool ret;
 
 
-                string motorStatus = SharedResources.CmdSerial("get*MOT1*STATUS*MST", true, false);
+                string motorStatus = SharedResources.CmdSerial("get*MOT1*STATUS*MST", false, true);
                 SharedResources.tl.LogMessage("Focuser/IsMoving Get", "motorStatus-" + motorStatus);
                 // Only a reply equal to "STOP", in any letter case, means stationary. An empty,
                 // error or unknown reply reads as moving.
@@ -432,7 +432,7 @@ namespace ASCOM.ArcoEsatto
                 CheckConnected("MaxIncrement");
                 // int.Parse throws FormatException on a non-numeric reply, and the value is
                 // returned without any range check.
-                var ret = int.Parse(SharedResources.CmdSerial($"get*MOT1*CAL_MAXPOS", true, false));
+                var ret = int.Parse(SharedResources.CmdSerial($"get*MOT1*CAL_MAXPOS", false, true));
 
                 SharedResources.tl.LogMessage("Focuser/MaxIncrement Get", ret.ToString());
 
@@ -485,7 +485,7 @@ namespace ASCOM.ArcoEsatto
 
                 // The position is always read back from the unit, never taken from
                 // focuserPosition.
-                var ret = int.Parse(SharedResources.CmdSerial($"get*MOT1*ABS_POS_STEP", true, false));
+                var ret = int.Parse(SharedResources.CmdSerial($"get*MOT1*ABS_POS_STEP", false, true));
 
                 SharedResources.tl.LogMessage("Focuser/Position-get", ret.ToString());
 
@@ -505,7 +505,7 @@ namespace ASCOM.ArcoEsatto
             {
                 CheckConnected("StepSize");
 
-                string l = SharedResources.CmdSerial($"get*modname", true, false);
+                string l = SharedResources.CmdSerial($"get*modname", false, true);
 
                 // Upper-casing lets replies such as "Esatto3" match the cases below. Any other
                 // name falls to the default and returns 0.
@@ -612,7 +612,7 @@ namespace ASCOM.ArcoEsatto
                 // flag is false.
                 double res;
                 //Temperature fetch:
-                string extT = SharedResources.CmdSerial($"get*EXT_T", true, false);
+                string extT = SharedResources.CmdSerial($"get*EXT_T", false, true);
 
                 // Only the exact reply "NC" is matched here. Any other unusable reply is caught by
                 // the parse and range checks below.

@@ -66,9 +66,9 @@ namespace ASCOM.ArcoEsatto
         public void SetupDialog()
         {
 
-            bool isSerialConnected = SharedResources.SharedSerial.Connected;
+            bool isSerialConnected = SharedResources.PrimarySerial.IsOpen;
 
-            using (MultiTab setup_form = new MultiTab())
+            using (MultiTab setup_form = new MultiTab(false))
             {
                 setup_form.Text = "JALLETIX ASCOM Rotator " + SharedResources.driverVersion.ToString().Replace(",",".");
                 setup_form.ShowDialog();
@@ -181,14 +181,14 @@ namespace ASCOM.ArcoEsatto
         {
             SharedResources.ShowWarningPlay(err);
             SharedResources.isRotatorConnected = false;
-            SharedResources.Connected = false;
+            SharedResources.Com_SetConnected(false, false);
             throw new ASCOM.Utilities.Exceptions.HelperException(err);
         }
         private bool CheckEnArco()
         {
             // Any integer reply other than 1 triggers an enable request. A non-integer reply, or
             // an enable reply other than "done" in any case, makes this return false.
-            string retIn = SharedResources.CmdSerial("get*ARCO", true, false);
+            string retIn = SharedResources.CmdSerial("get*ARCO", false, true);
             bool ret = true;
             int arcoEnFlag;
             if (int.TryParse(retIn, out arcoEnFlag))
@@ -197,7 +197,7 @@ namespace ASCOM.ArcoEsatto
                 if (arcoEnFlag != 1)
                 {
                     SharedResources.tl.LogMessage("VerifyArco", "arco is disabled, enabling it");
-                    string res = SharedResources.parseJData(SharedResources.CmdSerial("set*ARCO*1", false, false), "req.set.ARCO");
+                    string res = SharedResources.ParseJData(SharedResources.CmdSerial("set*ARCO*1", false, false), "req.set.ARCO");
                     if (res.ToLower() != "done")
                     {
                         ret = false;
@@ -221,7 +221,7 @@ namespace ASCOM.ArcoEsatto
         private static bool IsRotInRange()
         {
             bool retb;
-            string retIn = SharedResources.CmdSerial("get*MOT2*POSITION_DEG", true, false);
+            string retIn = SharedResources.CmdSerial("get*MOT2*POSITION_DEG", false, true);
 
             // double.Parse throws FormatException on a non-numeric reply, and that exception
             // escapes the Connected setter.
@@ -249,7 +249,7 @@ namespace ASCOM.ArcoEsatto
         private static bool IsRotCalib()
         {
             bool retb;
-            string retIn = SharedResources.CmdSerial("get*ARCO_LEDBLINKSTATUS", true, false);
+            string retIn = SharedResources.CmdSerial("get*ARCO_LEDBLINKSTATUS", false, true);
             // Only a reply containing "calrestart_" in any case means uncalibrated. Any other
             // reply, including an empty one, counts as calibrated.
             if (retIn.ToLower().Contains("calrestart_"))
@@ -288,7 +288,7 @@ namespace ASCOM.ArcoEsatto
                 if (value)
                 {
                     SharedResources.tl.LogMessage("Rotator/Connected-set", "try connecting entire COM");
-                    SharedResources.Connected = true; // connect to serial
+                    SharedResources.Com_SetConnected(true, false); // connect to serial
                     // check if arco is enabled
                     if (!CheckEnArco())
                     {
@@ -454,7 +454,7 @@ namespace ASCOM.ArcoEsatto
                 bool ret;
 
                 // check the motor status, anything other than STOP means the rotator is moving
-                string isMovingS = SharedResources.CmdSerial("get*MOT2*STATUS*MST", true, false);
+                string isMovingS = SharedResources.CmdSerial("get*MOT2*STATUS*MST", false, true);
                 SharedResources.tl.LogMessage("Rotator/IsMoving-get", "motorStatus-" + isMovingS);
                 // Any reply other than "STOP" in any case, including an empty or error reply, is
                 // reported as moving.
@@ -486,7 +486,7 @@ namespace ASCOM.ArcoEsatto
             // JALLETIX ASCOM CODE
 
             // Retrieve current rotator position
-            string retIn = SharedResources.CmdSerial("get*MOT2*POSITION_DEG", true, false);
+            string retIn = SharedResources.CmdSerial("get*MOT2*POSITION_DEG", false, true);
 
             double curr_ang = double.Parse(retIn);
             curr_ang = Math.Round(curr_ang, 2, MidpointRounding.AwayFromZero);
@@ -534,7 +534,7 @@ namespace ASCOM.ArcoEsatto
             {
                 CheckConnected("Position");
 
-                string retIn = SharedResources.CmdSerial("get*MOT2*POSITION_DEG", true, false);
+                string retIn = SharedResources.CmdSerial("get*MOT2*POSITION_DEG", false, true);
 
                 double curr_ang = double.Parse(retIn);
                 curr_ang = Math.Round(curr_ang, 2, MidpointRounding.AwayFromZero);
@@ -550,8 +550,9 @@ namespace ASCOM.ArcoEsatto
 
         }
         /// <summary>
-        /// There is no connection check, so Reverse can be read and set while disconnected. The
-        /// value lives in SharedResources, so it is shared across driver instances.
+        /// There is no connection check, so Reverse can be read and set while the rotator is
+        /// disconnected, as long as the port is open. The value lives in the device (MOT2 REVERSE),
+        /// so it is shared across driver instances; with the port closed a read gives false.
         /// </summary>
         public bool Reverse
         {
@@ -559,7 +560,7 @@ namespace ASCOM.ArcoEsatto
             {
                 // ASCOM get
                 SharedResources.tl.LogMessage("Rotator/Reverse-get", "ASCOM get");
-                return SharedResources.ReverseRotator;
+                return SharedResources.Rotator_GetReverse(false);
 
             }
 
@@ -567,7 +568,7 @@ namespace ASCOM.ArcoEsatto
             {
                 // ASCOM set
                 SharedResources.tl.LogMessage("Rotator/Reverse-set", string.Format("ASCOM set val-->{0}", value));
-                SharedResources.ReverseRotator = value;
+                SharedResources.Rotator_SetReverse(value, false);
             }
         }
 
@@ -580,12 +581,12 @@ namespace ASCOM.ArcoEsatto
             {
                 CheckConnected("StepSize");
 
-                string retIn = SharedResources.CmdSerial("get*MOT2*CAL_MODEL", true, false);
+                string retIn = SharedResources.CmdSerial("get*MOT2*CAL_MODEL", false, true);
                 float retf;
 
-                // The match is case-sensitive and exact. Any other model reply, including an empty
-                // one, yields a step size of 0.
-                switch (retIn)
+                // The parsed reply comes upper-cased, so it is matched in lower case. Any other model
+                // reply, including an empty one, yields a step size of 0.
+                switch (retIn.ToLower())
                 {   
                     case ("arco2"):
                         retf = 0.79369044f;
@@ -634,7 +635,7 @@ namespace ASCOM.ArcoEsatto
 
                 // This reads ABS_POS_DEG rather than POSITION_DEG and applies the same 0..360
                 // conversion as Position.
-                string retIn = SharedResources.CmdSerial("get*MOT2*ABS_POS_DEG", true, false);
+                string retIn = SharedResources.CmdSerial("get*MOT2*ABS_POS_DEG", false, true);
                 double curr_ang = double.Parse(retIn);
                 curr_ang = Math.Round(curr_ang, 2, MidpointRounding.AwayFromZero);
 

@@ -304,6 +304,7 @@ namespace ASCOM.GeminiAutoCover2
                                 firmwareType = 1;  //pro firmware
                                 break;
                             }
+                            trySerialPort.Close(); // another device: the next port is tried
                         }
 
                         if (string.IsNullOrEmpty(getCom))
@@ -365,6 +366,7 @@ namespace ASCOM.GeminiAutoCover2
                             firmwareType = 1;  //pro firmware
                             connectedState = true;
                         }
+                        else trySerialPort.Close(); // another device: no setup is sent to it
                     }
 
                     if (trySerialPort.IsOpen == false)

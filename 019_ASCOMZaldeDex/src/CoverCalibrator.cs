@@ -325,16 +325,16 @@ namespace ASCOM.ZaldeDex
 
 
                     // The identity string is compared exactly, minus the "#" terminator. Any other
-                    // reply leaves connectedState false, but the setup below still runs whenever
-                    // the port is open.
+                    // reply closes the port, so no setup is sent to another device.
                     if (firmware_str == "*HGeminiFlatPanelLite")
                     {
                         connectedState = true;
                     }
+                    else mySerialPort.Close();
 
 
-                    // Any failure in the open, write or read steps closed the port, so this is the
-                    // single exit for a failed connection.
+                    // Any failure in the open, write, read or identity steps closed the port, so
+                    // this is the single exit for a failed connection.
                     if (!mySerialPort.IsOpen)
                     {
                         connectedState = false;

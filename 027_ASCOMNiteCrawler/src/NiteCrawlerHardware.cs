@@ -77,7 +77,7 @@ namespace ASCOM.NiteCrawler
             string id = "ASCOM." + driverID + ".Focuser";
             using (Profile profile = new Profile() { DeviceType = "Focuser" })
             {
-                Log.Trace.Enabled = profile.GetValue(id, "Trace", true);
+                Log.trace.Enabled = profile.GetValue(id, "Trace", true);
                 portName = profile.GetValue(id, "PortName", string.Empty, "");
                 minTurns = profile.GetValue(id, "MinTurns", -0.5277777777777778);
                 maxTurns = profile.GetValue(id, "MaxTurns", 0.5277777777777778);
@@ -102,7 +102,7 @@ namespace ASCOM.NiteCrawler
             string id = "ASCOM." + driverID + ".Focuser";
             using (Profile profile = new Profile() { DeviceType = "Focuser" })
             {
-                profile.WriteValue(id, "Trace", Log.Trace.Enabled);
+                profile.WriteValue(id, "Trace", Log.trace.Enabled);
                 profile.WriteValue(id, "PortName", portName);
                 profile.WriteValue(id, "MinTurns", minTurns);
                 profile.WriteValue(id, "MaxTurns", maxTurns);

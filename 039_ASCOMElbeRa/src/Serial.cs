@@ -975,7 +975,7 @@ namespace ASCOM.ElbeRa
                 {
                     break;
                 }
-                catch (InvalidOperationException)
+                catch (System.InvalidOperationException)
                 {
                     // Take throws InvalidOperationException once adding is completed and the queue
                     // is empty; continuing lets the loop condition end the thread.

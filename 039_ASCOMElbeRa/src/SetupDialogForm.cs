@@ -52,16 +52,16 @@ namespace ASCOM.ElbeRa
             double latitude = SUtil.DMSToDegrees(textBoxLatitude.Text);
             if (comboBoxNS.SelectedIndex == 1)
                 latitude = -latitude;
-            Location.Latitude = latitude;
+            ElbeRa.Location.Latitude = latitude;
 
             double longitude = SUtil.DMSToDegrees(textBoxLongitude.Text);
             if (comboBoxEW.SelectedIndex == 1)
                 longitude = -longitude;
-            Location.Longitude = longitude;
+            ElbeRa.Location.Longitude = longitude;
 
             double elevation;
             if (Double.TryParse(textBoxElevation.Text, out elevation)) {
-                Location.Elevation = elevation;
+                ElbeRa.Location.Elevation = elevation;
             }
 
             switch (comboBoxTrackMode.SelectedIndex) {
@@ -108,13 +108,13 @@ namespace ASCOM.ElbeRa
         private void InitUI() {
             chkTrace.Checked = Log.trace.Enabled;
             comboBoxTrackMode.SelectedIndex = ElbeRaMount.TrackMode == TrackMode.altAz ? 0 : 1;
-            double latitude = Location.Latitude;
+            double latitude = ElbeRa.Location.Latitude;
             textBoxLatitude.Text = SUtil.DegreesToDM(Math.Abs(latitude), "° ", "' ", 0);
             comboBoxNS.SelectedIndex = (latitude >= 0.0) ? 0 : 1;
-            double longitude = Location.Longitude;
+            double longitude = ElbeRa.Location.Longitude;
             comboBoxEW.SelectedIndex = (longitude >= 0.0) ? 0 : 1;
             textBoxLongitude.Text = SUtil.DegreesToDM(Math.Abs(longitude), "° ", "' ", 0);
-            textBoxElevation.Text = Location.Elevation.ToString("F0");
+            textBoxElevation.Text = ElbeRa.Location.Elevation.ToString("F0");
             numericUpDownAperture.Value = (decimal)Optics.ApertureDiameter;
             numericUpDownFocalLength.Value = (decimal)Optics.FocalLength;
             numericUpDownObstruction.Value = (decimal)Optics.ObstructionDiameter;

@@ -77,5 +77,12 @@ namespace ASCOM.ElbeRa
         /// Passes a raw command through to an auxiliary device such as a motor controller.
         /// </summary>
         auxCmd = 0x50, // 'P'
+
+        // The names that the mount code calls, on the commands above.
+        escape = abortSlew, goTo = setRaDecHp, sync = syncHp, setTrackMode = setTracking, getTrackMode = getTracking,
+        gotoInProgress = isSlewing, getAltAz = getAltAzLp, getPreciseAltAz = getAltAzHp, getRaDec = getRaDecLp,
+        getPreciseRaDec = getRaDecHp, getPointingState = getPierSide, check_unknown1 = isAligned,
+        GetLocation = getLocation, SetLocation = setLocation,
+        passThrough = setAltAzHp, // SlewAxis sends the two-axis goto frame, 8 hex digits ',' 8 hex digits
     }
 }

@@ -84,7 +84,7 @@ namespace ASCOM.SelteDex
             mglobalSettings.readProfileIfNecessary();
 
             //Creating a logger
-            tl = SharedResources.tl;
+            tl = SharedResources.Logger;
             // Tracing follows the stored setting as soon as an instance is created, before any
             // connection is made.
             tl.Enabled = mglobalSettings.traceState;
@@ -627,8 +627,8 @@ namespace ASCOM.SelteDex
                 else
                 {
                     // Disconnecting is a request to the shared manager under this instance's id.
-                    // connectedState is not cleared here.
                     SharedResources.requestToDisconnect(myUniqueId);
+                    connectedState = false;
                 }
             }
         }
@@ -1109,14 +1109,15 @@ namespace ASCOM.SelteDex
                 }
                 else if (rateToApply < 183)
                 {
-                    velocityString = ":SSV 1.57#\n";
+                    velocityString = ":SSV 1.75#\n";
                 }
                 else
                 {
-                    // Values from 183 up to 199 fall back to speed 1.
-                    velocityString = ":SSV 1#\n";
+                    // Values from 183 up to 199 take speed 2, where the fast speeds begin.
+                    velocityString = ":SSV 2#\n";
                 }
                 theResponse = CommandString(velocityString, true);
+                prevVelocity = 0; // the fast speed must be sent again after a low one
                 tl.LogMessage("Set low speed", velocityString);
             }
             else

@@ -463,8 +463,8 @@ namespace ASCOM.WandererMaster
         {
             get
             {
-                LogMessage("InterfaceVersion Get", "1.1");
-                return Convert.ToInt16("1.1");
+                LogMessage("InterfaceVersion Get", "3");
+                return Convert.ToInt16("3");
             }
         }
 
@@ -706,15 +706,15 @@ namespace ASCOM.WandererMaster
                 }
                 string[] distance = answer.Split('A');
 
-                if (Math.Abs((float)Convert.ToDouble(distance[0])) < Math.Abs((int)position) & haltcommand == false)
+                if (Math.Abs((float)Convert.ToDouble(distance[0])) < Math.Abs((int)(position - currentposition)) & haltcommand == false)
                 {
                     MessageBox.Show("Cable Wrap Detected! 检测到缠线！", "Warining", MessageBoxButtons.OK, MessageBoxIcon.Warning);
                     Movingstate = false;
                 }
 
-                if (Math.Abs((float)Convert.ToDouble(distance[0])) > Math.Abs((int)position) & haltcommand == false)
+                if (Math.Abs((float)Convert.ToDouble(distance[0])) > Math.Abs((int)(position - currentposition)) & haltcommand == false)
                 {
-                    distance[0] = (reversecoefficient * position).ToString();
+                    distance[0] = (reversecoefficient * (position - currentposition)).ToString();
                 }
 
                 rotatorPosition = currentposition + reversecoefficient * (float)Convert.ToDouble(distance[0]) + plus;
@@ -933,15 +933,15 @@ namespace ASCOM.WandererMaster
 
             string[] distance = answer.Split('A');
 
-            if (Math.Abs((float)Convert.ToDouble(distance[0])) < Math.Abs((int)position) & haltcommand == false)
+            if (Math.Abs((float)Convert.ToDouble(distance[0])) < Math.Abs((int)(position - currentmechanical)) & haltcommand == false)
             {
                 MessageBox.Show("Cable Wrap Detected! 检测到缠线！", "Warining", MessageBoxButtons.OK, MessageBoxIcon.Warning);
                 Movingstate = false;
             }
 
-            if (Math.Abs((float)Convert.ToDouble(distance[0])) > Math.Abs((int)position) & haltcommand == false)
+            if (Math.Abs((float)Convert.ToDouble(distance[0])) > Math.Abs((int)(position - currentmechanical)) & haltcommand == false)
             {
-                distance[0] = (reversecoefficient * position).ToString();
+                distance[0] = (reversecoefficient * (position - currentmechanical)).ToString();
             }
 
             mechanicalPosition = currentmechanical + reversecoefficient * (float)Convert.ToDouble(distance[0]) +plus;

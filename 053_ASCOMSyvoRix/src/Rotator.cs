@@ -336,8 +336,8 @@ namespace ASCOM.SyvoRix
             // set by the driver wizard
             get
             {
-                LogMessage("InterfaceVersion Get", "1");
-                return Convert.ToInt16("1");
+                LogMessage("InterfaceVersion Get", "3");
+                return Convert.ToInt16("3");
             }
         }
 

@@ -322,8 +322,8 @@ namespace ASCOM.QuateBex
         {
             get
             {
-                LogMessage("InterfaceVersion Get", "1");
-                return Convert.ToInt16("1");
+                LogMessage("InterfaceVersion Get", "3");
+                return Convert.ToInt16("3");
             }
         }
 
@@ -485,12 +485,7 @@ namespace ASCOM.QuateBex
                 // the loop's running estimate.
                 rotatorPosition = previousrotatorPosition + reversecoefficient * (float)Convert.ToDouble(output[0]) + correctionvalue;
                 mechanicalPosition = previousMPosition + reversecoefficient * (float)Convert.ToDouble(output[0]) + correctionvalue;
-                // A negative result becomes 0 before wrapping, so Range only folds values at or
-                // above 360: 370 becomes 10, -5 becomes 0.
-                if (rotatorPosition<0)
-                {
-                    rotatorPosition = 0;
-                }
+                // Range folds the result into [0, 360): 370 becomes 10, -5 becomes 355.
                 rotatorPosition = (float)astroUtilities.Range(rotatorPosition, 0, true, 360, false);
                 Movingstate = false;
                 WritePosition();
@@ -759,16 +754,16 @@ namespace ASCOM.QuateBex
                 }
                
                 string[] output = rend.Split('A');
-                if (Math.Abs((float)Convert.ToDouble(output[0])) < Math.Abs((int)Position) - 1 && haltcommand == false)
+                if (Math.Abs((float)Convert.ToDouble(output[0])) < Math.Abs((int)(Position - previousMPosition)) - 1 && haltcommand == false)
                 {
                    
                     MessageBox.Show("Cable Wrap Detected! 检测到缠线！", "Warining", MessageBoxButtons.OK, MessageBoxIcon.Warning);
                     Movingstate = false;
                 }
-                if (Math.Abs((float)Convert.ToDouble(output[0])) > Math.Abs((int)(Position)) && haltcommand == false)
+                if (Math.Abs((float)Convert.ToDouble(output[0])) > Math.Abs((int)(Position - previousMPosition)) && haltcommand == false)
                 {
                         
-                    output[0] =(reversecoefficient * Position).ToString();
+                    output[0] =(reversecoefficient * (Position - previousMPosition)).ToString();
                 }
                 mechanicalPosition = previousMPosition + reversecoefficient * (float)Convert.ToDouble(output[0]) + correctionvalue;
                 rotatorPosition = previousrotatorPosition + reversecoefficient * (float)Convert.ToDouble(output[0]) + correctionvalue;

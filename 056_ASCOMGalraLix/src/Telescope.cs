@@ -1303,6 +1303,7 @@ namespace ASCOM.GalraLix
                 };
 
                 String reply = CommandString(cmd, true);
+                prevVelocity = 0; // the fast speed must be sent again after a low one
                 tl.LogMessage("Set low speed", cmd);
             }
             else
@@ -1314,8 +1315,6 @@ namespace ASCOM.GalraLix
                 if (holdV != 0)
                 {
                     // The speed command is skipped when it equals the last fast speed sent.
-                    // Slow-mode commands never update prevVelocity, so after a slow move the same
-                    // fast speed is still skipped.
                     if (prevVelocity != holdV)
                     {
                         prevVelocity = holdV;

@@ -246,12 +246,12 @@ namespace ASCOM.SelteDex
             // "If the driver's Connected (x) property Is False, any settings must remain trackable through the Connected (x) property, therefore, drivers should keep track
             // of which client connected a device, and base the return value of any subsequent Connected(x) transactions on the requesting client.
             // "Maybe we should... abstain from connecting another client to any device if there already is one connected client requesting that device?"
-            traceLogger.LogMessage("requestToConnect: ", "Count=" + connectedClientIds.Count + " [" + clientId + "]");
+            Logger.LogMessage("requestToConnect: ", "Count=" + connectedClientIds.Count + " [" + clientId + "]");
             // Only the first client opens the port; port name and speed come from the in-memory
             // settings.
             if (connectedClientIds.Count == 0)
             {
-                traceLogger.LogMessage("requestToConnect: ", "Opening connection...");
+                Logger.LogMessage("requestToConnect: ", "Opening connection...");
                 lock (lockObject)
                 {
                     // Open failures are shown in a message box and logged, not rethrown; the
@@ -288,7 +288,7 @@ namespace ASCOM.SelteDex
                     }
                     catch (System.IO.IOException exeio)
                     {
-                        traceLogger.LogMessage("SharedResources.Connected: ", "IOexception");
+                        Logger.LogMessage("SharedResources.Connected: ", "IOexception");
                         // Port in use or not ready
                         System.Windows.Forms.MessageBox.Show("LORDARIO_Multidriver Serial port not opened for " + SharedSerial.PortName, "Invalid port state", MessageBoxButtons.OK, MessageBoxIcon.Error);
                         Logger.LogMessage("Serial port not opened", exeio.Message);
@@ -312,6 +312,7 @@ namespace ASCOM.SelteDex
                     }
                 }
             }
+            else connectedClientIds.Add(clientId);
         }
 
         /// <summary>
@@ -320,12 +321,12 @@ namespace ASCOM.SelteDex
         /// </summary>
         public static void requestToDisconnect(ulong clientId)
         {
-            traceLogger.LogMessage("requestToDisconnect: ", "Count=" + connectedClientIds.Count + " [" + clientId + "]");
+            Logger.LogMessage("requestToDisconnect: ", "Count=" + connectedClientIds.Count + " [" + clientId + "]");
             connectedClientIds.Remove(clientId);
             // Are there still clients using the port?
             if (connectedClientIds.Count == 0)
             {
-                traceLogger.LogMessage("requestToDisconnect: ", "closing connection...");
+                Logger.LogMessage("requestToDisconnect: ", "closing connection...");
                 // now really disconnect
                 lock (lockObject)
                 {

@@ -936,10 +936,13 @@ GetOut:
         End Try
     End Function
 
-    Public ReadOnly Property Connected() As Boolean Implements ITelescope.Connected
+    Public Property Connected() As Boolean Implements ITelescope.Connected
         Get
             Return m_Serial.Connected
         End Get
+        Set(ByVal Value As Boolean)
+            SetConnected(Value)
+        End Set
     End Property
 
     Public ReadOnly Property Declination() As Double Implements ITelescope.Declination
@@ -2121,7 +2124,7 @@ Park_Exit:
                 intDay = CInt(arrDateArray(1))
 
                 If arrDateArray(2).Length = 2 Then
-                    intYear = Now.Year - CInt(arrDateArray(2)) + CInt(arrDateArray(2))
+                    intYear = Now.Year - Now.Year Mod 100 + CInt(arrDateArray(2))
                 ElseIf arrDateArray(2).Length = 4 Then
                     intYear = CInt(arrDateArray(2))
                 End If

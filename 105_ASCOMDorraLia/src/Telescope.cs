@@ -839,8 +839,8 @@ namespace ASCOM.DorraLia
 
         public void AbortSlew()
         {
-            // Uses the cached park flag, which is only refreshed by AtPark. It starts as true, so
-            // AtPark must be read after connecting before motion commands are accepted.
+            // Uses the cached park flag, which AtPark and Unpark refresh. It starts as true, so
+            // AtPark must be read (or Unpark called) before motion commands are accepted.
             if (parkStateInternal)
             {
                 throw new ASCOM.ParkedException("Not allowed when telescope is parked");
@@ -1300,6 +1300,7 @@ namespace ASCOM.DorraLia
                 }
                 // For magnitudes 183 to 199 no branch matches, and the ":SSV 2#" default is used.
                 string ans2 = CommandString(command2, true);
+                prevVelocity = 0; // the fast speed must be sent again after a low one
                 tl.LogMessage("Set low speed", command2);
 
             }
@@ -1308,8 +1309,6 @@ namespace ASCOM.DorraLia
                 // set highest correctional speed
                 int numSpeedSteps = System.Convert.ToInt32(Rate * 240.0);
                 // The high-speed setting is resent only when the signed step count changes.
-                // prevVelocity is never reset by the slow path, so returning to the same fast rate
-                // after a slow move skips the resend.
                 if (numSpeedSteps != 0 && prevVelocity != numSpeedSteps)
                 {
                     prevVelocity = numSpeedSteps;
@@ -1998,10 +1997,9 @@ namespace ASCOM.DorraLia
                 tl.LogMessage("Unpark: ", "Supressed, as it disabled on the setup screen.");
                 return;
             }
-            // The cached park flag is not cleared here. Motion calls stay blocked until AtPark is
-            // read again.
             string command = @":IP#";
             CommandBlind(command, true);
+            parkStateInternal = false;
         }
 
         #endregion

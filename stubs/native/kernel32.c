@@ -13,6 +13,14 @@ uint64_t GetTickCount(void)
     return (uint32_t)((uint64_t)t.tv_sec * 1000 + t.tv_nsec / 1000000);
 }
 
+/* Milliseconds since the machine started, without the wrap. */
+uint64_t GetTickCount64(void)
+{
+    struct timespec t;
+    clock_gettime(CLOCK_MONOTONIC, &t);
+    return (uint64_t)t.tv_sec * 1000 + t.tv_nsec / 1000000;
+}
+
 /* Waits the given milliseconds; nothing is ever queued to wake it early, so it returns 0. */
 uint32_t SleepEx(uint32_t ms, int32_t alertable)
 {
