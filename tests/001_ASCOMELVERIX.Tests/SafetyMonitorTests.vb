@@ -115,6 +115,7 @@ Public Class SafetyMonitorTests
                                 all.OfType(Of ComboBox)().First(Function(c) c.Top = nameLabel.Top).Text = rain
                                 all.OfType(Of Button)().First(Function(b) b.Text = "Open").PerformClick()
                             End Sub)
+                  d.OpenFileDialog1.InitialDirectory = dir    ' Mono's dialog opens on ~/Desktop, which a new machine lacks
                   d.cmdSelectFile.PerformClick()
                   Assert.Equal(rain, d.lblSldFile.Text)
                   Assert.Equal("", SafetyMonitor.sldFname)
