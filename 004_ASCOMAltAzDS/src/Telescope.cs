@@ -12,6 +12,7 @@ using ASCOM.Utilities.Exceptions;
 
 namespace ASCOM.AltAzDS
 {
+#if OLDER_TELESCOPE // 067's newer Telescope, Rate and AxisRates are built instead
     // 
     // Your driver's DeviceID is ASCOM.AltAzDS.Telescope
     // 
@@ -935,6 +936,7 @@ namespace ASCOM.AltAzDS
         #endregion
     }
 
+#endif
     [Guid("e4a9da12-89ac-49cc-873f-35089f4580a5")]
     [ClassInterface(ClassInterfaceType.None)]
     [ComVisible(true)]
@@ -964,7 +966,7 @@ namespace ASCOM.AltAzDS
         /// Copies the mount's tracking rates once, at construction. Later changes on the mount are
         /// not reflected in this collection.
         /// </summary>
-        internal TrackingRates(CrossCOM.Telescope.ITrackingRates TR)
+        internal TrackingRates(ITrackingRates TR)
         {
             trackingRates = new DriveRates[TR.Count];
             int i = 0;

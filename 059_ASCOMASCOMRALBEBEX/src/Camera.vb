@@ -536,8 +536,8 @@ Public Class Camera
             j = 0
             For i = 0 To m_iNumY - 1
                 Dim start As Integer
-                start = (i + m_iStartY) * m_iCameraXSizeBinned + m_iStartX
-                For k = start To start + m_iNumX - 1
+                start = ((i + m_iStartY) * m_iCameraXSizeBinned + m_iStartX) * 2
+                For k = start To start + m_iNumX * 2 - 1
                     bb(j) = bb(k)
                     j = j + 1
                 Next
@@ -852,6 +852,7 @@ Public Class Camera
         ' This is local time, with no zone or fractions. Setting it marks that an exposure was
         ' started, which ImageReady and LastExposureStartTime rely on.
         m_LastExposure = Format(Now, "yyyy-MM-ddTHH:mm:ss")
+        m_dLastExposureDuration = Duration
 
         gainTmp = MELRODOR5IIDLL.m_frmSetup.gain.Value
 

@@ -461,8 +461,8 @@ Imports ASCOM.[Interface]
             Dim j As Integer
             If StartX > 0 Or StartY > 0 Then
                 For j = 0 To m_iNumY - 1
-                    i = (j + m_iStartY) * m_iCameraXSizeBinned + (m_iStartX)
-                    For k As Integer = i To i + m_iNumX - 1
+                    i = ((j + m_iStartY) * m_iCameraXSizeBinned + (m_iStartX)) * 2
+                    For k As Integer = i To i + m_iNumX * 2 - 1
                         imgArray(si) = imgArray(k)
                         si = si + 1
                     Next

@@ -7,7 +7,7 @@ Module MELRODOR5IIDLL
     Public Declare Function SetWindowPos Lib "user32" (ByVal h As Integer, ByVal hb As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal cx As Integer, ByVal cy As Integer, ByVal f As Integer) As Integer
     Public Declare Function SleepEx Lib "kernel32" (ByVal dwMilliseconds As Long, ByVal bAlertable As Long) As Long
 
-    Public Declare Sub CancelExposure Lib "AllInOneDLL.DLL" ()
+    Public Declare Sub CancelExposure Lib "SSAGProDLL.DLL" ()
 
     Public Declare Sub closeUSB Lib "SSAGProDLL.DLL" ()
     Public Declare Function openUSB Lib "SSAGProDLL.DLL" (ByVal Device As Integer) As Integer

@@ -579,13 +579,12 @@ namespace ASCOM.AltAzDS
     /// </summary>
     class TransactionTimeoutLock
 	{
-		private bool complete;
+		private bool complete = true;
 		private readonly Stopwatch stopwatch = new Stopwatch();
 
 		/// <summary>
-		/// The stopwatch starts in the constructor. A new lock therefore reads not complete for its
-		/// first Timeout milliseconds even if Reset is never called, so a new rotator object
-		/// reports moving for about 3 s after creation.
+		/// The stopwatch starts in the constructor. A new lock reads complete until its first Reset,
+		/// so a new rotator object reports moving only once it has been commanded to move.
 		/// </summary>
 		internal TransactionTimeoutLock(uint milliseconds = 2000)
 		{
@@ -1449,7 +1448,7 @@ namespace ASCOM.AltAzDS
         /// Copies each core rate into a new Rate in enumeration order. The array is sized from
         /// AR.Count before the loop, so the enumeration must yield at most that many items.
         /// </summary>
-        internal AxisRates(CrossCOM.Telescope.IAxisRates AR, CrossCOM.Telescope.TelescopeAxes axis)
+        internal AxisRates(IAxisRates AR, TelescopeAxes axis)
         {
             this.axis = axis;
             switch (axis)
@@ -1459,7 +1458,7 @@ namespace ASCOM.AltAzDS
                 case TelescopeAxes.axisTertiary:
                     int count = 0;
                     rates = new Rate[AR.Count];
-                    foreach (CrossCOM.Telescope.IRate ar in AR)
+                    foreach (IRate ar in AR)
                     {
                         // Minimum is passed first to match the Rate constructor's parameter order.
                         rates[count] = new Rate(ar.Minimum, ar.Maximum);

@@ -251,14 +251,11 @@ Imports HidLibrary
         If tmode = 0 Then
             mystep = mystep / 2
         End If
-        ' Splits the step count into a high byte and a low byte. Convert.ToInt16 rounds to the
-        ' nearest whole number, with ties going to even. For example, mystep 600 gives 600 /
-        ' 256 = 2.34, so ht is 2 and lt is 600 - 512 = 88.
-        ht = Convert.ToInt16(mystep / 256.0)
+        ' Splits the step count into a high byte and a low byte. For example, mystep 600 gives
+        ' ht 2 and lt 600 - 512 = 88.
+        ht = mystep \ 256
         lt = Math.Abs(mystep - (256 * ht))
-        ' Below 256 the whole count goes in the low byte and ht is forced to 0. Without this,
-        ' rounding would give ht 1 for any count from 129 to 255; for example, 200 / 256 =
-        ' 0.78 rounds to 1.
+        ' Below 256 the whole count goes in the low byte and ht is 0.
         If mystep < 256 Then
             ht = 0
             lt = mystep
@@ -297,8 +294,8 @@ Imports HidLibrary
         fillbuffer(command, ht, lt, speed)
         HidDevice.Write(BufferOut)
         emptybuffer()
-        ' LastPos is stored as the target before the reply is read. It therefore already holds
-        ' Value when the rejection below throws.
+        ' LastPos is stored as the target before the reply is read; a refused move below puts
+        ' the old position back.
         p.WriteValue(s_csDriverID, "LastPos", Value)
         replybytes = HidDevice.Read()
         ' A reply whose byte 1 equals the command value &H66 means the move was refused
@@ -307,6 +304,7 @@ Imports HidLibrary
         If replybytes.Data(1) = &H66 Then
             UnlockUSB()
             p.WriteValue(s_csDriverID, "IsMoving", "0", "")
+            p.WriteValue(s_csDriverID, "LastPos", curr.ToString)
             Throw New InvalidOperationException("Cannot Move Focuser While Temp Comp Enabled.")
         End If
         UnlockUSB()

@@ -265,7 +265,7 @@ Public Class Focuser
 
         ' Splits the step count into two command bytes. With StepMode not 0, a difference of
         ' 300 gives msb 1 and lsb 44.
-        msb = Convert.ToInt16(newdiff / 256)
+        msb = newdiff \ 256
         lsb = Math.Abs(newdiff - (256 * msb))
         ' Counts below 256 always go out as msb 0 and lsb equal to the count.
         If (newdiff < 256) Then
@@ -309,6 +309,7 @@ Public Class Focuser
                 HidDeviceList = HidDevices.Enumerate(VendorID, ProductID)
                 If HidDeviceList.Length = 0 Then
                     consts.LinkStatus = False
+                    ascomProfile.WriteValue(s_csDriverID, "IsMoving", "0")
                     Return
                 End If
                 HidDevice = HidDeviceList(0)
@@ -331,6 +332,7 @@ Public Class Focuser
             ' temperature compensation is active.
             If (HidDevice.Read.Data(1) = &H66) Then
                 ascomProfile.WriteValue(s_csDriverID, "IsMoving", "0")
+                ascomProfile.WriteValue(s_csDriverID, "LastPos", lastpos.ToString())
                 Throw New InvalidOperationException("Cannot Move Focuser While Temp Comp Enabled.")
             End If
 

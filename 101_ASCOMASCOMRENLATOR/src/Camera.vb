@@ -658,6 +658,7 @@ Public Class Camera
             SetLineremoval(0)
             SetBlackLevel(1)
             SetFrame(1280, 1024, 0, 0)
+            m_resset = True
         End If
         'flip
         If m_frmSetup.HFlip.Checked <> m_hflip Then

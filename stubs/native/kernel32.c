@@ -3,6 +3,10 @@
 #include <time.h>
 #include <unistd.h>
 #include <sys/syscall.h>
+#include <dlfcn.h>
+#include <stdio.h>
+#include <string.h>
+#include <strings.h>
 
 /* Milliseconds since the machine started, wrapping at 2^32 as a DWORD does; handed back zero-extended, so a
    caller that declares it 64 bits wide reads the same value. */
@@ -34,4 +38,52 @@ uint32_t SleepEx(uint32_t ms, int32_t alertable)
 uint32_t GetCurrentThreadId(void)
 {
     return (uint32_t)syscall(SYS_gettid);
+}
+
+/* A Windows library name or path (UTF-16) as the Linux file that stands in for it: "dir\x.dll" is
+   "dir/libx.so", as Mono maps the names in DllImport. */
+static void so_name(const uint16_t *w, char *out, size_t size)
+{
+    char path[1024];
+    size_t n = 0;
+    for (; w && *w && n < sizeof path - 1; w++)
+        path[n++] = *w == '\\' ? '/' : *w < 0x80 ? (char)*w : '_';
+    path[n] = 0;
+    if (n > 4 && strcasecmp(path + n - 4, ".dll") == 0)
+        path[n - 4] = 0;
+    char *base = strrchr(path, '/');
+    if (base) { *base++ = 0; snprintf(out, size, "%s/lib%s.so", path, base); }
+    else snprintf(out, size, "lib%s.so", path);
+}
+
+/* Loads the library at the path; where no file stands there, the one of that name that the loader finds on
+   its search path (LD_LIBRARY_PATH), where the native stand-ins are. */
+void *LoadLibraryW(const uint16_t *name)
+{
+    char so[1100];
+    so_name(name, so, sizeof so);
+    void *h = dlopen(so, RTLD_NOW);
+    const char *base = strrchr(so, '/');
+    if (!h && base)
+        h = dlopen(base + 1, RTLD_NOW);
+    return h;
+}
+
+/* The handle of a library already loaded in the process, else NULL; it loads nothing. */
+void *GetModuleHandleW(const uint16_t *name)
+{
+    char so[1100];
+    so_name(name, so, sizeof so);
+    return dlopen(so, RTLD_NOW | RTLD_NOLOAD);
+}
+
+/* LoadLibraryW for a name in the ANSI code page. */
+void *LoadLibraryA(const char *name)
+{
+    uint16_t w[1024];
+    size_t n = 0;
+    for (; name && name[n] && n < 1023; n++)
+        w[n] = (unsigned char)name[n];
+    w[n] = 0;
+    return LoadLibraryW(w);
 }

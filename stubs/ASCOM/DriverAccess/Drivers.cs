@@ -142,6 +142,10 @@ namespace ASCOM.DriverAccess
         readonly IRotatorV2 r;
         public Rotator(string rotatorId) : base(rotatorId) { r = As<IRotatorV2>(); }
 
+        public bool CanReverse => r.CanReverse;
+        public bool Reverse { get => r.Reverse; set => r.Reverse = value; }
+        public float TargetPosition => r.TargetPosition;
+        public void Halt() => r.Halt();
         public bool IsMoving => r.IsMoving;
         public float Position => r.Position;
         public float StepSize => r.StepSize;

@@ -55,6 +55,8 @@ namespace ASCOM.Utilities
             if (!Enabled) return;
             lock (sync)
             {
+                // Mono finalizes the file at exit, maybe before a driver's finalizer logs: open it again.
+                if (writer != null && !writer.BaseStream.CanWrite) writer = null;
                 if (writer == null)
                 {
                     if (logFileName == "")

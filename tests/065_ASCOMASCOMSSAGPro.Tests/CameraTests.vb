@@ -1,0 +1,157 @@
+Imports System.IO
+Imports System.Threading
+Imports ASCOM
+Imports ASCOM.ASCOM_SSAGPro
+Imports ASCOM.Interface
+Imports Xunit
+
+' The driver as a client creates it, registered in a Profile of its own, on the stand-in camera library
+' (bin/libMELRODOR5IIDLL.so), whose 12-bit sensor value at (x, y) is ((x + 2y) mod 1024) + ms * gain / 10, plus 32
+' on odd rows; 8-bit frames hold it divided by 16, 16-bit frames times 16, high byte first.
+Public Class CameraTests
+    Implements IDisposable
+
+    Private Const Id As String = "ASCOM.ASCOM_SSAGPro.Camera"
+    Private ReadOnly profile As New ASCOM.Helper.Profile With {.DeviceTypeV = "Camera"}
+    Private ReadOnly cam As Camera
+
+    Public Sub New()
+        Environment.SetEnvironmentVariable("ASCOM_PROFILE", Path.Combine(Path.GetTempPath(), "profile065tests"))
+        Camera.RegisterASCOM(GetType(Camera))
+        cam = New Camera()
+        ' The dialog is one for the process: each test starts from its defaults, 8-bit at gain 12.
+        m_frmSetup.CheckBox1.Checked = False
+        m_frmSetup.gain.Value = 12
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        cam.Connected = False
+    End Sub
+
+    Private Shared Function Level(x As Integer, y As Integer, ms As Integer, Optional gain As Integer = 12) As Integer
+        Return ((x + 2 * y) And 1023) + ms * gain \ 10 + If(y Mod 2 = 1, 32, 0)
+    End Function
+
+    Private Function Expose(seconds As Double) As Integer(,)
+        cam.StartExposure(seconds, True)
+        For i = 1 To 100
+            If cam.ImageReady Then Exit For
+            Thread.Sleep(50)
+        Next
+        Return CType(cam.ImageArray, Integer(,))
+    End Function
+
+    ' Shows the setup dialog, which loads the Profile, and clicks OK from inside its message loop after the change.
+    Private Sub Setup(change As Action)
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 200}
+        AddHandler timer.Tick, Sub()
+                                   timer.Stop()
+                                   change()
+                                   m_frmSetup.OK_Button.PerformClick()
+                               End Sub
+        timer.Start()
+        cam.SetupDialog()
+    End Sub
+
+    <Fact>
+    Public Sub RegistersWithItsDefaults()
+        Assert.Equal("CMOS SSAGPro Camera", profile.GetValue(Id, ""))
+        Assert.Equal("false", profile.GetValue(Id, "12BitMode"))
+        Assert.Equal("12", profile.GetValue(Id, "Gain"))
+        Camera.UnregisterASCOM(GetType(Camera))
+        Assert.False(profile.IsRegistered(Id))
+    End Sub
+
+    <Fact>
+    Public Sub ExposesAndReadsOutTheFrame()
+        cam.Connected = True
+        cam.StartExposure(0.3, True)
+        Assert.Equal(CameraStates.cameraExposing, cam.CameraState)
+        Dim img = Expose(0.3)
+        Assert.Equal(0.3, cam.LastExposureDuration)
+        Assert.Equal(1280, img.GetLength(0))
+        Assert.Equal(960, img.GetLength(1))
+        For Each xy In {({0, 0}), ({1, 0}), ({0, 1}), ({1279, 959})}
+            Assert.Equal(Level(xy(0), xy(1), 300) \ 16, img(xy(0), xy(1)))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub BinsTwoByTwoAndCropsTheSubframe()
+        cam.Connected = True
+        cam.BinX = 2
+        Assert.Equal(2S, cam.BinY)
+        cam.StartX = 20
+        cam.StartY = 10
+        cam.NumX = 64
+        cam.NumY = 32
+        Dim img = Expose(0.2)
+        Assert.Equal(64, img.GetLength(0))
+        Assert.Equal((Level(42, 22, 200) \ 16 + Level(43, 22, 200) \ 16 + Level(42, 23, 200) \ 16 + Level(43, 23, 200) \ 16) \ 4, img(1, 1))
+        cam.NumX = 621
+        Assert.Equal("Invalid X Frame", Assert.Throws(Of DriverException)(Sub() cam.StartExposure(1, True)).Message)
+    End Sub
+
+    <Fact>
+    Public Sub TwelveBitModeChosenInTheDialogReadsSixteenBitPixels()
+        Setup(Sub()
+                  m_frmSetup.CheckBox1.Checked = True
+                  m_frmSetup.gain.Value = 20
+              End Sub)
+        Assert.Equal("true", profile.GetValue(Id, "12BitMode"))
+        Assert.Equal("20", profile.GetValue(Id, "Gain"))
+        cam.Connected = True
+        Assert.Equal("Not Support 12Bit Bin", Assert.Throws(Of DriverException)(Sub() cam.BinX = 2).Message)
+        cam.StartX = 10
+        cam.StartY = 5
+        cam.NumX = 100
+        cam.NumY = 50
+        Dim img = Expose(0.2)
+        Assert.Equal((Level(10, 5, 200, 20) \ 16) * 256, img(0, 0))
+        Dim pairs = CType(cam.ImageArrayVariant, Object(,))
+        Assert.Equal(Level(10, 5, 200, 20) * 16, CInt(pairs(0, 0)))
+        Assert.Equal(Level(109, 54, 200, 20) * 16, CInt(pairs(99, 49)))
+        cam.Connected = False
+        Setup(Sub() m_frmSetup.CheckBox1.Checked = False)
+        cam.Connected = True
+        Assert.Equal(Level(10, 5, 200, 20) \ 16, Expose(0.2)(0, 0))
+    End Sub
+
+    <Fact>
+    Public Sub RejectsBadSettingsAndReportsThem()
+        Assert.Equal("Camera Not Connected", Assert.Throws(Of DriverException)(Sub() cam.StartExposure(1, True)).Message)
+        Assert.Equal("No Data Available", Assert.Throws(Of DriverException)(Function() cam.ImageArray).Message)
+        Assert.Throws(Of DriverException)(Function() cam.LastExposureDuration)
+        cam.Connected = True
+        Assert.Throws(Of DriverException)(Sub() cam.BinX = 3)
+        Assert.Equal("Invalid Binning mode", cam.LastError)
+        Assert.Throws(Of DriverException)(Function() cam.LastError)
+        Assert.Equal("Invalid Duration", Assert.Throws(Of DriverException)(Sub() cam.StartExposure(-1, True)).Message)
+        cam.StartY = 1
+        Assert.Equal("Invalid Y Frame", Assert.Throws(Of DriverException)(Sub() cam.StartExposure(1, True)).Message)
+        Assert.ThrowsAny(Of PropertyNotImplementedException)(Sub() cam.StopExposure())
+    End Sub
+
+    <Fact>
+    Public Sub AbortEndsTheExposureWithWhatWasExposed()
+        cam.Connected = True
+        cam.StartExposure(10, True)
+        Thread.Sleep(400)
+        cam.AbortExposure()
+        Assert.True(cam.ImageReady)
+        Assert.InRange(CType(cam.ImageArray, Integer(,))(0, 0), Level(0, 0, 400) \ 16, Level(0, 0, 1000) \ 16)
+    End Sub
+
+    <Fact>
+    Public Sub PulseGuidesForTheGivenTimeOrCancels()
+        cam.Connected = True
+        cam.PulseGuide(GuideDirections.guideWest, 300)
+        Assert.True(cam.IsPulseGuiding)
+        Thread.Sleep(400)
+        Assert.False(cam.IsPulseGuiding)
+        cam.PulseGuide(GuideDirections.guideSouth, 5000)
+        cam.PulseGuide(GuideDirections.guideSouth, 0)
+        Assert.False(cam.IsPulseGuiding)
+        Assert.Equal("Invalid GuidePulse Duration", Assert.Throws(Of DriverException)(Sub() cam.PulseGuide(GuideDirections.guideEast, -1)).Message)
+    End Sub
+End Class

@@ -1,0 +1,147 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Threading
+Imports System.Windows.Forms
+Imports ASCOM
+Imports ASCOM.QuavaRen
+Imports Xunit
+
+' The driver as a client creates it, on the stand-in controller (bin/Devices.exe landatec 1: firmware 1, -3.47 C)
+' that socat links as the hidraw-like device file where the HidLibrary stand-in looks ($HID_DEVICES).
+Public Class FocuserTests
+    Implements IDisposable
+
+    Private Shared ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "hid071tests" & Process.GetCurrentProcess().Id)
+    Private Shared ReadOnly Link As String = Path.Combine(Folder, "04d8_f976")
+    Private ReadOnly log As New List(Of String)
+    Private ReadOnly device As Process
+    Private ReadOnly drv As Focuser
+    Private ReadOnly profile As New Helper.Profile With {.DeviceTypeV = "Focuser"}
+
+    Public Sub New()
+        If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
+        Directory.CreateDirectory(Folder)
+        Environment.SetEnvironmentVariable("HID_DEVICES", Folder)
+        Environment.SetEnvironmentVariable("ASCOM_PROFILE", Path.Combine(Folder, "profile"))
+        Focuser.RegisterASCOM(GetType(Focuser))
+        Dim root = AppDomain.CurrentDomain.BaseDirectory
+        Do Until File.Exists(Path.Combine(root, "Robotics.slnx"))
+            root = Path.GetDirectoryName(root.TrimEnd("/"c))
+        Loop
+        device = New Process With {.StartInfo = New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & Link & " EXEC:""mono " & Path.Combine(root, "bin/Devices.exe") & " landatec 1 -3.47""") With {.UseShellExecute = False, .RedirectStandardError = True}}
+        AddHandler device.ErrorDataReceived, Sub(s, e)
+                                                 SyncLock log
+                                                     If e.Data IsNot Nothing Then log.Add(e.Data)
+                                                 End SyncLock
+                                             End Sub
+        device.Start()
+        device.BeginErrorReadLine()
+        For i = 1 To 100
+            If File.Exists(Link) Then Exit For
+            Thread.Sleep(50)
+        Next
+        drv = New Focuser()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        drv.Connected = False
+        StopDevice()
+    End Sub
+
+    Private Sub StopDevice()
+        If Not device.HasExited Then device.Kill()
+        device.WaitForExit()
+        File.Delete(Link)
+    End Sub
+
+    ' The device's n-th log line: "<- report  -> reply  position p".
+    Private Function Line(n As Integer) As String
+        For i = 1 To 40
+            SyncLock log
+                If log.Count >= n Then Return log(n - 1)
+            End SyncLock
+            Thread.Sleep(50)
+        Next
+        Return ""
+    End Function
+
+    <Fact>
+    Public Sub RegistersDefaultsKeepingTheUsersSettings()
+        Assert.Equal("QuavaRen Focuser", profile.GetValue(ID, ""))
+        Assert.Equal("5000", profile.GetValue(ID, "LastPos"))
+        Assert.Equal("5", profile.GetValue(ID, "FSpeed"))
+        profile.WriteValue(ID, "FSpeed", "9")
+        Focuser.RegisterASCOM(GetType(Focuser))
+        Assert.Equal("9", profile.GetValue(ID, "FSpeed"))
+        Focuser.UnregisterASCOM(GetType(Focuser))
+        Assert.False(profile.IsRegistered(ID))
+    End Sub
+
+    <Fact>
+    Public Sub ConnectsMovesAndReadsTheTemperature()
+        drv.Connected = True
+        Assert.True(drv.Connected)
+        Assert.Equal(5000, drv.Position)
+        drv.Move(5400)                                   ' out 400, halved in step mode 0
+        Assert.Equal(5400, drv.Position)
+        Assert.False(drv.IsMoving)
+        Assert.StartsWith("<- 00-66-00-C8-05", Line(1))
+        drv.Move(4000)                                   ' in 1400: 700 steps, 2 * 256 + 188
+        Assert.StartsWith("<- 00-68-02-BC-05", Line(2))
+        Assert.EndsWith("position -500", Line(2))
+        Assert.Equal(-3.47, drv.Temperature, 3)
+        Assert.Equal(4.0, drv.StepSize)
+        drv.Connected = False
+        Assert.False(drv.Connected)
+    End Sub
+
+    <Fact>
+    Public Sub RefusesToMoveWhileCompensatingAndKeepsThePosition()
+        drv.Connected = True
+        drv.TempComp = True
+        Assert.True(drv.TempComp)
+        Assert.Equal("Cannot Move Focuser While Temp Comp Enabled.", Assert.Throws(Of InvalidOperationException)(Sub() drv.Move(6000)).Message)
+        Assert.Equal(5000, drv.Position)
+        Assert.False(drv.IsMoving)
+        drv.TempComp = False
+        Assert.False(drv.TempComp)
+        drv.Move(6000)
+        Assert.Equal(6000, drv.Position)
+        Assert.EndsWith("position 500", Line(4))
+    End Sub
+
+    ' Closes the modal setup dialog from inside its own message loop.
+    Private Sub Setup(change As Action(Of SetupDialogForm), ok As Boolean)
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 200}
+        AddHandler timer.Tick, Sub()
+                                   timer.Stop()
+                                   Dim f = Application.OpenForms.OfType(Of SetupDialogForm)().First()
+                                   change(f)
+                                   If ok Then f.OK_Button.PerformClick() Else f.Cancel_Button.PerformClick()
+                               End Sub
+        timer.Start()
+        drv.SetupDialog()
+    End Sub
+
+    <Fact>
+    Public Sub SetupDialogSetsSpeedDirectionAndStepMode()
+        Setup(Sub(f)
+                  Assert.Equal(5D, f.Speed.Value)
+                  f.Speed.Value = 8
+                  f.Reverse.Checked = True
+                  f.StepMode.SelectedItem = "1"
+              End Sub, True)
+        Setup(Sub(f) f.Speed.Value = 2, False)
+        Assert.Equal("8", profile.GetValue(ID, "FSpeed"))
+        drv.Connected = True
+        drv.Move(5300)                                   ' out 300, reversed, not halved
+        Assert.StartsWith("<- 00-68-01-2C-08", Line(1))
+    End Sub
+
+    <Fact>
+    Public Sub ReportsAMissingUnit()
+        StopDevice()
+        Assert.Equal("No LandaTec Unit Detected.", Assert.ThrowsAny(Of Exception)(Sub() drv.Connected = True).Message)
+        Assert.False(drv.Connected)
+    End Sub
+End Class
