@@ -36,4 +36,18 @@ internal static class EnumUtil
         }
         return list.ToArray();
     }
+
+    /// <summary>
+    /// The AAF focusers among the devices found.
+    /// </summary>
+    public static Toupcam.DeviceV2[] EnumAAF()
+    {
+        List<Toupcam.DeviceV2> list = new List<Toupcam.DeviceV2>();
+        foreach (Toupcam.DeviceV2 dev in Toupcam.EnumV2())
+        {
+            if ((dev.model.flag & Toupcam.FLAG_AAF) != 0)
+                list.Add(dev);
+        }
+        return list.ToArray();
+    }
 }

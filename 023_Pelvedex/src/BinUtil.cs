@@ -1,5 +1,5 @@
 using System;
-using ToupTek.ToupCam;
+using static ToupTek.ToupCam;
 
 class BinUtil
 {

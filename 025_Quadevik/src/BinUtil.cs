@@ -1,4 +1,4 @@
-using ToupTek.ToupCam;
+using static ToupTek.ToupCam;
 using ASCOM.Utilities;
 
 /// <summary>

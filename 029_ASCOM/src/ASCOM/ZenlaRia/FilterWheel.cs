@@ -309,12 +309,12 @@ namespace ASCOM.ZenlaRia
             }
         }
 
-        public bool getBidir()
+        public bool getDir()
         {
             return bidir_;
         }
 
-        public void setBidir(bool bidir)
+        public void setDir(bool bidir)
         {
             bidir_ = bidir;
         }

@@ -41,7 +41,7 @@ namespace ASCOM.Renbemex {
             profile_ = new Profile();
             profile_.DeviceType = "FilterWheel";
             // Reversed direction defaults to on; any stored text other than "true" turns it off.
-            dir_ = profile_.GetValue(driverId_, "Dir", "true", "") == "true";
+            dir_ = profile_.GetValue(driverId_, "Dir", "", "true") == "true";
             // A missing or unparsable Slot value leaves slot_ at 0, which ValidateSlot then
             // replaces, so a count outside the dialog's list always becomes 7.
             int.TryParse(profile_.GetValue(driverId_, "Slot", "", "7"), out slot_);

@@ -1,0 +1,164 @@
+// Stand-in for the camera SDK's managed wrapper, older naming (ToupTek.ToupCam, ToupTek.SafeCamHandle): the members
+// that the parts call, each handed to the native SDK stand-in (stubs/native/toupcam.c, loaded as libtoupcam.so).
+// Results are the native HRESULTs: a call succeeds when it is not negative.
+using System;
+using System.Runtime.InteropServices;
+using Microsoft.Win32.SafeHandles;
+
+namespace ToupTek
+{
+    public class SafeCamHandle : SafeHandleZeroOrMinusOneIsInvalid
+    {
+        public SafeCamHandle() : base(true) { }
+
+        protected override bool ReleaseHandle()
+        {
+            ToupCam.Toupcam_Close(handle);
+            return true;
+        }
+    }
+
+    public class ToupCam
+    {
+        // The model flags that the drivers test
+        public static class eFLAG
+        {
+            public const ulong FLAG_AGAIN = 0x20, FLAG_COOLER = 0x80, FLAG_ST4 = 0x200, FLAG_GETTEMPERATURE = 0x400;
+            public const ulong FLAG_BLACKLEVEL14 = 0x1000, FLAG_BLACKLEVEL16 = 0x200002000, FLAG_BLACKLEVEL12 = 0x4000, FLAG_BLACKLEVEL10 = 0x8000;
+            public const ulong FLAG_BITDEPTH = 0x20000F000;     // any depth above 8 bits
+            public const ulong FLAG_FAN = 0x10000, FLAG_TEC = 0x20000, FLAG_BLACKLEVELV3 = 0x400000, FLAG_CG = 0x4000000;
+        }
+
+        public enum eOPTION : uint
+        {
+            OPTION_TRIGGER = 1, OPTION_BINNING, OPTION_BITDEPTH, OPTION_CG, OPTION_RAW, OPTION_TEC, OPTION_TECTARGET,
+            OPTION_TEC_VOLTAGE, OPTION_TEC_VOLTAGE_MAX, OPTION_FAN,
+            OPTION_BLACKLEVEL = 0x80000015
+        }
+
+        public struct Resolution
+        {
+            public uint width;
+            public uint height;
+        }
+
+        public struct ModelV2
+        {
+            public string name;
+            public ulong flag;
+            public uint maxspeed;
+            public uint preview;        // number of resolutions; res[0] is the full size
+            public Resolution[] res;
+        }
+
+        public struct InstanceV2
+        {
+            public string id;
+            public ModelV2 model;
+        }
+
+        // Callers pass null and pull the frames: no event is sent.
+        public delegate void DelegateEventCallback(uint nEvent);
+
+        private const string dll = "toupcam";
+        [DllImport(dll)] static extern int Toupcam_Count();
+        [DllImport(dll)] static extern int Toupcam_Info(int i, out IntPtr id, out IntPtr name, out ulong flag, out uint maxspeed, out uint preview, out float xpix, out float ypix);
+        [DllImport(dll)] static extern int Toupcam_Res(int i, uint r, out uint w, out uint h);
+        [DllImport(dll)] static extern SafeCamHandle Toupcam_Open(string id);
+        [DllImport(dll)] internal static extern void Toupcam_Close(IntPtr h);
+        [DllImport(dll)] static extern int Toupcam_put_Option(SafeCamHandle h, eOPTION o, int v);
+        [DllImport(dll)] static extern int Toupcam_get_Option(SafeCamHandle h, eOPTION o, out int v);
+        [DllImport(dll)] static extern int Toupcam_put_eSize(SafeCamHandle h, uint r);
+        [DllImport(dll)] static extern int Toupcam_get_eSize(SafeCamHandle h, out uint r);
+        [DllImport(dll)] static extern int Toupcam_get_Resolution(SafeCamHandle h, uint r, out int w, out int hh);
+        [DllImport(dll)] static extern int Toupcam_get_Size(SafeCamHandle h, out int w, out int hh);
+        [DllImport(dll)] static extern int Toupcam_get_ExpTimeRange(SafeCamHandle h, out uint min, out uint max, out uint def);
+        [DllImport(dll)] static extern int Toupcam_put_ExpoTime(SafeCamHandle h, uint us);
+        [DllImport(dll)] static extern int Toupcam_get_ExpoAGain(SafeCamHandle h, out ushort g);
+        [DllImport(dll)] static extern int Toupcam_put_ExpoAGain(SafeCamHandle h, ushort g);
+        [DllImport(dll)] static extern int Toupcam_get_ExpoAGainRange(SafeCamHandle h, out ushort min, out ushort max, out ushort def);
+        [DllImport(dll)] static extern int Toupcam_put_Speed(SafeCamHandle h, ushort v);
+        [DllImport(dll)] static extern int Toupcam_put_HZ(SafeCamHandle h, int v);
+        [DllImport(dll)] static extern int Toupcam_put_Mode(SafeCamHandle h, int skip);
+        [DllImport(dll)] static extern int Toupcam_put_Negative(SafeCamHandle h, int v);
+        [DllImport(dll)] static extern int Toupcam_put_VignetEnable(SafeCamHandle h, int v);
+        [DllImport(dll)] static extern int Toupcam_put_AutoExpoEnable(SafeCamHandle h, int v);
+        [DllImport(dll)] static extern int Toupcam_put_LevelRange(SafeCamHandle h, ushort[] lo, ushort[] hi);
+        [DllImport(dll)] static extern int Toupcam_put_Roi(SafeCamHandle h, uint x, uint y, uint w, uint hh);
+        [DllImport(dll)] static extern int Toupcam_get_PixelSize(SafeCamHandle h, uint r, out float x, out float y);
+        [DllImport(dll)] static extern int Toupcam_get_RawFormat(SafeCamHandle h, out uint fourcc, out uint bits);
+        [DllImport(dll)] static extern int Toupcam_get_Temperature(SafeCamHandle h, out short t);
+        [DllImport(dll)] static extern int Toupcam_StartPullMode(SafeCamHandle h);
+        [DllImport(dll)] static extern int Toupcam_PullImage(SafeCamHandle h, IntPtr buf, int bits, out uint w, out uint hh);
+        [DllImport(dll)] static extern int Toupcam_Trigger(SafeCamHandle h, ushort n);
+        [DllImport(dll)] static extern int Toupcam_Flush(SafeCamHandle h);
+        [DllImport(dll)] static extern int Toupcam_Stop(SafeCamHandle h);
+        [DllImport(dll)] static extern int Toupcam_get_MonoMode(SafeCamHandle h);
+        [DllImport(dll)] static extern int Toupcam_get_MaxBitDepth(SafeCamHandle h);
+        [DllImport(dll)] static extern int Toupcam_get_FanMaxSpeed(SafeCamHandle h);
+
+        private SafeCamHandle handle_;
+
+        public SafeCamHandle Handle => handle_;
+
+        public static uint MAKEFOURCC(char a, char b, char c, char d) => (uint)a | (uint)b << 8 | (uint)c << 16 | (uint)d << 24;
+
+        /// <summary>The attached devices, each with its model and resolutions.</summary>
+        public static InstanceV2[] EnumV2()
+        {
+            var arr = new InstanceV2[Toupcam_Count()];
+            for (int i = 0; i < arr.Length; i++)
+            {
+                ModelV2 m = new ModelV2();
+                Toupcam_Info(i, out IntPtr id, out IntPtr name, out m.flag, out m.maxspeed, out m.preview, out _, out _);
+                m.name = Marshal.PtrToStringAnsi(name);
+                m.res = new Resolution[m.preview];
+                for (uint r = 0; r < m.preview; r++)
+                    Toupcam_Res(i, r, out m.res[r].width, out m.res[r].height);
+                arr[i] = new InstanceV2 { id = Marshal.PtrToStringAnsi(id), model = m };
+            }
+            return arr;
+        }
+
+        /// <summary>"@id" opens that device, null or "" the first; false when it can't be opened.</summary>
+        public bool Open(string id)
+        {
+            handle_ = Toupcam_Open(id);
+            return !handle_.IsInvalid;
+        }
+
+        public void Close() => handle_.Dispose();
+
+        public bool put_Option(eOPTION o, int v) => Toupcam_put_Option(handle_, o, v) >= 0;
+        public bool get_Option(eOPTION o, out int v) => Toupcam_get_Option(handle_, o, out v) >= 0;
+        public bool put_eSize(uint r) => Toupcam_put_eSize(handle_, r) >= 0;
+        public bool get_eSize(out uint r) => Toupcam_get_eSize(handle_, out r) >= 0;
+        public bool get_Resolution(uint r, out int w, out int h) => Toupcam_get_Resolution(handle_, r, out w, out h) >= 0;
+        public bool get_Size(out int w, out int h) => Toupcam_get_Size(handle_, out w, out h) >= 0;
+        public bool get_ExpTimeRange(out uint min, out uint max, out uint def) => Toupcam_get_ExpTimeRange(handle_, out min, out max, out def) >= 0;
+        public bool put_ExpoTime(uint us) => Toupcam_put_ExpoTime(handle_, us) >= 0;
+        public bool get_ExpoAGain(out ushort g) => Toupcam_get_ExpoAGain(handle_, out g) >= 0;
+        public bool put_ExpoAGain(ushort g) => Toupcam_put_ExpoAGain(handle_, g) >= 0;
+        public bool get_ExpoAGainRange(out ushort min, out ushort max, out ushort def) => Toupcam_get_ExpoAGainRange(handle_, out min, out max, out def) >= 0;
+        public bool put_Speed(ushort v) => Toupcam_put_Speed(handle_, v) >= 0;
+        public bool put_HZ(int v) => Toupcam_put_HZ(handle_, v) >= 0;
+        public bool put_Mode(bool skip) => Toupcam_put_Mode(handle_, skip ? 1 : 0) >= 0;
+        public bool put_Negative(bool v) => Toupcam_put_Negative(handle_, v ? 1 : 0) >= 0;
+        public bool put_VignetEnable(bool v) => Toupcam_put_VignetEnable(handle_, v ? 1 : 0) >= 0;
+        public bool put_AutoExpoEnable(bool v) => Toupcam_put_AutoExpoEnable(handle_, v ? 1 : 0) >= 0;
+        public bool put_LevelRange(ushort[] lo, ushort[] hi) => Toupcam_put_LevelRange(handle_, lo, hi) >= 0;
+        public bool put_Roi(uint x, uint y, uint w, uint h) => Toupcam_put_Roi(handle_, x, y, w, h) >= 0;
+        public bool get_PixelSize(uint r, out float x, out float y) => Toupcam_get_PixelSize(handle_, r, out x, out y) >= 0;
+        public bool get_RawFormat(out uint fourcc, out uint bits) => Toupcam_get_RawFormat(handle_, out fourcc, out bits) >= 0;
+        public bool get_Temperature(out short t) => Toupcam_get_Temperature(handle_, out t) >= 0;
+        public bool StartPullModeWithCallback(DelegateEventCallback callback) => Toupcam_StartPullMode(handle_) >= 0;
+        // A null buffer only asks for the size of a frame that is ready.
+        public bool PullImage(IntPtr buf, int bits, out uint w, out uint h) => Toupcam_PullImage(handle_, buf, bits, out w, out h) >= 0;
+        public bool Trigger(ushort n) => Toupcam_Trigger(handle_, n) >= 0;
+        public bool Flush() => Toupcam_Flush(handle_) >= 0;
+        public bool Stop() => Toupcam_Stop(handle_) >= 0;
+        public bool MonoMode => Toupcam_get_MonoMode(handle_) == 0;
+        public uint MaxBitDepth => (uint)Toupcam_get_MaxBitDepth(handle_);
+        public uint FanMaxSpeed => (uint)Toupcam_get_FanMaxSpeed(handle_);
+    }
+}

@@ -1,0 +1,9 @@
+/* Stand-in for quadevik.dll, the camera SDK under the Quadevik name: the two guide exports that the Quadevik
+   driver imports. They hand the call to the SDK stand-in (libtoupcam.so, toupcam.c), whose camera handle the
+   driver passes. */
+#include <dlfcn.h>
+
+static void *sdk(const char *name) { return dlsym(dlopen("libtoupcam.so", RTLD_NOW), name); }
+
+int Toupcam_ST4PlusGuide(void *h, int dir, int ms) { return ((int (*)(void *, int, int))sdk("Toupcam_ST4PlusGuide"))(h, dir, ms); }
+int Toupcam_ST4PlusGuideState(void *h) { return ((int (*)(void *))sdk("Toupcam_ST4PlusGuideState"))(h); }
