@@ -172,7 +172,7 @@ namespace ASCOM.GarviTia
             }
             else
             {
-                recv = Helper.TryOnceToRx(tolerateErrors);
+                recv = BeaverHelper.TryOnceToRx(tolerateErrors);
             }
             if (recv != "")
             {
@@ -186,6 +186,7 @@ namespace ASCOM.GarviTia
                     lblStatus.Text = "Update process failed";
                     btnClose.Enabled = true;
                     timer.Enabled = false;
+                    return;
                 }
                 else if (recv.Contains("!seletek echo#") == true)
                 {
@@ -199,6 +200,7 @@ namespace ASCOM.GarviTia
                         LogMessage("FirmwareUpdate", "Beaver2_2M rotator detected - shutter will auto-update");
                         MessageBox.Show(this, "The rotation unit will automatically update the shutter unit now.\nNo need to do so manually, just wait 20 seconds.\n\nAfter update, the shutter will reset and may close if not already closed.", "Please note");
                     }
+                    return;
                 }
                 else
                 {
@@ -268,7 +270,7 @@ namespace ASCOM.GarviTia
                             sendBuf[j++] = crc0;
                             
                             LogMessage("FirmwareUpdate", string.Format("Sending {0} bytes from {1}, CRC={2:X4}", sendBuf.Length, from, crc));
-                            Helper.SendBytes(sendBuf);
+                            BeaverHelper.SendBytes(sendBuf);
                         }
                     }
                 }
@@ -283,6 +285,7 @@ namespace ASCOM.GarviTia
                     lblStatus.Text = "Update process failed";
                     btnClose.Enabled = true;
                     timer.Enabled = false;
+                    return;
                 }
                 else
                 {
@@ -296,7 +299,7 @@ namespace ASCOM.GarviTia
             }
             // A second read per tick. Anything received waits in pendingData, and the next tick
             // runs after 1 ms instead of 5 to drain it.
-            recv = Helper.TryOnceToRx(tolerateErrors);
+            recv = BeaverHelper.TryOnceToRx(tolerateErrors);
             if (recv != "")
             {
                 LogMessage("FirmwareUpdate", "Buffering extra data: " + recv);

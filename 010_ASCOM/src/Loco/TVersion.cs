@@ -17,6 +17,8 @@ namespace Loco
 		private static readonly Regex TVersionRegEx = new Regex(@"^(\d+):(\d+)\.(\d+)\.(\d+)\s*(.*)$", RegexOptions.Compiled);
 		private static readonly Regex RelayRegEx = new Regex(@"^CaterpillarR\s+LOCo3mp\s+1\.0\s+REB\s+1\.0$", RegexOptions.Compiled);
 		private static readonly Regex Beaver3mpRegEx = new Regex(@"^Beaver3mp\s+LOCo3mp\s+1\.0\s+None\s*Mode=(.*)$", RegexOptions.Compiled);
+		private static readonly Regex CaterpillarSSRRegEx = new Regex(@"^CaterpillarSSR\s", RegexOptions.Compiled);
+		private static readonly Regex StarlingRegEx = new Regex(@"^Starling\s", RegexOptions.Compiled);
 		
 		#endregion
 		#region Local types
@@ -26,7 +28,9 @@ namespace Loco
 			UNKNOWN = 0,
 			BEAVER_2_2M,
 			CATERPILLAR_3MP_RELAYS,
-			BEAVER_3MP
+			BEAVER_3MP,
+			CATERPILLAR_SSR,
+			STARLING
 		}
 
 		private enum Role
@@ -105,6 +109,10 @@ namespace Loco
 
 		public bool IsBeaver3MP => (boardModel == BoardModel.BEAVER_3MP);
 
+		public bool IsCaterpillarSSR => (boardModel == BoardModel.CATERPILLAR_SSR);
+
+		public bool IsStarling => (boardModel == BoardModel.STARLING);
+
 		public bool CanEnableShutter => (boardModel == BoardModel.BEAVER_2_2M || boardModel == BoardModel.BEAVER_3MP);
 
 		public int FwVersion => fwVersion;
@@ -142,6 +150,16 @@ namespace Loco
 				boardModel = BoardModel.CATERPILLAR_3MP_RELAYS;
 				// Actually, a Caterpillar controls either roof or dome but the driver treats it as a rotator
 				role = Role.ROTATOR;
+				return;
+			}
+			if (CaterpillarSSRRegEx.IsMatch(description)) {
+				boardModel = BoardModel.CATERPILLAR_SSR;
+				role = Role.ROTATOR;
+				return;
+			}
+			if (StarlingRegEx.IsMatch(description)) {
+				boardModel = BoardModel.STARLING;
+				role = Role.UNKNOWN;
 				return;
 			}
 			// Unknown so far...

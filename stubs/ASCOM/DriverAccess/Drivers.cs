@@ -153,11 +153,13 @@ namespace ASCOM.DriverAccess
         public void MoveAbsolute(float position) => r.MoveAbsolute(position);
     }
 
-    public class FilterWheel : AscomDriver
+    public class FilterWheel : AscomDriver, IFilterWheelV2
     {
         readonly IFilterWheelV2 w;
         public FilterWheel(string filterWheelId) : base(filterWheelId) { w = As<IFilterWheelV2>(); }
 
+        public int[] FocusOffsets => w.FocusOffsets;
+        public string[] Names => w.Names;
         public short Position { get => w.Position; set => w.Position = value; }
     }
 

@@ -119,10 +119,10 @@ namespace ASCOM.Beaver
 			LogCommunications(true, string.Format("{0} bytes", buffer.Length));
 			_connection.sendBytes(buffer);
 		}
-		public static string TryOnceToRx()
+		public static string TryOnceToRx(bool tolerateErrors = false)
 		{
 			if (commIsUp) {
-				string ret = _connection.tryOnceToRx();
+				string ret = _connection.tryOnceToRx(tolerateErrors);
 				LogCommunications(false, ret);
 				return ret;
 			} else {

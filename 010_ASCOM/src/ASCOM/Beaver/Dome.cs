@@ -1077,7 +1077,7 @@ namespace ASCOM.Beaver
             {
                 try
                 {
-                        BeaverHelper.SendDomeCommand(DomeConfiguration.gotoaz, Azimuth.ToString());
+                        BeaverHelper.SendDomeCommand(DomeConfiguration.gotoaz, Azimuth.ToString(CultureInfo.InvariantCulture));
                 }
                 catch (Exception ex)
                 {
@@ -1133,7 +1133,7 @@ namespace ASCOM.Beaver
             else
             {
                 try {
-                    BeaverHelper.SendDomeCommand(DomeConfiguration.setaz, Azimuth.ToString());
+                    BeaverHelper.SendDomeCommand(DomeConfiguration.setaz, Azimuth.ToString(CultureInfo.InvariantCulture));
                 }
                 catch (Exception ex)
                 {

@@ -1,0 +1,3 @@
+// The dome is a served class: its counting goes through the local server.
+global using ReferenceCountedObjectBase = ASCOM.ElbeRa.ReferenceCountedObjectBase;
+global using Server = ASCOM.ElbeRa.Server;
