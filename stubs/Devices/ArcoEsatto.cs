@@ -3,12 +3,14 @@
 // the request under "res", the value read in place of the leaf ("done" for set and cmd). The focuser (MOT1)
 // runs in steps and the rotator (MOT2) in degrees towards their targets at fixed rates. Values given as
 // arguments (path=value, e.g. SWVERS.SWAPP=3.4.0, LEDBLINKSTATUS=calrestart_1, EXT_T=NC, MOT2.CAL_MODEL=arco3,
-// MOT2.POSITION_DEG=200) replace the starting state.
+// MOT2.POSITION_DEG=200) replace the starting state. It serves the SestoSenso2AscomDriver focuser as well, whose
+// requests end at their last brace with no line end, and who asks for the whole MOT1 object and stops with MOT_ABORT.
 //   socat pty,raw,echo=0,link=/dev/ttyUSB6 EXEC:"mono bin/Devices.exe arcoesatto"
 using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
+using System.Text;
 using System.Text.RegularExpressions;
 
 namespace Devices
@@ -56,7 +58,15 @@ namespace Devices
                 state[arg.Substring(0, arg.IndexOf('=')).ToUpperInvariant()] = arg.Substring(arg.IndexOf('=') + 1);
             focuser = new Motor(Parse(state["MOT1.ABS_POS_STEP"]), StepsPerSecond);
             rotator = new Motor(Parse(state["MOT2.POSITION_DEG"]), DegreesPerSecond);
-            Text.Serve('\n', line => Answer(line.Trim()) + "\r\n");
+            var pending = new StringBuilder();
+            Text.Serve('}', part =>
+            {
+                // A request is whole once its braces close.
+                string request = pending.Append(part).ToString().Trim();
+                if (request.Count(c => c == '{') > request.Count(c => c == '}')) return null;
+                pending.Clear();
+                return Answer(request) + "\r\n";
+            });
         }
 
         // {"req":{"get":{"MOT1":{"STATUS":{"MST":""}}}}}: the keys in order and the value at the leaf.
@@ -82,6 +92,8 @@ namespace Devices
                 case "MOT2.POSITION_DEG": return Number(rotator.Value + offset);
                 case "MOT2.ABS_POS_DEG": return Number(rotator.Value);
                 case "MOT2.STATUS.MST": return rotator.Moving ? "\"run\"" : "\"stop\"";
+                case "MOT1": return "{\"ABS_POS\":" + Get("MOT1.ABS_POS_STEP") + ",\"CAL_MINPOS\":0,\"CAL_MAXPOS\":" + state["MOT1.CAL_MAXPOS"] +
+                    ",\"STATUS\":{\"BUSY\":" + (focuser.Moving ? 1 : 0) + "}}";
                 case "TCOMP": return "{\"CAL_K0\":0,\"CAL_K1\":0.5,\"CAL_K2\":0}";
             }
             if (!state.TryGetValue(path, out string v)) return null;
@@ -100,7 +112,7 @@ namespace Devices
             switch (path)
             {
                 case "MOT1.GOTO": focuser.GoTo(Math.Max(0, Math.Min(Parse(state["MOT1.CAL_MAXPOS"]), Parse(value)))); break;
-                case "MOT1.MOT_STOP": focuser.GoTo(focuser.Value); break;
+                case "MOT1.MOT_STOP": case "MOT1.MOT_ABORT": focuser.GoTo(focuser.Value); break;
                 case "MOT2.GOTO.DEG": case "MOT2.MOVE_ABS.DEG": rotator.GoTo(Parse(value) - offset); break;
                 case "MOT2.MOVE_MEC.DEG": rotator.GoTo(Parse(value)); break;
                 case "MOT2.SYNC_POS.DEG": offset = Parse(value) - rotator.Value; break;

@@ -7,6 +7,7 @@ namespace ASCOM.SestoSenso.Communications
     using System.Threading;
     using System.Threading.Tasks;
     using ASCOM.SestoSenso.Commands;
+    using ASCOM.SestoSenso.Settings;
     using ASCOM.Utilities;
 
     /// <summary>
