@@ -88,8 +88,8 @@ namespace ASCOM.EAF
 
         /// <summary>
         /// Makes one reconnect attempt per tick, up to 5. Recovery resets the counter and stops the
-        /// timer. If all 5 attempts fail, the sixth tick stops the timer and sets Link false, which
-        /// clears bConnected and closes the device.
+        /// timer. If all 5 attempts fail, the sixth tick stops the timer, resets the counter and sets
+        /// Link false, which clears bConnected and closes the device.
         /// </summary>
         private void timeout(object source, ElapsedEventArgs e)
         {
@@ -108,6 +108,7 @@ namespace ASCOM.EAF
                 else if (m_iReconnectCount >= 5)
                 {
                     m_timer.Stop();
+                    m_iReconnectCount = 0;
                     Link = false;
                 }
 
@@ -462,7 +463,7 @@ namespace ASCOM.EAF
             byte major, minor, build;
             EAFdll.GetFWVer(EAFInfo.ID, out major, out minor, out build); ;
             writeLog("firmwareVersion : " + major + " "+ minor + " "+build);
-            if ((major <= 3 ) && (minor <= 1) && (build < 8))
+            if (new Version(major, minor, build) < new Version(3, 1, 8))
             {
                 TipsMsgBox msgtips = new TipsMsgBox();
                 // The dialog's choice is saved at once. It therefore persists even if the setup

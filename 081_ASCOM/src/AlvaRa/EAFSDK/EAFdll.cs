@@ -511,6 +511,8 @@ namespace AlvaRa.EAFSDK
 		    /// next implicit number.
 		    /// </summary>
 		    EAF_ERROR_END = -1,
+		    EAF_ERROR_SUCCESS = EAF_SUCCESS,
+		    EAF_ERROR_NO_ERROR = EAF_SUCCESS,
 	    }
 
 
