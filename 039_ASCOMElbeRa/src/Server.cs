@@ -30,6 +30,8 @@ namespace ASCOM.ElbeRa
 
 		static frmMain s_MainForm = null;
 
+		public static Form MainForm { get { return s_MainForm; } }
+
 		static ArrayList s_ComObjectAssys;
 		static ArrayList s_ComObjectTypes;
 		static ArrayList s_ClassFactories;
@@ -242,6 +244,8 @@ namespace ASCOM.ElbeRa
 		}
 
 		#endregion
+
+		public static void DebugMarker(string message) { Debug.WriteLine(message); }
 
 		#region Server creation
 
