@@ -87,3 +87,78 @@ void *LoadLibraryA(const char *name)
     w[n] = 0;
     return LoadLibraryW(w);
 }
+
+/* Private profile (.ini) files, for 082: "[section]" lines holding "key=value" lines, names matched without
+   regard to case. The file is named by a Windows path: its '\' stand for '/'. */
+static FILE *ini_open(const char *file, const char *mode)
+{
+    char path[1024];
+    snprintf(path, sizeof path, "%s", file ? file : "");
+    for (char *p = path; *p; p++)
+        if (*p == '\\') *p = '/';
+    return fopen(path, mode);
+}
+
+/* The line without its surrounding blanks: for "[name]" the name, for "key=value" the key, with *value set. */
+static char *ini_line(char *line, int *section, char **value)
+{
+    char *end = line + strlen(line);
+    while (*line == ' ' || *line == '\t') line++;
+    while (end > line && strchr(" \t\r\n", end[-1])) *--end = 0;
+    *section = *line == '[' && end > line && end[-1] == ']';
+    *value = NULL;
+    if (*section) { end[-1] = 0; return line + 1; }
+    char *eq = strchr(line, '=');
+    if (eq) {
+        for (*value = eq + 1; **value == ' ' || **value == '\t'; ++*value) ;
+        for (*eq = 0; eq > line && (eq[-1] == ' ' || eq[-1] == '\t'); ) *--eq = 0;
+    }
+    return line;
+}
+
+/* The value of the key in the section, else the default, cut to size - 1 characters; returns its length. */
+uint32_t GetPrivateProfileStringA(const char *section, const char *key, const char *def, char *buf, uint32_t size,
+                                  const char *file)
+{
+    char line[1024], *value, *found = NULL;
+    int in = 0, isSection;
+    FILE *f = ini_open(file, "r");
+    while (f && !found && fgets(line, sizeof line, f)) {
+        char *name = ini_line(line, &isSection, &value);
+        if (isSection) in = strcasecmp(name, section) == 0;
+        else if (in && value && strcasecmp(name, key) == 0) found = value;
+    }
+    if (f) fclose(f);
+    if (!size) return 0;
+    snprintf(buf, size, "%s", found ? found : def ? def : "");
+    return (uint32_t)strlen(buf);
+}
+
+/* Sets the key in the section, adding the key or the section where it is missing, and the file where there is
+   none; nonzero on success, handed back 64 bits wide as the caller declares it. */
+int64_t WritePrivateProfileStringA(const char *section, const char *key, const char *value, const char *file)
+{
+    static char text[1 << 16];
+    char line[1024], copy[1024], *v;
+    size_t n = 0;
+    int in = 0, done = 0, isSection;
+    FILE *f = ini_open(file, "r");
+    while (f && n < sizeof text && fgets(line, sizeof line, f)) {
+        char *name = ini_line(strcpy(copy, line), &isSection, &v);
+        int here = !done && in && (isSection || (v && strcasecmp(name, key) == 0));
+        if (here) {                             /* the key's line, or the end of its section */
+            n += snprintf(text + n, sizeof text - n, "%s=%s\n", key, value);
+            done = 1;
+        }
+        if (isSection) in = strcasecmp(name, section) == 0;
+        if ((!here || isSection) && n < sizeof text)
+            n += snprintf(text + n, sizeof text - n, "%s%s", line, strchr(line, '\n') ? "" : "\n");
+    }
+    if (f) fclose(f);
+    if (!done && n < sizeof text)
+        n += in ? snprintf(text + n, sizeof text - n, "%s=%s\n", key, value)
+                : snprintf(text + n, sizeof text - n, "[%s]\n%s=%s\n", section, key, value);
+    if (n >= sizeof text || !(f = ini_open(file, "w"))) return 0;
+    fputs(text, f);
+    return fclose(f) == 0;
+}

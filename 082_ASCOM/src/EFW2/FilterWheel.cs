@@ -452,7 +452,7 @@ namespace ASCOM.EFW2
                     Settings.Default.Reload();
                 }
 
-                // On an open wheel, the direction from Settings is pushed to the device so a
+                // On an open wheel, the direction stored for its serial number is pushed to the device so a
                 // change takes effect without reconnecting.
                 if (Connected)
                 {
@@ -467,7 +467,7 @@ namespace ASCOM.EFW2
                     if (strKey == EFW.EMPTY_SN)
                         strKey = EFW.EMPTY_SN;
                     bool bOut = Convert.ToBoolean(ini.readValue(strKey, "Unidirectional"));
-                    EFWdll.SetDirection(EFWInfo.ID, Settings.Default.Unidirectional);
+                    EFWdll.SetDirection(EFWInfo.ID, bOut);
                 }
 
             }

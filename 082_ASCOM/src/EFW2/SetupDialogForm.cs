@@ -338,8 +338,8 @@ namespace ASCOM.EFW2
             EFWdll.EFW_ERROR_CODE err;
 
             err = EFWdll.GetPosition(EFWInfo.ID, out currentSlotNum);
-            if (err == EFWdll.EFW_ERROR_CODE.EFW_SUCCESS) {
-                if (currentSlotNum == -1) {   //moving
+            if (err == EFWdll.EFW_ERROR_CODE.EFW_SUCCESS || err == EFWdll.EFW_ERROR_CODE.EFW_ERROR_ERROR_STATE) {
+                if (currentSlotNum == -1 && err == EFWdll.EFW_ERROR_CODE.EFW_SUCCESS) {   //moving
                     if (bCalibrate == true) {
                         if (Lang == "zh-cn")
                             SetText(StatusLabel, "校准中");
@@ -590,6 +590,7 @@ namespace ASCOM.EFW2
 
             if(EFWdll.SetDirection(EFWInfo.ID, bUnidirectional) == EFWdll.EFW_ERROR_CODE.EFW_SUCCESS) {
                 checkBox_unidirection.Checked = bUnidirectional;
+                Properties.Settings.Default.Unidirectional = bUnidirectional;
             }
 
             Properties.Settings.Default.EFWID = EFWInfo.ID;
@@ -605,6 +606,7 @@ namespace ASCOM.EFW2
 
             if (EFWdll.SetDirection(EFWInfo.ID, checkBox_unidirection.Checked) == EFWdll.EFW_ERROR_CODE.EFW_SUCCESS) {
                 ini.writeValue(m_SN, "Unidirectional", checkBox_unidirection.Checked.ToString());
+                Properties.Settings.Default.Unidirectional = checkBox_unidirection.Checked;
             }
         }
 
