@@ -4,7 +4,8 @@ Imports ASCOM.Utilities
 
 ''' <summary>
 ''' Safety monitor that judges the weather from the "single line data" file that the cloud sensor's
-''' software rewrites at each reading. The settings are shared by every instance and the setup form.
+''' software rewrites at each reading. The settings are shared by every instance and the setup form; a new
+''' driver reads them from the Profile and the setup dialog's OK writes them there.
 ''' The line holds these fields, separated by blanks:
 '''   date time T V SkyT AmbT SenT Wind Hum DewPt Heater R W Since Now() c w r d C A
 ''' (T, V: temperature and wind units; R, W: rain and wet flags; c, w, r, d: cloud, wind, rain and daylight
@@ -18,6 +19,15 @@ Public Class SafetyMonitor
     Friend Shared diffSecsMax As Integer = CInt(diffSecsMaxDefault)
     Friend Shared sldFname As String = ""
 
+    ' Where the settings are kept in the Profile; the class name serves as the ProgId.
+    Private Const driverID As String = "ASCOM.ELVERIX.SafetyMonitor"
+    Private Const driverDescription As String = "ELVERIX safety monitor"
+    Private Const traceStateProfileName As String = "Trace Level"
+    Private Const diffSecsMaxProfileName As String = "Max Diff Secs"
+    Private Const sldFnameProfileName As String = "SLD File"
+
+    Private connectedState As Boolean
+
     ''' <summary>
     ''' A check within this many seconds of the last one gives the last result without reading the file again.
     ''' </summary>
@@ -28,9 +38,91 @@ Public Class SafetyMonitor
     Private Shared lastValues(4) As Integer
     Private Shared tl As New TraceLogger("", "ELVERIX")
 
+    Public Sub New()
+        ReadProfile()
+    End Sub
+
     Public Sub SetupDialog()
         Using F As New SetupDialogForm()
-            F.ShowDialog()
+            If F.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                WriteProfile()
+            End If
+        End Using
+    End Sub
+
+    Public Property Connected As Boolean
+        Get
+            Return connectedState
+        End Get
+        Set(value As Boolean)
+            tl.LogMessage("Connected Set", value.ToString())
+            connectedState = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Safe while connected and the file passes CheckFile and reports safe; unsafe otherwise.
+    ''' </summary>
+    Public ReadOnly Property IsSafe As Boolean
+        Get
+            Dim safe As Boolean, v(4) As Integer
+            Return connectedState AndAlso CheckFile(safe, v(0), v(1), v(2), v(3), v(4)) AndAlso safe
+        End Get
+    End Property
+
+    Public ReadOnly Property Description As String
+        Get
+            Return driverDescription
+        End Get
+    End Property
+
+    Public ReadOnly Property DriverInfo As String
+        Get
+            Return driverDescription & " from a single line data file. Version: " & DriverVersion
+        End Get
+    End Property
+
+    Public ReadOnly Property DriverVersion As String
+        Get
+            Dim v As Version = Reflection.Assembly.GetExecutingAssembly().GetName().Version
+            Return v.Major & "." & v.Minor
+        End Get
+    End Property
+
+    Public ReadOnly Property InterfaceVersion As Short
+        Get
+            Return 1
+        End Get
+    End Property
+
+    Public ReadOnly Property Name As String
+        Get
+            Return "ELVERIX"
+        End Get
+    End Property
+
+    Public ReadOnly Property SupportedActions As ArrayList
+        Get
+            Return New ArrayList()
+        End Get
+    End Property
+
+    Friend Shared Sub ReadProfile()
+        Using driverProfile As New Profile()
+            driverProfile.DeviceType = "SafetyMonitor"
+            traceState = Convert.ToBoolean(driverProfile.GetValue(driverID, traceStateProfileName, String.Empty, "False"))
+            diffSecsMax = Convert.ToInt32(driverProfile.GetValue(driverID, diffSecsMaxProfileName, String.Empty, diffSecsMaxDefault))
+            sldFname = driverProfile.GetValue(driverID, sldFnameProfileName, String.Empty, "")
+        End Using
+        tl.Enabled = traceState
+    End Sub
+
+    Friend Shared Sub WriteProfile()
+        Using driverProfile As New Profile()
+            driverProfile.DeviceType = "SafetyMonitor"
+            driverProfile.WriteValue(driverID, traceStateProfileName, traceState.ToString())
+            driverProfile.WriteValue(driverID, diffSecsMaxProfileName, diffSecsMax.ToString())
+            driverProfile.WriteValue(driverID, sldFnameProfileName, sldFname)
         End Using
     End Sub
 

@@ -13,6 +13,7 @@ Public Class SafetyMonitorTests
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "elverix-test-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly clear As String = Path.Combine(dir, "clear.dat")
     Private ReadOnly rain As String = Path.Combine(dir, "rain.dat")
+    Private ReadOnly monitor As SafetyMonitor
 
     Public Sub New()
         Dim root As String = AppDomain.CurrentDomain.BaseDirectory
@@ -25,9 +26,8 @@ Public Class SafetyMonitorTests
             File.SetLastWriteTime(f, DateTime.Now)
         Next
         Environment.SetEnvironmentVariable("ASCOM_LOGS", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "logs"))
-        SafetyMonitor.traceState = False
-        SafetyMonitor.diffSecsMax = 60
-        SafetyMonitor.sldFname = ""
+        Environment.SetEnvironmentVariable("ASCOM_PROFILE", Path.Combine(dir, "profile"))
+        monitor = New SafetyMonitor()    ' an empty Profile: no file, 60 s, trace off
         SafetyMonitor.ResetCheckTime()
     End Sub
 
@@ -48,9 +48,9 @@ Public Class SafetyMonitorTests
     End Sub
 
     ' Opens the setup dialog as a client does, and runs act on it.
-    Private Shared Sub Setup(act As Action(Of SetupDialogForm))
+    Private Sub Setup(act As Action(Of SetupDialogForm))
         WhenShown(Function(f) TypeOf f Is SetupDialogForm, Sub(f) act(CType(f, SetupDialogForm)))
-        Call New SafetyMonitor().SetupDialog()
+        monitor.SetupDialog()
     End Sub
 
     ' Clicks the button and gives back the text of the message box that it shows.
@@ -82,9 +82,28 @@ Public Class SafetyMonitorTests
                   d.chkTrace.Checked = True
                   d.OK_Button.PerformClick()
               End Sub)
+        ' A new driver, as in the next program that creates one, reads them back from the Profile.
+        SafetyMonitor.diffSecsMax = 0
+        SafetyMonitor.traceState = False
+        SafetyMonitor.sldFname = ""
+        Dim again As New SafetyMonitor()
         Assert.Equal(45, SafetyMonitor.diffSecsMax)
         Assert.True(SafetyMonitor.traceState)
         Assert.Equal(clear, SafetyMonitor.sldFname)
+    End Sub
+
+    <Fact>
+    Public Sub AClientReadsIsSafeFromTheChosenFileWhileConnected()
+        SafetyMonitor.sldFname = clear
+        SafetyMonitor.WriteProfile()
+        Using m As New ASCOM.DriverAccess.SafetyMonitor("ASCOM.ELVERIX.SafetyMonitor")
+            Assert.False(m.IsSafe)
+            m.Connected = True
+            Assert.True(m.IsSafe)
+            File.SetLastWriteTime(clear, DateTime.Now.AddSeconds(-61))
+            SafetyMonitor.ResetCheckTime()
+            Assert.False(m.IsSafe)
+        End Using
     End Sub
 
     <Fact>
