@@ -36,7 +36,7 @@ Friend NotInheritable Class SerializationConverter
         Public Shared [Int64] As Type = GetType([Int64])
         Public Shared [Single] As Type = GetType([Single])
         Public Shared [Double] As Type = GetType([Double])
-        Public Shared [Date] As Type = GetType([Date])
+        Public Shared [Date] As Type = GetType(Date)
         Public Shared [Dictionary] As Type = GetType(System.Collections.IDictionary)
         Public Shared [Enumerable] As Type = GetType(System.Collections.IEnumerable)
         Private Sub New()
@@ -149,7 +149,7 @@ Friend NotInheritable Class SerializationConverter
             If TypeOf (oAttribute) Is SerializableAttribute Then
                 hasSerializableAttribute = True
             End If
-            If TypeOf (oAttribute) Is TypeConverter Then
+            If TypeOf (oAttribute) Is TypeConverterAttribute Then
                 hasSerializableAttribute = True
             End If
 
