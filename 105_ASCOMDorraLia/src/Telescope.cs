@@ -1355,10 +1355,15 @@ namespace ASCOM.DorraLia
         }
 
         /// <summary>
-        /// The supressPark setting is not checked here, and no park precondition is applied.
+        /// The supressPark setting skips the command, as in SetPark; no park precondition is applied.
         /// </summary>
         public void Park()
         {
+            if (supressPark)
+            {
+                tl.LogMessage("Park: ", "Supressed, as it is disabled on the setup screen.");
+                return;
+            }
             string command = @":MTP#";
             CommandBlind(command, true);
             tl.LogMessage("Park", "Send telescope to the park position");

@@ -4,13 +4,16 @@
 // axis at the speed that ":SSV" set, nudged by guide pulses and offset rates), parked, tracking, the site and
 // the clock (sidereal time and pier side computed from them).
 // A command ends with '#' (the drivers mostly send "#\n"); each one is answered with a line ending "#\n": a
-// query with its value, a setting or move with "=OK#", a command it does not know with "=?#". 056 and 105 send
-// their moves without reading that answer (the next command's ClearBuffers drops it, once it has come).
+// query with its value, a setting or move with "=OK#", a command it does not know with "=?#".
 // A parked mount does not move until it is unparked (":IP#").
 //   socat pty,raw,echo=0,link=/tmp/ttySelteDex EXEC:"mono bin/Devices.exe gspmount"
 // Argument "borealis": the layout of the Borealis controllers (105), whose RA and time carry a sign ("=+02:..").
+// Argument "mc3" (056) or "borealis" (105): the moves that these drivers send without reading an answer
+// (":Me#" ":Mw#" ":Mn#" ":Ms#", ":MTP#", ":MGT..#", and ":IP#" unless the newline of a read follows it) get none.
 using System;
 using System.Globalization;
+using System.IO;
+using System.Text;
 using System.Text.RegularExpressions;
 
 namespace Devices
@@ -146,8 +149,28 @@ namespace Devices
         public static void Run(string[] args)
         {
             if (args.Length > 0 && args[0] == "borealis") lead = "+";
-            // The newline after a command that waits for its answer comes in front of the next one.
-            Text.Serve('#', command => Answer(command.TrimStart('\r', '\n')) + "#\n");
+            bool blindMoves = args.Length > 0 && (args[0] == "mc3" || args[0] == "borealis");
+            Stream input = Console.OpenStandardInput(), output = Console.OpenStandardOutput();
+            string command = "";
+            for (int b; (b = input.ReadByte()) >= 0; )
+            {
+                // The newline after a command that waits for its answer comes in front of the next one.
+                if (b != '\r' && b != '\n') command += (char)b;
+                if (b != '#') continue;
+                string reply = Answer(command) + "#\n", next = "";
+                bool blind = blindMoves && Regex.IsMatch(command, "^:(M[ewns]#|MTP#|MGT)");
+                if (blindMoves && command == ":IP#" && (b = input.ReadByte()) != '\n')
+                {
+                    blind = true;
+                    if (b >= 0) next = ((char)b).ToString();
+                }
+                Console.Error.WriteLine("<- " + command + (blind ? "" : "  -> " + reply));
+                command = next;
+                if (blind) continue;
+                byte[] bytes = Encoding.ASCII.GetBytes(reply);
+                output.Write(bytes, 0, bytes.Length);
+                output.Flush();
+            }
         }
     }
 }

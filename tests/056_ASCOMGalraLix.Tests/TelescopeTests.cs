@@ -11,7 +11,7 @@ public class TelescopeTests : SerialMount
     const string Id = "ASCOM.GalraLix.Telescope";
     Telescope t;
 
-    public TelescopeTests() : base(Id, "/tmp/ttyGalraLixTest", "") { }
+    public TelescopeTests() : base(Id, "/tmp/ttyGalraLixTest", "mc3") { }
 
     public override void Dispose()
     {
@@ -69,7 +69,7 @@ public class TelescopeTests : SerialMount
     {
         Connect();
         Assert.True(t.AtPark);
-        Blind(t.Unpark);
+        t.Unpark();
         Assert.False(t.AtPark);
         t.SlewToCoordinates(1.5, 50);
         Assert.True(t.Slewing);
@@ -90,7 +90,7 @@ public class TelescopeTests : SerialMount
         t.SetPark();
         t.SlewToCoordinatesAsync(4, -5);
         WaitUntil(() => !t.Slewing);
-        Blind(t.Park);
+        t.Park();
         WaitUntil(() => t.AtPark);
         Assert.Equal(ra, t.RightAscension, 6);
         Assert.Equal(dec, t.Declination, 6);
@@ -103,16 +103,15 @@ public class TelescopeTests : SerialMount
         Store("Supress geographic position", "true");
         Store("Supress define park", "true");
         Connect();
-        Blind(t.Unpark);
+        t.Unpark();
         Assert.True(t.AtPark);
         t.SiteLatitude = 10;
         t.SiteLongitude = 10;
         Assert.Equal(52.2, t.SiteLatitude, 6);
         t.CommandBlind(":IP#", true);
-        Thread.Sleep(100);
         t.SyncToCoordinates(3, 30);
         t.SetPark();
-        Blind(t.Park);
+        t.Park();
         WaitUntil(() => t.AtPark);
         Assert.Equal(2, t.RightAscension, 6);      // the old park position
     }
@@ -122,9 +121,9 @@ public class TelescopeTests : SerialMount
     {
         Connect();
         Assert.True(t.AtPark);
-        Blind(t.Unpark);
-        Blind(() => t.MoveAxis(TelescopeAxes.axisPrimary, 0.5));   // fast, slow, then fast again
-        Blind(() => t.MoveAxis(TelescopeAxes.axisPrimary, 0.004));
+        t.Unpark();
+        t.MoveAxis(TelescopeAxes.axisPrimary, 0.5);                // fast, slow, then fast again
+        t.MoveAxis(TelescopeAxes.axisPrimary, 0.004);
         double from = t.RightAscension;
         t.MoveAxis(TelescopeAxes.axisPrimary, 0.5);                // west: RA falls
         Thread.Sleep(1000);
@@ -132,7 +131,7 @@ public class TelescopeTests : SerialMount
         Assert.InRange((from - t.RightAscension) * 15, 0.4, 0.7);
 
         from = Dec();
-        Blind(() => t.PulseGuide(GuideDirections.guideNorth, 2000));
+        t.PulseGuide(GuideDirections.guideNorth, 2000);
         Assert.False(t.IsPulseGuiding);
         Assert.Equal(from + 15 / 3600.0, Dec(), 6);
 

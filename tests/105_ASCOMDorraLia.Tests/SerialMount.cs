@@ -48,14 +48,6 @@ public abstract class SerialMount : IDisposable
 
     protected string Stored(string name) => new Profile { DeviceType = "Telescope" }.GetValue(driverId, name);
 
-    /// <summary>A command that the driver sends without reading its answer: waits until that answer has come,
-    /// so that the next command's ClearBuffers drops it.</summary>
-    protected static void Blind(Action call)
-    {
-        call();
-        Thread.Sleep(100);
-    }
-
     protected static void WaitUntil(Func<bool> condition)
     {
         for (int i = 0; i < 100 && !condition(); i++) Thread.Sleep(100);

@@ -72,13 +72,13 @@ public class TelescopeTests : SerialMount
         Assert.Throws<ParkedException>(() => t.SlewToCoordinates(3, 50));   // until the park state is read
         Assert.True(t.AtPark);
         Assert.Throws<ParkedException>(() => t.MoveAxis(TelescopeAxes.axisPrimary, 1));
-        Blind(t.Unpark);
+        t.Unpark();
         t.SlewToCoordinates(2.5, 47.5);
         Assert.True(t.Slewing);
         WaitUntil(() => !t.Slewing);
         Assert.Equal(2.5, t.RightAscension, 6);
         Assert.Equal(47.5, t.Declination, 6);
-        Blind(t.Park);
+        t.Park();
         WaitUntil(() => t.AtPark);
         Assert.Throws<ParkedException>(() => t.PulseGuide(GuideDirections.guideNorth, 100));
         Assert.Throws<ParkedException>(() => t.AbortSlew());
@@ -89,7 +89,7 @@ public class TelescopeTests : SerialMount
     {
         Connect();
         Assert.True(t.AtPark);
-        Blind(t.Unpark);
+        t.Unpark();
         Assert.Throws<InvalidValueException>(() => t.SlewToCoordinates(24.2, 0));
         Assert.Throws<InvalidValueException>(() => t.SlewToCoordinatesAsync(0, -91.5));
         Assert.Throws<InvalidValueException>(() => t.SyncToCoordinates(-0.2, 0));
@@ -107,7 +107,7 @@ public class TelescopeTests : SerialMount
     {
         Connect();
         Assert.True(t.AtPark);
-        Blind(t.Unpark);
+        t.Unpark();
         t.SyncToCoordinates(10, 20);               // also the new target
         Assert.Equal(10, t.RightAscension, 6);
         Assert.Equal(20, t.Declination, 6);
@@ -120,8 +120,8 @@ public class TelescopeTests : SerialMount
         Assert.False(t.Slewing);
         Assert.InRange(t.RightAscension, 10.1, 11.9);
         Assert.InRange(t.Declination, -9, 19);
-        Blind(t.SetPark);
-        Blind(() => t.MoveAxis(TelescopeAxes.axisSecondary, 0.5));
+        t.SetPark();
+        t.MoveAxis(TelescopeAxes.axisSecondary, 0.5);
         Assert.True(t.Slewing);
         t.MoveAxis(TelescopeAxes.axisSecondary, 0);
         double lst = t.SiderealTime;
@@ -133,9 +133,9 @@ public class TelescopeTests : SerialMount
     {
         Connect();
         Assert.True(t.AtPark);
-        Blind(t.Unpark);
-        Blind(() => t.MoveAxis(TelescopeAxes.axisSecondary, 0.5));   // fast, slow, then fast again
-        Blind(() => t.MoveAxis(TelescopeAxes.axisSecondary, 0.004));
+        t.Unpark();
+        t.MoveAxis(TelescopeAxes.axisSecondary, 0.5);   // fast, slow, then fast again
+        t.MoveAxis(TelescopeAxes.axisSecondary, 0.004);
         double from = Dec();
         t.MoveAxis(TelescopeAxes.axisSecondary, 0.5);
         Thread.Sleep(1000);
@@ -143,7 +143,7 @@ public class TelescopeTests : SerialMount
         Assert.InRange(from - Dec(), 0.4, 0.7);
 
         from = Dec();
-        Blind(() => t.PulseGuide(GuideDirections.guideSouth, 2000));   // half the sidereal rate: 15"
+        t.PulseGuide(GuideDirections.guideSouth, 2000);   // half the sidereal rate: 15"
         Assert.False(t.IsPulseGuiding);
         Assert.Equal(from - 15 / 3600.0, Dec(), 6);
 
@@ -168,6 +168,16 @@ public class TelescopeTests : SerialMount
         Assert.Equal(1, t.TrackingRates.Count);
         Assert.Equal(18, t.SupportedActions.Count);
         Assert.Throws<ActionNotImplementedException>(() => t.Action("MoveAxis", ""));
+    }
+
+    [Fact]
+    public void ASupressedParkSendsNothing()
+    {
+        Store("Supress park", "true");
+        Connect();
+        t.Unpark();
+        t.Park();
+        Assert.False(t.AtPark);
     }
 
     [Fact]
