@@ -11,6 +11,7 @@
 // A driver is registered while its file exists. Each change is written to a temporary file and renamed
 // over the old one, so other processes always read a whole file.
 using System;
+using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -142,6 +143,17 @@ namespace ASCOM.Utilities
             return list;
         }
 
+        /// <summary>Every driver registered for a device type: KeyValuePair items, Key the ProgId, Value the description.</summary>
+        public ArrayList RegisteredDevices(string DeviceType) => new ArrayList(Drivers(DeviceType).Select(d => new KeyValuePair(d.Key, d.Value)).ToArray());
+
         public void Dispose() { }
+    }
+
+    /// <summary>A ProgId and its description, as RegisteredDevices lists them.</summary>
+    public class KeyValuePair
+    {
+        public KeyValuePair(string Key, string Value) { this.Key = Key; this.Value = Value; }
+        public string Key { get; set; }
+        public string Value { get; set; }
     }
 }
