@@ -53,8 +53,8 @@ Public Class Camera
     '
     Public Sub New()
         ' Holds 6,291,457 bytes, twice the 2048 x 1536 = 3,145,728 full-frame pixels.
-        ' ThreadedExposure is handed bImage(0), and ImageArray crops in place inside this
-        ' buffer, so it must cover at least one unbinned frame.
+        ' ThreadedExposure is handed bImage(0), and ImageArray bins and crops in place inside
+        ' a copy of this buffer, so it must cover at least one unbinned frame.
         ReDim bImage(6291456)
 
         ' FullName has the form "Name, Version=..., Culture=..., PublicKeyToken=...". The text
@@ -364,6 +364,7 @@ Public Class Camera
             Dim i, ndx, j, b As Integer
             Dim ImageHalf(,) As Integer
             ReDim ImageHalf(m_iNumX - 1, m_iNumY - 1)
+            Dim bImage() As Byte = CType(Me.bImage.Clone(), Byte())
 
             ndx = 0
             ' Only 2x2 binning calls BinImage. At bin 1 the buffer is cropped as it stands.
@@ -407,6 +408,7 @@ Public Class Camera
             Dim i, ndx, j, b As Integer
             Dim ImageHalfVariant(,) As Integer
             ReDim ImageHalfVariant(m_iNumX - 1, m_iNumY - 1)
+            Dim bImage() As Byte = CType(Me.bImage.Clone(), Byte())
             ndx = 0
             If (m_iBinX = 2) Then
                 BinImage(bImage(0), 2048, 1536)

@@ -451,7 +451,7 @@ Public Class Camera
                 Dim j As Integer = 0
                 Dim m As Integer
 
-                If (StartX > 0 Or StartY > 0) Then
+                If (StartX > 0 Or StartY > 0 Or m_iNumX < m_iCameraXSizeBinned) Then
                     For m = 0 To m_iNumY - 1
                         Dim n As Integer
                         ' In 12-bit mode each pixel takes two bytes, so row and column offsets
@@ -490,7 +490,7 @@ Public Class Camera
                 End If
 
                 j = 0
-                If (StartX > 0 Or StartY > 0) Then
+                If (StartX > 0 Or StartY > 0 Or m_iNumX < m_iCameraXSizeBinned) Then
                     For i = 0 To m_iNumY - 1
                         Dim start As Integer
                         ' In 8-bit mode one byte is one pixel, so the offset is row times

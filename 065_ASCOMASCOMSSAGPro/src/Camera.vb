@@ -378,7 +378,7 @@ Imports ASCOM.[Interface]
                 Dim siof As Integer = 0
                 Dim i As Integer
                 Dim j As Integer
-                If StartX > 0 Or StartY > 0 Then
+                If StartX > 0 Or StartY > 0 Or m_iNumX < m_iCameraXSizeBinned Then
                     For j = 0 To m_iNumY - 1
                         ' In 12-bit mode each pixel takes two bytes, so the row offset is
                         ' doubled. For example, with StartX=4, StartY=10 and a 1280-wide
@@ -418,7 +418,7 @@ Imports ASCOM.[Interface]
                 Dim siof As Integer = 0
                 Dim i As Integer
                 Dim j As Integer
-                If StartX > 0 Or StartY > 0 Then
+                If StartX > 0 Or StartY > 0 Or m_iNumX < m_iCameraXSizeBinned Then
                     For j = 0 To m_iNumY - 1
                         i = (j + m_iStartY) * m_iCameraXSizeBinned + (m_iStartX)
 
@@ -459,7 +459,7 @@ Imports ASCOM.[Interface]
             Dim si As Integer = 0
             Dim i As Integer
             Dim j As Integer
-            If StartX > 0 Or StartY > 0 Then
+            If StartX > 0 Or StartY > 0 Or m_iNumX < m_iCameraXSizeBinned Then
                 For j = 0 To m_iNumY - 1
                     i = ((j + m_iStartY) * m_iCameraXSizeBinned + (m_iStartX)) * 2
                     For k As Integer = i To i + m_iNumX * 2 - 1

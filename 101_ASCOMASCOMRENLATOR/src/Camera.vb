@@ -367,7 +367,7 @@ Public Class Camera
             Dim col As Integer  'col# in the output array
             ind = 0
             'skip the top rows
-            If ((StartX > 0) Or (StartY > 0)) Then
+            If ((StartX > 0) Or (StartY > 0) Or (m_iNumX < m_iCameraXSizeBinned)) Then
                 For row = 0 To NumY - 1
                     ' Rows are packed in place toward the start of the buffer. This works
                     ' because each row's source index is never below the write index. For
@@ -413,7 +413,7 @@ Public Class Camera
             Dim col As Integer  'col# in the output array
             ind = 0
             'skip the top rows
-            If ((StartX > 0) Or (StartY > 0)) Then
+            If ((StartX > 0) Or (StartY > 0) Or (m_iNumX < m_iCameraXSizeBinned)) Then
                 For row = 0 To NumY - 1
                     ' Same in-place subframe compaction as ImageArray. The source stride is
                     ' the full binned width, not NumX.

@@ -99,8 +99,6 @@ Public Class CameraTests
         Assert.Equal(Binned(100, 50, 200), img(0, 0))
         Assert.Equal(Binned(101, 50, 200), img(1, 0))
         Assert.Equal(Binned(399, 249, 200), img(299, 199))
-        cam.StartExposure(0.2, True)
-        Thread.Sleep(400)
         Assert.Equal(Binned(107, 53, 200), CType(cam.ImageArrayVariant, Integer(,))(7, 3))
     End Sub
 

@@ -60,6 +60,8 @@ Public Class CameraTests
         For Each xy In {({0, 0}), ({1, 0}), ({0, 1}), ({1279, 959})}
             Assert.Equal(Level(xy(0), xy(1), 300) \ 16, img(xy(0), xy(1)))
         Next
+        cam.NumX = 64
+        Assert.Equal(Level(0, 1, 200) \ 16, Expose(0.2)(0, 1))
         cam.StartX = 100
         cam.StartY = 11
         cam.NumX = 200
@@ -84,6 +86,9 @@ Public Class CameraTests
         Dim pairs = CType(cam.ImageArrayVariant, Object(,))
         Assert.Equal(Level(10, 5, 200, 20) * 16, CInt(pairs(0, 0)))
         Assert.Equal(Level(109, 54, 200, 20) * 16, CInt(pairs(99, 49)))
+        cam.StartX = 0
+        cam.StartY = 0
+        Assert.Equal((Level(0, 1, 200, 20) * 16 \ 256) * 256, Expose(0.2)(0, 1))
     End Sub
 
     <Fact>

@@ -111,10 +111,14 @@ Public Class CameraTests
         Dim pairs = CType(cam.ImageArrayVariant, Object(,))
         Assert.Equal(Level(10, 5, 200, 20) * 16, CInt(pairs(0, 0)))
         Assert.Equal(Level(109, 54, 200, 20) * 16, CInt(pairs(99, 49)))
+        cam.StartX = 0
+        cam.StartY = 0
+        Assert.Equal((Level(0, 1, 200, 20) \ 16) * 256, Expose(0.2)(0, 1))
+        Assert.Equal(Level(0, 1, 200, 20) * 16, CInt(CType(cam.ImageArrayVariant, Object(,))(0, 1)))
         cam.Connected = False
         Setup(Sub() m_frmSetup.CheckBox1.Checked = False)
         cam.Connected = True
-        Assert.Equal(Level(10, 5, 200, 20) \ 16, Expose(0.2)(0, 0))
+        Assert.Equal(Level(0, 1, 200, 20) \ 16, Expose(0.2)(0, 1))
     End Sub
 
     <Fact>

@@ -61,6 +61,9 @@ Public Class CameraTests
         For Each xy In {({0, 0}), ({1, 0}), ({0, 1}), ({1279, 1023})}
             Assert.Equal(Level(xy(0), xy(1), 300), img(xy(0), xy(1)))
         Next
+        cam.NumX = 64
+        Assert.Equal(Level(0, 1, 200), Expose(0.2)(0, 1))
+        Assert.Equal(Level(0, 1, 200), CInt(CType(cam.ImageArrayVariant, Object(,))(0, 1)))
         cam.StartX = 1000
         cam.StartY = 1000
         cam.NumX = 100
