@@ -1,7 +1,8 @@
 // Stand-in for the BravoTra focuser controller (not the hardware): answers the ":NN[arg]#" serial commands of the
 // ASCOM.BravoTra driver from a small state. A reply is ":<value>#"; moves, halt and the compensation switch get none.
 // The position runs towards its target at a fixed rate; a command it does not know gets an empty reply "#".
-//   socat pty,raw,echo=0,link=/tmp/ttyBravoTra EXEC:"mono bin/Devices.exe bravotra"
+// The argument is the temperature in °C that it reports (default 21.45).
+//   socat pty,raw,echo=0,link=/tmp/ttyBravoTra EXEC:"mono bin/Devices.exe bravotra 21.45"
 using System;
 using System.Globalization;
 
@@ -14,7 +15,7 @@ namespace Devices
         const int MaxStep = 30000;
         static int from = 12000, target = 12000;     // where the last move started, and where it goes
         static DateTime started = DateTime.Now;
-        const decimal Temperature = 21.45m, StepSize = 3.2m;
+        const decimal StepSize = 3.2m;
         const bool TempCompAvailable = true;
         static bool tempComp;
 
@@ -26,6 +27,7 @@ namespace Devices
 
         public static void Run(string[] args)
         {
+            decimal temperature = args.Length > 0 ? decimal.Parse(args[0], CultureInfo.InvariantCulture) : 21.45m;
             Text.Serve('#', command =>
             {
                 string code = command.Length >= 4 ? command.Substring(1, 2) : "";
@@ -43,7 +45,7 @@ namespace Devices
                         target = int.Parse(arg, CultureInfo.InvariantCulture);
                         started = DateTime.Now;
                         return null;
-                    case "06": value = Temperature; break;
+                    case "06": value = temperature; break;
                     case "08": value = MaxStep; break;
                     case "23": tempComp = arg == "1"; return null;
                     case "24": value = tempComp ? 1 : 0; break;

@@ -2,12 +2,13 @@
 // that the driver talks to): a UDP service on 127.0.0.1:45000 that answers each request datagram with one reply
 // datagram from a small state: 12 V outputs, dew heater levels (0-255), USB hub or ports, auto-dew, sensors.
 // The argument is the model that the driver tells apart: 0 (two outputs, dew A/B), 1 (four outputs, dew A/B,
-// USB hub) or 3 (four outputs, dew A/B/C, six USB ports).
+// USB hub) or 3 (four outputs, dew A/B/C, six USB ports); then the sensor readings: volts, °C and % humidity
+// (default 12.2, 8.5 and 72).
 //   "P#" -> the model's name; "PA" -> ':'-separated status, each value at the field that the driver reads
 //   (fields it does not read are "0"); "Pn:v", "PD:v", "PU:v", "Un:v" set a value and are echoed back;
 //   a command the model lacks, or a value out of range, gets "ERR".
 // The current follows the outputs and dew levels that are on; the dew point follows temperature and humidity.
-//   mono bin/Devices.exe jalvanor 3
+//   mono bin/Devices.exe jalvanor 3 12.2 8.5 72
 using System;
 using System.Globalization;
 using System.Linq;
@@ -20,9 +21,9 @@ namespace Devices
     [Device("jalvanor")]
     static class Jalvanor
     {
-        const double Voltage = 12.2, Temperature = 8.5, AmpsPerOutput = 1.2, AmpsPerDew = 1.5;
-        const int Humidity = 72;
-        static int model;
+        const double AmpsPerOutput = 1.2, AmpsPerDew = 1.5;
+        static double voltage, temperature;
+        static int model, humidity;
         static readonly bool[] outputs = new bool[4], usb = { true, true, true, true, true, true };
         static readonly int[] dew = new int[3];
         static bool hub = true, autodew;
@@ -31,6 +32,9 @@ namespace Devices
         {
             model = args.Length > 0 ? int.Parse(args[0]) : 1;
             if (model != 0 && model != 1 && model != 3) throw new ArgumentException("model: 0, 1 or 3");
+            voltage = args.Length > 1 ? double.Parse(args[1], CultureInfo.InvariantCulture) : 12.2;
+            temperature = args.Length > 2 ? double.Parse(args[2], CultureInfo.InvariantCulture) : 8.5;
+            humidity = args.Length > 3 ? int.Parse(args[3], CultureInfo.InvariantCulture) : 72;
             using (var udp = new UdpClient(new IPEndPoint(IPAddress.Loopback, 45000)))
                 while (true)
                 {
@@ -66,10 +70,10 @@ namespace Devices
             string[] f = Enumerable.Repeat("0", model == 0 ? 12 : model == 1 ? 20 : 22).ToArray();
             double amps = outputs.Count(o => o) * AmpsPerOutput + dew.Sum() / 255.0 * AmpsPerDew;
             // Magnus formula for the dew point
-            double g = Math.Log(Humidity / 100.0) + 17.62 * Temperature / (243.12 + Temperature);
-            string[] climate = { S(Temperature), S(Humidity), S(Math.Round(243.12 * g / (17.62 - g), 1)) };
+            double g = Math.Log(humidity / 100.0) + 17.62 * temperature / (243.12 + temperature);
+            string[] climate = { S(temperature), S(humidity), S(Math.Round(243.12 * g / (17.62 - g), 1)) };
             f[0] = model == 0 ? "PPB" : model == 1 ? "UPB" : "UPB2";
-            f[2] = S(Voltage);
+            f[2] = S(voltage);
             if (model == 0)
             {
                 f[3] = S(Math.Round(amps * 65));   // the raw reading: 65 a 1 A
@@ -82,7 +86,7 @@ namespace Devices
                 return string.Join(":", f);
             }
             f[3] = S(Math.Round(amps, 2));
-            f[4] = S(Math.Round(Voltage * amps));
+            f[4] = S(Math.Round(voltage * amps));
             climate.CopyTo(f, 5);
             f[8] = Bits(outputs);
             // Model 1: set while the hub is off (the driver keeps the hub's state the other way round).

@@ -7,7 +7,7 @@ using ASCOM.BravoTra;
 using ASCOM.BravoTra.Properties;
 using Xunit;
 
-// The driver as a client creates it, talking over a pseudo-terminal to the stand-in controller (bin/Devices.exe bravotra).
+// The driver as a client creates it, talking over a pseudo-terminal to the stand-in controller (bin/Devices.exe bravotra <°C>).
 public class FocuserTests : IDisposable
 {
     const string Port = "/tmp/ttyBravoTraTest";
@@ -19,7 +19,7 @@ public class FocuserTests : IDisposable
         string root = AppDomain.CurrentDomain.BaseDirectory;
         while (!File.Exists(Path.Combine(root, "Robotics.slnx"))) root = Path.GetDirectoryName(root.TrimEnd('/'));
         File.Delete(Port);
-        device = Process.Start(new ProcessStartInfo("socat", "pty,raw,echo=0,link=" + Port + " EXEC:\"mono " + Path.Combine(root, "bin/Devices.exe") + " bravotra\"") { UseShellExecute = false });
+        device = Process.Start(new ProcessStartInfo("socat", "pty,raw,echo=0,link=" + Port + " EXEC:\"mono " + Path.Combine(root, "bin/Devices.exe") + " bravotra -3.7\"") { UseShellExecute = false });
         for (int i = 0; i < 100 && !File.Exists(Port); i++) Thread.Sleep(50);
         // What the setup dialog stores; no wait on connect.
         Settings.Default.MyComPort = Port;
@@ -52,7 +52,7 @@ public class FocuserTests : IDisposable
         Assert.Equal(12000, focuser.Position);
         Assert.Equal(30000, focuser.MaxStep);
         Assert.Equal(3.2, focuser.StepSize);
-        Assert.Equal(21.45, focuser.Temperature);
+        Assert.Equal(-3.7, focuser.Temperature);   // as the controller was started
         Assert.True(focuser.TempComp);             // switched on by EnableTCOnConnect
         focuser.TempComp = false;
         Assert.False(focuser.TempComp);

@@ -36,9 +36,9 @@ public class SwitchTests : IDisposable
         Directory.Delete(profile, true);
     }
 
-    void Start(int model)
+    void Start(int model, string readings = "")
     {
-        device = Process.Start(new ProcessStartInfo("mono", Path.Combine(root, "bin/Devices.exe") + " jalvanor " + model) { UseShellExecute = false, RedirectStandardError = true });
+        device = Process.Start(new ProcessStartInfo("mono", Path.Combine(root, "bin/Devices.exe") + " jalvanor " + model + " " + readings) { UseShellExecute = false, RedirectStandardError = true });
         device.ErrorDataReceived += (s, e) => { };
         device.BeginErrorReadLine();
         for (int i = 0; i < 100 && !Answers(); i++) Thread.Sleep(100);
@@ -94,7 +94,7 @@ public class SwitchTests : IDisposable
     [Fact]
     public void Model0SwitchesOutputsAndDewAndReadsSensors()
     {
-        Start(0);
+        Start(0, "13.1 -2.5 90");         // volts, °C, % humidity
         sw.SetSwitch(1, true);            // adjustable output
         sw.SetSwitch(2, true);            // dew A full
         sw.SetSwitchValue(3, 100);        // dew B
@@ -105,7 +105,7 @@ public class SwitchTests : IDisposable
         Assert.Equal(255, sw.GetSwitchValue(2));
         Assert.Equal(100, sw.GetSwitchValue(3));
         Assert.True(sw.GetSwitch(4));
-        Assert.Equal(new[] { 8.5, 72, 3.7, 12.2 }, new short[] { 5, 6, 7, 8 }.Select(sw.GetSwitchValue));
+        Assert.Equal(new[] { -2.5, 90, -3.9, 13.1 }, new short[] { 5, 6, 7, 8 }.Select(sw.GetSwitchValue));
         Assert.Equal(3.3, sw.GetSwitchValue(9));   // raw 214 / 65
     }
 
