@@ -1170,8 +1170,7 @@ namespace ASCOM.StarBookTen
             string ak = (axis == ASCOM.DeviceInterface.TelescopeAxes.axisPrimary) ? "0" : "1";
             float ark = (float)rate;
 
-            // The rate is rounded to 2 decimals by "f", so finer rates are lost.
-            cmd = strUrl + "move_axis" + "?axis=" + ak + "&rate=" + ark.ToString("f", CultureInfo.InvariantCulture);
+            cmd = strUrl + "move_axis" + "?axis=" + ak + "&rate=" + ark.ToString("f6", CultureInfo.InvariantCulture);
             SysLog.WriteLog(0, "MoveAxis", cmd);
 
             for (int i = 0; i < RETRY; i++)

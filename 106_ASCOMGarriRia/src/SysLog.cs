@@ -9,6 +9,7 @@ namespace ASCOM.GarriRia
         private static object syncObject = new object();
         private static object syncObject2 = new object();
 
+        public static class LOGLEVEL { public const int DEBUGINFO = 0; }
         private const string LogFileName = "AscomLog_";
         public static string LogFolder = "";
         private static bool bSaveLog ;

@@ -153,7 +153,7 @@ namespace ASCOM.GarriRia
         // TCP通信クラスの作成
         public bool tcpConnect()
         {
-            client.SetConnectInfo("192.168.4.1", 60023, 1000, 1000);
+            client.SetConnectInfo((string)Microsoft.Win32.Registry.GetValue(@"HKEY_CURRENT_USER\Software\ASCOM\Driver\Telescope\GarriRia", "IP Address", null) ?? "192.168.4.1", 60023, 1000, 1000);
             bool bConStat = client.m_connected;
             if (!client.m_connected)
             {
@@ -455,6 +455,8 @@ namespace ASCOM.GarriRia
             const double CsecPerDegree = 1.0 / 240;
             dAxisRate[0] = dRightAscensionRate / CsecPerDegree;
             dAxisRate[1] = dDeclinationRate / CsecPerDegree;
+            dRaRate = dAxisRate[0];
+            dDecRate = dAxisRate[1];
 
             string cmd = "$MTMV2=3.0," + string.Format("{0:0.0000}", dAxisRate[0]) + "," + string.Format("{0:0.0000}", dAxisRate[1]);
             string res = SendTcpCmd(cmd, false);
@@ -909,7 +911,7 @@ namespace ASCOM.GarriRia
             ASCOM.DeviceInterface.PierSide ret = PierSide.pierUnknown;
             // Reply $MTCPI=0 means east, 1 means west, and -1 or NG means unknown. Any other
             // reply, including one without '=', leaves the result unknown.
-            string cmd = "$MTCPI?2," + string.Format("{0:0.0000}", ra) + "," + string.Format("{0:0.0000}", dec);
+            string cmd = "$MTCPI?3," + string.Format("{0:0.0000}", ra) + "," + string.Format("{0:0.0000}", dec);
             string res = SendTcpCmd(cmd, false);
             string[] tmpStr = res.Split('=');
             if (tmpStr.Length == 2)
@@ -1201,7 +1203,7 @@ namespace ASCOM.GarriRia
         }
 
         // Send the command by UDP and return the response
-        public string SendTcpCmd(string cmd, bool bAuto)
+        public string SendTcpCmd(string cmd, bool bAuto = false)
         {
             string strRet = "";
             // Strings shorter than 6 characters are rejected before the lock and return "".

@@ -5,7 +5,7 @@ using System.Net.Sockets;
 
 namespace ASCOM.GarriRia {
     class UdpCom {
-        private String strIpAdrs = "192.168.6.1";
+        private String strIpAdrs = (string)Microsoft.Win32.Registry.GetValue(@"HKEY_CURRENT_USER\Software\ASCOM\Driver\Telescope\GarriRia", "IP Address", null) ?? "192.168.6.1";
         // UDPクライアント
 
         private UdpClient udpClient = null;

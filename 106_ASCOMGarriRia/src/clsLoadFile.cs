@@ -10,6 +10,7 @@ namespace ASCOM.GarriRia
     class clsLoadFile
     {
         public static int SIZE2kB = 1024 * 1024;	// 1MB
+        public static int SIZE128B = 128;
 
         // 0908 データ読み込み用
         public byte[] fmdata128 = new byte[8192];

@@ -37,6 +37,7 @@ namespace ASCOM.GarriRia
 		private int nMaxRetry;
 		private System.DateTime tmStart;
 		private static bool bRxStat = false;
+		private delegate void SetTextCallback(string text);
 
 		public frmUpdate()
 		{
