@@ -18,7 +18,7 @@ namespace ASCOM.AltAzDS
 	[ComVisible(true)]
 	public class Rotator2 : ReferenceCountedObjectBase, ASCOM.DeviceInterface.IRotatorV2
 	{
-		private bool realDriverExists;
+		private bool realDriverExists = SharedResources.Core2.Rotator != null;
 		/// <summary>
 		/// Per-instance key used to register and unregister this client with the shared core. It is
 		/// fixed at construction, so connect, disconnect and the finalizer all refer to the same
@@ -28,6 +28,7 @@ namespace ASCOM.AltAzDS
 
 		private void CheckRealDriverExists()
 		{
+			if (!realDriverExists) throw new DriverException("The real rotator driver does not exist: the Profile of ASCOM.AltAzDS2.Rotator names no \"Rotator ProgId\"");
 		}
 
 		/// <summary>
@@ -312,11 +313,12 @@ namespace ASCOM.AltAzDS
 	[ComVisible(true)]
 	public class Rotator : ReferenceCountedObjectBase, ASCOM.DeviceInterface.IRotatorV2
 	{
-		private bool realDriverExists;
+		private bool realDriverExists = SharedResources.Core1.Rotator != null;
 		private readonly string uniqueDriverID;
 
 		private void CheckRealDriverExists()
 		{
+			if (!realDriverExists) throw new DriverException("The real rotator driver does not exist: the Profile of ASCOM.AltAzDS.Rotator names no \"Rotator ProgId\"");
 		}
 
 		/// <summary>
@@ -630,7 +632,7 @@ namespace ASCOM.AltAzDS
 		/// <summary>
 		/// Identifies whether the "real" telescope driver is available and in a valid connected state.
 		/// </summary>
-		private bool realDriverExists = false;
+		private bool realDriverExists = SharedResources.Core1.Telescope != null;
 
         private readonly string uniqueDriverID;
 
@@ -662,6 +664,7 @@ namespace ASCOM.AltAzDS
 		/// </summary>
 		private void CheckRealDriverExists()
 		{
+			if (!realDriverExists) throw new DriverException("The real telescope driver does not exist: the Profile of ASCOM.AltAzDS.Rotator names no \"Telescope ProgId\"");
 		}
 
         #region "Underlying" MainCore Driver functions

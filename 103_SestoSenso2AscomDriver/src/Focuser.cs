@@ -208,7 +208,7 @@ namespace SestoSenso2AscomDriver
                 if (value)
                 {
                     // Up to three connection attempts, with a one second pause after each failure.
-                    // The reader thread is restarted on every attempt.
+                    // The reader thread is stopped before every attempt and started once the port is open.
                     for(int i=0;i<3;i++)
                     {
                         bool error = false;
@@ -234,13 +234,14 @@ namespace SestoSenso2AscomDriver
                         {
                             tl.LogMessage("Focuser", "Failed to connect serial (" + err.ToString() + ")");
                             Thread.Sleep(1000);
+                            connectedState = false;
                             error = true;
                         }
                         // The reader is started after the initial requests are queued, so their
                         // replies are picked up by the new thread.
-                        StartSerialTask();
                         if(!error)
                         {
+                            StartSerialTask();
                             LogMessage("Connected Set", "Connected");
                             break;
                         }

@@ -96,6 +96,19 @@ public class FocuserTests : IDisposable
     }
 
     [Fact]
+    public void APortThatDoesNotOpenLeavesItDisconnected()
+    {
+        File.Delete(Link);
+        focuser = new Focuser();
+        focuser.Connected = true;                      // nothing on the port: three tries fail
+        Assert.False(focuser.Connected);
+        Start("MOT1.ABS_POS_STEP=777");
+        focuser.Connected = true;
+        WaitFor(() => focuser.Position == 777);
+        Assert.Equal(777, focuser.Position);
+    }
+
+    [Fact]
     public void SetupPicksThePortThatTheNextConnectOpens()
     {
         Store("COM Port", "COM1");
