@@ -132,7 +132,7 @@ namespace ASCOM.Dorrovan
                         break;
                     case ScopeProtocol.ultima:
                         {
-                            byte[] rb = ScopeCommand(NexStarCommand.getPosition);
+                            byte[] rb = ScopeCommand(NexStarCommand.getRaDecLp);
                             // unroll loops to avoid string handling
                             if (rb[4] == ',' && rb[9] == '#')
                             {
@@ -144,7 +144,7 @@ namespace ASCOM.Dorrovan
                         }
                         break;
                     case ScopeProtocol.nexStar58:
-                        byte[] r58 = ScopeCommand(NexStarCommand.getPosition);
+                        byte[] r58 = ScopeCommand(NexStarCommand.getRaDecLp);
                         // A null result is expected here while a NexStar 5/8 slew is running; see
                         // ScopeCommand.
                         if(r58 != null && r58.Length == 4)
@@ -157,7 +157,7 @@ namespace ASCOM.Dorrovan
                         CheckAligned();
                         if (starSense || version >= (HcVersion)0x106)
                         {
-                            byte[] rb = ScopeCommand(NexStarCommand.getPositionHp);
+                            byte[] rb = ScopeCommand(NexStarCommand.getRaDecHp);
                             if (rb[8] == ',' && rb[17] == '#')
                             {
                                 // High-precision replies carry six significant hex digits per
@@ -169,7 +169,7 @@ namespace ASCOM.Dorrovan
                         }
                         else
                         {
-                            byte[] rb = ScopeCommand(NexStarCommand.getPosition);
+                            byte[] rb = ScopeCommand(NexStarCommand.getRaDecLp);
                             // unroll loops to avoid string handling
                             if (rb[4] == ',' && rb[9] == '#')
                             {
@@ -179,7 +179,7 @@ namespace ASCOM.Dorrovan
                         }
                         break;
                     case ScopeProtocol.gt:
-                        byte[] r2 = serial.Command(new byte[] { (byte)NexStarCommand.getPosition }, 6);
+                        byte[] r2 = serial.Command(new byte[] { (byte)NexStarCommand.getRaDecLp }, 6);
                         // A GT reply is six bytes: two bytes of RA, a zero, two bytes of Dec and a
                         // zero. Only that framing is accepted.
                         if (r2[2] == 0 && r2[5] == 0)
@@ -235,7 +235,7 @@ namespace ASCOM.Dorrovan
             CheckSlewAllowed(false, false);
             if (scopeProtocol == ScopeProtocol.ultima)
             {
-                ScopeCommand(NexStarCommand.syncPosition, DegToHexB(targetRightAscension * 15, false), NexStarCommand.ns44, DegToHexB(targetDeclination, false));
+                ScopeCommand(NexStarCommand.syncLp, DegToHexB(targetRightAscension * 15, false), NexStarCommand.nsComma, DegToHexB(targetDeclination, false));
             }
             else
             {
@@ -245,7 +245,7 @@ namespace ASCOM.Dorrovan
                 // in the RightAscension and Declination getters.
                 if (CanHCSync)
                 {
-                    ScopeCommand(NexStarCommand.syncPositionHp, DegToHexB(targetRightAscension * 15, true), NexStarCommand.ns44, DegToHexB(targetDeclination, true));
+                    ScopeCommand(NexStarCommand.syncHp, DegToHexB(targetRightAscension * 15, true), NexStarCommand.nsComma, DegToHexB(targetDeclination, true));
 
                     Log.LogMessageFormat("Sync", "Scope Sync: {0}, {1}", targetRightAscension, targetDeclination);
                 }
@@ -726,7 +726,7 @@ namespace ASCOM.Dorrovan
                     oldTimeout = serial.ReceiveTimeoutMs;
                     serial.ReceiveTimeout = 1;
                     // test for starsense
-                    versb = ScopeCommand(NexStarCommand.whereSS);
+                    versb = ScopeCommand(NexStarCommand.getHcModel);
                     if (versb.Length >= 2)
                     {
                         starSense = versb[0] == 0x13;
@@ -894,7 +894,7 @@ namespace ASCOM.Dorrovan
                     {
                         guideRateRaT.nextReadTime =  DateTime.Now + TimeSpan.FromDays(1000);
                         guideRateRaT.Value = 0.5 * siderealRateDegPerSec;
-                        guideRateRaT.nextReadTime = DateTime.Now + TimeSpan.FromDays(1000);
+                        guideRateDecT.nextReadTime = DateTime.Now + TimeSpan.FromDays(1000);
                         guideRateDecT.Value = 0.5 * siderealRateDegPerSec;
 
                     }
@@ -1455,9 +1455,9 @@ namespace ASCOM.Dorrovan
             // With allowAllSlews set, the tracking state never blocks a slew.
             if (allowAllSlews) return;
             if (altAzSlew && tracking)
-                throw new TrackingException(true, true);
+                throw new TrackingException("Slew", true, true);
             else if (!altAzSlew && !tracking)
-                throw new TrackingException(false, false);
+                throw new TrackingException("Slew", false, false);
         }
 
         private static void SetTrackingRate()
@@ -1729,6 +1729,7 @@ namespace ASCOM.Dorrovan
                 if (b)
                     return true;
             }
+            if (serial == null) return false;
             serial.Connected = false;
             serial.Dispose();
             // serial is set to null here. Callers that reconnect create a new Serial first.
@@ -2167,7 +2168,7 @@ namespace ASCOM.Dorrovan
             if (CanGetHCTime)
             {
                 CheckConnected("SiderealTime");
-                byte[] rb = ScopeCommand(NexStarCommand.getSiderealTime);
+                byte[] rb = ScopeCommand(NexStarCommand.getLst);
                 // The mount replies with an angle in hex, and dividing by 15 gives hours.
                 double sid = HexToDegB(rb, 0, 5);
                 sid /= 15.0;
@@ -2355,14 +2356,14 @@ namespace ASCOM.Dorrovan
             switch (scopeProtocol)
             {
                 case ScopeProtocol.ultima:
-                    ScopeCommand(NexStarCommand.alignAbort);
+                    ScopeCommand(NexStarCommand.abortSlew);
                     abortSlew = true;
                     Thread.Sleep(longWait);
                     break;
                 case ScopeProtocol.nexStarGps:
                     lock (lockMount)
                     {
-                        ScopeCommand(NexStarCommand.alignAbort);
+                        ScopeCommand(NexStarCommand.abortSlew);
                         abortSlew = true;
                         Thread.Sleep(shortWait);
                         // Aborting a goto can stop tracking, so on equatorial mounts the stored
@@ -2470,7 +2471,7 @@ namespace ASCOM.Dorrovan
                 switch (scopeProtocol)
                 {
                     case ScopeProtocol.ultima:
-                        ScopeCommand(NexStarCommand.gotoRaDec, DegToHexB(ra * 15.0, false), NexStarCommand.ns44, DegToHexB(dec, false));
+                        ScopeCommand(NexStarCommand.setRaDecLp, DegToHexB(ra * 15.0, false), NexStarCommand.nsComma, DegToHexB(dec, false));
                         abortSlew = false;
                         slewState = SlewState.slewing;
                         break;
@@ -2506,7 +2507,7 @@ namespace ASCOM.Dorrovan
                         }
 
 
-                        ScopeCommand(slewCommand, DegToHexB(ra * 15.0, hiPrecision), NexStarCommand.ns44, DegToHexB(dec, hiPrecision));
+                        ScopeCommand(slewCommand, DegToHexB(ra * 15.0, hiPrecision), NexStarCommand.nsComma, DegToHexB(dec, hiPrecision));
 
                         abortSlew = false;
                         slewState = SlewState.slewing;
@@ -2517,7 +2518,7 @@ namespace ASCOM.Dorrovan
                     case ScopeProtocol.gt:
                         // encode ra dec argh!
                         byte[] whole = new byte[7];
-                        whole[0] = (byte)NexStarCommand.gotoRaDec;
+                        whole[0] = (byte)NexStarCommand.setRaDecLp;
                         DegToByteB(ra * 15.0).CopyTo(whole, 1);
                         whole[3] = 0;
                         DegToByteB(dec).CopyTo(whole, 4);
@@ -2553,7 +2554,7 @@ namespace ASCOM.Dorrovan
         {
             // encode ra dec argh!
             byte[] whole = new byte[5];
-            whole[0] = (byte)NexStarCommand.gotoRaDec;
+            whole[0] = (byte)NexStarCommand.setRaDecLp;
             DegToByteB(ra * 15.0).CopyTo(whole, 1);
             DegToByteB(dec).CopyTo(whole, 3);
             // This call blocks until the mount replies '@'. Meanwhile slewState is slewing, so
@@ -2628,7 +2629,7 @@ namespace ASCOM.Dorrovan
                 case ScopeProtocol.nexStarGps:
                     try
                     {
-                        ScopeCommand(NexStarCommand.gotoAxis, DegToHexB(primary, true), NexStarCommand.ns44, DegToHexB(secondary, true));
+                        ScopeCommand(NexStarCommand.setAltAzHp, DegToHexB(primary, true), NexStarCommand.nsComma, DegToHexB(secondary, true));
                         abortSlew = false;
                         atHome = false;
                     }
@@ -2645,7 +2646,7 @@ namespace ASCOM.Dorrovan
 
         private static bool GetAxis(out double primary, out double secondary)
         {
-            byte[] ax = ScopeCommand(NexStarCommand.getAxis);
+            byte[] ax = ScopeCommand(NexStarCommand.getAltAzHp);
             // The reply is two eight-character hex angles separated by ',' (44) and ended by '#'
             // (35).
             if (ax[8] == 44 && ax[17] == 35)
@@ -2707,7 +2708,7 @@ namespace ASCOM.Dorrovan
         {
             if (!DorrovanPulseGuide.IsGuiding)
             {
-                byte[] rb = ScopeCommand(NexStarCommand.getTrackMode);
+                byte[] rb = ScopeCommand(NexStarCommand.getTracking);
                 return (E_TRACK_MODE)rb[0];
             }
             else
@@ -2790,7 +2791,7 @@ namespace ASCOM.Dorrovan
 
 
                     Log.LogMessageFormat("FindHome", " do last align");
-                    byte[] iend = DorrovanMount.ScopeCommand(NexStarCommand.markLastAlign);
+                    byte[] iend = DorrovanMount.ScopeCommand(NexStarCommand.lastAlign);
 
                     Log.LogMessageFormat("FindHome", "Tracking on");
                     DorrovanMount.Tracking = true;
@@ -2878,7 +2879,7 @@ namespace ASCOM.Dorrovan
                 // While parked only the stored flag changes; nothing is sent to the mount.
                 if (!atPark)
                 {
-                    ScopeCommand(NexStarCommand.setTrackMode, (byte)(tracking ? TrackMode : E_TRACK_MODE.off));
+                    ScopeCommand(NexStarCommand.setTracking, (byte)(tracking ? TrackMode : E_TRACK_MODE.off));
                     DorrovanTrackMode.Reset();
                 }
 
@@ -2992,7 +2993,7 @@ namespace ASCOM.Dorrovan
                 {
                     if (isGem)
                     {
-                        ScopeCommand(NexStarCommand.gotoFixedParam);
+                        ScopeCommand(NexStarCommand.gotoHome);
                     }
                     else
                     {
@@ -3005,7 +3006,7 @@ namespace ASCOM.Dorrovan
                         Thread.Sleep(500);
                     }
                     while (Slewing());
-                    ScopeCommand(NexStarCommand.powerDown);
+                    ScopeCommand(NexStarCommand.hibernate);
                     isAligned = false;
                 }
                 else
@@ -3027,6 +3028,7 @@ namespace ASCOM.Dorrovan
                     {
                         SlewAltAz(parkAzimuth, parkAltitude);
                     }
+                    SlewStateT.Reset();
                     do
                     {
                         Thread.Sleep(500);
@@ -3122,7 +3124,7 @@ namespace ASCOM.Dorrovan
                     }
                     //wake it up
                     fault = "wakeup";
-                    ScopeCommand(NexStarCommand.powerUp, 1);
+                    ScopeCommand(NexStarCommand.wakeUp, 1);
                     isAligned = false;
                     // If the mount still reports not aligned after wake-up, the stored alignment
                     // was lost and unpark fails.
@@ -3517,7 +3519,7 @@ namespace ASCOM.Dorrovan
                     return dsop;
 
                 }
-                byte[] rb = ScopeCommand(NexStarCommand.getPierSide, DegToHexB(rightAscension * 15.0, true), NexStarCommand.ns44, DegToHexB(declination, true));
+                byte[] rb = ScopeCommand(NexStarCommand.getDestPierSide, DegToHexB(rightAscension * 15.0, true), NexStarCommand.nsComma, DegToHexB(declination, true));
                 nextDsopTime = DateTime.Now + longUpdateInterval;
                 lastDsop = rightAscension;
 
@@ -3571,7 +3573,7 @@ namespace ASCOM.Dorrovan
                     Log.LogMessageFormat("sideofpier", "guiding {0}", PointingState.current);
                     return PointingState.current;
                 }
-                byte[] rb = ScopeCommand(NexStarCommand.getSideOfPier);
+                byte[] rb = ScopeCommand(NexStarCommand.getPierSide);
                 bool reverse = false;
                 // In the southern hemisphere, controllers up to 0x518 without StarSense report the
                 // side the other way round, so the result is swapped.
@@ -3693,7 +3695,7 @@ namespace ASCOM.Dorrovan
         {
             // The item number is sent as four hex characters and the value as eight characters.
             ScopeCommand(NexStarCommand.setConfigItem,
-                        HexB((int)item, 4), NexStarCommand.ns44, HexB(mode, 8));
+                        HexB((int)item, 4), NexStarCommand.nsComma, HexB(mode, 8));
         }
 
         private static int GetConfigItem(ConfigItem item)
@@ -3783,7 +3785,7 @@ namespace ASCOM.Dorrovan
             {
                 Log.LogMessageFormat("PecPlayback", "Set {0}", value);
                 byte newval = (byte)(value ? 1 : 0);
-                AuxCommand(DeviceId.azm, MessageId.MC_SET_PEC, 0, newval);
+                AuxCommand(DeviceId.azm, MessageId.MC_PEC_PLAYBACK, 0, newval);
                 // Switching playback off leaves the PEC state unchanged.
                 pecState = value ? PECState.active : pecState;
             }
@@ -3800,12 +3802,12 @@ namespace ASCOM.Dorrovan
                 CheckPec("get PecData");
                 // EEPROM address 0x3f holds the number of PEC points, and the points start at
                 // 0x40.
-                byte[] rb = AuxCommand(DeviceId.azm, MessageId.MC_READ_EE, 1, 0x3f);
+                byte[] rb = AuxCommand(DeviceId.azm, MessageId.MC_PEC_READ_DATA, 1, 0x3f);
                 int len = rb[0];
                 int[] peripe = new int[len];
                 for (int i = 0; i < len; i++)
                 {
-                    rb = AuxCommand(DeviceId.azm, MessageId.MC_READ_EE, 1, (byte)(0x40 + i));
+                    rb = AuxCommand(DeviceId.azm, MessageId.MC_PEC_READ_DATA, 1, (byte)(0x40 + i));
                     peripe[i] = rb[0];
                 }
                 return peripe;
@@ -3814,7 +3816,7 @@ namespace ASCOM.Dorrovan
             set
             {
                 CheckPec("set PecData");
-                byte[] rb = AuxCommand(DeviceId.azm, MessageId.MC_READ_EE, 1, 0x3f);
+                byte[] rb = AuxCommand(DeviceId.azm, MessageId.MC_PEC_READ_DATA, 1, 0x3f);
                 int len = rb[0];
                 // Writing requires exactly as many points as the mount holds. Each value is cut to
                 // its low byte.
@@ -3824,7 +3826,7 @@ namespace ASCOM.Dorrovan
                 }
                 for (int i = 0; i < len; i++)
                 {
-                    rb = AuxCommand(DeviceId.azm, MessageId.MC_WRITE_EE, 0, (byte)(0x40 + i),(byte)value[i]);
+                    rb = AuxCommand(DeviceId.azm, MessageId.MC_PEC_WRITE_DATA, 0, (byte)(0x40 + i),(byte)value[i]);
                 }
             }
         }

@@ -28,7 +28,7 @@ namespace ASCOM.Dorrovan
         /// <summary>
         /// The DeviceID (Device number) for the native focuser device
         /// </summary>
-        private const DeviceId focusMotor = DeviceId.NativeFocuser;
+        private const DeviceId focusMotor = DeviceId.focuser;
         internal static string driverID = "ASCOM.Dorrovan.Focuser";
         private static string driverDescription = "ASCOM Focuser Driver for Dorrovan Telescope.";
         private static TimeSpan updateInterval = TimeSpan.FromMilliseconds(500);
@@ -262,12 +262,13 @@ namespace ASCOM.Dorrovan
                         Log.LogMessageFormat("Focuser", "Focuser not found");
                         // Drops the mount connection before throwing, so a failed device check
                         // does not leave the mount connected.
+                        DorrovanMount.connections[connectionId] = false;
                         DorrovanMount.Connected = false;
                         throw new DriverException("Focuser not found");
                     }
 
                     // We must send a get focus data every time we have a connection
-                    byte[] fd = DorrovanMount.AuxCommand(focusMotor, MessageId.MC_GET_FOCUS_DATA, 8);
+                    byte[] fd = DorrovanMount.AuxCommand(focusMotor, MessageId.FOC_GET_HS_POSITIONS, 8);
                     // The device sends each 32-bit limit most significant byte first. The bytes
                     // are reversed because BitConverter reads little-endian on Windows. Bytes 0-3
                     // are the low limit and bytes 4-7 the high limit. For example, 00 00 E6 78
@@ -405,7 +406,7 @@ namespace ASCOM.Dorrovan
         {
             Log.LogMessageFormat("Focuser", "Halt");
             // Stops the focuser by sending a single zero byte with the move-focus command.
-            DorrovanMount.AuxCommand(focusMotor, MessageId.MC_MOVE_FOCUS, 1, new byte[] { 0 });
+            DorrovanMount.AuxCommand(focusMotor, MessageId.MC_MOVE_POS, 1, new byte[] { 0 });
             // Expects no return
         }
 
@@ -677,7 +678,7 @@ namespace ASCOM.Dorrovan
             new ThrottledValue<bool>("IsMoving", updateInterval, () =>
             {
             // MC_GET_FOCUS_MOVING: Returns 0xFF once the move has finished
-            byte[] r = DorrovanMount.AuxCommand(focusMotor, MessageId.MC_GET_FOCUS_MOVING, 1);
+            byte[] r = DorrovanMount.AuxCommand(focusMotor, MessageId.MC_SLEW_DONE, 1);
                 // Any reply other than 0xFF is reported as moving.
                 bool value = (r[0] != 0xFF);
                 Log.LogMessageFormat("Focuser", "IsMoving Get {0}", value);

@@ -890,7 +890,7 @@ namespace ASCOM.Dorrovan
                 if (value == DorrovanMount.guideRateDecT.Value)
                     return;
                 // The DeviceId member name is used exactly as declared in the enum.
-                DorrovanMount.SetGuideRate(DeviceId.Delcination, value);
+                DorrovanMount.SetGuideRate(DeviceId.alt, value);
             }
         }
 
@@ -914,7 +914,7 @@ namespace ASCOM.Dorrovan
                 }
                 if (value == DorrovanMount.guideRateRaT.Value)
                     return;
-                DorrovanMount.SetGuideRate(DeviceId.RightAscension, value);
+                DorrovanMount.SetGuideRate(DeviceId.azm, value);
             }
         }
 

@@ -16,6 +16,7 @@ static class Mount
 {
     internal const string ProgId = "ASCOM.ElbeRa.Telescope";
     static readonly string Root, Work = Path.Combine(Path.GetTempPath(), "ElbeRa.Tests." + Process.GetCurrentProcess().Id);
+    static DateTime stopped = DateTime.MinValue;
 
     static Mount()
     {
@@ -34,6 +35,9 @@ static class Mount
         var socat = Process.Start(new ProcessStartInfo("socat", "pty,raw,echo=0,link=" + port + " EXEC:\"" + exec + "\"") { UseShellExecute = false });
         for (int i = 0; i < 100 && !File.Exists(port); i++) Thread.Sleep(50);
         Thread.Sleep(200);
+        // The driver's state is static and it reads the position at most every 500 ms: connected sooner after
+        // the last device stopped, it would give the last device's position.
+        while (DateTime.Now < stopped.AddMilliseconds(600)) Thread.Sleep(50);
         ASCOM.ElbeRa.Serial.ComPort = port;
         return socat;
     }
@@ -42,6 +46,7 @@ static class Mount
     {
         socat.Kill();
         socat.WaitForExit();
+        stopped = DateTime.Now;
         File.Delete(port);
         try { Directory.Delete(Work, true); } catch (IOException) { }   // the driver writes it again as it goes
     }
