@@ -564,7 +564,7 @@ namespace ASCOM.PerfectStar
 			// fixed-point degrees. For example, [2]=0x14 and [1]=0x80 give 0x1480 / 256 = 20.5.
 			if (rdata[2] != 0x80)	// not temp not available code
 			{
-				short stemp = Convert.ToInt16((rdata[2] << 8) + rdata[1]);
+				short stemp = (short)((rdata[2] << 8) + rdata[1]);
 				temperature = stemp / 256.0;
 			}
 			else

@@ -1,4 +1,5 @@
 /* Stand-in for the Windows kernel library (kernel32.dll): the functions that the parts import. */
+#define _GNU_SOURCE
 #include <stdint.h>
 #include <time.h>
 #include <unistd.h>
@@ -7,6 +8,8 @@
 #include <stdio.h>
 #include <string.h>
 #include <strings.h>
+#include <fcntl.h>
+#include <errno.h>
 
 /* Milliseconds since the machine started, wrapping at 2^32 as a DWORD does; handed back zero-extended, so a
    caller that declares it 64 bits wide reads the same value. */
@@ -161,4 +164,47 @@ int64_t WritePrivateProfileStringA(const char *section, const char *key, const c
     if (n >= sizeof text || !(f = ini_open(file, "w"))) return 0;
     fputs(text, f);
     return fclose(f) == 0;
+}
+
+/* Files, for 098's HID device files (hid.c): CreateFileW opens the file at the path (UTF-16, a '\' standing for
+   '/') for reading, writing or both as the access asks, or, asked for neither, as a handle that only names the
+   file; the handle is its file descriptor, INVALID_HANDLE_VALUE (-1) on failure. The dispositions CREATE_NEW (1)
+   to TRUNCATE_EXISTING (5) hold; share mode, security, flags and template mean nothing here. */
+intptr_t CreateFileW(const uint16_t *name, uint32_t access, uint32_t share, void *security, uint32_t disposition,
+                     uint32_t flags, intptr_t template)
+{
+    static const int create[] = { 0, O_CREAT | O_EXCL, O_CREAT | O_TRUNC, 0, O_CREAT, O_TRUNC };
+    int mode = access & 0x80000000 ? (access & 0x40000000 ? O_RDWR : O_RDONLY) : access & 0x40000000 ? O_WRONLY : O_PATH;
+    char path[1024];
+    size_t n = 0;
+    if (!name || disposition < 1 || disposition > 5) return -1;
+    for (; *name && n < sizeof path - 3; name++) {      /* as UTF-8 */
+        uint16_t c = *name == '\\' ? '/' : *name;
+        if (c < 0x80) path[n++] = (char)c;
+        else if (c < 0x800) { path[n++] = (char)(0xC0 | c >> 6); path[n++] = (char)(0x80 | (c & 0x3F)); }
+        else { path[n++] = (char)(0xE0 | c >> 12); path[n++] = (char)(0x80 | (c >> 6 & 0x3F)); path[n++] = (char)(0x80 | (c & 0x3F)); }
+    }
+    path[n] = 0;
+    return open(path, mode | create[disposition] | O_NOCTTY | O_CLOEXEC, 0666);
+}
+
+/* Reads what the handle has, up to count bytes, waiting for it (the overlapped structure is not used); at the end
+   of a file, 0 bytes. Nonzero on success. */
+int32_t ReadFile(intptr_t handle, void *buffer, uint32_t count, uint32_t *done, void *overlapped)
+{
+    ssize_t n;
+    do n = read((int)handle, buffer, count); while (n < 0 && errno == EINTR);
+    if (done) *done = n > 0 ? (uint32_t)n : 0;
+    return n >= 0;
+}
+
+/* Writes the count bytes to the handle, waiting as needed. Nonzero when all are written. */
+int32_t WriteFile(intptr_t handle, const void *buffer, uint32_t count, uint32_t *done, void *overlapped)
+{
+    uint32_t n = 0;
+    ssize_t w = 0;
+    while (n < count && ((w = write((int)handle, (const char *)buffer + n, count - n)) > 0 || (w < 0 && errno == EINTR)))
+        if (w > 0) n += (uint32_t)w;
+    if (done) *done = n;
+    return n == count;
 }
