@@ -28,9 +28,12 @@ namespace ASCOM.ElbeRa
 		/// </summary>
 		static int serverLocks = 0;
 
-		static frmMain s_MainForm = null;
+		static Form s_MainForm = null;
 
 		public static Form MainForm { get { return s_MainForm; } }
+
+		/// <summary>Makes the window that Main runs: this server's own, unless a server with a window of its own sets it before Main runs.</summary>
+		public static Func<Form> CreateMainForm = () => new frmMain();
 
 		static ArrayList s_ComObjectAssys;
 		static ArrayList s_ComObjectTypes;
@@ -600,7 +603,7 @@ namespace ASCOM.ElbeRa
 			Application.EnableVisualStyles();
 			Application.SetCompatibleTextRenderingDefault(false);
 
-			s_MainForm = new frmMain();	// Create the form but don't run it just yet,
+			s_MainForm = CreateMainForm();	// Create the form but don't run it just yet,
 			// so that StartedByCOM will be set...
 
 			if (Server.StartedByCOM)

@@ -1165,6 +1165,9 @@ namespace ASCOM.GarriRia.Device
             // based on the real mount status.
             isTracking = true;
             isSlewing = true;
+            // The goto status holds until that poll, so a slew that waits on the status can't end
+            // on one read before the goto.
+            mountStatus = (int)MountStatus.Slewing;
             return (int)GotoResult.Succeed;
         }
 
@@ -1197,6 +1200,7 @@ namespace ASCOM.GarriRia.Device
             isTracking = false;
             isManualTracking = false;
             isSlewing = true;
+            mountStatus = (int)MountStatus.Slewing;
             return (int)GotoResult.Succeed;
         }
 
@@ -1287,9 +1291,8 @@ namespace ASCOM.GarriRia.Device
             // of overlapping the previous one.
             _pulseGuidingTimer.Stop();
             _pulseGuidingTimer.Dispose();
-            // Timer takes milliseconds, so duration is read here as ms, while the same value goes
-            // into the command above.
-            _pulseGuidingTimer = new Timer(duration);
+            // Timer takes milliseconds; duration is in seconds, as in the command above.
+            _pulseGuidingTimer = new Timer(duration * 1000);
             // The handler reads the field rather than capturing the timer, so after a replacement
             // it stops the newest timer.
             _pulseGuidingTimer.Elapsed += (sender, e) => 

@@ -7,7 +7,7 @@ using System.Windows.Forms;
 using ASCOM.Utilities;
 using ASCOM.DeviceInterface;
 
-using static ASCOM.DalsaBex.Telescope;
+using ASCOM.DalsaBex.Telescope;
 
 namespace ASCOM.LocalServer
 {
