@@ -115,7 +115,7 @@ namespace ASCOM.qfoc
         internal TraceLogger tl; // Local server's trace logger object for diagnostic log with information that you specify
 
         //Port status
-        private System.IO.Ports.SerialPort serialPort;
+        private SerialPort serialPort;
         private int focuserPosition = 0; // Class level variable to hold the current focuser position
         private int focuserSteps = 1000000; // Maximum step size of the focuser
         private static System.Timers.Timer commonTimer;
@@ -144,7 +144,7 @@ namespace ASCOM.qfoc
             astroUtilities = new ASCOM.Astrometry.AstroUtils.AstroUtils(); // Initialise astro-utilities object
 
             //Port status
-            serialPort = new System.IO.Ports.SerialPort();
+            serialPort = new SerialPort();
             serialPort.PinChanged += new System.IO.Ports.SerialPinChangedEventHandler(SerialPort_PinChanged);
             System.Diagnostics.Trace.WriteLine("QFocuser [" + comPort + "] ["+ System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString() + "]["+System.Reflection.Assembly.GetExecutingAssembly().GetName().Version?.ToString()+"]");// test debug log
             Console.WriteLine("Data Received:" + "???");

@@ -81,3 +81,12 @@ int32_t PostThreadMessage(uint32_t thread, uint32_t msg, uintptr_t wparam, intpt
     x_close(c);
     return sent > 0;
 }
+
+/* ReleaseCapture, SendMessage: 034's borderless setup dialog drags itself with WM_SYSCOMMAND SC_MOVE|HTCAPTION. No
+   capture is held here and Mono's windows are not moved from here; the message is left unhandled (0). */
+int32_t ReleaseCapture(void) { return 1; }
+int32_t SendMessage(intptr_t hwnd, int32_t msg, int32_t wparam, int32_t lparam)
+{
+    (void)hwnd; (void)msg; (void)wparam; (void)lparam;
+    return 0;
+}
