@@ -465,18 +465,18 @@ namespace ASCOM.SytedorFD_v2
 
         /// <summary>
         /// Runs when a version reply arrives. The exact v1.3 string enables the limit controls; any
-        /// other string starting with the 18-character "Sytedor Focuser Drive" disables them and
+        /// other string starting with the 21-character "Sytedor Focuser Drive" disables them and
         /// restores the saved position; anything else disables the whole form. The form is built
         /// with Opacity 0, so it only becomes visible in the first two branches.
         /// </summary>
         private void Chk_Version()
         {
-            // head stays empty for strings shorter than 18 characters, so those fall into the
+            // head stays empty for strings shorter than 21 characters, so those fall into the
             // incompatible branch.
             string head = "";
-            if (version.Length >= 18)
+            if (version.Length >= 21)
             {
-                head = version.Substring(0, 18);
+                head = version.Substring(0, 21);
             }
 
             if (version == "Sytedor Focuser Drive v1.3")
