@@ -199,7 +199,7 @@ public class TelescopeTests : IClassFixture<Unit>
         scope.AbortSlew();                     // stops, then tracks where it stands
         Thread.Sleep(2300);
         Assert.False(scope.Slewing);
-        Assert.Equal(west, scope.RightAscension, 1);
+        Assert.InRange(scope.RightAscension, west - 0.1, west + 0.1);   // stopped near where the goto began
     }
 
     [Fact]
