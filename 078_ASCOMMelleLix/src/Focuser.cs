@@ -846,7 +846,7 @@ namespace ASCOM.MelleLix
                         if (respo.Length == 6)
                         {
                             // The reading is in hundredths of a degree: "002150" becomes 21.5.
-                            currTemp = Convert.ToInt32(respo) / 100.0f;
+                            currTemp = Convert.ToInt32(respo) / 100.0;
                         }
                     }
                 }

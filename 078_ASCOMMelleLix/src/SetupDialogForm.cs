@@ -248,7 +248,7 @@ namespace ASCOM.MelleLix
                             // "-00215" gives -2.15.
                             if (str.Length == 6)
                             {
-                                Focuser.currTemp = System.Convert.ToInt32(str) / 100f;
+                                Focuser.currTemp = System.Convert.ToInt32(str) / 100.0;
                                 currtemp.Text = System.Convert.ToString(Focuser.currTemp);
                             }
                             //get Maxstep
@@ -513,7 +513,7 @@ namespace ASCOM.MelleLix
                 }
                 if (str.Length == 6)
                 {
-                    Focuser.currTemp = System.Convert.ToInt32(str) / 100f;
+                    Focuser.currTemp = System.Convert.ToInt32(str) / 100.0;
                     currtemp.Text = System.Convert.ToString(Focuser.currTemp);
                 }
                 //get Maxstep
