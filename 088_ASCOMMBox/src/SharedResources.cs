@@ -150,7 +150,7 @@ namespace ASCOM.MBox
                 //create new serial port object
                 if (mySerialPort == null)
                 {
-                    mySerialPort = new AS.SerialPort();
+                    mySerialPort = new qfoc.SerialPort();
                 }
                 if (SerialWrites == null)
                 {
