@@ -29,8 +29,8 @@ namespace ASCOM.OnStep
     bool hasFocuser1 = false, hasFocuser2 = false, hasFocuser3 = false, hasFocuser4 = false, hasFocuser5 = false, hasFocuser6 = false;
     bool LastTcfEn = false;
     /// <summary>
-    /// Set by the OK handler while it validates and uploads. While true, FormClosing cancels the
-    /// close that the OK button's DialogResult would cause.
+    /// Set by the OK handler while it validates and uploads. While true, FormClosing cancels a
+    /// close; the handler itself closes the dialog with DialogResult OK once all has succeeded.
     /// </summary>
     bool cancelClose = false;
 
@@ -578,6 +578,7 @@ namespace ASCOM.OnStep
       }
 
       cancelClose = false;
+      DialogResult = DialogResult.OK;
       return;
     }
     private void cmdCancel_Click_1(object sender, EventArgs e) // Cancel button event handler

@@ -451,7 +451,6 @@ namespace ASCOM.OnStep
       // cmdOK
       // 
       this.cmdOK.Anchor = ((System.Windows.Forms.AnchorStyles)((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Right)));
-      this.cmdOK.DialogResult = System.Windows.Forms.DialogResult.OK;
       this.cmdOK.Location = new System.Drawing.Point(566, 397);
       this.cmdOK.Name = "cmdOK";
       this.cmdOK.Size = new System.Drawing.Size(59, 25);

@@ -1,8 +1,8 @@
 // Stand-in for the Sytedor focuser drive (not the hardware): answers the ":<letter>[number]#" serial commands of
-// 002's control pad (CtrlPad) from a small state. Replies are ":<letter><value>#" and a line end; moves, stops,
-// settings and limits get none. The position runs towards its target at a fixed rate, jogs run towards a limit
-// until stopped, and a target is held inside the limits. The words given make the version it reports (default
-// "Sytedor Focuser Drive v1.3"), product=<type> its product type (default FDR60).
+// 002's control pad (CtrlPad) and 058's (FormMain) from a small state. Replies are ":<letter><value>#" and a line
+// end; moves, stops, settings and limits get none. The position runs towards its target at a fixed rate, jogs run
+// towards a limit until stopped, and a target is held inside the limits. The words given make the version it
+// reports (default "Sytedor Focuser Drive v1.3"), product=<type> its product type (default FDR60).
 //   socat pty,raw,echo=0,link=/tmp/ttySytedor EXEC:"mono bin/Devices.exe sytedor [version words] [product=FDR51]"
 using System;
 using System.Globalization;
@@ -60,10 +60,11 @@ namespace Devices
                     case 'P': MoveTo(limitPos); return null;
                     case 'N': MoveTo(limitNeg); return null;
                     case 'H': MoveTo(0); return null;
-                    case 'e': MoveTo(Position()); return null;
+                    case 'e': case 'a': case 'B': MoveTo(Position()); return null;   // stop; abort and end of a jog (058)
                     case 'Y': if (hasValue) { from = target = value; started = DateTime.Now; } return null;
-                    case 'W': if (hasValue) limitPos = value; return null;
-                    case 'Z': if (hasValue) limitNeg = value; return null;
+                    // Without a number (058) the current position becomes the limit.
+                    case 'W': limitPos = hasValue ? value : arg == "" ? Position() : limitPos; return null;
+                    case 'Z': limitNeg = hasValue ? value : arg == "" ? Position() : limitNeg; return null;
                     case 'U': limitPos = ClearedLimit; return null;
                     case 'J': limitNeg = -ClearedLimit; return null;
                     default: return null;
