@@ -60,7 +60,7 @@ namespace ASCOM.DigitalLoggers1
 		/// overwrites the previous response. curl's -o option does not create the folder, so the
 		/// ASCOM folder under My Documents must already exist.
 		/// </summary>
-		internal static string cURLResultsFilename = cURLResultsFolder + "\\DLWebSwitch1Results.txt";
+		internal static string cURLResultsFilename = Path.Combine(cURLResultsFolder, "DLWebSwitch1Results.txt");
 		// The IP Address of the Digital Loggers Webswitch - Therefore, no need to check Connect button clicked to get IP Address
 		internal static string SwitchIPAddress;
 
@@ -906,7 +906,7 @@ namespace ASCOM.DigitalLoggers1
 		//
 		// Curl Command Line
 		//
-		private string m_CmdRoot = @"C:\Windows\System32\curl.exe";
+		private string m_CmdRoot = Environment.OSVersion.Platform == PlatformID.Unix ? "curl" : @"C:\Windows\System32\curl.exe";
 		private string m_CmdParameters = String.Empty;
 		private string m_User = String.Empty;
 		private string m_Passcode = String.Empty;
