@@ -16,6 +16,7 @@ namespace ASCOM.MaxMount
     //
 
     [Guid("9a6b1daa-7218-48b1-b641-db2f6094a4f8")]
+    [ServedClassName("MaxMount Telescope")]
     [ClassInterface(ClassInterfaceType.None)]
     public class Telescope : ReferenceCountedObjectBase, ITelescope
     {

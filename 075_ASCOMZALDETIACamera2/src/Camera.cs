@@ -1673,19 +1673,19 @@ namespace ASCOM.ZALDETIACamera2
                             {
                                 ZALDETIA_ERROR_CODE ret;
                                 ret = ZALDETIACameraDll2.ZALDETIAGetDataAfterExp(CamInfo.CameraID, ImageBuf, buffsize);
-                                OutputDbgPrint("ZALDETIAGetDataAfterExp: " + ret.ToString());
+                                OutputDbgPrint("ZALDETIAGetDataAfterExp: " + ret.ToString() + "\n");
                             }
                             else
                             {
                                 ZALDETIA_ERROR_CODE ret;
                                 ret = ZALDETIACameraDll2.ZALDETIAGetDataAfterExp(CamInfo.CameraID, ImageBuf, buffsize);
-                                OutputDbgPrint("ZALDETIAGetDataAfterExp: " + ret.ToString());
+                                OutputDbgPrint("ZALDETIAGetDataAfterExp: " + ret.ToString() + "\n");
                                 // GPS data is read only after the frame itself was fetched
                                 // successfully.
                                 if (ret == ZALDETIA_ERROR_CODE.ZALDETIA_SUCCESS)
                                 {
                                     ret = ZALDETIACameraDll2.ASIGPSGetData(CamInfo.CameraID, out m_GPSStartLineData, out m_GPSEndLineData);
-                                    OutputDbgPrint("ASIGPSGetData: " + ret.ToString());
+                                    OutputDbgPrint("ASIGPSGetData: " + ret.ToString() + "\n");
                                     if (ret == ZALDETIA_ERROR_CODE.ZALDETIA_SUCCESS)
                                     {
                                         ZALDETIA_DATE_TIME startTime = m_GPSStartLineData.Datetime;

@@ -342,6 +342,9 @@ namespace ASCOM.ZALDETIACamera2
             }
             string strMono = checkBox_monoBin.Checked ? "1" : "0";
             ini.writeValue(CamInfo.Name, "Mono", strMono);
+            // Mono stacks the controls' windows as it creates them: once shown, each is raised in the order of
+            // Controls (last first), so that none stays hidden under the group box.
+            this.Shown += (s, e) => { for (int i = Controls.Count - 1; i >= 0; i--) Controls[Controls.Count - 1].BringToFront(); };
         }
 
 
@@ -1047,7 +1050,9 @@ namespace ASCOM.ZALDETIACamera2
             //数据保存处理
             if (CamInfo.Name == Properties.Settings.Default.CamName)
             {
-                comboBox_PreSetting.SelectedItem = Properties.Settings.Default.PreDefine;
+                // A saved name that is not listed leaves the selection as it is (as .NET does; Mono would clear it).
+                if (comboBox_PreSetting.Items.Contains(Properties.Settings.Default.PreDefine))
+                    comboBox_PreSetting.SelectedItem = Properties.Settings.Default.PreDefine;
             }
             else
             {

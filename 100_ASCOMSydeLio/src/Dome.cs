@@ -309,10 +309,8 @@ namespace ASCOM.SydeLio
 
                 if (value)
                 {
-                    // connectedState is set before the port is opened, so if Open or the sync
-                    // throws, IsConnected stays true with no usable port and the next
-                    // Connected=true returns early without retrying.
-                    connectedState = true;
+                    // connectedState is set once the port is open, so if Open throws, IsConnected
+                    // stays false and the next Connected=true tries again.
                     tl.LogMessage ("Connected Set", "Connecting to port " + comPort);
                     if (_Port == null)
                     {
@@ -326,6 +324,7 @@ namespace ASCOM.SydeLio
                     }
                     if (!_Port.IsOpen)
                         _Port.Open ();
+                    connectedState = true;
 
                     // Sync with arduino
                     tl.LogMessage ("Connected Syncing", "Starting Sync" + comPort);
@@ -337,11 +336,10 @@ namespace ASCOM.SydeLio
                         string s = _Port.ReadLine ();
                         tl.LogMessage ("Connected Syncing", string.Format ("Syncing {0}, RX:{1} ,Port: {2}", i, s, comPort));
 
-                        // ReadLine strips the "\r" NewLine, so a reply echoing i plus "\r" would
-                        // only match if the device sent the terminator twice; if none of the five
-                        // tries match, the loop still ends and the connection stays marked as
+                        // ReadLine strips the "\r" NewLine, so the echo is i alone; if none of the
+                        // five tries match, the loop still ends and the connection stays marked as
                         // connected.
-                        if (s.Equals (i + "\r"))
+                        if (s.Equals (i.ToString ()))
                         {
                             tl.LogMessage ("Connected Syncing", "Sync Successful" + comPort);
                             break;
@@ -1101,6 +1099,35 @@ namespace ASCOM.SydeLio
             Error = 4,
             Unkown = 5,
             NotFitted = 6
+        }
+
+        /// <summary>
+        /// Rotation direction, field 4 of the V 1 status
+        /// </summary>
+        private enum Direction : byte
+        {
+            None = 0,
+            Clockwise = 1,
+            CounterClockwise = 2
+        }
+
+        /// <summary>
+        /// Rotation relay, field 12 of the V 1 status
+        /// </summary>
+        private enum RelayState : int
+        {
+            Off = 0,
+            On = 1
+        }
+
+        /// <summary>
+        /// Error bits, field 13 of the V 1 status
+        /// </summary>
+        [Flags]
+        private enum DomeError : uint
+        {
+            None = 0,
+            ShutterLowBattery = 1
         }
 
         // Constants used for Profile persistence

@@ -7,5 +7,5 @@ out="$here/../../bin"
 mkdir -p "$out"
 for c in "$here"/*.c; do
   name=$(basename "$c" .c)
-  gcc -shared -fPIC -O1 -Wall -o "$out/lib$name.so" "$c" -ldl
+  gcc -shared -fPIC -O1 -Wall -o "$out/lib$name.so" "$c" -ldl -lm
 done
