@@ -249,6 +249,8 @@ namespace ASCOM.TorlaRio
             SET_ALTITUDELOWERLIMIT,
             SET_DISABLEALTITUDELIMIT,
             SET_CLEARALIGNDATA,
+            SET_GUIDE_RATE,
+            SET_TRACK_RATE,
             SET_BLE,
 
             NONE

@@ -81,7 +81,7 @@ namespace ASCOM.TorlaRio
         void ShowFirmwareVer(int indexFwType)
         {
             string strFwVer = "";
-            if (m_firmwareType == DataProc.FIRMWARE_TYPE.Mount)
+            if (m_firmwareType == DataProc.FIRMWARE_TYPE.AM5Mount)
             {
                 strFwVer = TelescopeHardware.GetFirmwareVer();
             }
@@ -355,7 +355,7 @@ namespace ASCOM.TorlaRio
 
         private void timer1_Tick(object sender, EventArgs e)
         {
-            int progTemp = TelescopeHardware.GetUpdateFirmwareProgress();
+            int progTemp = (int)TelescopeHardware.GetUpdateFirmwareProgress();
             pbUpdate.Value = progTemp;
             lbInfoShow.Text = progTemp.ToString() + "%";
         }

@@ -73,7 +73,7 @@ namespace ASCOM.TorlaRio
         private Label lbGuidingRate1;
         private CheckBox chkTrace;
         private ComboBox cbGuidingRate;
-        private ToolTip toolTip1;
+        private System.Windows.Forms.ToolTip toolTip1;
         private Button btnOpenLog;
         private CheckBox chbDaylightSavingTime;
         private GroupBox gbLog;

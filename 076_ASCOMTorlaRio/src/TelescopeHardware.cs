@@ -1223,7 +1223,7 @@ namespace ASCOM.TorlaRio
             WaitForStatus("SlewToCoordinatesAsync", "N", 3000);
 
             DataProc.FirmwareErrCode ret = dataProc_Driver.GoToTarget(ra_h, ra_m, ra_s, dec_deg, dec_min, dec_sec, dec_isPositive);
-            if (ret == DataProc.FirmwareErrCode.FW_NO_ERROR)
+            if (ret == DataProc.FirmwareErrCode.SUCCESS)
             {
                 string strMountDecSign;
                 if (dec_isPositive == true)
@@ -1594,7 +1594,7 @@ namespace ASCOM.TorlaRio
 
             DataProc.FirmwareErrCode errCode = dataProc_Driver.GoToTarget(RAIntegerH, RAIntegerM, RAIntegerS, 
                                                                 DecIntegerA, DecIntegerM, DecIntegerS, bDecSign);
-            if (errCode == DataProc.FirmwareErrCode.FW_NO_ERROR)
+            if (errCode == DataProc.FirmwareErrCode.SUCCESS)
             {
                 double Ra = ZALDETIACommon.ConvertDMSFromIntToDouble(RAIntegerH, RAIntegerM, RAIntegerS, bRASign);
                 double Dec = ZALDETIACommon.ConvertDMSFromIntToDouble(DecIntegerA, DecIntegerM, DecIntegerS, bDecSign);
@@ -1683,7 +1683,7 @@ namespace ASCOM.TorlaRio
             ZALDETIACommon.ConvertDMSFromDoubleToInt(Declination, out DecIntegerA, out DecIntegerM, out DecIntegerS, out DecSign);
 
             DataProc.FirmwareErrCode errCode = dataProc_Driver.SyncRADecToMount(RAIntegerH, RAIntegerM, RAIntegerS, DecIntegerA, DecIntegerM, DecIntegerS, DecSign);
-            if (errCode == DataProc.FirmwareErrCode.FW_NO_ERROR)
+            if (errCode == DataProc.FirmwareErrCode.SUCCESS)
             {
                 WriteToLog("SyncToCoordinates set", "Success");
             }
@@ -1711,8 +1711,8 @@ namespace ASCOM.TorlaRio
                 WriteToLog("SyncToTarget", "Must write fTargetRightAscension and TargetDeclination first");
                 throw new ASCOM.ValueNotSetException("SyncToTarget");
             }
-            DataProc.FirmwareErrCode errCode = dataProc_Driver.GoTo();
-            if (errCode == DataProc.FirmwareErrCode.FW_NO_ERROR)
+            DataProc.FirmwareErrCode errCode = dataProc_Driver.SyncToMount() == "N/A#" ? DataProc.FirmwareErrCode.SUCCESS : DataProc.FirmwareErrCode.GET_DATA_FAILED;
+            if (errCode == DataProc.FirmwareErrCode.SUCCESS)
             {
                 WriteToLog("SyncToTarget", "Success");
             }
@@ -1821,7 +1821,7 @@ namespace ASCOM.TorlaRio
                 WriteToLog("Tracking Get", "");
                 bool bIsTracking = false;
                 DataProc.FirmwareErrCode retCode = GetTrackingStatus(out bIsTracking);
-                if (retCode != DataProc.FirmwareErrCode.FW_NO_ERROR)
+                if (retCode != DataProc.FirmwareErrCode.SUCCESS)
                 {
                     WriteToLog("Tracking", GetFirmwareErrString(retCode));
                 }
@@ -3114,7 +3114,10 @@ namespace ASCOM.TorlaRio
         {
             System.TimeZoneInfo.ClearCachedData();
 
-            string t = System.TimeZoneInfo.Local.ToString();
+            // The parse below reads Windows' display form of the zone, "(UTC+08:00) ..."; Mono names the zone by its
+            // abbreviation ("CST"), so that form is made from the zone's offset.
+            TimeSpan offset = System.TimeZoneInfo.Local.BaseUtcOffset;
+            string t = "(UTC" + (offset < TimeSpan.Zero ? "-" : "+") + offset.ToString(@"hh\:mm") + ")";
             WriteToLog("GetLocalTimeZone", t);
 
             bool t1 = int.TryParse(t.Substring(4, 3), out nHour);

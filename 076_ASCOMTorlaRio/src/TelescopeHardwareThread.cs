@@ -140,7 +140,7 @@ namespace ASCOM.TorlaRio
                     {
                         bool bIsTracking = false;
                         DataProc.FirmwareErrCode eFirmErr = TelescopeHardware.GetTrackingStatus(out bIsTracking);
-                        if (eFirmErr != DataProc.FirmwareErrCode.ERR_CODE_SUCCESS)
+                        if (eFirmErr != DataProc.FirmwareErrCode.SUCCESS)
                             TelescopeHardware.WriteToLog("FreshUIThead", TelescopeHardware.GetFirmwareErrString(eFirmErr));
                         RefreshUI.Invoke(TelescopeHardware.UI_ACTIONS.TRACKING_STATUS, bIsTracking.ToString());
                     }

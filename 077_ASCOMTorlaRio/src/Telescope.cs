@@ -75,7 +75,7 @@ namespace ASCOM.TorlaRio
         {
             // setup_open and setup_close bracket the modal dialog. setup_close is sent only after
             // ShowDialog returns.
-            DriverActions(DRIVER_ACTIONS.setup_open,"");
+            DriverActions(DRIVER_ACTIONS.SETUPDIALOG,"");
 
             using (SetupDialogFormDriver F = new SetupDialogFormDriver())
             {
@@ -85,7 +85,7 @@ namespace ASCOM.TorlaRio
                 F.TopMost = true;
                 var result = F.ShowDialog();
             }
-            DriverActions(DRIVER_ACTIONS.setup_close,"");
+            DriverActions(DRIVER_ACTIONS.SETUPDIALOG_CLOSE,"");
         }
 
         /// <summary>
@@ -140,7 +140,7 @@ namespace ASCOM.TorlaRio
             {
                 // The hardware layer is told the new value as "true" or "false" before
                 // SetConnected runs. This also happens when the value equals the current state.
-                DriverActions(DRIVER_ACTIONS.device_connect,value.ToString().ToLower());
+                DriverActions(DRIVER_ACTIONS.CONNECT,value.ToString().ToLower());
                 TelescopeHardware.SetConnected(objectId, value);
             }
         }
@@ -990,7 +990,7 @@ namespace ASCOM.TorlaRio
         {
             components = new System.ComponentModel.Container();
             System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(SetupDialogFormDriver));
-            toolTip1 = new ToolTip(components);
+            toolTip1 = new System.Windows.Forms.ToolTip(components);
             lbTips = new System.Windows.Forms.Label();
             SuspendLayout();
             // 
@@ -1033,7 +1033,7 @@ namespace ASCOM.TorlaRio
 
         #endregion
 
-        private ToolTip toolTip1;
+        private System.Windows.Forms.ToolTip toolTip1;
         private Label lbTips;
     }
     #endregion
