@@ -1,0 +1,7 @@
+namespace ZenvoLix
+{
+    public interface IConnectionSettings
+    {
+        ushort ServerPort { get; set; }
+    }
+}
