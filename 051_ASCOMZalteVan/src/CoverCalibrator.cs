@@ -358,7 +358,7 @@ namespace ASCOM.ZalteVan
                             // Changing the order here would put values in the wrong fields.
                             objSerial.ReceiveTerminated("A");
             
-                            firmware = objSerial.ReceiveTerminated("A");
+                            firmware = objSerial.ReceiveTerminated("A").Split('A')[0];
 
                             // ReceiveTerminated keeps the trailing 'A', so Split('A')[0] removes
                             // it. Parsing with en-US number formatting reads a decimal point the
