@@ -1,6 +1,7 @@
 // Stand-in for the camera SDK's managed wrapper, newer naming (class Toupcam): the members that the parts call,
 // each handed to the native SDK stand-in (stubs/native/toupcam.c, loaded as libtoupcam.so). Results are the
-// native HRESULTs: a call succeeds when it is not negative.
+// native HRESULTs: a call succeeds when it is not negative. A callback given to StartPullModeWithCallback gets
+// EVENT_IMAGE, on a thread of its own, once for each triggered frame when it is ready to pull.
 using System;
 using System.Runtime.InteropServices;
 using Microsoft.Win32.SafeHandles;
@@ -15,8 +16,14 @@ public class Toupcam
         OPTION_TRIGGER = 1, OPTION_BINNING, OPTION_BITDEPTH, OPTION_CG, OPTION_RAW, OPTION_TEC, OPTION_TECTARGET,
         OPTION_TEC_VOLTAGE, OPTION_TEC_VOLTAGE_MAX, OPTION_FAN, OPTION_HEAT, OPTION_HEAT_MAX, OPTION_LOW_NOISE,
         OPTION_BLACKLEVEL = 0x80000015,
-        OPTION_FILTERWHEEL_SLOT = 0x16, OPTION_FILTERWHEEL_POSITION, OPTION_FILTERWHEEL, OPTION_OPEN_ERRORCODE, OPTION_TAILLIGHT
+        OPTION_FILTERWHEEL_SLOT = 0x16, OPTION_FILTERWHEEL_POSITION, OPTION_FILTERWHEEL, OPTION_OPEN_ERRORCODE, OPTION_TAILLIGHT,
+        OPTION_CALLBACK_THREAD
     }
+
+    public enum eEVENT : uint { EVENT_IMAGE = 0x0004, EVENT_DISCONNECTED = 0x0080 }
+
+    // A guide pulse's direction, as the native ST4 call numbers them.
+    public enum eDirection { DIRECTION_NORTH, DIRECTION_SOUTH, DIRECTION_EAST, DIRECTION_WEST }
 
     // The AAF focuser's actions: Set/GetPosition in steps, IsMoving 0 or 1, GetTemp in 0.1 C.
     public enum eAAF
@@ -47,8 +54,18 @@ public class Toupcam
         public ModelV2 model;
     }
 
-    // Callers pass null and pull the frames: no event is sent.
-    public delegate void DelegateEventCallback(uint nEvent);
+    public struct FrameInfoV3
+    {
+        public uint width;
+        public uint height;
+    }
+
+    public struct FrameInfoV4
+    {
+        public FrameInfoV3 v3;
+    }
+
+    public delegate void DelegateEventCallback(eEVENT nEvent);
 
     public class SafeCamHandle : SafeHandleZeroOrMinusOneIsInvalid
     {
@@ -90,6 +107,10 @@ public class Toupcam
     [DllImport(dll)] static extern int Toupcam_get_Temperature(SafeCamHandle h, out short t);
     [DllImport(dll)] static extern int Toupcam_StartPullMode(SafeCamHandle h);
     [DllImport(dll)] static extern int Toupcam_PullImage(SafeCamHandle h, IntPtr buf, int bits, out uint w, out uint hh);
+    [DllImport(dll)] static extern int Toupcam_PullImageWithRowPitch(SafeCamHandle h, byte[] buf, int len, int still, int bits, int rowPitch, out uint w, out uint hh);
+    [DllImport(dll)] static extern int Toupcam_get_FinalSize(SafeCamHandle h, out int w, out int hh);
+    [DllImport(dll)] static extern int Toupcam_get_PixelSize(SafeCamHandle h, uint r, out float x, out float y);
+    [DllImport(dll)] static extern int Toupcam_ST4PlusGuide(SafeCamHandle h, int dir, int ms);
     [DllImport(dll)] static extern int Toupcam_Trigger(SafeCamHandle h, ushort n);
     [DllImport(dll)] static extern int Toupcam_Flush(SafeCamHandle h);
     [DllImport(dll)] static extern int Toupcam_Stop(SafeCamHandle h);
@@ -99,6 +120,10 @@ public class Toupcam
     [DllImport(dll)] static extern int Toupcam_AAF(SafeCamHandle h, eAAF a, int v, out int o);
 
     private readonly SafeCamHandle handle_;
+    private readonly object events_ = new object();
+    private DelegateEventCallback callback_;
+    private System.Threading.Timer poll_;
+    private bool signalled_;   // EVENT_IMAGE was raised for the frame of the last trigger
 
     private Toupcam(SafeCamHandle h) { handle_ = h; }
 
@@ -139,7 +164,26 @@ public class Toupcam
         return h.IsInvalid ? null : new Toupcam(h);
     }
 
-    public void Close() => handle_.Dispose();
+    public void Close()
+    {
+        lock (events_)
+        {
+            poll_?.Dispose();
+            poll_ = null;
+            handle_.Dispose();
+        }
+    }
+
+    // Raises EVENT_IMAGE once the frame of the last trigger can be pulled (a null buffer only asks for its size).
+    private void Poll()
+    {
+        lock (events_)
+        {
+            if (handle_.IsClosed || signalled_ || Toupcam_PullImage(handle_, IntPtr.Zero, 0, out _, out _) < 0) return;
+            signalled_ = true;
+            callback_(eEVENT.EVENT_IMAGE);
+        }
+    }
 
     public bool put_Option(eOPTION o, int v) => (HResult = Toupcam_put_Option(handle_, o, v)) >= 0;
     public bool get_Option(eOPTION o, out int v) => (HResult = Toupcam_get_Option(handle_, o, out v)) >= 0;
@@ -164,10 +208,34 @@ public class Toupcam
     public bool put_Roi(uint x, uint y, uint w, uint h) => Toupcam_put_Roi(handle_, x, y, w, h) >= 0;
     public bool get_RawFormat(out uint fourcc, out uint bits) => Toupcam_get_RawFormat(handle_, out fourcc, out bits) >= 0;
     public bool get_Temperature(out short t) => Toupcam_get_Temperature(handle_, out t) >= 0;
-    public bool StartPullModeWithCallback(DelegateEventCallback callback) => Toupcam_StartPullMode(handle_) >= 0;
+    public bool StartPullModeWithCallback(DelegateEventCallback callback)
+    {
+        lock (events_)
+        {
+            callback_ = callback;
+            if (callback != null && poll_ == null) poll_ = new System.Threading.Timer(_ => Poll(), null, 10, 10);
+        }
+        return Toupcam_StartPullMode(handle_) >= 0;
+    }
     // A null buffer only asks for the size of a frame that is ready.
     public bool PullImage(IntPtr buf, int bits, out uint w, out uint h) => Toupcam_PullImage(handle_, buf, bits, out w, out h) >= 0;
-    public bool Trigger(ushort n) => Toupcam_Trigger(handle_, n) >= 0;
+    // rowPitch 0: rows padded as the bits call for, -1: not padded. Fails when the frame doesn't fit the buffer.
+    public bool PullImage(byte[] buf, int bStill, int bits, int rowPitch, out FrameInfoV4 info)
+    {
+        info = new FrameInfoV4();
+        return Toupcam_PullImageWithRowPitch(handle_, buf, buf.Length, bStill, bits, rowPitch, out info.v3.width, out info.v3.height) >= 0;
+    }
+    public bool Trigger(ushort n)
+    {
+        lock (events_)
+        {
+            signalled_ = false;
+            return Toupcam_Trigger(handle_, n) >= 0;
+        }
+    }
+    public bool get_FinalSize(out int w, out int h) => Toupcam_get_FinalSize(handle_, out w, out h) >= 0;
+    public bool get_PixelSize(uint r, out float x, out float y) => Toupcam_get_PixelSize(handle_, r, out x, out y) >= 0;
+    public bool ST4PulseGuide(eDirection dir, uint ms) => Toupcam_ST4PlusGuide(handle_, (int)dir, (int)ms) >= 0;
     public bool Flush() => Toupcam_Flush(handle_) >= 0;
     public bool Stop() => Toupcam_Stop(handle_) >= 0;
     public bool MonoMode => Toupcam_get_MonoMode(handle_) == 0;

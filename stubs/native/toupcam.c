@@ -13,7 +13,9 @@
    puts one), and AAF focusers "aaf-1" (10000 steps, 5 a step for its fine value, 21.5 C) and "aaf-2" (5000 steps,
    no fine value, 18.7 C). A device opened a second time opens, with E_BUSY as its open error code. A wheel turns
    0.3 s a slot, forwards only unless the position asks for either way (0x100: the shorter); its position reads
-   -1 while it turns. An AAF runs 2000 steps a second. */
+   -1 while it turns. An AAF runs 2000 steps a second. Guide cameras, found last (TOUPCAM_GUIDERS, 0..2, default 0):
+   "va-1" a colour "VA225C" 1280 x 960 and "va-2" a colour "VA662C" 1920 x 1080, both 12 bits with conversion gain
+   and ST4, no hardware bin. */
 #include <stdint.h>
 #include <stdlib.h>
 #include <string.h>
@@ -57,8 +59,10 @@ static const Model all[] = {
     { "tp-2", "Mono 1000", F_MONO | F_AGAIN | F_ST4, 1, 1, 8, 0, 5.2f, 5.2f, { { 1000, 750 } } },
     { "fw-1", "Filter Wheel 8", F_FILTERWHEEL }, { "fw-2", "Filter Wheel", F_FILTERWHEEL },
     { "aaf-1", "AAF", F_AAF }, { "aaf-2", "AAF Lite", F_AAF },
+    { "va-1", "VA225C", F_AGAIN | F_ST4 | F_BITDEPTH12 | F_CG, 1, 1, 12, FOURCC('R', 'G', 'G', 'B'), 3.75f, 3.75f, { { 1280, 960 } } },
+    { "va-2", "VA662C", F_AGAIN | F_ST4 | F_BITDEPTH12 | F_CG, 1, 1, 12, FOURCC('R', 'G', 'G', 'B'), 2.9f, 2.9f, { { 1920, 1080 } } },
 };
-static Model models[6];     /* the devices attached, in the order found: cameras, filter wheels, AAFs */
+static Model models[8];     /* the devices attached, in the order found: cameras, filter wheels, AAFs, guide cameras */
 enum { AMBIENT = 200, VOLTAGE_MAX = 1000, FAN_MAX = 3, HEAT_LEVELS = 2, GAIN_MIN = 100, GAIN_MAX = 3000 };
 enum { EXPO_MIN = 100, EXPO_MAX = 3600000000u };
 
@@ -82,8 +86,9 @@ static int env_count(const char *name, int def)
 
 int Toupcam_Count(void)
 {
-    int n = 0, k[3] = { env_count("TOUPCAM_COUNT", 2), env_count("TOUPCAM_FILTERWHEELS", 0), env_count("TOUPCAM_AAFS", 0) };
-    for (int g = 0; g < 3; g++)
+    int n = 0, k[4] = { env_count("TOUPCAM_COUNT", 2), env_count("TOUPCAM_FILTERWHEELS", 0), env_count("TOUPCAM_AAFS", 0),
+                        env_count("TOUPCAM_GUIDERS", 0) };
+    for (int g = 0; g < 4; g++)
         for (int i = 0; i < k[g]; i++) models[n++] = all[2 * g + i];
     return n;
 }
@@ -385,18 +390,32 @@ int Toupcam_Trigger(Cam *c, uint16_t n)
     return S_OK;
 }
 
-/* The frame taken, once ready: its size, and with a buffer its pixels (then it is gone). Raw frames are 1 or 2
-   bytes a pixel with no padding; bits 8 (grey) and 24 (RGB) rows are padded to 4 bytes. */
-int Toupcam_PullImage(Cam *c, uint8_t *buf, int bits, uint32_t *width, uint32_t *height)
+/* The size of the frame that a trigger would take now. */
+int Toupcam_get_FinalSize(Cam *c, int *w, int *h)
 {
+    int bin = c->opt[BINNING] & 0x7f;
+    *w = (c->now.w ? c->now.w : c->m->res[c->now.res].w) / bin;
+    *h = (c->now.w ? c->now.h : c->m->res[c->now.res].h) / bin;
+    return S_OK;
+}
+
+/* The frame taken, once ready: its size, and with a buffer of len bytes (len < 0: not checked) its pixels (then it
+   is gone). Raw frames are 1 or 2 bytes a pixel; rows are rowPitch bytes apart, else (0) not padded for raw
+   frames and padded to 4 bytes for bits 8 (grey) and 24 (RGB), or (-1) not padded. No still images. */
+int Toupcam_PullImageWithRowPitch(Cam *c, uint8_t *buf, int len, int still, int bits, int rowPitch, uint32_t *width,
+                                  uint32_t *height)
+{
+    if (still) return E_NOTIMPL;
     if (!c->pending || clock_s() < c->readyAt) return E_PENDING;
     const Shot *f = &c->frame;
     const Res *full = &c->m->res[0], *r = &c->m->res[f->res];
     uint32_t w = f->w / f->bin, h = f->h / f->bin, hw = full->w / r->w, top = r->h - f->y - f->h, max = (1u << c->m->bits) - 1;
     *width = w; *height = h;
     if (!buf) return S_OK;
+    uint32_t tight = w * (f->raw ? (f->wide ? 2 : 1) : (bits == 24 ? 3 : 1));
+    uint32_t pitch = rowPitch > 0 ? (uint32_t)rowPitch : rowPitch < 0 || f->raw ? tight : (tight + 3) / 4 * 4;
+    if (pitch < tight || (len >= 0 && h && (uint64_t)(h - 1) * pitch + tight > (uint64_t)len)) return E_INVALIDARG;
     c->pending = 0;
-    uint32_t pitch = f->raw ? w * (f->wide ? 2 : 1) : (w * (bits == 24 ? 24 : 8) + 31) / 32 * 4;
     for (uint32_t j = 0; j < h; j++)
         for (uint32_t i = 0; i < w; i++) {
             double fx = (f->x + i * f->bin + f->bin / 2.0) * hw / full->w, fy = (top + j * f->bin + f->bin / 2.0) * hw / full->h;
@@ -413,6 +432,11 @@ int Toupcam_PullImage(Cam *c, uint8_t *buf, int bits, uint32_t *width, uint32_t 
             }
         }
     return S_OK;
+}
+
+int Toupcam_PullImage(Cam *c, uint8_t *buf, int bits, uint32_t *width, uint32_t *height)
+{
+    return Toupcam_PullImageWithRowPitch(c, buf, -1, 0, bits, 0, width, height);
 }
 
 /* A guide pulse: direction 0..3 (north, south, east, west), for ms milliseconds. */

@@ -43,7 +43,7 @@ namespace ASCOM.TelvoNo.Camera
         private static ICameraBackend cameraBackend;
         private static DateTime exposureStart = DateTime.MinValue;
         private static double cameraLastExposureDuration = 0.0;
-        private static object[,] cameraImageArrayVariant;
+        private static Array cameraImageArrayVariant;
 
         static CameraHardware()
         {
@@ -753,7 +753,12 @@ namespace ASCOM.TelvoNo.Camera
                 }
                 else
                 {
-                    cameraImageArrayVariant = new object[cameraBackend.NumX, cameraBackend.NumY];
+                    // The image's values, boxed, in an array of its own shape ([x, y] or [x, y, colour]).
+                    Array image = (Array)cameraBackend.ImageArray;
+                    int[] lengths = new int[image.Rank];
+                    for (int i = 0; i < lengths.Length; i++) lengths[i] = image.GetLength(i);
+                    cameraImageArrayVariant = Array.CreateInstance(typeof(object), lengths);
+                    Array.Copy(image, cameraImageArrayVariant, image.Length);
                     return cameraImageArrayVariant;
                 }
             }

@@ -585,9 +585,10 @@ namespace ASCOM.TelvoNo.CameraSDK.Touptek
 
         private void PullImageRgb24()
         {
-            // Three bytes per pixel, copied in the byte order the SDK delivers them.
+            // Three bytes per pixel, copied in the byte order the SDK delivers them; row pitch -1 asks for rows
+            // without padding, as the buffer is sized.
             var rawData = new byte[this.outputWidth * this.outputHeight * 3];
-            var hr = this.toupcam.PullImage(rawData, 0, 24, 0, out var info);
+            var hr = this.toupcam.PullImage(rawData, 0, 24, -1, out var info);
             if (!hr)
             {
                 this.isExposureInProgress = false;
