@@ -443,10 +443,9 @@ namespace ASCOM.AVT
 
         public short BinX
         {
-            // The getter always reports 1, whatever binning was set.
             get
             {
-                return 1;
+                return (short)Cameras.a_CameraParameters.BinningX;
             }
             set
             {
@@ -476,7 +475,7 @@ namespace ASCOM.AVT
         {
             get
             {
-                return 1;
+                return (short)Cameras.a_CameraParameters.BinningY;
             }
             set
             {
@@ -608,9 +607,9 @@ namespace ASCOM.AVT
         {
             get
             {
-                // Camera exposure limits are in microseconds, and ASCOM uses seconds. Math.Round
-                // rounds to whole seconds, so for example 35 µs / 1e6 = 0.000035 gives 0.
-                return (double) Math.Round((double)Cameras.a_CameraParameters.ExposureTimeAbsMax / 1e6);
+                // Camera exposure limits are in microseconds, and ASCOM uses seconds, so for
+                // example 35 µs / 1e6 gives 0.000035.
+                return (double)Cameras.a_CameraParameters.ExposureTimeAbsMax / 1e6;
             }
         }
 
@@ -618,7 +617,7 @@ namespace ASCOM.AVT
         {
             get
             {
-                return (double)Math.Round((double)Cameras.a_CameraParameters.ExposureTimeAbsMin / 1e6);
+                return (double)Cameras.a_CameraParameters.ExposureTimeAbsMin / 1e6;
             }
         }
 
@@ -626,7 +625,7 @@ namespace ASCOM.AVT
         {
             get
             {
-                return (double)Math.Round ((double)Cameras.a_CameraParameters.ExposureTimeAbsInc / 1e6);
+                return (double)Cameras.a_CameraParameters.ExposureTimeAbsInc / 1e6;
 
             }
         }
@@ -754,12 +753,10 @@ namespace ASCOM.AVT
         {
             get
             {
-                // HasExposed is only read here and is never set to true in this class, so this
-                // getter always throws.
+                // HasExposed is set once an exposure has started.
                 if(!HasExposed) throw new ASCOM.ValueNotSetException("LastExposureDuration");
-                // The value comes from the camera's current exposure setting in microseconds and
-                // is rounded to whole seconds.
-                return (double)Math.Round((double)Cameras.a_CameraParameters.ExposureTimeAbs / 1e6);
+                // The value comes from the camera's current exposure setting in microseconds.
+                return (double)Cameras.a_CameraParameters.ExposureTimeAbs / 1e6;
             } 
         }
 
@@ -1003,7 +1000,7 @@ namespace ASCOM.AVT
             // multiplication is done in float.
             Cameras.m_SetExposure(0, (float)Duration * 1000000);
             if (License)
-                try { Cameras.OneShot(); }
+                try { Cameras.OneShot(); HasExposed = true; }
                 catch (Exception e) { ShowException(e, (Cameras.GetLastErrorMessage() + " Startexposure")); }
             else
                 MessageBox.Show("No license for this camera, exposure not allowed", "License check");

@@ -219,6 +219,22 @@ namespace ASCOM.AVT
 
         }
 
+        // The object model offers no stored parameter sets, so nothing is saved or loaded.
+        public override bool m_SaveCameraParameters(int CameraIndex)
+        {
+            return false;
+        }
+
+        public override bool m_LoadCameraParameters(int CameraIndex)
+        {
+            return false;
+        }
+
+        public override bool m_IsCameraAvailable(int CameraIndex)
+        {
+            return CameraIndex < UniControl.GetCameras().Length;
+        }
+
         public override void m_GetCameraParameters(int CameraIndex)
         {
             try
@@ -1087,6 +1103,7 @@ namespace ASCOM.AVT
         {
             if (m_open)
             {
+                ImageReady = false;
                 m_numberOfBuffersUsed = 1;
                 m_grabOnce = true;
                 m_grabThreadRun = true;

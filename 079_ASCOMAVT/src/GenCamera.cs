@@ -243,6 +243,10 @@ namespace ASCOM.AVT
 
         public int BufferPurgeMax = 5;
 
+        // The exception log: at the root of drive c: on Windows, in the home folder where there is no drive c:.
+        static readonly string ExceptionLogPath = Environment.OSVersion.Platform == PlatformID.Unix
+            ? System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "exceptions_log.txt") : "c:\\exceptions_log.txt";
+
         /// <summary>
         /// This method is used for debugging unexpected exception that can occur.
         /// </summary>
@@ -252,15 +256,15 @@ namespace ASCOM.AVT
             // Both branches keep earlier entries: append mode when the file exists, a new file
             // otherwise. If the file cannot be opened, StreamWriter throws, nothing is written and
             // the exception reaches the caller.
-            if (System.IO.File.Exists("c:\\exceptions_log.txt"))
+            if (System.IO.File.Exists(ExceptionLogPath))
             {
                 ExceptionLog = new
-                    System.IO.StreamWriter("c:\\exceptions_log.txt", true);
+                    System.IO.StreamWriter(ExceptionLogPath, true);
             }
             else
             {
                 ExceptionLog = new
-                    System.IO.StreamWriter("c:\\exceptions_log.txt");
+                    System.IO.StreamWriter(ExceptionLogPath);
             }
 
             // Fields are not zero-padded, so a time of 9 h 07 min 04 s 012 ms prints as 9:7:4:12.
