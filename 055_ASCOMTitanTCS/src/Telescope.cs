@@ -440,7 +440,7 @@ namespace ASCOM.TitanTCS
                 Util oUtil = new Util();
 
                 oST.SiteLatitude = _Latitude;
-                oST.SiteLongitude = _Longitude;
+                oST.SiteLongitude = (_Longitude > 180) ? 360.0 - _Longitude : 0 - _Longitude; // west positive 0..360 to east positive
                 oST.SiteElevation = _Elevation;
                 oST.SiteTemperature = 20;
 
@@ -521,7 +521,7 @@ namespace ASCOM.TitanTCS
                 Util oUtil = new Util();
 
                 oST.SiteLatitude = _Latitude;
-                oST.SiteLongitude = _Longitude;
+                oST.SiteLongitude = (_Longitude > 180) ? 360.0 - _Longitude : 0 - _Longitude; // west positive 0..360 to east positive
                 oST.SiteElevation = _Elevation;
                 oST.SiteTemperature = 20;
 
@@ -1126,10 +1126,9 @@ namespace ASCOM.TitanTCS
                 }
 
                 // Longitude is converted to hours at 15 degrees per hour, so +7 degrees adds
-                // 0.4667 h. The result of % is negative for negative input, so a western site can
-                // yield a value below zero here.
+                // 0.4667 h. A western site can take the sum below zero, so it is wrapped into 0..24.
                 siderealTime += longitude / 360 * 24.0;
-                siderealTime = siderealTime % 24.0;
+                siderealTime = (siderealTime % 24.0 + 24.0) % 24.0;
 
                 fl.WriteLine(LogType.DriverAccess, "Telescope::SiderealTime() Get => {0}", siderealTime);
                 return siderealTime;
