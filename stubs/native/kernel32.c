@@ -10,6 +10,8 @@
 #include <strings.h>
 #include <fcntl.h>
 #include <errno.h>
+#include <sys/mman.h>
+#include <sys/stat.h>
 
 /* Milliseconds since the machine started, wrapping at 2^32 as a DWORD does; handed back zero-extended, so a
    caller that declares it 64 bits wide reads the same value. */
@@ -207,4 +209,60 @@ int32_t WriteFile(intptr_t handle, const void *buffer, uint32_t count, uint32_t 
         if (w > 0) n += (uint32_t)w;
     if (done) *done = n;
     return n == count;
+}
+
+/* 061's camera driver names the folder its SDK is loaded from. The libraries here are found on LD_LIBRARY_PATH,
+   so there is nothing to change: nonzero, done. */
+int32_t SetDllDirectory(const char *path)
+{
+    return 1;
+}
+
+/* Named shared memory (061's filter-wheel pass-through): a mapping backed by the paging file (hFile -1) is a
+   POSIX shared memory object of that name, made or opened and grown to the size asked; its handle is the file
+   descriptor, 0 on failure. A view maps it for reading, and for writing when FILE_MAP_WRITE (2) is asked. */
+static struct { void *at; size_t size; } views[16];
+
+intptr_t CreateFileMapping(int32_t file, void *security, uint32_t protect, uint32_t sizeHigh, uint32_t sizeLow,
+                           const char *name)
+{
+    char path[256] = "/";
+    struct stat st;
+    off_t size = (off_t)sizeHigh << 32 | sizeLow;
+    if (file != -1 || !name || !*name) return 0;
+    for (size_t i = 1; *name && i < sizeof path - 1; name++) path[i++] = *name == '/' || *name == '\\' ? '_' : *name;
+    int fd = shm_open(path, O_RDWR | O_CREAT | O_CLOEXEC, 0600);
+    if (fd < 0) return 0;
+    if (fstat(fd, &st) == 0 && (st.st_size >= size || ftruncate(fd, size) == 0)) return fd;
+    close(fd);
+    return 0;
+}
+
+void *MapViewOfFile(intptr_t mapping, uint32_t access, uint32_t offsetHigh, uint32_t offsetLow, size_t bytes)
+{
+    struct stat st;
+    off_t offset = (off_t)offsetHigh << 32 | offsetLow;
+    if (!bytes) bytes = fstat((int)mapping, &st) == 0 ? (size_t)(st.st_size - offset) : 0;
+    void *at = mmap(NULL, bytes, access & 2 ? PROT_READ | PROT_WRITE : PROT_READ, MAP_SHARED, (int)mapping, offset);
+    if (at == MAP_FAILED) return NULL;
+    for (int i = 0; i < 16; i++) if (!views[i].at) { views[i].at = at; views[i].size = bytes; break; }
+    return at;
+}
+
+int32_t UnmapViewOfFile(void *at)
+{
+    for (int i = 0; i < 16; i++)
+        if (at && views[i].at == at) { views[i].at = NULL; return munmap(at, views[i].size) == 0; }
+    return 0;
+}
+
+int32_t CloseHandle(intptr_t handle)
+{
+    return close((int)handle) == 0;
+}
+
+/* 046's SDK wrapper writes debug messages; no debugger listens here, so they go nowhere, as on Windows with none
+   attached. */
+void OutputDebugStringA(const char *message)
+{
 }
