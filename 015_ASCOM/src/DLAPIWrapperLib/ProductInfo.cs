@@ -5,12 +5,10 @@ using System.Runtime.InteropServices;
 namespace DLAPIWrapperLib
 {
     /// <summary>
-    /// Embedded COM interop type: the Guid and TypeIdentifier pair is what lets the runtime treat
-    /// this local copy as the same type as the wrapper library's own, so neither may be changed
-    /// independently of the library.
+    /// COM interop type of the wrapper library: the Guid is the library's own, so it may not be
+    /// changed independently of the library.
     /// </summary>
     [Guid("284a9207-84aa-400b-959a-c3be1b0dfbda")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.CameraInfo")]
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
     public struct CameraInfo
     {
@@ -26,7 +24,6 @@ namespace DLAPIWrapperLib
     }
 
     [Guid("3e36ba56-35e1-443a-abd3-3fc7294aa576")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.CameraModel")]
     public enum CameraModel
     {
         CameraModelAluma = 0,
@@ -45,7 +42,6 @@ namespace DLAPIWrapperLib
     /// shutter state are read back in this exact order and size.
     /// </summary>
     [Guid("2FD89BBE-EFB0-4FF7-8613-E9BF3D35E167")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.CameraStatus")]
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
     public struct CameraStatus
     {
@@ -61,7 +57,6 @@ namespace DLAPIWrapperLib
     }
 
     [Guid("666F98F5-ACCF-4754-9371-402C0E3EF6F3")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.ExposureOptions")]
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
     public struct ExposureOptions
     {
@@ -83,7 +78,6 @@ namespace DLAPIWrapperLib
     }
 
     [Guid("4141928F-9CAB-40D3-B31A-E2F5849BA815")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.FilterType")]
     public enum FilterType
     {
         FilterTypeMonochrome = 0,
@@ -93,7 +87,6 @@ namespace DLAPIWrapperLib
     }
 
     [Guid("004FC4E3-8576-44C7-86F1-80301EA7151A")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.FrameType")]
     public enum FrameType
     {
         FrameTypeProgressive = 0,
@@ -108,7 +101,6 @@ namespace DLAPIWrapperLib
     /// </summary>
     [ComImport]
     [Guid("CFFB31BD-D1C7-496A-AF6A-76E8878C8678")]
-    [TypeIdentifier]
     public interface IDLCam
     {
         [DispId(1)]
@@ -186,7 +178,6 @@ namespace DLAPIWrapperLib
     }
 
     [Guid("A145CF11-50E0-404E-9D7D-B981912A88D2")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.PulseGuideDirection")]
     public enum PulseGuideDirection
     {
         PulseGuideDirectionNorth = 0,
@@ -196,7 +187,6 @@ namespace DLAPIWrapperLib
     }
 
     [Guid("421EF9E2-FDBC-4026-A079-D490D230CC5A")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.SensorCalibration")]
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
     public struct SensorCalibration
     {
@@ -214,7 +204,6 @@ namespace DLAPIWrapperLib
     }
 
     [Guid("253A305D-9132-4427-809F-2F2DAABE5689")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.SensorInfo")]
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
     public struct SensorInfo
     {
@@ -242,7 +231,6 @@ namespace DLAPIWrapperLib
     }
 
     [Guid("2C38FB86-9BD6-4DC2-944C-D067A4E57ADC")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.SensorModel")]
     public enum SensorModel
     {
         SensorModelKAI0340 = 0,
@@ -275,7 +263,6 @@ namespace DLAPIWrapperLib
     }
 
     [Guid("EC97D24B-EC9C-400E-A10F-773A34CF874D")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.SensorSetting")]
     public enum SensorSetting
     {
         /// <summary>
@@ -307,7 +294,6 @@ namespace DLAPIWrapperLib
     }
 
     [Guid("0D04E036-B700-4C90-B06B-C81F9AD31869")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.SensorStatus")]
     public enum SensorStatus
     {
         SensorStatusIdle = 0,
@@ -324,7 +310,6 @@ namespace DLAPIWrapperLib
     }
 
     [Guid("73605760-369F-45AA-A686-59DDA0CA48DF")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.ShutterStatus")]
     public enum ShutterStatus
     {
         ShutterClosed = 0,
@@ -338,7 +323,6 @@ namespace DLAPIWrapperLib
     }
 
     [Guid("41B8139F-2BBC-49AB-B630-BAE388E175E4")]
-    [TypeIdentifier("7a62b985-1166-4fa5-8a4f-a9f788f328e9", "DLAPIWrapperLib.Subframe")]
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
     public struct Subframe
     {

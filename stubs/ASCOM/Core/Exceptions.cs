@@ -59,6 +59,7 @@ namespace ASCOM
     {
         public InvalidValueException() : base("Invalid value.", ErrorCodes.InvalidValue) { }
         public InvalidValueException(string message) : base(message, ErrorCodes.InvalidValue) { }
+        public InvalidValueException(string message, Exception inner) : base(message, ErrorCodes.InvalidValue, inner) { }
         public InvalidValueException(string propertyOrMethod, string value, string range)
             : base(propertyOrMethod + " - '" + value + "' is an invalid value. The valid range is: " + range + ".", ErrorCodes.InvalidValue) { }
         public InvalidValueException(string propertyOrMethod, string value, string minimum, string maximum) : this(propertyOrMethod, value, minimum + " to " + maximum) { }

@@ -431,6 +431,7 @@ namespace ASCOM.PriraDex
                     camera.Initialize();
                     // Sensor 0 is the main sensor and sensor 1 is the external one.
                     sensor = camera.GetSensor((uint)(config.useExtSensor ? 1 : 0));
+                    connectionUseExtSensor = config.useExtSensor;
                     tec = camera.TEC;
                     fw = camera.FW;
                     // Stored settings are pushed before the subframe and readout mode are set up.
@@ -685,8 +686,8 @@ namespace ASCOM.PriraDex
                 CameraStates state = CameraStates.cameraError;
 
                 var cStatus = camera.status;
-                // The sensor reported here follows the static connectionUseExtSensor flag, not
-                // config.useExtSensor, which chose the sensor at connect time.
+                // The sensor reported here follows the static connectionUseExtSensor flag, which
+                // Connected sets from config.useExtSensor when it chooses the sensor.
                 var curStatus = connectionUseExtSensor ? cStatus.extSensorState : cStatus.mainSensorState;
 
                 switch(curStatus)
@@ -1041,10 +1042,11 @@ namespace ASCOM.PriraDex
                 try
                 {
                     // The previous image's COM object is released before the next one is fetched,
-                    // so image buffers do not pile up in memory.
+                    // so image buffers do not pile up in memory. An image that is not a COM object is
+                    // left to the garbage collector.
                     if(image != null)
                     {
-                        Marshal.ReleaseComObject(image);
+                        if (Marshal.IsComObject(image)) Marshal.ReleaseComObject(image);
                         image = null;
                     }
                     image = sensor.Image;
@@ -1614,7 +1616,7 @@ namespace ASCOM.PriraDex
 
             if (subframe.top < 0)
             {
-                throw new InvalidValueException(@"StartExposure", subframe.left.ToString(), sensorInfo.pixelsX.ToString());
+                throw new InvalidValueException(@"StartExposure", subframe.top.ToString(), sensorInfo.pixelsY.ToString());
             }
 
             if (subFrameLeftMax > sensorInfo.pixelsX)
