@@ -359,6 +359,7 @@ namespace ASCOM.ralvoTix
             // Clears the shared Slewing flag before sending the stop command, so Slewing can
             // report completion without waiting for the companion.
             Profile.WriteValue(DriverID, "Slewing", "0");
+            SlewCommandIssued = 0;
             AddCommand(":Q#", 1, false);
         }
 
@@ -775,7 +776,7 @@ namespace ASCOM.ralvoTix
         {
             get
             {
-                return (int.Parse(Profile.GetValue(DriverID, "Elevation")));
+                return (double.Parse(Profile.GetValue(DriverID, "Elevation")));
             }
             set
             {

@@ -68,12 +68,30 @@ namespace ASCOM.Utilities
             string file = FileOf(driverId);
             lock (fileLock)
             {
-                XElement driver = Load(file) ?? new XElement("Driver");
-                change(driver);
                 Directory.CreateDirectory(Path.GetDirectoryName(file));
-                string tmp = file + "." + System.Diagnostics.Process.GetCurrentProcess().Id + ".tmp";
-                File.WriteAllText(tmp, driver.ToString());
-                if (File.Exists(file)) File.Replace(tmp, file, null); else File.Move(tmp, file);
+                using (CrossProcessLock(file))
+                {
+                    XElement driver = Load(file) ?? new XElement("Driver");
+                    change(driver);
+                    string tmp = file + "." + System.Diagnostics.Process.GetCurrentProcess().Id + ".tmp";
+                    File.WriteAllText(tmp, driver.ToString());
+                    if (File.Exists(file)) File.Replace(tmp, file, null); else File.Move(tmp, file);
+                }
+            }
+        }
+
+        // A driver and a program beside it (a companion that answers through the Profile) change one file at
+        // once: "<file>.lock", made only where none exists, keeps the other process's change from being lost.
+        // One left by a killed process is taken over after a second.
+        static IDisposable CrossProcessLock(string file)
+        {
+            for (int i = 0; ; i++)
+            {
+                try { return new FileStream(file + ".lock", FileMode.CreateNew, FileAccess.Write, FileShare.None, 1, FileOptions.DeleteOnClose); }
+                catch (IOException) when (i < 1000)
+                {
+                    if (i == 500) File.Delete(file + ".lock"); else System.Threading.Thread.Sleep(2);
+                }
             }
         }
 
