@@ -1311,7 +1311,7 @@ namespace ASCOM.LORMELOR.APP.Classes
             {
                 return 10;
             }
-            _AgState = b[0] == 0 ? mg2_AgState.Running : mg2_AgState.Inactive;
+            _AgState = b[0] == 0 ? mg2_AgState.Active : mg2_AgState.Inactive;
             return 0;
         }
 

@@ -30,7 +30,9 @@ namespace ASCOM.LORMELOR.APP.Classes
     public enum mg2_dithermodes
     {
         UniformSquare,
-        SquareSnake
+        SquareSnake,
+        Settling,
+        Moving
     }
 
     #endregion
@@ -142,6 +144,18 @@ namespace ASCOM.LORMELOR.APP.Classes
         public float ray;
         public float decx;
         public float decy;
+    }
+
+    #endregion
+
+    #region Framedata
+
+    /// <summary>
+    /// The last guide frame's data; need_basic_data asks the library for its basic values.
+    /// </summary>
+    public struct mg3_framedata
+    {
+        public int need_basic_data;
     }
 
     #endregion
