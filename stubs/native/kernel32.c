@@ -231,7 +231,7 @@ intptr_t CreateFileMapping(int32_t file, void *security, uint32_t protect, uint3
     off_t size = (off_t)sizeHigh << 32 | sizeLow;
     if (file != -1 || !name || !*name) return 0;
     for (size_t i = 1; *name && i < sizeof path - 1; name++) path[i++] = *name == '/' || *name == '\\' ? '_' : *name;
-    int fd = shm_open(path, O_RDWR | O_CREAT | O_CLOEXEC, 0600);
+    int fd = shm_open(path, O_RDWR | O_CREAT | O_CLOEXEC, 0666);
     if (fd < 0) return 0;
     if (fstat(fd, &st) == 0 && (st.st_size >= size || ftruncate(fd, size) == 0)) return fd;
     close(fd);

@@ -1568,9 +1568,9 @@ namespace ASCOM.PELSAVEL
                 {
                     throw new ASCOM.InvalidOperationException("Call to LastExposureStartTime before the first image has been taken!");
                 }
-                // This is the current UTC time when the property is read, formatted as an
+                // This is the UTC time at which StartExposure began the exposure, formatted as an
                 // ISO-style timestamp.
-                string exposureStartString = System.DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ss");
+                string exposureStartString = exposureStart.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss");
                 return exposureStartString;
             }
         }

@@ -90,8 +90,9 @@ namespace ASCOM.PELSAVEL
             maxValue = CellMaxValue;
             minValue = CellMinValue;
 
-            base.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle);
-            // The grid builds its editing control from EditType, so this is the gain spin box.
+            // The text box cell's own set-up is left out: under Mono it puts a text box of its own in the
+            // place of the grid's editing control. The grid builds its editing control from EditType, so this
+            // is the gain spin box.
             NumericUpDownEditingControlGain ctl = DataGridView.EditingControl as NumericUpDownEditingControlGain;
 
             ctl.Maximum = maxValue;
@@ -229,7 +230,7 @@ namespace ASCOM.PELSAVEL
         }
         public override void InitializeEditingControl(int rowIndex, object initialFormattedValue, DataGridViewCellStyle dataGridViewCellStyle)
         {
-            base.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle);
+            // As in the gain cell, the text box cell's own set-up is left out.
             NumericUpDownEditingControlOffset ctl = DataGridView.EditingControl as NumericUpDownEditingControlOffset;
 
             ctl.Maximum = maxValue;
