@@ -369,9 +369,9 @@ namespace ASCOM.RPI_Camera_V3
                 }
             }
 
-            // A non-numeric entry throws here. The cast keeps only the low 16 bits, so 65536
-            // becomes 0 and the check below raises it to 1, while 70000 becomes 4464.
-            Camera.cameraPort = (UInt16)Convert.ToInt32(textboxPort.Text);
+            // A non-numeric entry throws here. The number is held to 0..65535 before the cast, so
+            // 70000 becomes 65535 and 0 or less is raised to 1 below.
+            Camera.cameraPort = (UInt16)Math.Max(0, Math.Min(Convert.ToInt32(textboxPort.Text), 65535));
             if (Camera.cameraPort < 1)        // port number must be between 1 and 65535
             {
                 Camera.cameraPort = 1;        // setting equals minimum port number available
