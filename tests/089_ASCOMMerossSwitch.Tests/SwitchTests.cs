@@ -26,6 +26,9 @@ public class SwitchTests : IDisposable
     {
         while (!File.Exists(Path.Combine(root, "Robotics.slnx"))) root = Path.GetDirectoryName(root.TrimEnd('/'));
         Environment.SetEnvironmentVariable("ASCOM_PROFILE", profile);
+        // Mono's file dialog falls back to ~/Desktop when the folder it last used is gone, and stops on a message
+        // box where that is missing too (a new machine has none).
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory));
         StartPlug(Port, "k1", "4");
         Configure(Port, "k1", 0, 2);
     }
