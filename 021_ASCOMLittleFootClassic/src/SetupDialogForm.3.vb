@@ -8,7 +8,7 @@ Partial Public Class SetupDialogForm
         SetupSelectControllerType = ctrSetup.SelectControllerType
         SetupUserFirmware = ctrSetup.UserFirmware
         SetupUserHardware = ctrSetup.UserHardware
-        SetupUserLXFormat = ctrSetup.UserHardware
+        SetupUserLXFormat = ctrSetup.UserLXFormat
         ' Connected old ?
         modSerial.Connected(DriverType.Focuser) = bolFocuserPrefixConnect
         modSerial.Connected(DriverType.Telescope) = bolTelescopePrefixConnect
@@ -138,7 +138,7 @@ Partial Public Class SetupDialogForm
         ' handbox focuser switched on and off together with this box. It can only connect while
         ' the telescope is connected.
         If ASCOMSetupDriverActive = DriverType.Telescope And ASCOMFocuserON = 0 Then
-            modSerial.Connected(DriverType.Focuser) = (bolTelescopeConnect And cbxFocuserHandBox.Checked)
+            modFocuserFunction.Link = (bolTelescopeConnect And cbxFocuserHandBox.Checked)
             bolFocuserConnect = modSerial.Connected(DriverType.Focuser)
         End If
         ' The settings and the focuser pages are refreshed whether or not the connection changed

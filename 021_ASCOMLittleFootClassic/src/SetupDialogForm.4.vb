@@ -269,7 +269,7 @@ Partial Public Class SetupDialogForm
             ctrRoboFocuser.Absolute = True
             ctrRoboFocuser.Backlash = 1
             ctrRoboFocuser.MaxStep = 1
-            ctrRoboFocuser.MotorSettings = ""
+            ctrRoboFocuser.MotorSettings = Chr(1) & Chr(1) & Chr(1)
             ctrRoboFocuser.Position = 1
             ctrRoboFocuser.StepDegrees = 0.1
         End If

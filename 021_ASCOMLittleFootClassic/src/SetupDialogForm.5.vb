@@ -407,7 +407,7 @@ Partial Public Class SetupDialogForm
     Private Sub ShowAscomWebPage(ByVal Sender As Object, ByVal SystemEventArgs As System.EventArgs) Handles PictureBox1.Click, PictureBox1.DoubleClick
         Try
             System.Diagnostics.Process.Start("http://ascom-standards.org/")
-        Catch noBrowser As ComponentModel.Win32Exception
+        Catch noBrowser As System.ComponentModel.Win32Exception
             If noBrowser.ErrorCode = -2147467259 Then
                 MessageBox.Show(noBrowser.Message)
             End If

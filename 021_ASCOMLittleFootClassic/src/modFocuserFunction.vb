@@ -85,10 +85,10 @@ Module modFocuserFunction
             lonNewPositionValue = Value
         End If
 
-        If lonPosition < ctrActiveFocuser.Position And ctrFocuser.Backlash < 0 Then
+        If lonPosition < ctrActiveFocuser.Position And ctrActiveFocuser.Backlash < 0 Then
             lonBacklashValue = ctrActiveFocuser.Backlash
         End If
-        If lonPosition > ctrActiveFocuser.Position And ctrFocuser.Backlash > 0 Then
+        If lonPosition > ctrActiveFocuser.Position And ctrActiveFocuser.Backlash > 0 Then
             lonBacklashValue = ctrActiveFocuser.Backlash
         End If
 

@@ -276,8 +276,8 @@ Module modProfile
         Get
             Dim s As String = HelperProfile.GetValue(DriverID, "RoboFocuserStepDegrees")
             ' Doubles are stored with CStr and read back with CDbl. Both use the current culture,
-            ' and so does this comma-written default.
-            If s = "" Then s = "0,1"
+            ' and so does this default.
+            If s = "" Then s = CStr(0.1)
             Return CDbl(s)
         End Get
         Set(ByVal value As Double)
@@ -577,9 +577,8 @@ Module modProfile
     Public Property TelescopeLatitudeSoftware() As Double
         Get
             Dim s As String = HelperProfile.GetValue(DriverID, "TelescopeLatitude")
-            ' The comma default is parsed by CDbl under the current culture, like the stored
-            ' value.
-            If s = "" Then s = "16,12345"
+            ' The default is written and parsed under the current culture, like the stored value.
+            If s = "" Then s = CStr(16.12345)
             Return CDbl(s)
         End Get
         Set(ByVal value As Double)
@@ -612,7 +611,7 @@ Module modProfile
     Public Property TelescopeLongitudeSoftware() As Double
         Get
             Dim s As String = HelperProfile.GetValue(DriverID, "TelescopeLongitude")
-            If s = "" Then s = "48,98765"
+            If s = "" Then s = CStr(48.98765)
             Return CDbl(s)
         End Get
         Set(ByVal value As Double)
@@ -624,7 +623,7 @@ Module modProfile
         Get
             Dim s As String = HelperProfile.GetValue(DriverID, "TelescopeParkPositionDeclination")
             If s = "" Then s = "1"
-            Return CInt(s)
+            Return CDbl(s)
         End Get
         Set(ByVal value As Double)
             HelperProfile.WriteValue(DriverID, "TelescopeParkPositionDeclination", CStr(value))
@@ -635,7 +634,7 @@ Module modProfile
         Get
             Dim s As String = HelperProfile.GetValue(DriverID, "TelescopeParkPositionRightAscension")
             If s = "" Then s = "1"
-            Return CInt(s)
+            Return CDbl(s)
         End Get
         Set(ByVal value As Double)
             HelperProfile.WriteValue(DriverID, "TelescopeParkPositionRightAscension", CStr(value))
@@ -653,9 +652,8 @@ Module modProfile
 
             s = TelescopeCommandString("#>:GC#")
             ' The GC reply is read as month in characters 1-2, day in 4-5 and a four-digit year in
-            ' 7-10, then rebuilt day-first with dots before CDate parses it under the current
-            ' culture.
-            d = CDate(Mid(s, 4, 2) & "." & Mid(s, 1, 2) & "." & Mid(s, 7, 4))
+            ' 7-10.
+            d = DateSerial(CInt(Mid(s, 7, 4)), CInt(Mid(s, 1, 2)), CInt(Mid(s, 4, 2)))
             d = CDate(CStr(d) & " " & TelescopeCommandString("#:GL#"))
             ' Subtracting the GG offset turns the controller's local time into UTC. For example, a
             ' GG reply of 1 with a local time of 22:30 gives 21:30.

@@ -102,7 +102,7 @@ Module modSerial
     Sub RoboFocuserMove(ByVal Value As Long)
 
         ctrActiveFocuser.AbortMove = False
-        FocuserCommandBlind(NormalizeFocuserCommand("FG0" & NormalizeLong(Value)))
+        FocuserCommandBlind("FG0" & NormalizeLong(Value))
         ctrActiveFocuser.IsMove = -1
         FocuserHandBox.ChangePosition()
 

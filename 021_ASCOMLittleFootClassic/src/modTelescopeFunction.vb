@@ -331,12 +331,12 @@ Module modTelescopeFunction
     Property TrackingRate() As DriveRates
 
         Get
-            TrackingRate = CType(ctrStatus.TrackingRate, DriveRates)
+            TrackingRate = CType(SwapSolarLunar(ctrStatus.TrackingRate), DriveRates)
         End Get
 
         Set(ByVal Value As DriveRates)
             ' Rates other than the three below send no command, but the cached rate still changes.
-            If ctrStatus.TrackingRate = Value Then Exit Property
+            If ctrStatus.TrackingRate = SwapSolarLunar(Value) Then Exit Property
 
             Select Case Value
 
@@ -349,10 +349,19 @@ Module modTelescopeFunction
                     TelescopeCommandBlind("#2T#")
             End Select
 
-            ctrStatus.TrackingRate = CByte(Value)
+            ctrStatus.TrackingRate = CByte(SwapSolarLunar(Value))
             ctrStatus.AtHome = False
         End Set
     End Property
+
+    ''' <summary>
+    ''' The controller counts 0 sidereal, 1 solar and 2 lunar, as the commands above; DriveRates counts
+    ''' lunar 1 and solar 2. The same swap turns either count into the other.
+    ''' </summary>
+    Private Function SwapSolarLunar(ByVal Value As Integer) As Integer
+        If Value = 1 Or Value = 2 Then Return 3 - Value
+        Return Value
+    End Function
 
     Public Sub TargetDeclination(ByVal Value As Double)
 

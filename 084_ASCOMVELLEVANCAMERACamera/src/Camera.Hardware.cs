@@ -439,6 +439,7 @@ namespace ASCOM.VELLEVAN_CAMERA.Camera
                     }
                 }
             }
+            connectedState = uniqueIds.Count > 0;
 
             LogMessage("SetConnected", "Currently connected driver ids:");
             foreach (Guid id in uniqueIds)
@@ -2115,7 +2116,7 @@ namespace ASCOM.VELLEVAN_CAMERA.Camera
         {
             get
             {
-                LogMessage("MaxADU Get", "20000"); return 20000;
+                LogMessage("MaxADU Get", "65535"); return 65535;
             }
         }
 
