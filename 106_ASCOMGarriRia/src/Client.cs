@@ -70,8 +70,10 @@ namespace ASCOM.GarriRia
             if (m_client != null)
             {
                 // Both objects are closed before m_client is cleared, so a second call does
-                // nothing.
-                m_tcpStream.Close();
+                // nothing. The stream is null while a Connect running on another task has made the
+                // client but not yet taken its stream (the setup dialog closes the link it has just
+                // begun to open).
+                m_tcpStream?.Close();
                 m_client.Close();
                 m_connected = false;
 
