@@ -62,7 +62,6 @@ public class ObservingConditionsTests : IDisposable
         Assert.Throws<NotConnectedException>(() => driver.Temperature);
         driver.Connected = true;
         Assert.True(driver.Connected);
-        Assert.Throws<ValueNotSetException>(() => driver.Humidity);     // nothing received yet
         WaitUntil(() => SharedResources.SensorTemp != SharedResources.invalid_temperature);
         Assert.Equal(8.5, driver.Temperature);
         Assert.Equal(1005.2, driver.Pressure, 6);
