@@ -142,3 +142,5 @@ public class CoverCalibratorTests
     public void RefusesCommandsWhileNotConnected() => Alone.Run("ZalteVan", () =>
         Assert.Throws<NotConnectedException>(() => new CoverCalibrator().CommandString("1500001", true)));
 }
+
+static partial class Alone { const string Device = "ZalteVan"; }

@@ -9,16 +9,28 @@ using System.Threading;
 using System.Windows.Forms;
 using Xunit;
 
-// The drivers of the "1500001" rotators write their probe to every serial port on the machine, so each test runs
-// where the stand-in rotator's port is the only one (stubs/Devices/Rotator1500001.sh): the test assembly starts
-// itself there with the test's name (Main), runs the test in that process, and the test fails with its output if
-// it failed there. There a message box of the driver is closed at once, its caption kept in Boxes.
-static class Alone
+// For drivers and dialogs that write their probe to every serial port on the machine: each test runs where the
+// stand-in's port is the only one (the script stubs/Devices/<Device>.sh that each test assembly names): the test
+// assembly starts itself there with the test's name (Main), runs the test in that process, and the test fails with
+// its output if it failed there. There a message box is closed at once, its text kept in Boxes.
+static partial class Alone
 {
     public static readonly List<string> Boxes = new List<string>();
+    static bool inside;
+
+    public static string Root
+    {
+        get
+        {
+            string root = AppDomain.CurrentDomain.BaseDirectory;
+            while (!File.Exists(Path.Combine(root, "Robotics.slnx"))) root = Path.GetDirectoryName(root.TrimEnd('/'));
+            return root;
+        }
+    }
 
     static int Main(string[] args)
     {
+        inside = true;
         new Thread(() =>
         {
             while (true)
@@ -26,25 +38,25 @@ static class Alone
                 Thread.Sleep(100);
                 foreach (Form box in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm").ToList())
                 {
-                    lock (Boxes) Boxes.Add(box.Text);
+                    string text = (string)box.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(box);
+                    lock (Boxes) Boxes.Add(text ?? box.Text);
                     box.Invoke((Action)box.Close);
                 }
             }
         }) { IsBackground = true }.Start();
-        try { typeof(RotatorTests).GetMethod(args[0]).Invoke(new RotatorTests(), null); return 0; }
+        Type tests = typeof(Alone).Assembly.GetTypes().First(t => !t.IsAbstract && t.GetMethod(args[0]) != null);
+        try { tests.GetMethod(args[0]).Invoke(Activator.CreateInstance(tests), null); return 0; }
         catch (TargetInvocationException e) { Console.WriteLine(e.InnerException); return 1; }
     }
 
-    // Runs test beside the stand-in that answers as identity, then hands what the stand-in logged (the commands
+    // Runs test beside the stand-in started with these arguments, then hands what the stand-in logged (the commands
     // it took and its replies) to device.
-    public static void Run(string identity, Action test, Action<string> device = null, [CallerMemberName] string name = null)
+    public static void Run(string arguments, Action test, Action<string> device = null, [CallerMemberName] string name = null)
     {
-        if (Environment.GetEnvironmentVariable("ROTATOR1500001") != null) { test(); return; }
-        string root = AppDomain.CurrentDomain.BaseDirectory;
-        while (!File.Exists(Path.Combine(root, "Robotics.slnx"))) root = Path.GetDirectoryName(root.TrimEnd('/'));
-        string profile = Path.Combine(Path.GetTempPath(), "Rotator1500001-" + Guid.NewGuid());
-        var start = new ProcessStartInfo("sh", "stubs/Devices/Rotator1500001.sh " + identity + " mono " + new Uri(typeof(Alone).Assembly.CodeBase).LocalPath + " " + name)
-            { WorkingDirectory = root, UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
+        if (inside) { test(); return; }
+        string profile = Path.Combine(Path.GetTempPath(), Device + "-" + Guid.NewGuid());
+        var start = new ProcessStartInfo("sh", "stubs/Devices/" + Device + ".sh \"" + arguments + "\" mono " + new Uri(typeof(Alone).Assembly.CodeBase).LocalPath + " " + name)
+            { WorkingDirectory = Root, UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
         start.EnvironmentVariables["ASCOM_PROFILE"] = start.EnvironmentVariables["ASCOM_LOGS"] = profile;
         using (Process child = Process.Start(start))
         {
@@ -57,14 +69,22 @@ static class Alone
         }
     }
 
-    // The driver's window of this name, once it is shown (null if none is within 5 s).
-    public static Form Shown(string name)
+    // The window of this name, once it is shown (null if none is within the seconds given).
+    public static Form Shown(string name, int seconds = 5)
     {
-        for (int i = 0; i < 50; i++, Thread.Sleep(100))
+        for (int i = 0; i < seconds * 10; i++, Thread.Sleep(100))
         {
             Form form = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Name == name);
             if (form != null) return form;
         }
+        return null;
+    }
+
+    // The text of the next message box.
+    public static string Box()
+    {
+        for (int i = 0; i < 50; i++, Thread.Sleep(100))
+            lock (Boxes) if (Boxes.Count > 0) { string text = Boxes[0]; Boxes.RemoveAt(0); return text; }
         return null;
     }
 
@@ -73,5 +93,11 @@ static class Alone
     {
         Form panel = Shown("Form1");
         panel.Invoke((Action)(() => panel.Controls.OfType<Button>().First(b => b.Text == text).PerformClick()));
+    }
+
+    // Waits up to 10 s for the device to stop moving.
+    public static void Settle(Func<bool> moving)
+    {
+        for (int i = 0; i < 100 && moving(); i++) Thread.Sleep(100);
     }
 }

@@ -124,3 +124,5 @@ public class RotatorTests
         rotator.Connected = false;
     });
 }
+
+static partial class Alone { const string Device = "Rotator1500001"; }

@@ -126,3 +126,5 @@ public class RotatorTests
         rotator.Connected = false;
     });
 }
+
+static partial class Alone { const string Device = "Rotator1500001"; }

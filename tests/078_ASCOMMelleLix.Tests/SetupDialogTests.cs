@@ -21,7 +21,7 @@ public class SetupDialogTests
     {
         Task task = Task.Run(() =>
         {
-            Form form = Alone.Shown("SetupDialogForm");
+            Form form = Alone.Shown("SetupDialogForm", 15);
             try { user(form, name => form.Controls.Find(name, true)[0]); }
             finally { form.BeginInvoke((Action)form.Close); }
         });
@@ -32,7 +32,7 @@ public class SetupDialogTests
     static void Click(Form form, Control button) => form.Invoke((Action)((Button)button).PerformClick);
 
     [Fact]
-    public void FindsTheFocuserAndKeepsItsPort() => Alone.Run(() =>
+    public void FindsTheFocuserAndKeepsItsPort() => Alone.Run("-2.15", () =>
     {
         var focuser = new Focuser();
         string port = null, temperature = null;
@@ -51,7 +51,7 @@ public class SetupDialogTests
     }, device => Assert.Contains("<- :B000000#  -> :B010050#:B020020#", device));
 
     [Fact]
-    public void SetsThePositionAndTheAdvancedSettingsOnceTheLinkIsOpen() => Alone.Run(() =>
+    public void SetsThePositionAndTheAdvancedSettingsOnceTheLinkIsOpen() => Alone.Run("-2.15", () =>
     {
         var focuser = new Focuser();
         WithDialog(focuser, (form, control) =>
@@ -68,7 +68,7 @@ public class SetupDialogTests
             form.Invoke((Action)(() => control("zeroposition").Text = "1"));
             Click(form, control("buttonzero"));
             form.BeginInvoke((Action)menu.Items["advancedToolStripMenuItem"].PerformClick);
-            Form advanced = Alone.Shown("advancedsetup");
+            Form advanced = Alone.Shown("advancedsetup", 15);
             advanced.Invoke((Action)(() =>
             {
                 Assert.Equal(4m, ((NumericUpDown)advanced.Controls["motorspeed"]).Value);    // as read from the focuser
@@ -93,3 +93,5 @@ public class SetupDialogTests
         Assert.Contains("<- :Z000000#  -> :Z000008#", device);
     });
 }
+
+static partial class Alone { const string Device = "MelleLix"; }
