@@ -7,12 +7,7 @@
 #   e.g. xvfb-run -a stubs/Devices/Dorrovan.sh "5.28 23" mono bin/Client.exe ASCOM.Dorrovan.Telescope SetupDialog
 [ -n "$DORROVAN_DEV" ] || exec unshare -m env DORROVAN_DEV=1 sh "$0" "$@"
 args=$1; shift
-mount -t tmpfs tmpfs /dev
-mknod -m 666 /dev/null c 1 3; mknod -m 666 /dev/zero c 1 5; mknod -m 666 /dev/urandom c 1 9; mknod -m 666 /dev/random c 1 8
-mkdir /dev/pts /dev/shm
-mount -t devpts -o newinstance,ptmxmode=0666 devpts /dev/pts
-mount -t tmpfs tmpfs /dev/shm
-ln -s pts/ptmx /dev/ptmx; ln -s /proc/self/fd /dev/fd
+. "$(dirname "$0")/PrivateDev.sh"
 socat pty,raw,echo=0,link=/dev/ttyUSB0 EXEC:"mono bin/Devices.exe dorrovan${args:+ $args}" &
 device=$!
 while [ ! -e /dev/ttyUSB0 ]; do sleep 0.1; done

@@ -7,12 +7,7 @@
 #   e.g. xvfb-run -a stubs/Devices/MelleLix.sh -2.15 mono bin/Client.exe ASCOM.MelleLix.Focuser SetupDialog
 [ -n "$MELLELIX" ] || exec unshare -m env MELLELIX=1 sh "$0" "$@"
 temperature=$1; shift
-mount -t tmpfs tmpfs /dev
-mknod -m 666 /dev/null c 1 3; mknod -m 666 /dev/zero c 1 5; mknod -m 666 /dev/urandom c 1 9; mknod -m 666 /dev/random c 1 8
-mkdir /dev/pts /dev/shm
-mount -t devpts -o newinstance,ptmxmode=0666 devpts /dev/pts
-mount -t tmpfs tmpfs /dev/shm
-ln -s pts/ptmx /dev/ptmx; ln -s /proc/self/fd /dev/fd
+. "$(dirname "$0")/PrivateDev.sh"
 socat pty,raw,echo=0,link=/dev/ttyUSB77 EXEC:"mono bin/Devices.exe mellelix $temperature" &
 device=$!
 while [ ! -e /dev/ttyUSB77 ]; do sleep 0.1; done

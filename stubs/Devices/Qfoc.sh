@@ -7,12 +7,7 @@
 #   e.g. xvfb-run -a stubs/Devices/Qfoc.sh 21.5 8.25 mono bin/Client.exe ASCOM.qfoc.Focuser SetupDialog
 [ -n "$QFOC_DEV" ] || exec unshare -m env QFOC_DEV=1 sh "$0" "$@"
 board=$1; outer=$2; shift 2
-mount -t tmpfs tmpfs /dev
-mknod -m 666 /dev/null c 1 3; mknod -m 666 /dev/zero c 1 5; mknod -m 666 /dev/urandom c 1 9; mknod -m 666 /dev/random c 1 8
-mkdir /dev/pts /dev/shm
-mount -t devpts -o newinstance,ptmxmode=0666 devpts /dev/pts
-mount -t tmpfs tmpfs /dev/shm
-ln -s pts/ptmx /dev/ptmx; ln -s /proc/self/fd /dev/fd
+. "$(dirname "$0")/PrivateDev.sh"
 socat pty,raw,echo=0,link=/dev/ttyUSB0 EXEC:"mono bin/Devices.exe qfoc $board $outer" &
 device=$!
 socat pty,raw,echo=0,link=/dev/ttyS0 SYSTEM:"cat >/dev/null" &

@@ -9,12 +9,7 @@
 #   e.g. xvfb-run -a stubs/Devices/ZalteVan.sh "ZalteVan 20240315 0 110 12.4" mono bin/Client.exe ASCOM.ZalteVan.CoverCalibrator Connected=true
 [ -n "$ZALTEVAN_DEV" ] || exec unshare -m env ZALTEVAN_DEV=1 sh "$0" "$@"
 device=$1; shift
-mount -t tmpfs tmpfs /dev
-mknod -m 666 /dev/null c 1 3; mknod -m 666 /dev/zero c 1 5; mknod -m 666 /dev/urandom c 1 9; mknod -m 666 /dev/random c 1 8
-mkdir /dev/pts /dev/shm
-mount -t devpts -o newinstance,ptmxmode=0666 devpts /dev/pts
-mount -t tmpfs tmpfs /dev/shm
-ln -s pts/ptmx /dev/ptmx; ln -s /proc/self/fd /dev/fd
+. "$(dirname "$0")/PrivateDev.sh"
 socat pty,raw,echo=0,link=/dev/ttyUSB0 EXEC:"mono bin/Devices.exe zaltevan $device" &
 pid=$!
 while [ ! -e /dev/ttyUSB0 ]; do sleep 0.1; done
