@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -288,52 +287,5 @@ public class CameraTests : IDisposable
             camera.SetupDialog();
             Assert.Equal(new[] { "No ZALDETIA camera detected" }, user.Messages);
         }
-    }
-}
-
-// Works the modal windows as a user would: each handler runs once the window shows (the message loop idles);
-// message boxes are answered Yes and their text kept.
-sealed class User : IDisposable
-{
-    public readonly List<string> Messages = new List<string>();
-    readonly List<EventHandler> handlers = new List<EventHandler>();
-    readonly HashSet<Form> seen = new HashSet<Form>();
-    Exception failure;
-
-    public User()
-    {
-        Add((s, e) =>
-        {
-            foreach (Form box in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm" && f.Visible && seen.Add(f)).ToList())
-            {
-                Messages.Add((string)box.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(box));
-                box.DialogResult = DialogResult.Yes;
-            }
-        });
-    }
-
-    public void On<T>(Action<T> act) where T : Form
-    {
-        Add((s, e) =>
-        {
-            T form = Application.OpenForms.OfType<T>().FirstOrDefault(f => f.Visible && !seen.Contains(f));
-            if (form == null) return;
-            seen.Add(form);
-            try { act(form); }
-            catch (Exception ex) { failure = failure ?? ex; }
-            finally { if (!form.IsDisposed && form.Visible) form.Close(); }
-        });
-    }
-
-    void Add(EventHandler handler)
-    {
-        handlers.Add(handler);
-        Application.Idle += handler;
-    }
-
-    public void Dispose()
-    {
-        foreach (EventHandler handler in handlers) Application.Idle -= handler;
-        if (failure != null) throw new Exception("in the window: " + failure.Message, failure);
     }
 }
