@@ -127,7 +127,7 @@ public class TelescopeTests : IDisposable
         Assert.Equal(dec, scope.Declination);                              // stopped short of the target
         scope.SlewToCoordinates(ra, 68.5);
         Assert.False(scope.Slewing);
-        Assert.Equal(ra, scope.RightAscension, 5);
+        Assert.Equal(ra, scope.RightAscension, 1e-5);
         Assert.Equal(68.5, scope.Declination, 5);
         scope.SyncToCoordinates((ra + 0.25) % 24, 69);
         Assert.Equal((ra + 0.25) % 24, scope.RightAscension, 5);
@@ -229,7 +229,7 @@ public class TelescopeTests : IDisposable
         Thread.Sleep(300);
         ra = scope.RightAscension;
         Thread.Sleep(1000);
-        Assert.Equal(ra, scope.RightAscension, 5);
+        Assert.Equal(ra, scope.RightAscension, 1e-5);
         scope.Tracking = false;
         Sent(":ST0#");
         Assert.False(scope.Tracking);

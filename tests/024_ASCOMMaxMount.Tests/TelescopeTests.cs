@@ -159,9 +159,9 @@ public class TelescopeTests : IDisposable
         Assert.Equal(new[] { "Set Target Declination  +82\u00df00' 00\"" }, Answering(() => t.SlewToCoordinatesAsync(east + 24, 82)));
         Assert.True(t.Slewing);
         WaitWhile(() => t.Slewing);
-        Assert.Equal(east, t.RightAscension, 3);
+        Assert.Equal(east, t.RightAscension, 1e-3);
         Assert.Equal(82, t.Declination, 6);
-        Assert.Equal(east, t.TargetRightAscension, 3);
+        Assert.Equal(east, t.TargetRightAscension, 1e-3);
         Assert.Equal(82, t.TargetDeclination, 6);
         Assert.Equal(PierSide.pierEast, t.SideOfPier);
 

@@ -138,7 +138,7 @@ public class TelescopeTests : IDisposable
         double ra = HourWest(scope, 1);
         scope.SlewToCoordinates(ra, 20);
         Assert.False(scope.Slewing);
-        Assert.Equal(ra, scope.RightAscension, 3);
+        Assert.Equal(ra, scope.RightAscension, 1e-3);
         Assert.Equal(20, scope.Declination, 3);
         Assert.Equal(PierSide.pierEast, scope.SideOfPier);
         scope.SlewToCoordinates((ra + 12) % 24, -60);        // below the horizon: the controller refuses it

@@ -126,7 +126,7 @@ public class TelescopeTests : IDisposable
         scope.Connected = true;
         double lst = scope.SiderealTime, ra = lst, west = (lst + 22) % 24;
         scope.SlewToCoordinates(ra, 40);                  // returns when the goto is over
-        Assert.Equal(ra, scope.RightAscension, 4);
+        Assert.Equal(ra, scope.RightAscension, 1e-4);
         Assert.Equal(40, scope.Declination, 4);
         Assert.True(scope.Tracking);
         Assert.False(scope.Slewing);

@@ -31,7 +31,7 @@ public class TelescopeTests : MountTest
         t.SlewToCoordinatesAsync(ra, 30);
         Assert.True(t.Slewing);
         WaitUntil(() => !t.Slewing);
-        Assert.Equal(ra, t.RightAscension, 4);
+        Assert.Equal(ra, t.RightAscension, 1e-4);
         Assert.Equal(30, t.Declination, 4);
         Assert.False(t.AtHome);
         Assert.Throws<ASCOM.InvalidOperationException>(() => t.SlewToCoordinates((lst + 12) % 24, 0));   // below the horizon
