@@ -12,6 +12,7 @@ using ASCOM;
 using ASCOM.OnStep;
 using ASCOM.Utilities;
 using Xunit;
+using static Modal;
 
 // The driver as a client creates it, and its setup dialog as the driver opens it, talking to the stand-in OnStep
 // controller (bin/Devices.exe onstepfocuser) on a free port of 127.0.0.1 or, behind socat, on a pseudo-terminal.
@@ -103,20 +104,6 @@ public class FocuserTests : IDisposable
         }
     }
 
-    // Runs act once on the first shown form that fits, from the message loop of the modal window opened next.
-    static void WhenShown(Func<Form, bool> fits, Action<Form> act)
-    {
-        EventHandler idle = null;
-        idle = (s, e) =>
-        {
-            Form form = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && fits(f));
-            if (form == null) return;
-            Application.Idle -= idle;
-            act(form);
-        };
-        Application.Idle += idle;
-    }
-
     // Opens the driver's setup dialog as a client does, waits for it to connect to the saved port, and works it.
     void Setup(Action<Form> act)
     {
@@ -133,20 +120,6 @@ public class FocuserTests : IDisposable
         focuser.SetupDialog();
         if (failure != null) throw failure;
     }
-
-    static string MessageOf(Action act)
-    {
-        string text = null;
-        WhenShown(f => f.GetType().Name == "MessageBoxForm", f =>
-        {
-            text = (string)f.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f);
-            f.Close();
-        });
-        act();
-        return text;
-    }
-
-    static T Find<T>(Form form, string name) where T : Control => (T)form.Controls.Find(name, true)[0];
 
     [Fact]
     public void ClientMovesReadsAndHaltsTheChosenFocuserOverTheNetwork()

@@ -11,6 +11,7 @@ using ASCOM;
 using ASCOM.qfoc;
 using ASCOM.Utilities;
 using Xunit;
+using static Modal;
 
 // The driver keeps its temperature timer in a static field, so the tests run one at a time.
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
@@ -83,20 +84,6 @@ public class FocuserTests : IDisposable
         lock (heard) return heard.Count(c => c == command);
     }
 
-    // Runs act once on the first shown form that fits, from the message loop of the modal window opened next.
-    static void WhenShown(Func<Form, bool> fits, Action<Form> act)
-    {
-        EventHandler idle = null;
-        idle = (s, e) =>
-        {
-            Form form = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && fits(f));
-            if (form == null) return;
-            Application.Idle -= idle;
-            act(form);
-        };
-        Application.Idle += idle;
-    }
-
     // Opens the driver's setup dialog as a client does, and works it.
     void Setup(Action<Form> act)
     {
@@ -109,20 +96,6 @@ public class FocuserTests : IDisposable
         focuser.SetupDialog();
         if (failure != null) throw failure;
     }
-
-    static string MessageOf(Action act)
-    {
-        string text = null;
-        WhenShown(f => f.GetType().Name == "MessageBoxForm", f =>
-        {
-            text = (string)f.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f);
-            f.Close();
-        });
-        act();
-        return text;
-    }
-
-    static T Find<T>(Form form, string name) where T : Control => (T)form.Controls.Find(name, true)[0];
 
     static int Main(string[] args)
     {

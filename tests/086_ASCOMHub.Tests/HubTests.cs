@@ -10,6 +10,7 @@ using ASCOM;
 using ASCOM.Hub;
 using ASCOM.Utilities;
 using Xunit;
+using static Modal;
 
 // The hub as a client creates it, in front of two real SafetyMonitor drivers of the project that it finds by their
 // ProgIDs: 001's ELVERIX, reading a copy of stubs/Devices/ELVERIX/clear.dat, and 014's cloud sensor, talking to the
@@ -89,20 +90,6 @@ public class HubTests : IDisposable
         sensor = null;
     }
 
-    // Runs act once on the first shown form that fits, from the message loop of the modal window opened next.
-    static void WhenShown(Func<Form, bool> fits, Action<Form> act)
-    {
-        EventHandler idle = null;
-        idle = (s, e) =>
-        {
-            Form form = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && fits(f));
-            if (form == null) return;
-            Application.Idle -= idle;
-            act(form);
-        };
-        Application.Idle += idle;
-    }
-
     // Opens the hub's setup dialog as a client does, and works it.
     void Setup(Action<Form> act)
     {
@@ -115,20 +102,6 @@ public class HubTests : IDisposable
         hub.SetupDialog();
         if (failure != null) throw failure;
     }
-
-    static string MessageOf(Action act)
-    {
-        string text = null;
-        WhenShown(f => f.GetType().Name == "MessageBoxForm", f =>
-        {
-            text = (string)f.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f);
-            f.Close();
-        });
-        act();
-        return text;
-    }
-
-    static T Find<T>(Form form, string name) where T : Control => (T)form.Controls.Find(name, true)[0];
 
     // Waits, with the dialog's messages going, until the status timer has painted the colour.
     static Color Painted(Form f, string name, Color color)
