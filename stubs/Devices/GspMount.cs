@@ -15,6 +15,7 @@ using System.Globalization;
 using System.IO;
 using System.Text;
 using System.Text.RegularExpressions;
+using static Devices.Sky;
 
 namespace Devices
 {
@@ -38,9 +39,7 @@ namespace Devices
 
         static DateTime Clock => DateTime.UtcNow + clockOffset;
 
-        static double Lst => Mod(18.697374558 + 24.06570982441908 * (Clock - new DateTime(2000, 1, 1, 12, 0, 0)).TotalDays + longitude / 15, 24);
-
-        static double Mod(double x, double m) => ((x % m) + m) % m;
+        static double Lst => Sky.Lst(Clock, longitude);
 
         // Brings the position up to now.
         static void Advance()

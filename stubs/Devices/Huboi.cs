@@ -13,6 +13,7 @@
 using System;
 using System.Globalization;
 using System.Text.RegularExpressions;
+using static Devices.Sky;
 
 namespace Devices
 {
@@ -31,17 +32,12 @@ namespace Devices
         static double latitude = 37.5, longitude = 127.0, gotoSpeed = 5;
         static DateTime last = DateTime.UtcNow, guideEnd = DateTime.MinValue;
 
-        static double Mod(double v, double m) => (v % m + m) % m;
-
-        static double Lst => Mod(18.697374558 + 24.06570982441908 * (DateTime.UtcNow - new DateTime(2000, 1, 1, 12, 0, 0)).TotalDays
-            + longitude / 15, 24);
+        static double Lst => Sky.Lst(DateTime.UtcNow, longitude);
 
         static int Side => d > 90 ? 1 : 0;          // 0 east, 1 west
         static double Dec => Side == 0 ? d : 180 - d;
         static double Ha => Mod(((Side == 0 ? 90 : -90) - a) / 15 + 12, 24) - 12;
         static double Ra => Mod(Lst - Ha, 24);
-
-        static double Toward(double from, double to, double step) => Math.Abs(to - from) <= step ? to : from + Math.Sign(to - from) * step;
 
         // Brings the mount up to now: a tracking mount turns its RA axis with the sky, a goto and the moves run on.
         static void Update()
@@ -78,18 +74,10 @@ namespace Devices
             axisA = Mod((side == 0 ? 90 : -90) - 15 * ha + 180, 360) - 180;
         }
 
-        static (double alt, double az) Horizon(double hourAngle, double decDeg)
-        {
-            double h = hourAngle * Math.PI / 12, dd = decDeg * Math.PI / 180, p = latitude * Math.PI / 180;
-            double alt = Math.Asin(Math.Sin(p) * Math.Sin(dd) + Math.Cos(p) * Math.Cos(dd) * Math.Cos(h));
-            double az = Math.Atan2(-Math.Cos(dd) * Math.Sin(h), Math.Sin(dd) * Math.Cos(p) - Math.Cos(dd) * Math.Sin(p) * Math.Cos(h));
-            return (alt * 180 / Math.PI, Mod(az * 180 / Math.PI, 360));
-        }
-
         static string Goto(double ha, double dec)
         {
             ha = Mod(ha + 12, 24) - 12;
-            if (parked || Horizon(ha, dec).alt < 0) return "0";
+            if (parked || Horizon(ha, dec, latitude).alt < 0) return "0";
             Axes(ha, dec, (ha >= 0 ? 0 : 1) ^ (forceFlip ? 1 : 0), out goalA, out goalD);
             going = goalTracked = tracking = true;
             parking = homing = atHome = false;
@@ -110,7 +98,7 @@ namespace Devices
         static string Answer(string cmd)
         {
             Update();
-            var h = Horizon(Ha, Dec);
+            var h = Horizon(Ha, Dec, latitude);
             switch (cmd)
             {
                 case "GU":

@@ -21,6 +21,7 @@ using System.IO;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
+using static Devices.Sky;
 
 namespace Devices
 {
@@ -49,18 +50,14 @@ namespace Devices
         static volatile bool roboMoving;
         static DateTime last = DateTime.UtcNow;
 
-        static double Mod(double v, double m) => (v % m + m) % m;
-
         static DateTime Utc => DateTime.UtcNow + clockOffset;
 
-        static double Lst => Mod(18.697374558 + 24.06570982441908 * (Utc - new DateTime(2000, 1, 1, 12, 0, 0)).TotalDays + longitude / 15, 24);
+        static double Lst => Sky.Lst(Utc, longitude);
 
         static double Ra => Mod(Lst - ha, 24);
 
         // How fast the hour angle turns, in parts of the sidereal rate: solar and lunar tracking lag the stars.
         static double TrackFactor => trackingRate == 0 ? 1 : trackingRate == 1 ? 0.99727 : trackingRate == 2 ? 0.9661 : 0;
-
-        static double Toward(double from, double to, double step) => Math.Abs(to - from) <= step ? to : from + Math.Sign(to - from) * step;
 
         // Brings the mount up to now: a move runs on; tracking holds the right ascension (at its rate), a
         // mount at rest keeps its hour angle.
@@ -82,37 +79,6 @@ namespace Devices
             goalHa = Mod(toHa + 12, 24) - 12;
             goalDec = toDec;
             slewing = true;
-        }
-
-        static (double alt, double az) Horizon()
-        {
-            double h = ha * Math.PI / 12, d = dec * Math.PI / 180, p = latitude * Math.PI / 180;
-            double alt = Math.Asin(Math.Sin(p) * Math.Sin(d) + Math.Cos(p) * Math.Cos(d) * Math.Cos(h));
-            double az = Math.Atan2(-Math.Cos(d) * Math.Sin(h), Math.Sin(d) * Math.Cos(p) - Math.Cos(d) * Math.Sin(p) * Math.Cos(h));
-            return (alt * 180 / Math.PI, Mod(az * 180 / Math.PI, 360));
-        }
-
-        static string Dms(double deg, int width, bool signed, bool seconds)
-        {
-            long s = (long)Math.Round(Math.Abs(deg) * (seconds ? 3600 : 60)) * (seconds ? 1 : 60);
-            return (deg < 0 ? "-" : signed ? "+" : "") + (s / 3600).ToString(new string('0', width)) + "*" + (s / 60 % 60).ToString("00")
-                + (seconds ? ":" + (s % 60).ToString("00") : "");
-        }
-
-        static string Hms(double hours, bool seconds)
-        {
-            if (!seconds) return ((long)(hours * 600) / 600 % 24).ToString("00") + ":" + ((long)(hours * 600) / 10 % 60).ToString("00") + "." + (long)(hours * 600) % 10;
-            long s = (long)Math.Round(hours * 3600) % 86400;
-            return (s / 3600).ToString("00") + ":" + (s / 60 % 60).ToString("00") + ":" + (s % 60).ToString("00");
-        }
-
-        // The numbers of a sexagesimal text ("+45*30:00", "05:34:31", "+048*59") as one value.
-        static double Sexagesimal(string text)
-        {
-            MatchCollection parts = Regex.Matches(text, @"\d+(?:\.\d+)?");
-            double value = 0, scale = 1;
-            for (int i = 0; i < parts.Count && i < 3; i++, scale *= 60) value += double.Parse(parts[i].Value, Inv) / scale;
-            return text.TrimStart().StartsWith("-") ? -value : value;
         }
 
         static string Status()
@@ -137,8 +103,8 @@ namespace Devices
                 case "0:VX": return Status();
                 case ":GR": return Hms(Ra, longFormat) + "#";
                 case ":GD": return Dms(dec, 2, true, longFormat) + "#";
-                case ":GA": return Dms(Horizon().alt, 2, true, longFormat) + "#";
-                case ":GZ": return Dms(Horizon().az, 3, false, longFormat) + "#";
+                case ":GA": return Dms(Horizon(ha, dec, latitude).alt, 2, true, longFormat) + "#";
+                case ":GZ": return Dms(Horizon(ha, dec, latitude).az, 3, false, longFormat) + "#";
                 case ":GS": return Hms(Lst, true) + "#";
                 case ":Gt": return Dms(latitude, 2, true, false) + "#";
                 case ":Gg": return Dms(longitude, 3, true, false) + "#";

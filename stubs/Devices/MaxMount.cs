@@ -16,6 +16,7 @@ using System.Globalization;
 using System.IO;
 using System.Text;
 using System.Text.RegularExpressions;
+using static Devices.Sky;
 
 namespace Devices
 {
@@ -36,16 +37,11 @@ namespace Devices
         static double latitude = 42.5, longitudeWest = 71.1, frequency = 60.1;
         static DateTime last = DateTime.UtcNow;
 
-        static double Mod(double v, double m) => (v % m + m) % m;
-
-        static double Lst => Mod(18.697374558 + 24.06570982441908 * (DateTime.UtcNow - new DateTime(2000, 1, 1, 12, 0, 0)).TotalDays
-            - longitudeWest / 15, 24);
+        static double Lst => Sky.Lst(DateTime.UtcNow, -longitudeWest);
 
         static double Ra => Mod(Lst - ha, 24);
 
         static double UtcOffset => Math.Round(longitudeWest / 15);     // hours to add to local time for UTC
-
-        static double Toward(double from, double to, double step) => Math.Abs(to - from) <= step ? to : from + Math.Sign(to - from) * step;
 
         // Brings the mount up to now: a move runs on; a tracking mount keeps its right ascension (its hour
         // angle grows with the sidereal time), a parked one its hour angle.
@@ -73,38 +69,6 @@ namespace Devices
             tracking = true;
         }
 
-        // Altitude and azimuth (north through east) of an hour angle and declination, in degrees.
-        static (double alt, double az) Horizon(double hourAngle, double decDeg)
-        {
-            double h = hourAngle * Math.PI / 12, d = decDeg * Math.PI / 180, p = latitude * Math.PI / 180;
-            double alt = Math.Asin(Math.Sin(p) * Math.Sin(d) + Math.Cos(p) * Math.Cos(d) * Math.Cos(h));
-            double az = Math.Atan2(-Math.Cos(d) * Math.Sin(h), Math.Sin(d) * Math.Cos(p) - Math.Cos(d) * Math.Sin(p) * Math.Cos(h));
-            return (alt * 180 / Math.PI, Mod(az * 180 / Math.PI, 360));
-        }
-
-        static string Dms(double deg, int width, bool signed, bool seconds)
-        {
-            long s = (long)Math.Round(Math.Abs(deg) * (seconds ? 3600 : 60)) * (seconds ? 1 : 60);
-            return (deg < 0 ? "-" : signed ? "+" : "") + (s / 3600).ToString(new string('0', width)) + Deg + (s / 60 % 60).ToString("00")
-                + (seconds ? ":" + (s % 60).ToString("00") : "");
-        }
-
-        static string Hms(double hours, bool seconds)
-        {
-            if (!seconds) return ((long)(hours * 600) / 600 % 24).ToString("00") + ":" + ((long)(hours * 600) / 10 % 60).ToString("00") + "." + (long)(hours * 600) % 10;
-            long s = (long)Math.Round(hours * 3600) % 86400;
-            return (s / 3600).ToString("00") + ":" + (s / 60 % 60).ToString("00") + ":" + (s % 60).ToString("00");
-        }
-
-        // The numbers of a sexagesimal text ("+22ß00' 52\"", "05:34:31", "+075ß30'") as one value.
-        static double Sexagesimal(string text)
-        {
-            MatchCollection parts = Regex.Matches(text, @"\d+(?:\.\d+)?");
-            double value = 0, scale = 1;
-            for (int i = 0; i < parts.Count && i < 3; i++, scale *= 60) value += double.Parse(parts[i].Value, Inv) / scale;
-            return text.TrimStart().StartsWith("-") ? -value : value;
-        }
-
         static string Answer(string cmd)
         {
             Update();
@@ -113,15 +77,15 @@ namespace Devices
             switch (cmd)
             {
                 case "GR": return Hms(Ra, f) + "#";
-                case "GD": return Dms(dec, 2, true, f) + "#";
+                case "GD": return Dms(dec, 2, true, f, Deg) + "#";
                 case "Gr": return Hms(targetRa, f) + "#";
-                case "Gd": return Dms(targetDec, 2, true, f) + "#";
-                case "GA": return Dms(Horizon(ha, dec).alt, 2, true, f) + "#";
-                case "GZ": return Dms(Horizon(ha, dec).az, 3, false, f) + "#";
-                case "Gm": return Dms(flipped ? 180 - dec : dec, 3, true, true) + "#";
+                case "Gd": return Dms(targetDec, 2, true, f, Deg) + "#";
+                case "GA": return Dms(Horizon(ha, dec, latitude).alt, 2, true, f, Deg) + "#";
+                case "GZ": return Dms(Horizon(ha, dec, latitude).az, 3, false, f, Deg) + "#";
+                case "Gm": return Dms(flipped ? 180 - dec : dec, 3, true, true, Deg) + "#";
                 case "GS": return Hms(Lst, true) + "#";
-                case "Gt": return Dms(latitude, 2, true, false) + "#";
-                case "Gg": return Dms(longitudeWest, 3, true, false) + "#";
+                case "Gt": return Dms(latitude, 2, true, false, Deg) + "#";
+                case "Gg": return Dms(longitudeWest, 3, true, false, Deg) + "#";
                 case "GC": return local.ToString("MM/dd/yy", Inv) + "#";
                 case "GL": return local.ToString("HH:mm:ss", Inv) + "#";
                 case "GG": return UtcOffset.ToString("+00.0;-00.0", Inv) + "#";
@@ -138,7 +102,7 @@ namespace Devices
                     return null;
                 case "MS":
                     double toHa = Lst - targetRa;
-                    if (Horizon(toHa, targetDec).alt < 0) return "1Object Below Horizon#";
+                    if (Horizon(toHa, targetDec, latitude).alt < 0) return "1Object Below Horizon#";
                     flipped = Mod(toHa + 12, 24) - 12 < 0;
                     MoveTo(toHa, targetDec);
                     return "0";

@@ -16,6 +16,7 @@ using System.IO;
 using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
+using static Devices.Sky;
 
 namespace Devices
 {
@@ -52,27 +53,7 @@ namespace Devices
         static double LongitudeWest => double.Parse(settings['l'].Split(',')[1], Inv);
         static DateTime Clock => DateTime.UtcNow + clockOffset;
 
-        static double Lst
-        {
-            get
-            {
-                double days = (Clock - new DateTime(2000, 1, 1, 12, 0, 0)).TotalDays;
-                return Mod(18.697374558 + 24.06570982441908 * days - LongitudeWest / 15, 24);
-            }
-        }
-
-        static double Mod(double v, double m) => (v % m + m) % m;
-
-        // Altitude and azimuth (north through east) of a place in the sky, in degrees.
-        static (double alt, double az) Horizon(double raHours, double decDeg)
-        {
-            double h = (Lst - raHours) * Math.PI / 12, d = decDeg * Math.PI / 180, p = Latitude * Math.PI / 180;
-            double alt = Math.Asin(Math.Sin(p) * Math.Sin(d) + Math.Cos(p) * Math.Cos(d) * Math.Cos(h));
-            double az = Math.Atan2(-Math.Cos(d) * Math.Sin(h), Math.Sin(d) * Math.Cos(p) - Math.Cos(d) * Math.Sin(p) * Math.Cos(h));
-            return (alt * 180 / Math.PI, Mod(az * 180 / Math.PI, 360));
-        }
-
-        static double Toward(double from, double to, double step) => Math.Abs(to - from) <= step ? to : from + Math.Sign(to - from) * step;
+        static double Lst => Sky.Lst(Clock, -LongitudeWest);
 
         // Brings the mount up to now: a goto or park runs on, guide moves nudge it, and with tracking off the
         // sky turns past it (its right ascension grows with the sidereal time).
@@ -110,18 +91,12 @@ namespace Devices
                 + (seconds ? ":" + (s % 60).ToString("00") : "");
         }
 
-        static string Hms(double hours)
-        {
-            long s = (long)Math.Round(hours * 3600) % 86400;
-            return (s / 3600).ToString("00") + ":" + (s / 60 % 60).ToString("00") + ":" + (s % 60).ToString("00");
-        }
-
-        static string Ra => longFormat ? Hms(ra) : Hms(ra).Substring(0, 5) + "." + (long)(Mod(ra * 60, 1) * 10);
+        static string Ra => longFormat ? Hms(ra, true) : Hms(ra, true).Substring(0, 5) + "." + (long)(Mod(ra * 60, 1) * 10);
         static string Dec => Dms(dec, 2, true, longFormat);
 
         static string Display =>
             askSave ? "Save PEC data?" : recording ? "PEC recording " + PecCounter : parking ? "Parking ..." : parked ? "Parked"
-            : "RA  " + Hms(ra) + "    DE" + Dms(dec, 2, true, true);
+            : "RA  " + Hms(ra, true) + "    DE" + Dms(dec, 2, true, true);
 
         static string Answer(string cmd)
         {
@@ -131,9 +106,9 @@ namespace Devices
             {
                 case "GR": return Ra + "#";
                 case "GD": return Dec + "#";
-                case "GA": return Dms(Horizon(ra, dec).alt, 2, true, true) + "#";
-                case "GZ": return Dms(Horizon(ra, dec).az, 3, false, true) + "#";
-                case "GS": return Hms(Lst) + "#";
+                case "GA": return Dms(Horizon(Lst - ra, dec, Latitude).alt, 2, true, true) + "#";
+                case "GZ": return Dms(Horizon(Lst - ra, dec, Latitude).az, 3, false, true) + "#";
+                case "GS": return Hms(Lst, true) + "#";
                 case "Gt": return Dms(Latitude, 2, true, false) + "#";
                 case "Gg": return Dms(Mod(LongitudeWest, 360), 3, false, false) + "#";
                 case "GC": return Clock.ToString("MM/dd/yy", Inv) + "#";
@@ -143,7 +118,7 @@ namespace Devices
                 case "RG": return null;                                   // the guide speed is the only move speed
                 case "CM": ra = targetRa; dec = targetDec; return "Coordinates matched#";
                 case "MS":
-                    if (Horizon(targetRa, targetDec).alt < 0) return "1Object below horizon#";
+                    if (Horizon(Lst - targetRa, targetDec, Latitude).alt < 0) return "1Object below horizon#";
                     goalRa = targetRa; goalDec = targetDec; slewing = true; parked = false;
                     return "0#";
                 case "YGi": return (slewing ? "1" : "0") + "#";

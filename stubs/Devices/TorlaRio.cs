@@ -19,6 +19,7 @@ using System.Net.Sockets;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
+using static Devices.Sky;
 
 namespace Devices
 {
@@ -46,9 +47,7 @@ namespace Devices
         // UTC = local time + time zone (the mount's sign: "-08:00" for UTC+8), less the daylight saving hour.
         static DateTime Utc => Local.AddHours(Hours(timeZone) - (dst ? 1 : 0));
 
-        static double Lst => Mod(18.697374558 + 24.06570982441908 * (Utc - new DateTime(2000, 1, 1, 12, 0, 0)).TotalDays - lonWest / 15, 24);
-
-        static double Mod(double x, double m) => ((x % m) + m) % m;
+        static double Lst => Sky.Lst(Utc, -lonWest);
 
         static double Rad(double deg) => deg * Math.PI / 180;
 
