@@ -54,12 +54,21 @@ public class TelescopeTests : IDisposable
         device = Process.Start(network ? new ProcessStartInfo("mono", devices + " 127.0.0.1") { UseShellExecute = false }
             : new ProcessStartInfo("socat", "pty,raw,echo=0,link=" + Path.Combine(Work, "COM76") + " EXEC:\"mono " + devices + "\"") { UseShellExecute = false });
         WaitUntil(() => network ? Listening() : File.Exists(Path.Combine(Work, "COM76")));
+        if (!network) using (var port = new FileStream(Path.Combine(Work, "COM76"), FileMode.Open, FileAccess.ReadWrite)) Answers(port);
     }
 
     static bool Listening()
     {
-        try { new TcpClient("127.0.0.1", 4030).Close(); return true; }
+        try { using (var client = new TcpClient("127.0.0.1", 4030)) Answers(client.GetStream()); return true; }
         catch (SocketException) { return false; }
+    }
+
+    // The mount has started and answers: the driver takes whatever comes within 2 s of a command as its reply.
+    static void Answers(Stream link)
+    {
+        link.Write(new byte[] { (byte)':', (byte)'G', (byte)'V', (byte)'#' }, 0, 4);
+        link.Flush();
+        while (link.ReadByte() != '#') { }
     }
 
     Telescope Connected()
@@ -152,7 +161,7 @@ public class TelescopeTests : IDisposable
         Telescope t = Connected();
         WaitUntil(() => Near(t.Declination, 30));
         t.MoveAxis(TelescopeAxes.axisSecondary, 2);
-        Thread.Sleep(1000);
+        Thread.Sleep(2000);
         t.MoveAxis(TelescopeAxes.axisSecondary, 0);
         Thread.Sleep(700);                                        // the position is polled every 0.3 s
         double dec = t.Declination;
@@ -190,6 +199,7 @@ public class TelescopeTests : IDisposable
         string file = Path.Combine(Work, "AM5_1.4.6.bin");
         File.WriteAllBytes(file, image);
         TelescopeHardware.s_bIsUpdatingFirmware = true;           // as the window's button does: the polls pause
+        Thread.Sleep(2500);                                       // behind the window's dialog: a poll under way ends (within 2 s)
         Assert.True(TelescopeHardware.UpdateFirmware(file, DataProc.FIRMWARE_TYPE.AM5Mount));
         TelescopeHardware.s_bIsUpdatingFirmware = false;
         Assert.Equal(100, TelescopeHardware.GetUpdateFirmwareProgress());
