@@ -268,6 +268,7 @@ public class TelescopeTests : IDisposable
         Assert.Equal(PierSide.pierWest, scope.DestinationSideOfPier((lst + 23) % 24, 0));
         Assert.Equal(PierSide.pierEast, scope.DestinationSideOfPier((lst + 1) % 24, 0));
         scope.SyncToCoordinates((lst + 3) % 24, 10);
+        Sent(":CM#");
         Assert.Equal(PierSide.pierEast, scope.SideOfPier);
     }
 

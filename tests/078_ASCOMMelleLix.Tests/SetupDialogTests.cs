@@ -23,7 +23,7 @@ public class SetupDialogTests
         {
             Form form = Alone.Shown("SetupDialogForm", 15);
             try { user(form, name => form.Controls.Find(name, true)[0]); }
-            finally { form.BeginInvoke((Action)form.Close); }
+            catch { form.BeginInvoke((Action)form.Close); throw; }    // the user's OK has closed it otherwise
         });
         focuser.SetupDialog();
         task.Wait();
