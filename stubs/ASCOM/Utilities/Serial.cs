@@ -133,7 +133,8 @@ namespace ASCOM.Utilities
                 int n = 0;
                 try { n = port.Read(buf, 0, buf.Length); }
                 catch (TimeoutException) { }
-                catch (Exception) { break; }   // closed or gone: later reads time out
+                catch (IOException) when (port.IsOpen) { Thread.Sleep(10); }   // a flush (ClearBuffers) emptied it between poll and read
+                catch (Exception) { break; }   // closed: later reads time out
                 for (int i = 0; i < n; i++) input.Add(buf[i]);
             }
         }
