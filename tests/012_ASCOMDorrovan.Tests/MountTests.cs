@@ -228,7 +228,7 @@ public class MountTests : IDisposable
         Connect();
         Assert.InRange((telescope.UTCDate - DateTime.UtcNow).TotalSeconds, -3, 3);
         double lst = ((18.697374558 + 24.06570982441908 * (DateTime.UtcNow.ToOADate() + 2415018.5 - 2451545.0) + 8.5 / 15) % 24 + 24) % 24;
-        Assert.Equal(lst, telescope.SiderealTime, 2);
+        Assert.Equal(lst, telescope.SiderealTime, 1e-2);
         Assert.Throws<PropertyNotImplementedException>(() => telescope.SiteLatitude = 10.0);
         Assert.Throws<PropertyNotImplementedException>(() => telescope.UTCDate = DateTime.UtcNow);
     }

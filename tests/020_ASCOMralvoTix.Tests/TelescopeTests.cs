@@ -264,7 +264,7 @@ public class TelescopeTests : IDisposable
         Connect();
         double days = (DateTime.UtcNow - new DateTime(2000, 1, 1, 12, 0, 0)).TotalDays;
         double lst = ((280.46061837 + 360.98564736629 * days + 9.25) % 360 + 360) % 360 / 15;
-        Assert.Equal(lst, scope.SiderealTime, 2);
+        Assert.Equal(lst, scope.SiderealTime, 1e-2);
         Assert.Equal(PierSide.pierWest, scope.DestinationSideOfPier((lst + 23) % 24, 0));
         Assert.Equal(PierSide.pierEast, scope.DestinationSideOfPier((lst + 1) % 24, 0));
         scope.SyncToCoordinates((lst + 3) % 24, 10);

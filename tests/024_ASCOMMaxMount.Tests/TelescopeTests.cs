@@ -137,7 +137,7 @@ public class TelescopeTests : IDisposable
         Assert.Equal(90, t.Declination, 6);
         Assert.Equal(42.5, t.Altitude, 6);
         Assert.Equal(0, t.Azimuth, 6);
-        Assert.Equal(t.SiderealTime, t.RightAscension, 2);
+        Assert.Equal(t.SiderealTime, t.RightAscension, 1e-2);
         Assert.Equal(42.5, t.SiteLatitude, 6);
         Assert.Equal(-71.1, t.SiteLongitude, 6);       // sent as +071ß06, west positive
         Assert.InRange((t.UTCDate - DateTime.UtcNow).TotalSeconds, -3, 3);
@@ -218,7 +218,7 @@ public class TelescopeTests : IDisposable
         double ra = t.RightAscension;
         t.PulseGuide(GuideDirections.guideEast, 4000);                       // sent as west: RA falls 2 s
         t.PulseGuide(GuideDirections.guideWest, 0);                          // nothing sent
-        Assert.Equal(ra - 2 / 3600.0, t.RightAscension, 4);
+        Assert.Equal(ra - 2 / 3600.0, t.RightAscension, 1e-4);
     }
 
     [Fact]

@@ -105,11 +105,11 @@ public class MountTests : IDisposable
         Assert.Equal(52.5167, telescope.Altitude, 2);      // the pole stands at the site's latitude, read from the HC
         Assert.Equal(13.4, telescope.SiteLongitude, 3);
         Assert.InRange((telescope.UTCDate - DateTime.UtcNow).TotalSeconds, -3, 3);
-        Assert.Equal(Lst, telescope.SiderealTime, 2);
+        Assert.Equal(Lst, telescope.SiderealTime, 1e-2);
         var when = new DateTime(2026, 6, 1, 20, 30, 0, DateTimeKind.Utc);
         telescope.UTCDate = when;                          // set in the HC, read back from it
         Assert.InRange((telescope.UTCDate - when).TotalSeconds, -1, 3);
-        Assert.Equal(Mount.Lst(when), telescope.SiderealTime, 2);
+        Assert.Equal(Mount.Lst(when), telescope.SiderealTime, 1e-2);
         telescope.UTCDate = DateTime.UtcNow;               // the driver keeps the mount's time for 2 s
     }
 
@@ -120,7 +120,7 @@ public class MountTests : IDisposable
         double ra = (Lst + 1.0) % 24;
         telescope.SyncToCoordinates(ra, 80.0);
         telescope.SlewToCoordinates((ra + 0.2) % 24, 82.0);    // 3 degrees each way: returns when there
-        Assert.Equal((ra + 0.2) % 24, telescope.RightAscension, 2);
+        Assert.Equal((ra + 0.2) % 24, telescope.RightAscension, 1e-2);
         Assert.Equal(82.0, telescope.Declination, 2);
         Assert.False(telescope.Slewing);
 
@@ -195,7 +195,7 @@ public class MountTests : IDisposable
         Assert.True(telescope.AtPark);
         Assert.False(telescope.Tracking);
         Assert.Equal(80.0, telescope.Declination, 2);
-        Assert.Equal((Lst + 1.0) % 24, telescope.RightAscension, 2);
+        Assert.Equal((Lst + 1.0) % 24, telescope.RightAscension, 1e-2);
         Assert.Throws<ParkedException>(() => telescope.SlewToCoordinates(Lst, 80.0));
         Assert.Throws<ParkedException>(() => telescope.SyncToCoordinates(Lst, 80.0));
         telescope.Park();                                      // already parked

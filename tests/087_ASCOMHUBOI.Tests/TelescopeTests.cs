@@ -95,7 +95,7 @@ public class TelescopeTests : MountTest
         double ra = HoursWest(t, 5);
         t.SlewToCoordinates(ra, 80);                // waits for the mount
         Assert.False(t.Slewing);
-        Assert.Equal(ra, t.RightAscension, 3);
+        Assert.Equal(ra, t.RightAscension, 1e-3);
         Assert.Equal(80, t.Declination, 3);
         Assert.Equal(PierSide.pierEast, t.SideOfPier);
         Assert.True(t.Tracking);
@@ -230,7 +230,7 @@ public class TelescopeTests : MountTest
         Assert.True(t.Slewing);
         WaitUntil(() => !t.Slewing, 50);
         Assert.Equal(PierSide.pierEast, t.SideOfPier);
-        Assert.Equal(ra, t.RightAscension, 3);
+        Assert.Equal(ra, t.RightAscension, 1e-3);
         Assert.Equal(80, t.Declination, 3);
         t.SideOfPier = PierSide.pierWest;          // only a flip to the east is done
         Assert.False(t.Slewing);

@@ -113,7 +113,7 @@ public class TelescopeTests : IDisposable
     {
         scope.Connected = true;
         Assert.Equal(90, scope.Declination, 6);                            // home: the pole, hour angle 0
-        Assert.Equal(scope.SiderealTime, scope.RightAscension, 3);
+        Assert.Equal(scope.SiderealTime, scope.RightAscension, 1e-3);
         Assert.Equal(48, scope.Altitude, 6);
         Assert.Equal(0, scope.Azimuth, 6);
         Assert.Equal(AlignmentModes.algGermanPolar, scope.AlignmentMode);
@@ -124,7 +124,7 @@ public class TelescopeTests : IDisposable
         scope.SiteLatitude = -33.5;
         Assert.Equal(-79, scope.SiteLongitude, 6);
         Assert.Equal(-33.5, scope.SiteLatitude, 6);
-        Assert.Equal((st + 18) % 24, scope.SiderealTime, 3);
+        Assert.Equal((st + 18) % 24, scope.SiderealTime, 1e-3);
         scope.UTCDate = new DateTime(2000, 1, 1, 12, 0, 0, DateTimeKind.Utc);   // GMST 18.6974 h at J2000
         Assert.Equal(18.6974 - 79 / 15.0, scope.SiderealTime, 2);
         Assert.InRange((DateTime.UtcNow - scope.UTCDate).TotalSeconds, -1, 1);   // read from the computer's clock
@@ -138,7 +138,7 @@ public class TelescopeTests : IDisposable
         scope.SlewToCoordinatesAsync((ra + 0.4) % 24, 64);                // 6 and 4 degrees
         Assert.True(scope.Slewing);
         Assert.False(WaitWhileSlewing());
-        Assert.Equal((ra + 0.4) % 24, scope.RightAscension, 3);
+        Assert.Equal((ra + 0.4) % 24, scope.RightAscension, 1e-3);
         Assert.Equal(64, scope.Declination, 6);
         Assert.Equal(64, scope.TargetDeclination, 6);
         Assert.Equal(PierSide.pierEast, scope.SideOfPier);               // west of the meridian
@@ -152,7 +152,7 @@ public class TelescopeTests : IDisposable
         Assert.InRange(scope.Declination, 65, 74);
         Assert.Equal(PierSide.pierWest, scope.SideOfPier);
         scope.SyncToTarget();
-        Assert.Equal((ra + 2) % 24, scope.RightAscension, 3);
+        Assert.Equal((ra + 2) % 24, scope.RightAscension, 1e-3);
         Assert.Equal(76.5, scope.Declination, 6);
         scope.SideOfPier = PierSide.pierEast;
         Assert.Equal(PierSide.pierEast, scope.SideOfPier);

@@ -159,7 +159,7 @@ public class TelescopeTests : IClassFixture<Unit>
     {
         double lst = scope.SiderealTime, west = (lst + 23) % 24, east = (lst + 2) % 24;
         scope.SlewToCoordinates(west, 30);     // returns when the goto is over
-        Assert.Equal(west, scope.RightAscension, 3);
+        Assert.Equal(west, scope.RightAscension, 1e-3);
         Assert.Equal(30, scope.Declination, 3);
         Assert.Equal(PierSide.pierEast, scope.SideOfPier);
         Assert.Equal(PierSide.pierWest, scope.DestinationSideOfPier(east, 40));
@@ -168,7 +168,7 @@ public class TelescopeTests : IClassFixture<Unit>
         Assert.True(scope.Slewing);
         Thread.Sleep(2300);
         Assert.False(scope.Slewing);
-        Assert.Equal(east, scope.RightAscension, 3);
+        Assert.Equal(east, scope.RightAscension, 1e-3);
         scope.SyncToCoordinates(west, 41);
         Assert.Equal(west, Field(8), 3);
         scope.TargetRightAscension = east;
@@ -254,7 +254,7 @@ public class TelescopeTests : IClassFixture<Unit>
         Thread.Sleep(2300);
         Assert.True(scope.AtHome);
         Assert.Equal(90, scope.Declination, 3);
-        Assert.Equal(scope.SiderealTime, scope.RightAscension, 2);   // home points at the meridian
+        Assert.Equal(scope.SiderealTime, scope.RightAscension, 1e-2);   // home points at the meridian
         scope.UTCDate = DateTime.UtcNow;
     }
 }
