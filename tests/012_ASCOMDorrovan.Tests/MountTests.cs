@@ -81,7 +81,7 @@ public class MountTests : IDisposable
         Assert.False(telescope.Slewing);
         double dec = telescope.Declination;
         System.Threading.Thread.Sleep(1000);
-        Assert.Equal(dec, telescope.Declination, 2);
+        Assert.Equal(dec, telescope.Declination, 1e-2);
         Assert.InRange(dec, 10.5, 60.5);
         Assert.Throws<InvalidValueException>(() => telescope.SlewToCoordinates(25.0, 0.0));
         telescope.SlewToAltAz(120.0, 30.0);
@@ -191,7 +191,7 @@ public class MountTests : IDisposable
         Assert.True(telescope.IsPulseGuiding);
         Mount.WaitFor(() => !telescope.IsPulseGuiding, 3000);
         System.Threading.Thread.Sleep(600);
-        Assert.Equal(dec + 0.00416, telescope.Declination, 3);
+        Assert.Equal(dec + 0.00416, telescope.Declination, 1e-3);
 
         Connect("5.28 9");                                         // a fork: its motors time the pulses
         telescope.SlewToCoordinates(3.0, 30.0);
@@ -200,7 +200,7 @@ public class MountTests : IDisposable
         Assert.True(telescope.IsPulseGuiding);
         Mount.WaitFor(() => !telescope.IsPulseGuiding, 4000);
         System.Threading.Thread.Sleep(600);
-        Assert.Equal(dec - 2 * telescope.GuideRateDeclination, telescope.Declination, 3);
+        Assert.Equal(dec - 2 * telescope.GuideRateDeclination, telescope.Declination, 1e-3);
         Assert.Throws<InvalidValueException>(() => telescope.PulseGuide((GuideDirections)7, 100));
     }
 

@@ -135,8 +135,8 @@ public class TelescopeTests : IDisposable
         Assert.Equal(69, scope.Declination, 5);
         double alt = scope.Altitude + 2, az = scope.Azimuth - 3;
         scope.SlewToAltAz(az, alt);                                        // sent as right ascension and declination
-        Assert.Equal(alt, scope.Altitude, 1);
-        Assert.Equal(az, scope.Azimuth, 1);
+        Assert.Equal(alt, scope.Altitude, 1e-1);
+        Assert.Equal(az, scope.Azimuth, 1e-1);
         Assert.Throws<InvalidValueException>(() => scope.SlewToCoordinatesAsync(24, 0));
     }
 
@@ -153,7 +153,7 @@ public class TelescopeTests : IDisposable
         scope.Park();
         Assert.True(scope.AtPark);
         Assert.False(scope.Tracking);
-        Assert.Equal(alt, scope.Altitude, 1);
+        Assert.Equal(alt, scope.Altitude, 1e-1);
         Assert.Throws<ParkedException>(() => scope.SlewToCoordinatesAsync(1, 2));
         Assert.Throws<ParkedException>(() => scope.MoveAxis(TelescopeAxes.axisPrimary, 1));
         Assert.Throws<ParkedException>(() => scope.FindHome());

@@ -144,7 +144,7 @@ public class MountTests : IDisposable
         double stopped = telescope.Declination;
         Assert.InRange(stopped, 60.0, 75.0);
         Thread.Sleep(600);
-        Assert.Equal(stopped, telescope.Declination, 3);
+        Assert.Equal(stopped, telescope.Declination, 1e-3);
     }
 
     [Fact]

@@ -192,8 +192,8 @@ public class TelescopeTests : IDisposable
         Assert.Throws<ParkedException>(() => scope.MoveAxis(TelescopeAxes.axisPrimary, 1.25));
         Assert.Throws<ParkedException>(() => scope.PulseGuide(GuideDirections.guideNorth, 100));
         Thread.Sleep(2200);
-        Assert.Equal(alt, scope.Altitude, 1);
-        Assert.Equal(az, scope.Azimuth, 1);
+        Assert.Equal(alt, scope.Altitude, 1e-1);
+        Assert.Equal(az, scope.Azimuth, 1e-1);
         scope.Unpark();
         Assert.False(scope.AtPark);
     }

@@ -5,6 +5,7 @@ using System.Linq;
 using System.Net.Sockets;
 using System.Reflection;
 using System.Threading;
+using System.Threading.Tasks;
 using System.Windows.Forms;
 using ASCOM;
 using ASCOM.DeviceInterface;
@@ -86,6 +87,8 @@ public class TelescopeTests : IDisposable
         {
             device.Kill();
             device.WaitForExit();
+            // The poller ends after its pass: a client that connects before then finds it running and starts none.
+            Task.Run(() => TelescopeHardware.s_telescopeHardwareThread.WaitForFreshDataThreadFinish()).Wait(5000);
         }
     }
 

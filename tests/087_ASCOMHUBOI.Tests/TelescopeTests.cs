@@ -195,7 +195,7 @@ public class TelescopeTests : MountTest
         t.PulseGuide(GuideDirections.guideNorth, 1500);
         Assert.True(t.IsPulseGuiding);
         WaitUntil(() => !t.IsPulseGuiding);
-        Assert.Equal(dec + 1.5 * 0.8 * 15 / 3600, t.Declination, 4);
+        Assert.Equal(dec + 1.5 * 0.8 * 15 / 3600, t.Declination, 1e-4);
         t.MoveAxis(TelescopeAxes.axisPrimary, 1);
         Assert.Throws<ASCOM.InvalidOperationException>(() => t.PulseGuide(GuideDirections.guideSouth, 100));
         t.MoveAxis(TelescopeAxes.axisPrimary, 0);
