@@ -39,7 +39,7 @@ public class PadTests
         Pad.WaitFor(() => Pad.Text("lbID") == "Serial No: SY200417", "serial number shown");
         Assert.True(Pad.Get<Control>("btnSetLimitPos").Enabled);
         Assert.Equal(21.5, focuser.Temperature);
-        Assert.Equal("45.00", Pad.Text("labelHumidityNum"));
+        Pad.WaitFor(() => Pad.Text("labelHumidityNum") == "45.00", "humidity shown");   // at the tick after the first reading
 
         focuser.Move(3000);
         Pad.WaitFor(() => focuser.IsMoving, "moving");

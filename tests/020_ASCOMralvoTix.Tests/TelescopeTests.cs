@@ -132,7 +132,7 @@ public class TelescopeTests : IDisposable
         scope.SyncToCoordinates((ra + 0.25) % 24, 69);
         Assert.Equal((ra + 0.25) % 24, scope.RightAscension, 5);
         Sent(":CM#");
-        Assert.Equal(69, scope.Declination, 5);
+        Wait(() => Math.Abs(scope.Declination - 69) < 1e-5);              // the companion's next state write
         double alt = scope.Altitude + 2, az = scope.Azimuth - 3;
         scope.SlewToAltAz(az, alt);                                        // sent as right ascension and declination
         Assert.Equal(alt, scope.Altitude, 1e-1);
@@ -268,8 +268,7 @@ public class TelescopeTests : IDisposable
         Assert.Equal(PierSide.pierWest, scope.DestinationSideOfPier((lst + 23) % 24, 0));
         Assert.Equal(PierSide.pierEast, scope.DestinationSideOfPier((lst + 1) % 24, 0));
         scope.SyncToCoordinates((lst + 3) % 24, 10);
-        Sent(":CM#");
-        Assert.Equal(PierSide.pierEast, scope.SideOfPier);
+        Wait(() => scope.SideOfPier == PierSide.pierEast);               // its state write before the sync may land between
     }
 
     [Fact]
