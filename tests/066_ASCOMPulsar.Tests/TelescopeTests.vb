@@ -341,7 +341,7 @@ Public Class TelescopeTests
         m_Scope.Connected = True
         Dim status As FormStatus = Find(Of FormStatus)()
         Assert.Equal("Version : PULSAR V2.70", status.lblVersion.Text)
-        m_Scope.SlewToCoordinatesAsync(2.5, 35)
+        m_Scope.SlewToCoordinatesAsync(2.5, 45)
         Assert.StartsWith("SlewToTarget : 0", status.lblMSRequeted.Text)
         Assert.True(PumpUntil(Function() Not m_Scope.Slewing, 10000))
         Assert.NotNull(Find(Of FormTheSky)())

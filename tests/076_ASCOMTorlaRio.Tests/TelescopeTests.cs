@@ -135,10 +135,10 @@ public class TelescopeTests : IDisposable
     {
         Mount(false);
         Telescope t = Connected();
-        t.SlewToCoordinates(7, 20);
-        WaitUntil(() => Near(t.RightAscension, 7) && Near(t.Declination, 20));
-        t.SyncToCoordinates(7.5, 21);
-        WaitUntil(() => Near(t.RightAscension, 7.5) && Near(t.Declination, 21));
+        t.SlewToCoordinates(7, 60);                                // north of +37.5: above the horizon at any hour
+        WaitUntil(() => Near(t.RightAscension, 7) && Near(t.Declination, 60));
+        t.SyncToCoordinates(7.5, 61);
+        WaitUntil(() => Near(t.RightAscension, 7.5) && Near(t.Declination, 61));
         t.TargetRightAscension = 10;
         t.TargetDeclination = 50;
         t.SyncToTarget();                      // the mount takes the target as where it points; it does not slew there
