@@ -186,8 +186,7 @@ public class FocuserTests : IDisposable
         focuser = new Focuser();
         Assert.True(focuser.TempCompAvailable);
         focuser.Connected = true;
-        Assert.True(Until(() => focuser.Temperature != 0)); // the first reading, 5 s on
-        Assert.Equal(-3.3, focuser.Temperature);             // -3.27 °C, to a tenth
+        Assert.True(Until(() => focuser.Temperature == -3.3)); // 5 s on: -3.27 °C to a tenth (stored unrounded a moment first)
     }
 
     [Fact]
