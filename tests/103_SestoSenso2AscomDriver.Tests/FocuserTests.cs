@@ -76,6 +76,7 @@ public class FocuserTests : IDisposable
         Assert.Equal(20000, focuser.Position);
 
         focuser.Move(30000);
+        WaitFor(() => focuser.IsMoving);                // a status polled before the move may still say stopped
         Assert.True(focuser.IsMoving);
         WaitFor(() => focuser.Position == 30000 && !focuser.IsMoving);
         Assert.Equal(30000, focuser.Position);
