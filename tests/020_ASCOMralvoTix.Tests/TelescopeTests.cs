@@ -284,8 +284,8 @@ public class TelescopeTests : IDisposable
         Assert.Equal(170, scope.Azimuth, 2);
         Assert.Throws<InvalidValueException>(() => scope.SlewToAltAzAsync(90, -5));
         scope.SyncToAltAz(171.5, 41.25);
-        Assert.Equal(41.25, scope.Altitude, 5);
         Sent(":Sa+14850000#");
+        Wait(() => Math.Abs(scope.Altitude - 41.25) < 1e-5);             // a state write from before the sync may land after it
         Assert.Throws<ASCOM.NotImplementedException>(() => scope.PulseGuide(GuideDirections.guideEast, 100));
         Assert.Throws<ASCOM.NotImplementedException>(() => scope.SideOfPier);
     }
