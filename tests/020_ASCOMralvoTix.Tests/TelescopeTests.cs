@@ -130,9 +130,9 @@ public class TelescopeTests : IDisposable
         Assert.Equal(ra, scope.RightAscension, 1e-5);
         Assert.Equal(68.5, scope.Declination, 5);
         scope.SyncToCoordinates((ra + 0.25) % 24, 69);
+        Assert.Equal((ra + 0.25) % 24, scope.RightAscension, 1e-5);
         Sent(":CM#");
         Wait(() => Math.Abs(scope.Declination - 69) < 1e-5);              // the companion's next state write
-        Assert.Equal((ra + 0.25) % 24, scope.RightAscension, 5);
         double alt = scope.Altitude + 2, az = scope.Azimuth - 3;
         scope.SlewToAltAz(az, alt);                                        // sent as right ascension and declination
         Assert.Equal(alt, scope.Altitude, 1e-1);
@@ -284,8 +284,9 @@ public class TelescopeTests : IDisposable
         Assert.Equal(170, scope.Azimuth, 2);
         Assert.Throws<InvalidValueException>(() => scope.SlewToAltAzAsync(90, -5));
         scope.SyncToAltAz(171.5, 41.25);
+        Sent(":CM#");
         Sent(":Sa+14850000#");
-        Wait(() => Math.Abs(scope.Altitude - 41.25) < 1e-5);             // a state write from before the sync may land after it
+        Wait(() => Math.Abs(scope.Altitude - 41.25) < 1e-2);             // the companion's state after the sync; it tracks from there
         Assert.Throws<ASCOM.NotImplementedException>(() => scope.PulseGuide(GuideDirections.guideEast, 100));
         Assert.Throws<ASCOM.NotImplementedException>(() => scope.SideOfPier);
     }
