@@ -170,7 +170,7 @@ public class TelescopeTests : IClassFixture<Unit>
         Assert.False(scope.Slewing);
         Assert.Equal(east, scope.RightAscension, 1e-3);
         scope.SyncToCoordinates(west, 41);
-        Assert.Equal(west, Field(8), 3);
+        Assert.Equal(west, Field(8), 1e-3);
         scope.TargetRightAscension = east;
         scope.TargetDeclination = 50;
         scope.SlewToTarget();
