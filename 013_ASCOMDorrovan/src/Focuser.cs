@@ -492,7 +492,7 @@ namespace ASCOM.Dorrovan
             }
             // The target is clamped to 0..maxStep. With maxStep 59000, a request for 70000 goes to
             // 59000 and -5 goes to 0. The overshoot position target - backlash is computed later
-            // from this clamped value.
+            // from this clamped value and kept within the same range.
             int target = Math.Max(Math.Min(position, maxStep), 0);
             // Set before the thread starts, so IsMoving reads true as soon as Move returns, even
             // before the mount reports motion.
@@ -521,7 +521,7 @@ namespace ASCOM.Dorrovan
             {
                 waitBacklash = true;
                 // True marks this as the overshoot leg; StartMove uses the flag only for logging.
-                StartMove(target - backlash, true);
+                StartMove(Math.Max(Math.Min(target - backlash, maxStep), 0), true);
             }
             // Polls once a second until the overshoot leg reports stopped. Only then can the final
             // leg be issued, because the mount takes one goto at a time through this path.

@@ -70,6 +70,7 @@ public class FocuserTests : IDisposable
         focuser.Connected = true;
         Assert.Equal(20000, MoveAndWait(30000));                   // upwards: straight there
         Assert.Equal(9700, MoveAndWait(10000));                    // downwards: past it and back up
+        Assert.Equal(0, MoveAndWait(200));                         // the overshoot stops at 0
     }
 
     [Fact]
