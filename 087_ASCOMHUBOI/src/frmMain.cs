@@ -49,6 +49,15 @@ namespace ASCOM.HUBOI
             poll.Start();
         }
 
+        /// <summary>Brings the window forward on its own thread: a client that hosts the driver calls from its own.</summary>
+        public new void Activate()
+        {
+            if (InvokeRequired)
+                BeginInvoke(new Action(base.Activate));
+            else
+                base.Activate();
+        }
+
         /// <summary>Last client gone: stops reading and closes the port.</summary>
         public void UpdateStop()
         {

@@ -84,7 +84,7 @@ public abstract class MountTest : IDisposable
         work = (s, e) =>
         {
             Form form = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.GetType().Name == type && f.IsHandleCreated);
-            if (form == null) return;
+            if (form == null || form.InvokeRequired) return;   // Idle comes on the server window's thread too
             Application.Idle -= work;
             user(form);
         };

@@ -83,8 +83,8 @@ public class TelescopeTests : MountTest
         Assert.Equal(-33.5, t.SiteLatitude);
         Assert.Equal(-70.25, t.SiteLongitude);
         Assert.Throws<InvalidValueException>(() => t.SiteLongitude = 200);
-        WaitUntil(() => Math.Abs(t.Altitude + 33.5) < 1e-6);
-        Assert.InRange((HoursWest(t, 6) - t.RightAscension + 36) % 24 - 12, -0.01, 0.01);
+        WaitUntil(() => Math.Abs(t.Altitude + 33.5) < 1e-6                  // a poll after both settings
+            && Math.Abs((HoursWest(t, 6) - t.RightAscension + 36) % 24 - 12) < 0.01);
         Assert.InRange((t.UTCDate - DateTime.UtcNow).TotalSeconds, -2, 2);
     }
 
