@@ -47,8 +47,9 @@ public class ServerTests : IDisposable
 
     static void WaitFor(Func<bool> condition)
     {
-        for (int i = 0; i < 200 && !condition(); i++) Thread.Sleep(50);
-        Assert.True(condition());
+        bool met = false;                           // asked once a turn: taking the message box closes it
+        for (int i = 0; i < 200 && !(met = condition()); i++) Thread.Sleep(50);
+        Assert.True(met);
     }
 
     static int Run(string dir, string arg)
