@@ -5,7 +5,6 @@
 using System;
 using System.Collections.Generic;
 using System.Globalization;
-using System.IO;
 using System.Text;
 using nom.tam.util;
 
@@ -56,7 +55,7 @@ namespace nom.tam.fits
             string header = Card("SIMPLE", "T") + Card("BITPIX", hdu.Bitpix) + Card("NAXIS", 2) + Card("NAXIS1", hdu.Rows[0].Length) + Card("NAXIS2", hdu.Rows.Length) + "END";
             o.Write(Encoding.ASCII.GetBytes(header.PadRight((header.Length + 2879) / 2880 * 2880)));
             int size = Math.Abs(hdu.Bitpix) / 8;
-            var data = new MemoryStream();
+            long length = 0;
             foreach (Array row in hdu.Rows)
             {
                 byte[] bytes = new byte[Buffer.ByteLength(row)];
@@ -64,10 +63,10 @@ namespace nom.tam.fits
                 if (BitConverter.IsLittleEndian)
                     for (int i = 0; i < bytes.Length; i += size)
                         Array.Reverse(bytes, i, size);
-                data.Write(bytes, 0, bytes.Length);
+                o.Write(bytes);
+                length += bytes.Length;
             }
-            data.SetLength((data.Length + 2879) / 2880 * 2880);
-            o.Write(data.ToArray());
+            o.Write(new byte[(length + 2879) / 2880 * 2880 - length]);
         }
 
         // A fixed-format card: the keyword in columns 1-8, "= ", the value right-justified to column 30.
