@@ -37,6 +37,7 @@ namespace ASCOM.Utilities
     {
         static readonly Encoding Text = Encoding.GetEncoding(28591);
         readonly object sync = new object();
+        readonly object arrived = new object();   // the reader's take of what came in, and ClearBuffers
         readonly SerialPort port = new SerialPort { BaudRate = 9600, DtrEnable = true };
         string portName = "COM1";
         BlockingCollection<byte> input;      // filled by the reader thread
@@ -123,25 +124,29 @@ namespace ASCOM.Utilities
             Trace("Connected", "closed " + port.PortName);
         }
 
-        // Reader thread: waits at most 200 ms at a time, so that Close ends it before the device is closed.
+        // Reader thread: takes what has arrived every few milliseconds, under the lock that ClearBuffers takes, so
+        // that nothing which came in before a clear is queued after it (as DiscardInBuffer drops it on Windows).
         void Read()
         {
             var buf = new byte[256];
-            port.ReadTimeout = 200;
             while (reading)
             {
                 int n = 0;
-                try { n = port.Read(buf, 0, buf.Length); }
-                catch (TimeoutException) { }
-                catch (IOException) when (port.IsOpen) { Thread.Sleep(10); }   // a flush (ClearBuffers) emptied it between poll and read
-                catch (Exception) { break; }   // closed: later reads time out
-                for (int i = 0; i < n; i++) input.Add(buf[i]);
+                lock (arrived)
+                {
+                    try { if (port.BytesToRead > 0) n = port.Read(buf, 0, buf.Length); }
+                    catch (IOException) when (port.IsOpen) { }
+                    catch (Exception) { break; }   // closed: later reads time out
+                    for (int i = 0; i < n; i++) input.Add(buf[i]);
+                }
+                if (n == 0) Thread.Sleep(5);
             }
         }
 
         public void ClearBuffers()
         {
             lock (sync)
+            lock (arrived)
             {
                 // What Transmit wrote counts as sent: only what came in is dropped (a pty would lose
                 // a command that the device side has not read yet).
