@@ -99,7 +99,15 @@ namespace ASCOM.RPI_Camera_V3
                 {
                     ShowDebugConsole();
                 }
-                Get("/", 5000);
+                try
+                {
+                    Get("/", 5000);
+                }
+                catch
+                {
+                    CloseDebugConsole();    // not connected: the console goes with the failed connect
+                    throw;
+                }
                 connectedState = true;
                 NumX = CameraXSize / BinX;
                 NumY = CameraYSize / BinY;
