@@ -68,8 +68,10 @@ public class FocuserTests : IDisposable
         focuser.SetupDialog();
         using (var p = new ASCOM.Utilities.Profile { DeviceType = "Focuser" }) Assert.Equal("300", p.GetValue(Mount.FocuserId, "Backlash"));
         focuser.Connected = true;
-        Assert.Equal(20000, MoveAndWait(30000));                   // upwards: straight there
-        Assert.Equal(9700, MoveAndWait(10000));                    // downwards: past it and back up
+        // The focuser runs 10000 steps a second and the driver looks once a second whether a leg has ended: each
+        // overshoot ends 0.2 s into a second, so that it rests there long enough to be seen.
+        Assert.Equal(20000, MoveAndWait(24000));                   // upwards: straight there
+        Assert.Equal(1700, MoveAndWait(2000));                     // downwards: past it and back up
         Assert.Equal(0, MoveAndWait(200));                         // the overshoot stops at 0
     }
 
