@@ -5,6 +5,7 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Runtime.CompilerServices;
+using System.Runtime.InteropServices;
 using System.Threading;
 using System.Windows.Forms;
 using Xunit;
@@ -45,9 +46,18 @@ static partial class Alone
             }
         }) { IsBackground = true }.Start();
         Type tests = typeof(Alone).Assembly.GetTypes().First(t => !t.IsAbstract && t.GetMethod(args[0]) != null);
-        try { tests.GetMethod(args[0]).Invoke(Activator.CreateInstance(tests), null); return 0; }
-        catch (TargetInvocationException e) { Console.WriteLine(e.InnerException); return 1; }
+        int code = 0;
+        try { tests.GetMethod(args[0]).Invoke(Activator.CreateInstance(tests), null); }
+        catch (TargetInvocationException e) { Console.WriteLine(e.InnerException); code = 1; }
+        // Ends without the runtime's shutdown, which aborts the pool threads: one still running the loop of a window
+        // that the driver shows modally there and closed from another thread can crash in Mono's X11 code then.
+        Console.Out.Flush();
+        _exit(code);
+        return code;
     }
+
+    [DllImport("libc")]
+    static extern void _exit(int status);
 
     // Runs test beside the stand-in started with these arguments, then hands what the stand-in logged (the commands
     // it took and its replies) to device.
