@@ -27,8 +27,9 @@ namespace ASCOM.AltAzDS
         {
             EventLogger.LogInfo("Starting Derotation Thread...");
 
-            // A start request is ignored while a derotation cycle is marked as running.
-            if (derotationInProgress)
+            // A start request is ignored while a derotation cycle is marked as running or the worker
+            // thread is still alive.
+            if (derotationInProgress || (derotatorThread != null && derotatorThread.IsAlive))
                 return;
 
             stopDerotationThread = false;
@@ -232,9 +233,11 @@ namespace ASCOM.AltAzDS
                 }
 
             }
-            catch
+            catch (Exception ex)
             {
-
+                EventLogger.LogMessage(ex, "Derotation thread stopped due to an error");
+                derotationInProgress = false;
+                TriggerAnEvent(DerotatingStateChanged);
             }
             finally
             {
