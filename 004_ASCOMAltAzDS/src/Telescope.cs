@@ -114,10 +114,10 @@ namespace ASCOM.AltAzDS
 
         public void Dispose()
         {
-            Jalrobex.EventLogger.LogInfo("Disposing real telescope driver and setting realDriverExists to false");
+            Jalrobex.EventLogger.LogInfo("Disconnecting this client from the real telescope driver and setting realDriverExists to false");
             // A call to this method implies we are completely finished and that hereafter any calls into this COM driver indicates
             // an error by some client
-            SharedResources.RealTelescope.Dispose();
+            SharedResources.DisconnectClientTelescope(uniqueDriverID);
             realDriverExists = false;
         }
 
@@ -866,7 +866,7 @@ namespace ASCOM.AltAzDS
         /// </summary>
         internal AxisRates(CrossCOM.Telescope.IAxisRates AR, CrossCOM.Telescope.TelescopeAxes axis)
         {
-            this.axis = axis;
+            this.axis = (TelescopeAxes)axis;
             switch (axis)
             {
                 case CrossCOM.Telescope.TelescopeAxes.axisPrimary:
