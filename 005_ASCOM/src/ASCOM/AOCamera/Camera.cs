@@ -349,6 +349,7 @@ namespace ASCOM.AOCamera
         public void AbortExposure()
         {
             camera.StopCapture(cameraID);
+            state = CameraStates.cameraIdle;
         }
 
         public short BayerOffsetX
@@ -356,14 +357,14 @@ namespace ASCOM.AOCamera
             get
             {
                 CheckConnected("Zaldelio camera is not connected");
-                // RGGB and GRBG start on the first row; GBRG and BGGR start one row and column in.
+                // RGGB and GBRG start on the first column; GRBG and BGGR start one column in.
                 // Unknown patterns are treated as offset 0.
                 switch (cameraInfo.bayerPattern)
                 {
                     case AOCameraWrapper.AOCameraBayerPattern.AO_CAMERA_BAYER_RGGB:
-                    case AOCameraWrapper.AOCameraBayerPattern.AO_CAMERA_BAYER_GRBG:
-                        return 0;
                     case AOCameraWrapper.AOCameraBayerPattern.AO_CAMERA_BAYER_GBRG:
+                        return 0;
+                    case AOCameraWrapper.AOCameraBayerPattern.AO_CAMERA_BAYER_GRBG:
                     case AOCameraWrapper.AOCameraBayerPattern.AO_CAMERA_BAYER_BGGR:
                         return 1;
                     default:
@@ -705,10 +706,9 @@ namespace ASCOM.AOCamera
                     }
                 }
 
-                // The ready flag is cleared once the array has been built. A second read of
-                // ImageArray or ImageArrayVariant, or of LastExposureDuration and
-                // LastExposureStartTime, throws until ImageReady fetches a new frame.
-                cameraImageReady = false;
+                // The ready flag stays set once the array has been built, so ImageArray,
+                // ImageArrayVariant, LastExposureDuration and LastExposureStartTime can be
+                // read again until the next StartExposure.
 
                 return cameraImageArray;
             }
@@ -737,8 +737,6 @@ namespace ASCOM.AOCamera
                     }
                 }
 
-                cameraImageReady = false;
-
                 return cameraImageArrayVariant;
             }
         }
@@ -756,6 +754,8 @@ namespace ASCOM.AOCamera
                     // true before any image is read. A failed or pending GetFrame simply reports
                     // false.
                     cameraImageReady = (camera.GetFrame(cameraID, out frameHeader, frameData, frameData.Length, 0) == AOCameraWrapper.AOReturn.AO_SUCCESS);
+                    if (cameraImageReady)
+                        state = CameraStates.cameraIdle;
                 }
                 tl.LogMessage("ImageReady Get", cameraImageReady.ToString());
                 return cameraImageReady;
@@ -1046,9 +1046,9 @@ namespace ASCOM.AOCamera
             }
 
             cameraLastExposureDuration = Duration;
-            exposureStart = DateTime.Now;
-            // State becomes exposing here and returns to idle only in StopExposure. AbortExposure
-            // and a completed frame leave it unchanged.
+            exposureStart = DateTime.UtcNow;
+            // State becomes exposing here and returns to idle in StopExposure, AbortExposure
+            // or when ImageReady fetches a completed frame.
             state = CameraStates.cameraExposing;
             cameraImageReady = false;
 
