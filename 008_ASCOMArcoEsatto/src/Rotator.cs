@@ -500,6 +500,7 @@ namespace ASCOM.ArcoEsatto
             SharedResources.tl.LogMessage("Rotator/Move-set", string.Format("###(JALLETIX) GoTo {0}deg", positionToReach));
 
             string ret1 = SharedResources.CmdSerial(string.Format("cmd*MOT2*GOTO*DEG*{0}", positionToReach), false, false);
+            positionToReach = ConformReadAbsPos(positionToReach);
         }
 
 
