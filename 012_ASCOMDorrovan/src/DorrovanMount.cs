@@ -911,7 +911,7 @@ namespace ASCOM.Dorrovan
                     {
                         UTCDate = DateTime.Now.ToUniversalTime();
                     }
-                    finally
+                    catch
                     {
                         Log.LogMessageFormat("ReadScopeParameters", "UTCDate not set");
                     }
@@ -2539,6 +2539,7 @@ namespace ASCOM.Dorrovan
             {
                 Log.LogIssueFormat("SlewAsync", "Ra {0}, dec {1}, error {2}", rightAscension, declination, ex);
                 slewState = SlewState.noSlew;
+                throw;
             }
             finally
             {
