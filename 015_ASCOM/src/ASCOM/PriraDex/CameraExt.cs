@@ -73,7 +73,7 @@ namespace ASCOM.PriraDex
         private AstroUtils astroUtilities;
         /// <summary>
         /// This is static, so every CameraExt instance and the static queryCameras share one
-        /// gateway. Each constructor call replaces it.
+        /// gateway. A constructor call creates it only when none exists.
         /// </summary>
         private static DLGateway gateway;
         private DLCam camera;
@@ -213,8 +213,6 @@ namespace ASCOM.PriraDex
         public CameraExt()
         {
             config = new PersistedValues();
-            // The shared static gateway is replaced each time an instance is constructed.
-            gateway = new DLGateway();
             // The trace logger is created before ReadProfile, because ReadProfile sets tl.Enabled.
             tl = new TraceLogger("", driverDescription);
 
@@ -1233,9 +1231,9 @@ namespace ASCOM.PriraDex
         {
             get
             {
-                tl.LogMessage("MaxADU Get", Int16.MaxValue.ToString());
-                // Int16.MaxValue is returned here, regardless of the sensor.
-                return Int16.MaxValue;
+                tl.LogMessage("MaxADU Get", UInt16.MaxValue.ToString());
+                // UInt16.MaxValue is returned here, regardless of the sensor.
+                return UInt16.MaxValue;
             }
         }
 
