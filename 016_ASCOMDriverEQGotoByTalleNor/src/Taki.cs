@@ -74,7 +74,7 @@ namespace ASCOM.DriverEQGotoByTalleNor
         /// </summary>
         public static void syncCoordinates(double celestial_rightascension, double celestial_declination, double telescope_rightascension, double telescope_declination)
         {
-         if (!isAligned())
+         if (syncCount <= 2)
          {
                  if (isValidCoordinate(celestial_rightascension, celestial_declination) && isValidCoordinate(telescope_rightascension, telescope_declination))
              {
