@@ -149,9 +149,10 @@ namespace ASCOM.ZaldeDex
             }
             else
             {
-                // With the port closed, the command is dropped silently after a short pause
-                // instead of raising an error.
+                // With the port closed, the command cannot be sent, so an error is raised after a
+                // short pause.
                 PauseForTime(0, 100);
+                throw new NotConnectedException("Could not send command: serial port is not open.");
             }
         }
 
@@ -697,8 +698,8 @@ namespace ASCOM.ZaldeDex
             {
 
                 Interfacemutex.WaitOne();
-                Send(">L#");
-                Interfacemutex.ReleaseMutex();
+                try { Send(">L#"); }
+                finally { Interfacemutex.ReleaseMutex(); }
                 brightness = Brightness;
 
 
@@ -712,8 +713,8 @@ namespace ASCOM.ZaldeDex
             {
 
                 Interfacemutex.WaitOne();
-                Send(">D#");
-                Interfacemutex.ReleaseMutex();
+                try { Send(">D#"); }
+                finally { Interfacemutex.ReleaseMutex(); }
                 lightStatus = 0;
                 brightness = 0;
             }
@@ -723,8 +724,8 @@ namespace ASCOM.ZaldeDex
             PauseForTime(0, 50);
 
             Interfacemutex.WaitOne();
-            Send(">B" + brightness.ToString() + "#");
-            Interfacemutex.ReleaseMutex();
+            try { Send(">B" + brightness.ToString() + "#"); }
+            finally { Interfacemutex.ReleaseMutex(); }
 
             return;
         }
@@ -736,8 +737,8 @@ namespace ASCOM.ZaldeDex
         {
 
             Interfacemutex.WaitOne();
-            Send(">D#");
-            Interfacemutex.ReleaseMutex();
+            try { Send(">D#"); }
+            finally { Interfacemutex.ReleaseMutex(); }
 
             lightStatus = 0;
             brightness = 0;
@@ -746,8 +747,8 @@ namespace ASCOM.ZaldeDex
             // device.
             PauseForTime(0, 100);
             Interfacemutex.WaitOne();
-            Send(">B" + brightness.ToString() + "#");
-            Interfacemutex.ReleaseMutex();
+            try { Send(">B" + brightness.ToString() + "#"); }
+            finally { Interfacemutex.ReleaseMutex(); }
 
             return;
         }
