@@ -114,7 +114,7 @@ namespace ASCOM.GarviTia
 
         public static bool IsCommandSupported(string message)
         {
-            return _connection.isSupported(message);
+            return _connection != null && _connection.isSupported(message);
         }
 
         public static string SendRoofCommand(string command)
@@ -143,7 +143,8 @@ namespace ASCOM.GarviTia
 
         public static void SendBytes(byte[] buffer) 
         {
-            _connection.sendBytes(buffer);        
+            if (_connection != null)
+                _connection.sendBytes(buffer);        
         }
 
         public static string TryOnceToRx(bool tolerateErrors = false) 
