@@ -57,12 +57,14 @@ namespace ASCOM.MaxMount
                     string[] portList = System.IO.Ports.SerialPort.GetPortNames();
                     // This picks the last port reported by the system and strips the first three
                     // characters ("COM"), leaving only the number for Convert.ToInt16 in
-                    // Connected. If no ports are found, indexing the empty array throws here.
-                    SharedResources.mPort = portList[portList.Length - 1].Substring(3);
+                    // Connected. If no ports are found, the port is left empty.
+                    if (portList.Length > 0)
+                    {
+                        SharedResources.mPort = portList[portList.Length - 1].Substring(3);
+                    }
                 }
             }
             SharedResources.SharedSerial.ReceiveTimeout = 2;
-            SharedResources.SharedSerial.Connected = false;
             this.AtPark = false;
 
             mTargetDeclinationNotSet = true;
@@ -1052,8 +1054,8 @@ namespace ASCOM.MaxMount
         public void SlewToTargetAsync()
         {
             // A reply of '0' means the slew started. Any other byte is followed by an error text,
-            // which is read and discarded so that it does not pollute the next reply. No exception
-            // is raised in that case.
+            // which is read and discarded so that it does not pollute the next reply. An exception
+            // is then raised.
             byte r = SharedResources.CommandByte(":MS#");
             char returnCharacter = System.Convert.ToChar(r);
             switch (returnCharacter)
@@ -1064,7 +1066,7 @@ namespace ASCOM.MaxMount
                 default:
                     // This drains the error text that follows a non-zero reply byte.
                     SharedResources.readString();
-                    break;
+                    throw new ASCOM.InvalidOperationException("Slew rejected by mount");
             }
         }
 
@@ -1134,9 +1136,8 @@ namespace ASCOM.MaxMount
                     {
                         s = "+" + s;
                     }
-                    // A message box is shown on every set, so this blocks a non-interactive client
-                    // until someone dismisses it.
-                    System.Windows.Forms.MessageBox.Show("Set Target Declination  " + s);
+                    // The value sent is written to the trace output on every set.
+                    System.Diagnostics.Trace.WriteLine("Set Target Declination  " + s);
                     CommandBool(":Sd" + s + "#", false);
                     mTargetDeclinationNotSet = false;
                 }
