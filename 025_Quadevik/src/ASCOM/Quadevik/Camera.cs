@@ -545,7 +545,7 @@ namespace ASCOM.Quadevik
                     if (cam_.get_RawFormat(out bformat, out pixelDepth))
                     {
                         // Bayer offsets per raw pattern, paired with BayerOffsetY: GBRG gives
-                        // (0,1), BGGR (0,0), GRBG (1,0), and any other format (1,1). Outside raw
+                        // (0,1), BGGR (1,1), GRBG (1,0), and any other format (0,0). Outside raw
                         // mode both are 0.
                         if (bformat == ToupTek.ToupCam.MAKEFOURCC('G', 'B', 'R', 'G'))
                         {
@@ -553,13 +553,13 @@ namespace ASCOM.Quadevik
                         }
                         if (bformat == ToupTek.ToupCam.MAKEFOURCC('B', 'G', 'G', 'R'))
                         {
-                            return 0;
+                            return 1;
                         }
                         if (bformat == ToupTek.ToupCam.MAKEFOURCC('G', 'R', 'B', 'G'))
                         {
                             return 1;
                         }
-                        return 1;
+                        return 0;
                     }
                 }
 
@@ -583,13 +583,13 @@ namespace ASCOM.Quadevik
                         }
                         if (bformat == ToupTek.ToupCam.MAKEFOURCC('B', 'G', 'G', 'R'))
                         {
-                            return 0;
+                            return 1;
                         }
                         if (bformat == ToupTek.ToupCam.MAKEFOURCC('G', 'R', 'B', 'G'))
                         {
                             return 0;
                         }
-                        return 1;
+                        return 0;
                     }
                 }
 
@@ -1280,7 +1280,7 @@ namespace ASCOM.Quadevik
                     float pixel_x_size = 0;
                     float pixel_y_size = 0;
                     cam_.get_PixelSize(0, out pixel_x_size, out pixel_y_size);
-                    return pixel_x_size / (double)bin_;
+                    return pixel_x_size;
                 }
                 return 0;
             }
@@ -1296,7 +1296,7 @@ namespace ASCOM.Quadevik
                     float pixel_x_size = 0;
                     float pixel_y_size = 0;
                     cam_.get_PixelSize(0, out pixel_x_size, out pixel_y_size);
-                    return pixel_y_size / (double)bin_;
+                    return pixel_y_size;
                 }
                 return 0;
             }
@@ -1395,7 +1395,7 @@ namespace ASCOM.Quadevik
             // and CameraState counts from here. A failed trigger clears the flag again.
             if (cam_.Trigger(1))
             {
-                lastExposureStart_ = DateTime.Now;
+                lastExposureStart_ = DateTime.UtcNow;
             }
             else
             {
