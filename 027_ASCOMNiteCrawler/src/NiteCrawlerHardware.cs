@@ -208,7 +208,19 @@ namespace ASCOM.NiteCrawler
             Log.Message("TemperatureMonitorTask", "start");
             // Both positions start from the focuser's current position so the first compensation
             // step is measured from where the focuser already sits.
-            startPosition = compensatedPosition = Position(Device.Focuser);
+            while (true)
+            {
+                try
+                {
+                    startPosition = compensatedPosition = Position(Device.Focuser);
+                    break;
+                }
+                catch (Exception ex)
+                {
+                    Log.Message("TemperatureMonitorTask", string.Format("Exception {0}", ex));
+                    Thread.Sleep(1000);
+                }
+            }
             while (true)
             {
                 Thread.Sleep(1000);
