@@ -94,14 +94,15 @@ namespace ASCOM.NiteCrawler
         private void TransmitTask()
         {
             LogMessage("Serial.TransmitTask", "Start");
+            BlockingCollection<Transaction> queue = transmitQueue;
             // The loop ends once adding is complete, so items still queued at that point are never
             // sent.
-            while (!transmitQueue.IsAddingCompleted)
+            while (!queue.IsAddingCompleted)
             {
                 Transaction tx = null;
                 try
                 {
-                    tx = transmitQueue.Take();
+                    tx = queue.Take();
                 }
                 catch (ObjectDisposedException) // thrown when the queue has been disposed
                 {
