@@ -382,13 +382,16 @@ namespace ASCOM.GarriRia
         public void Move(int Position)
         {
             tl.LogMessage("Move", Position.ToString());
+            CheckConnected("Move");
             // Command focuser to move to a new position
             if (Absolute) {
                 // Absolute always returns true, so MoveTo is always used and Position is a target
                 // position, not an offset.
-                focuser.MoveTo(focuserID, Position);
+                if (focuser.MoveTo(focuserID, Position) != 0)
+                    throw new NotConnectedException("Failed to move focuser");
             } else {
-                focuser.Move(focuserID, Position);
+                if (focuser.Move(focuserID, Position) != 0)
+                    throw new NotConnectedException("Failed to move focuser");
             }
         }
 
