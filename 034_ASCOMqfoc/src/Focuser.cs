@@ -429,6 +429,7 @@ namespace ASCOM.qfoc
                         else
                         {
                             System.Diagnostics.Trace.WriteLine(string.Format("QFocuser connect : version check error {0}", jsonOutput));
+                            serialPort.Close();
                             MessageBox.Show("QFocuser version  check failed [" + jsonOutput + "] \r\n port:" + comPort);
                             return;
                         }
@@ -479,6 +480,8 @@ namespace ASCOM.qfoc
                         // The exception is not rethrown. The user sees a message box and the
                         // client sees Connected still false.
                         System.Diagnostics.Trace.WriteLine(string.Format("QFocuser connect :  error {0} port{1}", ex.Message, comPort));
+                        serialPort.DataReceived -= new System.IO.Ports.SerialDataReceivedEventHandler(SerialPort_DataReceived);
+                        serialPort.Close();
                         MessageBox.Show("QFocuser Connect failed " + ex.Message + " \r\n port:" + comPort);
                         return;
                     }
