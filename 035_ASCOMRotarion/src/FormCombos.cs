@@ -221,6 +221,7 @@ namespace ASCOM.Rotarion
                 MessageBox.Show("Please select at least one combination", "Cannot be empty");
                 // btnOk carries DialogResult.OK. Resetting it to None keeps the dialog open.
                 this.DialogResult = DialogResult.None;
+                return;
             }
             updateNewCombos();
         }
