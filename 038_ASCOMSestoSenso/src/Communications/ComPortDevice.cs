@@ -279,8 +279,9 @@ namespace ASCOM.SestoSenso.Communications
             int result;
             try
             {
-                // Unlike ExecuteCommand, this does not wait for a running command before setting
-                // the flag, so it can overlap an async move.
+                // Like ExecuteCommand, this waits for a running command before setting
+                // the flag, so it cannot overlap an async move.
+                SpinWait.SpinUntil(() => !this.CommandExecuting);
                 this.CommandExecuting = true;
                 var recvd = this.TransmitCommand(command);
                 CheckReceived(command, recvd);
@@ -348,6 +349,7 @@ namespace ASCOM.SestoSenso.Communications
             decimal result;
             try
             {
+                SpinWait.SpinUntil(() => !this.CommandExecuting);
                 this.CommandExecuting = true;
                 string recvd = this.TransmitCommand(command);
 
