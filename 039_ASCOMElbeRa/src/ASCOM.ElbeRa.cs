@@ -338,6 +338,7 @@ namespace ASCOM.ElbeRa
             catch (Exception ex) {
                 Log.Issue("Slew", "Ra {0}, dec {1}, error {2}", rightAscension, declination, ex);
                 slewState = SlewState.noSlew;
+                throw;
             }
         }
 
@@ -381,6 +382,10 @@ namespace ASCOM.ElbeRa
             CheckSlewAllowed(message, true, async);
             CheckRange(message + " Azimuth", 0.0, azimuth, 360.0);
             CheckRange(message + " Altitude", -90.0, altitude, 90.0);
+            if (altitude < 0.0) {
+                Log.Message(message, "Positions that are below the horizon are not allowed");
+                throw new InvalidOperationException(message + " - positions that are below the horizon are not allowed");
+            }
             Location.SetAzimuthElevation(azimuth, altitude);
             Slew(Location.RATopocentric, Location.DECTopocentric);
             if (async) return;
@@ -856,7 +861,7 @@ namespace ASCOM.ElbeRa
             }
             CheckParked(message);
             CheckTracking(message, altAzSlew);      // if AltAz and tracking, or RaDec and not tracking
-            CheckForHorizon(message, targetRightAscension, targetDeclination);
+            if (!altAzSlew) CheckForHorizon(message, targetRightAscension, targetDeclination);
         }
 
         internal static void CheckParked(string message)
