@@ -170,9 +170,18 @@ namespace ASCOM.ElbeRa
                 }
                 else
                 {
-                    // A zero or negative duration sends a zero rate at once and starts no timed
-                    // task.
-                    ElbeRaMount.AuxCommand(axis, msgId, 0, 0);
+                    // A zero or negative duration ends guiding at once and starts no timed task:
+                    // RA goes back to the tracking rate, Dec gets a zero rate.
+                    if (axis == DeviceId.azm)
+                    {
+                        ElbeRaMount.TrackingRate = ElbeRaMount.trackingRate;
+                        isAzmGuiding = false;
+                    }
+                    else
+                    {
+                        ElbeRaMount.AuxCommand(axis, msgId, 0, 0);
+                        isAltGuiding = false;
+                    }
                 }
             }
             catch (Exception ex)
@@ -237,7 +246,19 @@ namespace ASCOM.ElbeRa
                         break;
                 }
             }
-            catch (Exception ex) { Log.Issue("timeGuideTask","Exception {0}", ex); }
+            catch (Exception ex)
+            {
+                Log.Issue("timeGuideTask","Exception {0}", ex);
+                GuideData d = (GuideData)data;
+                try
+                {
+                    if (d.axis == DeviceId.azm) ElbeRaMount.TrackingRate = ElbeRaMount.trackingRate;
+                    else ElbeRaMount.AuxCommand(d.axis, d.msgId, 0, 0);
+                }
+                catch { }
+                if (d.axis == DeviceId.azm) isAzmGuiding = false;
+                else isAltGuiding = false;
+            }
         }
 
         static void ReadProfile(Profile p)
