@@ -205,7 +205,7 @@ namespace ASCOM.ElbeRa
             byte[] cmd = Encoding.GetEncoding(1252).GetBytes(Command);
             byte[] result = ScopeCommand(cmd);
 
-            string reply = Encoding.Default.GetString(result);
+            string reply = result == null ? null : Encoding.Default.GetString(result);
 
             Log.Message("CommandString", " reply {0}", reply);
 
@@ -412,8 +412,11 @@ namespace ASCOM.ElbeRa
                 // disposed and set to null; ConnectSerial creates a new one on the next connect.
                 connections.Clear();
                 isConnected = false;
-                serial.Connected = false;
-                serial.Dispose();
+                if (serial != null)
+                {
+                    serial.Connected = false;
+                    serial.Dispose();
+                }
                 serial = null;
                 Log.Message("DisconnectSerial", "finished");
                 return false;
@@ -964,12 +967,13 @@ namespace ASCOM.ElbeRa
         private void TransmitTask()
         {
             LogMessage("Serial.TransmitTask", "Start");
-            while (!transmitQueue.IsAddingCompleted)
+            BlockingCollection<Transaction> queue = transmitQueue;
+            while (!queue.IsAddingCompleted)
             {
                 Transaction transaction = null;
                 try
                 {
-                    transaction = transmitQueue.Take();
+                    transaction = queue.Take();
                 }
                 catch (ObjectDisposedException)
                 {
@@ -1023,8 +1027,11 @@ namespace ASCOM.ElbeRa
             }
             LogMessage("Serial.TransmitTask", "End");
             // The worker closes the base port itself when it stops, so the port never stays open
-            // without a thread to service it.
-            base.Connected = false;
+            // without a thread to service it, unless a newer worker already owns the port.
+            if (queue == transmitQueue)
+            {
+                base.Connected = false;
+            }
         }
 
         private void LogMessage(string caller, string format, params object[] args)
