@@ -43,6 +43,8 @@ namespace ASCOM.StarBookTen
         private double dElevation;
 
         private bool bMoveAxis;
+        private bool bMovePrimary;
+        private bool bMoveSecondary;
         private HttpCom httpcom = new HttpCom();
 
         private TrackingRates mTrackingRates;
@@ -227,6 +229,7 @@ namespace ASCOM.StarBookTen
             {
                 httpcom.MoveAxis(TelescopeAxes.axisPrimary, 0);
                 httpcom.MoveAxis(TelescopeAxes.axisSecondary, 0);
+                bMovePrimary = bMoveSecondary = false;
                 bMoveAxis = false;
                 return;
             }
@@ -659,7 +662,9 @@ namespace ASCOM.StarBookTen
 
                 // Remembered so that Slewing and AbortSlew treat a manual axis move as a slew in
                 // progress.
-                bMoveAxis = Rate != 0;
+                if (Axis == TelescopeAxes.axisPrimary) bMovePrimary = Rate != 0;
+                else bMoveSecondary = Rate != 0;
+                bMoveAxis = bMovePrimary || bMoveSecondary;
                 msg += ", bMoveAxis:" + bMoveAxis.ToString();
                 SysLog.WriteLog(0, "MoveAxis OK.", msg);
             }
@@ -838,7 +843,7 @@ namespace ASCOM.StarBookTen
                 {
                     double lon, lat;
                     int tmzone;
-                    httpcom.GetPlace(out lon, out lat, out tmzone);
+                    if (!httpcom.GetPlace(out lon, out lat, out tmzone)) throw new DriverException("SiteLatitude");
                     lat = value;
                     httpcom.SetPlace (lon, lat, tmzone);
                     ReStartTracking();
@@ -873,7 +878,7 @@ namespace ASCOM.StarBookTen
                 {
                     double lon, lat;
                     int tmzone;
-                    httpcom.GetPlace(out lon, out lat, out tmzone);
+                    if (!httpcom.GetPlace(out lon, out lat, out tmzone)) throw new DriverException("SiteLongitude");
                     lon = value;
                     httpcom.SetPlace(lon, lat, tmzone);
                     ReStartTracking();
