@@ -16,16 +16,16 @@ namespace GARVAVO
     public delegate void CAMERA_SNAP_PROC(IntPtr handle, IntPtr pFrameBuffer, ref stImageInfo pFrameInfo, IntPtr lpParam);
 
     /// <summary>
-    /// Fields are 64-bit long in C#, so this struct is 32 bytes; its size must match the native
+    /// Fields are 32-bit int in C#, so this struct is 16 bytes; its size must match the native
     /// layout or every field after WinRect in DisplayWindow is misread.
     /// </summary>
     [StructLayout(LayoutKind.Sequential)]
     public struct RECT
     {
-        public long left;
-        public long top;
-        public long right;
-        public long bottom;
+        public int left;
+        public int top;
+        public int right;
+        public int bottom;
     }
 
     [StructLayout(LayoutKind.Sequential)]
