@@ -16,14 +16,14 @@ namespace ASCOM.SynScanMobile
         /// <summary>
         /// The checkboxes write into the settings as they are toggled, so the settings already hold
         /// the new values here. Only the OK button gives DialogResult.OK. Any other way of closing
-        /// resets the settings instead of saving them.
+        /// reloads the saved settings instead of saving them.
         /// </summary>
         private void AdvSetupForm_FormClosed(object sender, FormClosedEventArgs e)
         {
             if (DialogResult == DialogResult.OK) {
                 Properties.Settings.Default.Save();
             } else {
-                Properties.Settings.Default.Reset();
+                Properties.Settings.Default.Reload();
             }
         }
 
