@@ -22,6 +22,7 @@ namespace ASCOM.CALRANOR
       // TucamDispose stops it.
       timer = new System.Timers.Timer(1000);
       timer.Elapsed += new System.Timers.ElapsedEventHandler(Temperature_timer );
+      timer.SynchronizingObject = this;
       timer.AutoReset = true;
       timer.Enabled = true;
     }
@@ -129,7 +130,7 @@ namespace ASCOM.CALRANOR
 
       valInfo.nTextSize = 64;
 
-      string chvalText = "000000000000000000000000000";
+      string chvalText = new string('0', valInfo.nTextSize);
 
       valInfo.pText = Marshal.StringToHGlobalAnsi(chvalText);
 
@@ -226,7 +227,7 @@ namespace ASCOM.CALRANOR
         string chvalText = "00000000000000000000000000000000000000000000000000000000000000000";
         string chNull = "000000000000000000000000000";
 
-        valInfo.pText = Marshal.StringToHGlobalAnsi(chNull);
+        valInfo.pText = Marshal.StringToHGlobalAnsi(chvalText);
 
         // The chip register text is shown as the SN. A failed read clears the label rather than
         // leaving its placeholder.
@@ -250,8 +251,8 @@ namespace ASCOM.CALRANOR
         if (TUCAMRET.TUCAMRET_SUCCESS == TUCAMERA.TUCamera.TUCAM_Dev_GetInfo(m_opCam.hIdxTUCam, ref valInfo))
         {
           // An nValue of 0 means the ID came back as text. It is shown on two lines split at
-          // nTextSize / 2, e.g. 64 gives two 32-character halves. The text must be at least
-          // nTextSize characters long for both Substring calls to succeed.
+          // nTextSize / 2, e.g. 64 gives two 32-character halves. A shorter text gives shorter
+          // halves.
           if ( valInfo.nValue == 0 )
           {
             int nStrLen = valInfo.nTextSize / 2;
@@ -259,8 +260,8 @@ namespace ASCOM.CALRANOR
             string valText_1 = chNull;
             string valText_2 = chNull;
             valText = Marshal.PtrToStringAnsi(valInfo.pText);
-            valText_1 = valText.Substring(0, nStrLen);
-            valText_2 = valText.Substring(nStrLen, nStrLen);
+            valText_1 = valText.Substring(0, Math.Min(nStrLen, valText.Length));
+            valText_2 = valText.Length > nStrLen ? valText.Substring(nStrLen, Math.Min(nStrLen, valText.Length - nStrLen)) : "";
             this.Label_FSN.Text = valText_1 + "\r\n" + valText_2;
           }
           else
@@ -346,7 +347,7 @@ namespace ASCOM.CALRANOR
         double CurrentT = 0;
 
         valText.nTextSize = 64;
-        string chvalText = "000000000000000000000000000";
+        string chvalText = new string('0', valText.nTextSize);
         valText.pText = Marshal.StringToHGlobalAnsi(chvalText);
 
         attrCapa.idCapa = (int)TUIDC.TUIDC_RESOLUTION;
