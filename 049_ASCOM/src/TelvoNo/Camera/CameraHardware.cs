@@ -810,7 +810,7 @@ namespace ASCOM.TelvoNo.Camera
                 }
                 else
                 {
-                    // The start time is the local clock reading taken in StartExposure, formatted
+                    // The start time is the UTC clock reading taken in StartExposure, formatted
                     // to whole seconds.
                     string exposureStartString = exposureStart.ToString("yyyy-MM-ddTHH:mm:ss");
                     LogMessage("LastExposureStartTime Get", exposureStartString.ToString());
@@ -1112,7 +1112,7 @@ namespace ASCOM.TelvoNo.Camera
             // even if that call throws. LastExposureDuration and LastExposureStartTime return them
             // only while ImageReady is true.
             cameraLastExposureDuration = Duration;
-            exposureStart = DateTime.Now;
+            exposureStart = DateTime.UtcNow;
 
             cameraBackend.StartExposure(Duration, Light);
 
