@@ -260,6 +260,7 @@ namespace ASCOM.TelvoNo.CameraSDK.Touptek
             this.outputMode = outputMode;
             // Any previous handle is closed first so reconnecting does not leave two open.
             toupcam?.Close();
+            this.toupcam = null;
             this.isDisconnected = false;
 
             var cameras = Toupcam.EnumV2();
