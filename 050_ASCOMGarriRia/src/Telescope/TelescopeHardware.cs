@@ -446,13 +446,12 @@ namespace ASCOM.GarriRia.Telescope
                         }
                     }
                     // If the connection fails, it is stopped again so that no half-open link
-                    // remains. The property then returns silently with connectedState false; no
-                    // exception reaches the client.
+                    // remains. The property then throws a DriverException with connectedState false.
                     connectedState = device.StartConnection(param);
                     if(connectedState != true)
                     {
                         device.StopConnection();
-                        return;
+                        throw new DriverException("Failed to connect to the device");
                     }
                 }
                 else
@@ -1495,11 +1494,14 @@ namespace ASCOM.GarriRia.Telescope
 
         internal static void SyncToTarget()
         {
+            if (!TelescopeUtil.IsValidateRightAscension(_targetRightAscension) || !TelescopeUtil.IsValidateDeclination(_targetDeclination))
+            {
+                throw new InvalidValueException("SyncToTarget");
+            }
             if (_isAtPark)
                 throw new ParkedException();
-            // Syncs to the target the device holds; the driver's stored target values are not
-            // passed in.
-            if (!device.AlignTarget())
+            // Syncs to the driver's stored target values.
+            if (!device.AlignRaDec(_targetRightAscension, _targetDeclination))
                 throw new DriverException("Failed to send command");
             _isAtHome = false;
         }
