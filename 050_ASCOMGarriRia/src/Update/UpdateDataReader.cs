@@ -76,6 +76,11 @@ namespace ASCOM.GarriRia.Update
 
                     if (record.type == "S7")
                     {
+                        if (buffer.Count > 0)
+                        {
+                            yield return new UpdateQuery(MAX_SEND_SIZE, startAddress, buffer.ToArray());
+                        }
+
                         yield break;
                     }
 
@@ -140,14 +145,15 @@ namespace ASCOM.GarriRia.Update
 
                         yield return updateQuery;
                     }
-                    else if (_firmwareUpdateData[i + 1].address - startAddress > MAX_SEND_SIZE)
+                    else if (_firmwareUpdateData[i + 1].address - startAddress > MAX_SEND_SIZE
+                             || (_firmwareUpdateData[i + 1].address >= 0xfe7f5d00 && _firmwareUpdateData[i + 1].address <= 0xfe7f5dff))
                     {
                         var data = buffer.ToArray();
                         var updateQuery = new UpdateQuery(MAX_SEND_SIZE, startAddress, data);
 
                         buffer.Clear();
 
-                        startAddress = _firmwareUpdateData[i + 1].address;
+                        startAddress = 0;
 
                         yield return updateQuery;
                     }
