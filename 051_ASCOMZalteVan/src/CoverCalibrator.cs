@@ -440,10 +440,20 @@ namespace ASCOM.ZalteVan
                         // this connect after three seconds.
                         objSerial.ReceiveTimeout = 3;
                         string[] version_position;
-                        // The first terminated reply holds the model before its 'A'. Only element
-                        // 0 of the split is used.
-                        version_position = objSerial.ReceiveTerminated("A").Split('A');
-                        firmware = objSerial.ReceiveTerminated("A");
+                        try
+                        {
+                            // The first terminated reply holds the model before its 'A'. Only element
+                            // 0 of the split is used.
+                            version_position = objSerial.ReceiveTerminated("A").Split('A');
+                            firmware = objSerial.ReceiveTerminated("A");
+                        }
+                        catch (Exception)
+                        {
+                            objSerial.Connected = false;
+                            connectedState = false;
+                            objSerial.Dispose();
+                            throw;
+                        }
                         // Removes the trailing 'A' so the firmware text can be parsed as a number.
                         firmware = firmware.Split('A')[0];
                         model = version_position[0];
