@@ -5,6 +5,7 @@ using ASCOM.DeviceInterface;
 using ASCOM.Utilities;
 using System;
 using System.Collections;
+using System.Globalization;
 using System.IO.Ports;
 using System.Runtime.InteropServices;
 using System.Threading.Tasks;
@@ -454,7 +455,7 @@ namespace ASCOM.SyvoRix
                 // then 12.34. The reverse sign is applied again, and backlashdirection removes the
                 // padding. In the example above, a report of -10.5 moves the position by -10.5 +
                 // 0.5 = -10.
-                double output = Convert.ToDouble(mmm[0]) * 100;
+                double output = Convert.ToDouble(mmm[0], CultureInfo.InvariantCulture) * 100;
                 mmm[0] = ((int)output).ToString();
 
                 rotatorPosition = oldpos + reversecoefficient * (float)Convert.ToDouble(mmm[0]) / 100 + backlashdirection;
@@ -530,7 +531,7 @@ namespace ASCOM.SyvoRix
                 string[] responses = new string[] { objSerial.ReceiveTerminated("A") };
                 string[] mmm = responses[0].Split('A');
 
-                double output = Convert.ToDouble(mmm[0]) * 100;
+                double output = Convert.ToDouble(mmm[0], CultureInfo.InvariantCulture) * 100;
                 mmm[0] = ((int)output).ToString();
 
                 rotatorPosition = oldpos + reversecoefficient * (float)Convert.ToDouble(mmm[0]) / 100 + backlashdirection;
@@ -709,7 +710,7 @@ namespace ASCOM.SyvoRix
                 string[] responses = new string[] { objSerial.ReceiveTerminated("A") };
                 string[] mmm = responses[0].Split('A');
 
-                double output = Convert.ToDouble(mmm[0]) * 100;
+                double output = Convert.ToDouble(mmm[0], CultureInfo.InvariantCulture) * 100;
                 mmm[0] = ((int)output).ToString();
 
                 // The mechanical report is applied first; both positions move by the same reported
@@ -725,10 +726,9 @@ namespace ASCOM.SyvoRix
                 objSerial.ClearBuffers();
 
                 // After the position is saved, both values are normalised again. The sky position
-                // is taken from the requested target, including any backlash padding, rather than
-                // from the device report.
+                // keeps the value derived from the device report.
                 mechanicalPosition = (float)astroUtilities.Range((double)mechanicalPosition, 0, true, 360, false);
-                rotatorPosition = (float)astroUtilities.Range((double)Position, 0, true, 360, false);
+                rotatorPosition = (float)astroUtilities.Range((double)rotatorPosition, 0, true, 360, false);
 
             }
 
