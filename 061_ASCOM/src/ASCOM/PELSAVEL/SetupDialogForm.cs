@@ -758,6 +758,16 @@ namespace ASCOM.PELSAVEL
         private Label labelReadMode;
         private NumericUpDown numUpDwGain;
         private NumericUpDown numUpDwOffset;
+        private IntPtr queryHandle = IntPtr.Zero;
+
+        private void closeQueryHandle()
+        {
+            if (queryHandle != IntPtr.Zero)
+            {
+                libqhyccd.CloseNORRETIA(queryHandle);
+                queryHandle = IntPtr.Zero;
+            }
+        }
 
         private void get_SDKVersion()
         {
@@ -787,8 +797,18 @@ namespace ASCOM.PELSAVEL
         {
             // Cancel does not call SaveProperties, so Common keeps its earlier values.
             this.coboCamereName.ResetText();
+            closeQueryHandle();
             Dispose();
 
+        }
+
+        protected override void OnFormClosed(FormClosedEventArgs e)
+        {
+            if (DialogResult != DialogResult.OK)
+            {
+                closeQueryHandle();
+            }
+            base.OnFormClosed(e);
         }
 
         private void BrowseToAscom(object sender, EventArgs e) // Click on ASCOM logo image
@@ -1024,7 +1044,9 @@ namespace ASCOM.PELSAVEL
             {
                 // The handle stays in Common.camhandle. cmdOK_Click closes it when no connection
                 // holds it.
+                closeQueryHandle();
                 Common.camhandle = libqhyccd.OpenNORRETIA(Common.camid);
+                queryHandle = Common.camhandle;
                 if (Common.camhandle != IntPtr.Zero)
                 {
                     libqhyccd.SetNORRETIAStreamMode(Common.camhandle, 0);
@@ -1407,7 +1429,7 @@ namespace ASCOM.PELSAVEL
             // changes the index raises comboBox_presets_SelectedIndexChanged. That handler loads
             // the preset's gain and offset over the values just set from Common.curgain and
             // Common.curoffset, unless the preset's keyword is "-Undefined-".
-            if (comboBox_presets.SelectedIndex == -1)
+            if (comboBox_presets.SelectedIndex == -1 && Common.presetIndex == 0)
                 comboBox_presets.SelectedIndex = 0;
             comboBox_presets.SelectedIndex = Convert.ToInt32(Common.presetIndex);
 
