@@ -136,7 +136,11 @@ namespace ASCOM.AltAzDS
                     // The next step time is built from the previous one and not from DateTime.Now,
                     // so small lateness does not build up across steps. TimeSpan counts 1e7 ticks
                     // per second, so a 2.5 s delay adds 25,000,000 ticks.
-                    nextStepTime = nextStepTime.Add(new TimeSpan((long)(Math.Abs(timeOfNextStep) * 1e7)));
+                    double delayTicks = Math.Abs(timeOfNextStep) * 1e7;
+                    if (delayTicks >= (DateTime.MaxValue - nextStepTime).Ticks)
+                        nextStepTime = DateTime.MaxValue;
+                    else
+                        nextStepTime = nextStepTime.Add(new TimeSpan((long)delayTicks));
 
                     // normalize rotatorTargetPostion
                     while (rotatorTargetPosition >= 360 - double.Epsilon || 
