@@ -1178,6 +1178,7 @@ namespace ASCOM.MelreLia
                 if (!cameraImageReady)
                 {
                     LogMessage("ImageArray Get", "Throwing InvalidOperationException because of a call to ImageArray before the first image has been taken!");
+                    throw new ASCOM.InvalidOperationException("Call to ImageArray before the first image has been taken!");
                 }
 
                 // The timeout argument is 10. The copy below reads pImgBuf, which holds the padded
@@ -1280,6 +1281,7 @@ namespace ASCOM.MelreLia
                 if (!cameraImageReady)
                 {
                     LogMessage("ImageArrayVariant Get", "Throwing InvalidOperationException because of a call to ImageArrayVariant before the first image has been taken!");
+                    throw new ASCOM.InvalidOperationException("Call to ImageArrayVariant before the first image has been taken!");
                 }
 
                 POA.PlayerOneSDK.PlayerOneCameraDLL.POAErrors err = POA.PlayerOneSDK.PlayerOneCameraDLL.POAGetImageData(cameraProp.cameraID, pImgBuf, bufferSize, 10);
@@ -1929,14 +1931,10 @@ namespace ASCOM.MelreLia
                 bufferSize = bufSize;
             }
 
-            // The exposure time is sent to the camera only when it differs from the previous
-            // request. cameraLastExposureDuration therefore has to keep matching what the camera
-            // holds.
-            if (cameraLastExposureDuration != Duration)
-            {
-                POA.PlayerOneSDK.PlayerOneCameraDLL.POASetConfig(cameraProp.cameraID, POA.PlayerOneSDK.PlayerOneCameraDLL.POAConfig.POA_EXP, Duration, false);
-                cameraLastExposureDuration = Duration;
-            }
+            // The exposure time is sent to the camera on every request, and
+            // cameraLastExposureDuration records the requested value.
+            POA.PlayerOneSDK.PlayerOneCameraDLL.POASetConfig(cameraProp.cameraID, POA.PlayerOneSDK.PlayerOneCameraDLL.POAConfig.POA_EXP, Duration, false);
+            cameraLastExposureDuration = Duration;
 
             POA.PlayerOneSDK.PlayerOneCameraDLL.POACameraState cameraState;
             POA.PlayerOneSDK.PlayerOneCameraDLL.POAGetCameraState(cameraProp.cameraID, out cameraState);
