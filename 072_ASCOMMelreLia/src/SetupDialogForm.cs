@@ -147,7 +147,7 @@ namespace ASCOM.MelreLia
                     }
                     if (camPro.SN == Properties.Settings.Default.SN)
                     {
-                        index_Select = i;
+                        index_Select = camPropList.Count;
                     }
                     this.comboBox_Cameras.Items.Add(camPro.cameraModelName);
                     camPropList.Add(camPro);
