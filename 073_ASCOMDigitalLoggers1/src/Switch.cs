@@ -282,19 +282,34 @@ namespace ASCOM.DigitalLoggers1
 			//
 			do
 			{
-				// This loop has no upper bound and waits until curl exits. The 10-second limit
-				// below is checked only after the process has ended.
+				// The loop ends when curl exits or when 10 seconds have passed, whichever comes
+				// first.
 				System.Threading.Thread.Sleep(100);
-			} while (process.HasExited == false);
+			} while (process.HasExited == false && (System.DateTime.Now - StartTime).TotalSeconds <= 10);
 
+			if (process.HasExited == false)
+			{
+				try
+				{
+					process.Kill();
+				}
+				catch (InvalidOperationException)
+				{
+				}
+				ReturnStatus = false;
+			}
+			else if (process.ExitCode != 0)
+			{
+				ReturnStatus = false;
+			}
 			process.Dispose();
 
 			//
 			//	Time to complete command
 			//
 			EndTime = System.DateTime.Now;
-			// Only the elapsed time decides the result. curl's exit code and the HTTP status are
-			// never read, so a request that returns quickly counts as success.
+			// A run still going after 10 seconds, or one that ends with a nonzero curl exit code,
+			// counts as failure. With -f, an HTTP error status gives a nonzero exit code.
 			if ((EndTime - StartTime).TotalSeconds > 10)
 			{
 				ReturnStatus = false;
@@ -395,7 +410,7 @@ namespace ASCOM.DigitalLoggers1
 			// m_CmdParameters is shared by every request. This command must run before the loop
 			// below, because each GetSwitchOnOff call rebuilds it.
 			m_CmdParameters = String.Empty;
-			m_CmdParameters += "-u ";
+			m_CmdParameters += "-f -u ";
 			m_CmdParameters += QuoteArgument(m_User + ":" + m_Passcode);
 			m_CmdParameters += " -H ";
 			m_CmdParameters += "\"Accept: application/json\"  ";
@@ -407,7 +422,7 @@ namespace ASCOM.DigitalLoggers1
 			LogMessage("ValidateSwitchAccess", LoggableCmdParameters());
 
 			// The response listing the outlet names is not parsed. Access counts as valid whenever
-			// curl finishes within 10 seconds.
+			// curl succeeds within 10 seconds.
 			if (ExecuteCmd())
 			{
 				LogMessage("ValidateSwitchAccess", "ExecuteCmd() successful");
@@ -434,7 +449,7 @@ namespace ASCOM.DigitalLoggers1
 		private void GetSwitchOnOff( int OutletNbr )
 		{
 			m_CmdParameters = String.Empty;
-			m_CmdParameters += "-u ";
+			m_CmdParameters += "-f -u ";
 			m_CmdParameters += QuoteArgument(m_User + ":" + m_Passcode);
 			m_CmdParameters += " -H ";
 			m_CmdParameters += "\"Accept: application/json\"  ";
@@ -454,9 +469,9 @@ namespace ASCOM.DigitalLoggers1
 				LogMessage("GetSwitchOnOff", "Cmd Successful");
 				if (GetResults())
 				{
-					// Any first line that does not contain the text "false" is taken as on. This
-					// includes a body that does not describe the outlet state.
-					if (m_ResultsData.Contains("false"))
+					// Only a first line that contains the text "true" is taken as on. Any other
+					// body leaves the outlet reported as off.
+					if (!m_ResultsData.Contains("true"))
 					{
 						m_OutletStatus[OutletNbr] = false;
 					}
@@ -663,7 +678,7 @@ namespace ASCOM.DigitalLoggers1
 			LogMessage("SetSwitch", "Setting switch to On or Off: " + OnOff);
 
 			m_CmdParameters = String.Empty;
-			m_CmdParameters += "-u ";
+			m_CmdParameters += "-f -u ";
 			m_CmdParameters += QuoteArgument(m_User + ":" + m_Passcode);
 			// This request has no -o, so the device's reply is not written to the results file.
 			// The file keeps the last GET response.
@@ -687,7 +702,7 @@ namespace ASCOM.DigitalLoggers1
 			if (ExecuteCmd())
 			{
 				LogMessage("SetSwitch", "Cmd Successful");
-				// The cached state changes only when curl finished in time. A slow run leaves the
+				// The cached state changes only when curl succeeded in time. A slow run leaves the
 				// previous value in place.
 				m_OutletStatus[id] = SetON;
 				// Each successful switch blocks the caller for one extra second.
