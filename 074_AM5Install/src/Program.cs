@@ -21,6 +21,7 @@ namespace AM5Install
             AddAppID("ASCOM.TorlaRio.Telescope", "ASCOM.TorlaRio.Server.exe", "{6A9332DD-0D01-47C5-A84B-DC1C8D21EC90}");
 
             Console.WriteLine("Over");
+            Environment.ExitCode = ReturnCode;
         }
 
         static private void AddAppID(string progID, string exeName, string sAPPID)
