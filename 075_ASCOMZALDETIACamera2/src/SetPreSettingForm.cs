@@ -209,7 +209,8 @@ namespace ASCOM.ZALDETIACamera2
             // "item" elements are appended until that index exists.
             if (currentRow + 1 > itemsNode.ChildNodes.Count)
             {
-                for (int num = 0; num < (currentRow + 1 - itemsNode.ChildNodes.Count); num++)
+                int nAdd = currentRow + 1 - itemsNode.ChildNodes.Count;
+                for (int num = 0; num < nAdd; num++)
                 {
                     System.Xml.XmlElement itemNode = doc.CreateElement("item");
                     itemsNode.AppendChild(itemNode);
@@ -228,14 +229,14 @@ namespace ASCOM.ZALDETIACamera2
 
                     currentHeader = dataGridView1.Columns[dataGridView1.CurrentCell.ColumnIndex].Name.ToString();
 
-                    // A false result means every cell in the row is null, so the whole item
-                    // element is dropped instead of being kept empty.
+                    // A false result means every cell in the row is null, so the item element
+                    // is emptied but kept, staying aligned with its grid row.
                     if( CheckAndSetXml(item, currentHeader,xmlrow) ){
                         break;
                     }
                     else
                     {
-                        itemsNode.RemoveChild(item);
+                        item.RemoveAll();
                         break;
                     }
               
