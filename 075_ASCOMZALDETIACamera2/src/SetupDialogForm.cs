@@ -1182,11 +1182,12 @@ namespace ASCOM.ZALDETIACamera2
                 {
                     string strGain = ini.readValue(CamInfo.Name, "Gain");
                     int gainValue = 0;
-                    // The slider shows the INI gain rather than the clamped settings value. An
-                    // unreadable entry parses to 0.
+                    // The slider shows the INI gain, held within the slider's range, rather than
+                    // the settings value. An unreadable entry parses to 0.
                     int.TryParse(strGain, out gainValue);//文件损坏返回0
+                    gainValue = Math.Max(Min, Math.Min(Max, gainValue));
                     trackBarGain.Value = gainValue;
-                    labelValGain.Text = strGain;//刷新
+                    labelValGain.Text = gainValue.ToString();//刷新
                 }
 
             }
@@ -1525,7 +1526,7 @@ namespace ASCOM.ZALDETIACamera2
             }
             if (CamInfo.ElecPerADU > 0)
             {
-                Properties.Settings.Default.Offset = Offset_LowestRN;
+                Properties.Settings.Default.Offset = Offset_HighestDR;
             }
             else
             {
@@ -1651,7 +1652,7 @@ namespace ASCOM.ZALDETIACamera2
             }
             if (CamInfo.ElecPerADU > 0)
             {
-                Properties.Settings.Default.Offset = Offset_LowestRN;
+                Properties.Settings.Default.Offset = Offset_UnityGain;
             }
             else
             {
