@@ -105,7 +105,10 @@ namespace ASCOM.TorlaRio
         }
         private void stoptimer(object source, ElapsedEventArgs e)
         {
-            isTimerDown = false;
+            if (source == timer)
+            {
+                isTimerDown = false;
+            }
         }
         public void searchBle()
         {
@@ -128,6 +131,8 @@ namespace ASCOM.TorlaRio
         public void sendConnectBle(BleDeviceInfo dev)
         {
             bluetooth.SelectDeviceFromIdAsync(dev.Mac);
+            timer.Stop();
+            isTimerDown = true;
             System.Timers.Timer tipTimer = new System.Timers.Timer
             {
                 AutoReset = false,
@@ -135,6 +140,7 @@ namespace ASCOM.TorlaRio
                 Interval = 15000
             };
             tipTimer.Elapsed += new ElapsedEventHandler(stoptimer);
+            timer = tipTimer;
             tipTimer.Start();
         }
 
@@ -348,10 +354,12 @@ namespace ASCOM.TorlaRio
 
         /// <summary>
         /// Follows the same one-shot rule as SetConnectionMode: the first call after a BLE connect
-        /// only clears SendIsBleConnect. Nothing here closes the BLE link or clears isBleConnect.
+        /// only clears SendIsBleConnect. Nothing here closes the BLE link; isBleConnect is cleared
+        /// so commands stop going over BLE.
         /// </summary>
         public void DisConnect()
         {
+            isBleConnect = false;
         if (SendIsBleConnect == true)
             {
                 SendIsBleConnect = false;
@@ -368,8 +376,7 @@ namespace ASCOM.TorlaRio
             }
         }
         /// <summary>
-        /// Once isBleConnect is true it is never cleared in this class, so this reports connected
-        /// from then on.
+        /// Once isBleConnect is true this reports connected until DisConnect clears it.
         /// </summary>
         public Boolean GetConnectionStatus()
         {
@@ -510,13 +517,22 @@ namespace ASCOM.TorlaRio
             return bIsSocketOpen;
         }
         /// <summary>
-        /// Assumes OpenSocket has created tcpSocket. If it was never opened, this throws on a null
-        /// socket.
+        /// Does nothing beyond clearing the flag if OpenSocket never created tcpSocket.
         /// </summary>
         void CloseSocket()
         {
             bIsSocketOpen = false;
-            tcpSocket.Shutdown(SocketShutdown.Both);
+            if (tcpSocket == null)
+            {
+                return;
+            }
+            try
+            {
+                tcpSocket.Shutdown(SocketShutdown.Both);
+            }
+            catch
+            {
+            }
             tcpSocket.Close();
         }
         Boolean GetSocketStatus()
@@ -2083,8 +2099,7 @@ namespace ASCOM.TorlaRio
         /// <summary>
         /// Replies come back through Bluetooth_ValueChanged on another thread. This method polls
         /// isMessageDown under locker2 every 100 ms, for 30 tries, about 3 seconds. On timeout it
-        /// still returns bleValuel, which then holds the last reply received, possibly one for an
-        /// earlier command.
+        /// returns an empty string.
         /// </summary>
         string SendCmdAndGetData_Ble(String strCmd, CMD_ACTION action)
         {
@@ -2096,6 +2111,10 @@ namespace ASCOM.TorlaRio
                 }
                 try
                 {
+                    lock (locker2)
+                    {
+                        isMessageDown = false;
+                    }
                     BleSend(strCmd);
 
                     showMessage("--> ", strCmd);
@@ -2120,6 +2139,7 @@ namespace ASCOM.TorlaRio
                     if(times >= 30)
                     {
                         showMessage("time out after 3 seconds",strCmd);
+                        return "";
                     }
                     showMessage("<--", bleValuel);
                     return bleValuel;
