@@ -231,7 +231,8 @@ namespace ASCOM.TorlaRio
 
             if (cbFWType.SelectedIndex == 0)
             {
-                    int allVer = int.Parse(ExtractVersion(strFilePath).Replace(".", ""));
+                    int allVer;
+                    int.TryParse(ExtractVersion(strFilePath).Replace(".", ""), out allVer);
                     if (!(TelescopeHardware.MountGp08.Contains("1"))&&(allVer < 144))
                     {
 
