@@ -10,6 +10,7 @@ namespace ASCOM.TorlaRio
     public class TelescopeHardwareThread
     {
         private bool bIsFreshDataThreadRunning = false;
+        private readonly object m_freshDataStartLock = new object();
         private volatile bool m_bIsStopFreshData = false;
         /// <summary>
         /// Starts signalled so a wait before any poll thread has run returns at once; the thread
@@ -42,13 +43,17 @@ namespace ASCOM.TorlaRio
 
         public void StartToFreshData()
         {
-            // The running flag is only set inside the new thread, so two quick calls can both pass
-            // this check and start two pollers.
-            if (!bIsFreshDataThreadRunning)
+            // The running flag is checked and set under a lock before the thread starts, so two
+            // quick calls cannot both start a poller.
+            lock (m_freshDataStartLock)
             {
-                m_bIsStopFreshData = false;
-                Thread freshDataThread = new Thread(FreshDataThead);
-                freshDataThread.Start();
+                if (!bIsFreshDataThreadRunning)
+                {
+                    m_bIsStopFreshData = false;
+                    bIsFreshDataThreadRunning = true;
+                    Thread freshDataThread = new Thread(FreshDataThead);
+                    freshDataThread.Start();
+                }
             }
         }
 
