@@ -163,9 +163,14 @@ namespace ASCOM.TorlaRio
             }
 
             nD = (int)(fDMS);
-            // Minutes and seconds are truncated, not rounded, from whole seconds; 10.5 gives 10
-            // degrees, 1800 seconds, so 30 minutes and 0 seconds.
-            int nTotalSeconds = (int)((fDMS - nD) * 3600);
+            // Minutes and seconds come from the fraction rounded to whole seconds, a full degree
+            // being carried; 10.5 gives 10 degrees, 1800 seconds, so 30 minutes and 0 seconds.
+            int nTotalSeconds = (int)Math.Round((fDMS - nD) * 3600);
+            if (nTotalSeconds >= 3600)
+            {
+                nD++;
+                nTotalSeconds -= 3600;
+            }
             nM = nTotalSeconds / 60;
             nS = nTotalSeconds - nM * 60;
         }
