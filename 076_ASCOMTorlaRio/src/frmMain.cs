@@ -828,8 +828,9 @@ namespace ASCOM.TorlaRio
                     if (!isbleconnected)
                     {
                         // The first 10 characters of the device name select the error dialog's
-                        // type. Names shorter than 10 characters make Substring throw.
-                        string type = Dev.DeviceName.Substring(0, 10);
+                        // type. Shorter names are used whole.
+                        string devName = Dev.DeviceName ?? "";
+                        string type = devName.Length >= 10 ? devName.Substring(0, 10) : devName;
                         Error ll = new Error();
                         // The error dialog can start a new search through SearchBle.
                         ll.Search += SearchBle;
@@ -1408,6 +1409,8 @@ namespace ASCOM.TorlaRio
             DialogResult dResult = MessageBox.Show(strToDo, strTitle, MessageBoxButtons.YesNo, MessageBoxIcon.Question);
             if (dResult == DialogResult.No)
             {
+                m_bModeSelectedByClick = false;
+                RefreshUI();
                 return;
             }
 
