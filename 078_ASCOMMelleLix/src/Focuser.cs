@@ -431,8 +431,14 @@ namespace ASCOM.MelleLix
             Sermutex.WaitOne();
             // Sent under Sermutex so it cannot interleave with a poll already running on this
             // instance.
-            CommandString(":Q000000#", true);
-            Sermutex.ReleaseMutex();
+            try
+            {
+                CommandString(":Q000000#", true);
+            }
+            finally
+            {
+                Sermutex.ReleaseMutex();
+            }
         }
 
         public bool IsMoving
@@ -454,8 +460,15 @@ namespace ASCOM.MelleLix
                     tl.LogMessage("IsMoving Get", "Waiting on Mutex");
                     Sermutex.WaitOne();
                     IsMovingNextCall = Now + Delay_Between_IsMoving_Calls;
-                    string rtmp = CommandString(":W000000#", true);
-                    Sermutex.ReleaseMutex();
+                    string rtmp;
+                    try
+                    {
+                        rtmp = CommandString(":W000000#", true);
+                    }
+                    finally
+                    {
+                        Sermutex.ReleaseMutex();
+                    }
                     tl.LogMessage("IsMoving Get", "Mutex released");
 
                     //
@@ -606,8 +619,15 @@ namespace ASCOM.MelleLix
                     tl.LogMessage("Position Get", "Waiting on Mutex");
                     Sermutex.WaitOne();
                     PositionNextCall = Now + Delay_Between_Position_Calls;
-                    string respos = CommandString(":S000000#", true); //update the hercules and read actual position
-                    Sermutex.ReleaseMutex();
+                    string respos;
+                    try
+                    {
+                        respos = CommandString(":S000000#", true); //update the hercules and read actual position
+                    }
+                    finally
+                    {
+                        Sermutex.ReleaseMutex();
+                    }
                     tl.LogMessage("Position Get", "Mutex released");
 
                     try
