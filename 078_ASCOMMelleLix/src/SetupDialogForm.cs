@@ -141,7 +141,7 @@ namespace ASCOM.MelleLix
                             Thread.Sleep(1800);
                             receivedData = serialPort1.Receive();
                             // A usable reply is exactly 9 characters, starting with ':' and ending
-                            // with '#'. Any other length leaves the link open and the loop goes on
+                            // with '#'. Any other length closes the link and the loop goes on
                             // to the next port.
                             if (receivedData.Length == 9)
                             {
@@ -168,6 +168,10 @@ namespace ASCOM.MelleLix
                                     getport = true;
                                     break;
                                 }
+                            }
+                            else
+                            {
+                                serialPort1.Connected = false;
                             }
                         }
                         catch (Exception)
@@ -673,8 +677,8 @@ namespace ASCOM.MelleLix
 
         /// <summary>
         /// Sends the entered number as the new position. The number is padded to five digits to
-        /// fill the 9-character frame. 1 gives ":S000001#" and 30000 gives ":S030000#". A value
-        /// above 99999 gives six digits and a 10-character frame.
+        /// fill the 9-character frame. 1 gives ":S000001#" and 30000 gives ":S030000#". Text that
+        /// is not a number, or a value outside 0 to 99999, is not sent.
         /// </summary>
         private void buttonzero_Click(object sender, EventArgs e)
         {
@@ -693,7 +697,9 @@ namespace ASCOM.MelleLix
             }
             serialPort1.ClearBuffers();
             string TextBox2String = zeroposition.Text.Trim();
-            int steps = System.Convert.ToInt32(TextBox2String);
+            int steps;
+            if (!int.TryParse(TextBox2String, out steps) || steps < 0 || steps > 99999)
+                return;
             string s4st = string.Format("{0:00000}", steps);
             string command4 = ":S0" + s4st + "#";
             serialPort1.Transmit(command4);
