@@ -59,7 +59,7 @@ namespace ASCOM.EAF
 
         /// <summary>
         /// Fires once per second while a reconnect is pending. System.Timers.Timer raises Elapsed
-        /// on a thread-pool thread, so timeout runs alongside calls from the client.
+        /// on a thread-pool thread, so timeout takes m_lock to run apart from calls from the client.
         /// </summary>
         private System.Timers.Timer m_timer;
         private bool m_bCanStartReconnectTimer;
@@ -68,6 +68,7 @@ namespace ASCOM.EAF
         /// m_bCanStartReconnectTimer stays false, so the timer is not restarted.
         /// </summary>
         private bool m_bMyConnection;
+        private readonly object m_lock = new object();
         public Focuser()
         {
             m_timer = new System.Timers.Timer(1000);
@@ -93,6 +94,7 @@ namespace ASCOM.EAF
         /// </summary>
         private void timeout(object source, ElapsedEventArgs e)
         {
+            lock (m_lock)
             if (m_iReconnectCount < 5 && !m_bMyConnection)
             {
                 m_iReconnectCount++;
@@ -294,6 +296,8 @@ namespace ASCOM.EAF
         /// </summary>
         private void reconnect()
         {
+            if (!bConnected)
+                return;
             EAFdll.EAF_ERROR_CODE err = EAFdll.Open(EAFInfo.ID);
             if (err != 0)
             {
@@ -316,6 +320,7 @@ namespace ASCOM.EAF
                 // With Reconnect on, a removal closes the handle and starts the timer only once,
                 // and bConnected stays true while retries run. With Reconnect off, a removal
                 // disconnects at once through Link.
+                lock (m_lock)
                 if (Properties.Settings.Default.Reconnect)
                 {
                     if (!checkConncetion())
@@ -324,6 +329,7 @@ namespace ASCOM.EAF
                         {
                             m_bMyConnection = false;
                             EAFdll.Close(EAFInfo.ID);
+                            m_iReconnectCount = 0;
                             m_timer.Start();
                             m_bCanStartReconnectTimer = false;
                         }
@@ -340,6 +346,7 @@ namespace ASCOM.EAF
             }
             set
             {
+                lock (m_lock)
                 if (value)
                 {
                     int eafCount = EAFdll.GetNum();
@@ -375,6 +382,7 @@ namespace ASCOM.EAF
                 else
                 {
                     bConnected = false;
+                    m_timer.Stop();
                     EAFdll.Close(EAFInfo.ID);
                 }
             }
