@@ -536,8 +536,13 @@ namespace ASCOM.EAF
                 return;
             }
 
-            // Non-numeric or out-of-range text makes Convert.ToInt32 throw.
-            Int32 target_stepps = Convert.ToInt32(textBox_target_step.Text);
+            // Non-numeric or out-of-range text shows the valid range and nothing moves.
+            Int32 target_stepps;
+            if (!Int32.TryParse(textBox_target_step.Text, out target_stepps))
+            {
+                WarnExceedStepLimit();
+                return;
+            }
             // A negative entry is mirrored, so -500 becomes 500 and the box is corrected to match.
             if (target_stepps < 0)
             {
@@ -677,7 +682,9 @@ namespace ASCOM.EAF
                 // Works from the displayed position, not a fresh device read.
                 Int32 steps_cur = Math.Abs(Convert.ToInt32(label_currentStep.Text));
 
-                Int32 target_stepps = Convert.ToInt32(textBox_move_step.Text);
+                Int32 target_stepps;
+                if (!Int32.TryParse(textBox_move_step.Text, out target_stepps))
+                    return;
                 if (target_stepps < 0)
                 {
                     target_stepps = Math.Abs(target_stepps);
@@ -715,7 +722,9 @@ namespace ASCOM.EAF
             if (label_currentStep.Text.Length > 0 && textBox_move_step.Text.Length > 0)
             {
                 Int32 steps_cur = Math.Abs(Convert.ToInt32(label_currentStep.Text));
-                Int32 target_stepps = Convert.ToInt32(textBox_move_step.Text);
+                Int32 target_stepps;
+                if (!Int32.TryParse(textBox_move_step.Text, out target_stepps))
+                    return;
                 if (target_stepps < 0)
                 {
                     target_stepps = Math.Abs(target_stepps);
@@ -757,14 +766,17 @@ namespace ASCOM.EAF
 
         private void textBox_move_step_TextChanged(object sender, EventArgs e)
         {
-            Properties.Settings.Default.StepInc = Convert.ToInt32(textBox_move_step.Text);
+            Int32 stepInc;
+            if (Int32.TryParse(textBox_move_step.Text, out stepInc))
+                Properties.Settings.Default.StepInc = stepInc;
         }
 
 
 		int iMaxStep = -1;
 		private void textBox_maxstep_TextChanged(object sender, EventArgs e)
 		{
-			iMaxStep = Convert.ToInt32(textBox_maxstep.Text);
+			if (!Int32.TryParse(textBox_maxstep.Text, out iMaxStep))
+				return;
 			// 20201206,当版本不大于3.3.5的时，最大值为60000
 
 			// 20210625EAF版本是322位级（3.2.2）
@@ -817,7 +829,9 @@ namespace ASCOM.EAF
 
         private void textBox_backlash_TextChanged(object sender, EventArgs e)
         {
-            Int32 backlash = Convert.ToInt32(textBox_backlash.Text);
+            Int32 backlash;
+            if (!Int32.TryParse(textBox_backlash.Text, out backlash))
+                return;
             // Backlash must be 0..255. An out-of-range entry is replaced by the nearest limit.
             // That assignment fires this handler again and sends the limit, so 300 becomes 255.
             if (backlash >= 0 && backlash <= 255)
