@@ -391,7 +391,10 @@ namespace ASCOM.EFW2
                     throw new ASCOM.InvalidValueException();
                 }
 
-                EFWdll.SetPosition(EFWInfo.ID, value);
+                if (EFWdll.EFW_ERROR_CODE.EFW_SUCCESS != EFWdll.SetPosition(EFWInfo.ID, value))
+                {
+                    throw new ASCOM.DriverException("Communication Failure", 0);
+                }
             }
         }
 
