@@ -118,14 +118,14 @@ namespace ASCOM.EFW2
                     bool bParseError = false;
                     for (int x = 0; x < str.Length; x++)
                     {
-                        ascArd = Convert.ToByte(str[x]);
+                        ascArd = str[x] > 255 ? (byte)0 : Convert.ToByte(str[x]);
                         if (ascArd < 48 || ascArd> 57)
                         {
                             if ((ascArd == 45 || ascArd == 43) && x == 0)
                             {
                                 if (str.Length > x + 1)
                                 {
-                                    byte c = Convert.ToByte(str[x + 1]);
+                                    byte c = str[x + 1] > 255 ? (byte)0 : Convert.ToByte(str[x + 1]);
                                     if (ascArd < 48 || ascArd > 57)
                                     {
                                         continue;
