@@ -19,7 +19,7 @@ namespace ASCOM.EFW2
     [System.Runtime.InteropServices.ComVisible(false)]
     public partial class SetupDialogForm : Form
     {
-        string Lang = System.Globalization.CultureInfo.CurrentCulture.Name;
+        string Lang = System.Globalization.CultureInfo.CurrentCulture.Name.ToLowerInvariant();
 
         private delegate void ControlString(Control control, String text);
         private delegate void ControlAdd(ComboBox control, String text);
@@ -60,8 +60,10 @@ namespace ASCOM.EFW2
             for (int id = 0; id < EFWNum; id++) {
                 EFWdll.EFW_ERROR_CODE err;
                 EFWdll.EFW_INFO temp = new EFWdll.EFW_INFO();
-                err = EFWdll.Open(id);
                 EFWdll.GetID(id, out temp.ID);
+                int prePos;
+                bool bWasOpen = EFWdll.GetPosition(temp.ID, out prePos) == EFWdll.EFW_ERROR_CODE.EFW_SUCCESS;
+                err = EFWdll.Open(temp.ID);
                 err = EFWdll.GetProperty(temp.ID, out temp);
                 // The slot count is overwritten on each pass, so after the loop it holds the last
                 // listed wheel's count until refreshUI reads the selected wheel again.
@@ -86,7 +88,7 @@ namespace ASCOM.EFW2
                     }
                 }
                 else {
-                    if (EFWdll.GetPosition(temp.ID, out pos) == EFWdll.EFW_ERROR_CODE.EFW_SUCCESS) {
+                    if (bWasOpen) {
                         strName += " opened";
                     }
                     else {
@@ -98,6 +100,9 @@ namespace ASCOM.EFW2
                     }
                 }
                 comboBox_filters.Items.Add(strName);
+                if (!bWasOpen) {
+                    EFWdll.Close(temp.ID);
+                }
             }
 
             // Falls back to the first entry when no wheel matched, so a selection is still made
@@ -214,6 +219,11 @@ namespace ASCOM.EFW2
         /// </summary>
         private void refreshUI()
         {
+            if (this.InvokeRequired) {
+                this.Invoke(new MethodInvoker(refreshUI));
+                return;
+            }
+
             EFWdll.EFW_ERROR_CODE err;
             string str;
             byte fw_major, fw_minor, fw_build;
