@@ -80,6 +80,7 @@ namespace EsattoAscomDriver
             {
                 ComPortCombo.SelectedItem = FocuserB.comPort;
             }
+            LogCheck.Checked = FocuserB.logEnabled;
 
         }
 
