@@ -49,6 +49,7 @@ namespace ASCOM.Hub
             // Ticks every 1000 ms and redraws the LEDs through showHubStatus. With the counter
             // cycling to 3, a safe status is refreshed every third tick.
             aTimer = new System.Timers.Timer(showSafetyConditionStatusInterval);
+            aTimer.SynchronizingObject = this;
             aTimer.Elapsed += OnTimedEvent;
             aTimer.Enabled = true;
         }
@@ -418,8 +419,9 @@ namespace ASCOM.Hub
             for (int i = 0; i < thisNumActiveComboBoxes; i++)
             {
                 Label lab = (Label)Controls.Find("isSafeLED" + i, true)[0];
-                // Rows with an empty state have no driver to query and are skipped.
-                if(thisSelectedSubSafetyMonitors[i,2] != "")
+                // Rows with an empty state have no driver to query, and disconnected rows do not
+                // count; both are skipped.
+                if(thisSelectedSubSafetyMonitors[i,2] != "" && thisSubSafetyMonitors[i].Connected)
                 {
                     if (!thisSubSafetyMonitors[i].IsSafe)
 						hubIsUnsafe = true;
@@ -431,11 +433,12 @@ namespace ASCOM.Hub
             }
 			if (hubIsUnsafe || showSafetyConditionSafeStatusCounter == showSafetyConditionSafeStatusfrequency)
                 isSafePanel.BackColor = System.Drawing.Color.LightGray;
+            Refresh();
             System.Threading.Thread.Sleep(100);
             for (int i = 0; i < thisNumActiveComboBoxes; i++)
             {
                 Label lab = (Label)Controls.Find("isSafeLED" + i, true)[0];
-                if(thisSelectedSubSafetyMonitors[i,2] != "") 
+                if(thisSelectedSubSafetyMonitors[i,2] != "" && thisSubSafetyMonitors[i].Connected) 
                 {
                     if (!thisSubSafetyMonitors[i].IsSafe)
                     {
@@ -447,6 +450,7 @@ namespace ASCOM.Hub
 			if (hubIsUnsafe)
             {
                 isSafePanel.BackColor = System.Drawing.Color.Black;
+                Refresh();
                 System.Threading.Thread.Sleep(100);
             }
             for (int i = 0; i < thisNumActiveComboBoxes; i++)
@@ -540,7 +544,7 @@ namespace ASCOM.Hub
 
         private void OnTimedEvent(Object source, System.Timers.ElapsedEventArgs e)
         {
-            // System.Timers raises Elapsed on a thread-pool thread, not on the form's thread.
+            // With SynchronizingObject set to the form, Elapsed is raised on the form's thread.
             showHubStatus();
         }
     }
