@@ -82,6 +82,11 @@ namespace ASCOM.HUBOI
             }
             else
             {
+                if (tl == null)
+                {
+                    tl = new TraceLogger("", "Hubo-i");
+                    ReadProfile();
+                }
                 using (SetupDialogForm F = new SetupDialogForm())
                 {
                     var result = F.ShowDialog();
@@ -261,7 +266,7 @@ namespace ASCOM.HUBOI
             if (SharedResources.bIsPark)
             {
                 // Aborting is refused while parked. Any exception from the controller during the
-                // abort is swallowed, so the caller never sees it fail.
+                // abort is passed on to the caller.
                 throw new InvalidOperationException();
             }
 
@@ -271,6 +276,7 @@ namespace ASCOM.HUBOI
             }
             catch
             {
+                throw;
             }
         }
 
