@@ -1589,10 +1589,9 @@ namespace ASCOM.LORMELOR.APP
             if (Settings.Default.ConnectSecondCamera)
             {
                 tl.LogMessage("ExposureTimer", "Waiting for Main camera and Second camera to report ImageReady");
-                // With a second camera connected this loop exits as soon as either camera reports
-                // ImageReady, so the download that follows can run before the other camera has
-                // finished its frame.
-                while (MainCamera.ImageReady == false && SecondCamera.ImageReady == false)
+                // With a second camera connected this loop waits until every exposing camera
+                // reports ImageReady; the main camera is not exposed when the second is focused.
+                while ((!Settings.Default.FocusSecondCamera && MainCamera.ImageReady == false) || SecondCamera.ImageReady == false)
                 {
                     Thread.Sleep(100);
                 }
