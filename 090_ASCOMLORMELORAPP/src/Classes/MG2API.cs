@@ -109,8 +109,8 @@ namespace ASCOM.LORMELOR.APP.Classes
 
         /// <summary>
         /// Blocks the caller, polling every 100 ms, until the worker has run the query and cleared
-        /// the flag. There is no timeout, so it returns only while the worker loop is running and
-        /// gets to the AgQuery action.
+        /// the flag. There is no timeout; it returns when the worker gets to the AgQuery action or
+        /// once the connection is marked down.
         /// </summary>
         public mg2_AgState AgState
         {
@@ -119,7 +119,7 @@ namespace ASCOM.LORMELOR.APP.Classes
                 AgQueryActive = true;
                 BC.Add(Actions.AgQuery);
 
-                while (AgQueryActive)
+                while (AgQueryActive && _Connected)
                 {
                     Thread.Sleep(100);
                 }
@@ -139,7 +139,7 @@ namespace ASCOM.LORMELOR.APP.Classes
                 AgQueryCalibrationRunning = true;
                 BC.Add(Actions.AgQueryCalibration);
 
-                while (AgQueryCalibrationRunning)
+                while (AgQueryCalibrationRunning && _Connected)
                 {
                     Thread.Sleep(100);
                 }
@@ -190,7 +190,7 @@ namespace ASCOM.LORMELOR.APP.Classes
 
         private Modes _Mode;
 
-        private bool _Connected;
+        private volatile bool _Connected;
 
         private ushort _FirmwareVersion;
 
@@ -235,6 +235,7 @@ namespace ASCOM.LORMELOR.APP.Classes
                     if (ct.IsCancellationRequested)
                     {
                         Console.WriteLine("Cancel requested");
+                        _Connected = false;
                         return;
                     }
                     switch (item)
@@ -333,9 +334,9 @@ namespace ASCOM.LORMELOR.APP.Classes
                     }
                 }
             }
-            catch (OperationCanceledException)
+            catch (Exception)
             {
-                // Cancellation resets all cached device state, so readers see a blank display and
+                // Cancellation or a port failure resets all cached device state, so readers see a blank display and
                 // no LEDs after disconnect.
                 Connection.Close();
                 _Display = new ushort[8192];
@@ -362,6 +363,8 @@ namespace ASCOM.LORMELOR.APP.Classes
             Console.WriteLine(ret);
             if (ret == 0)
             {
+                Cancel = new CancellationTokenSource();
+                ct = Cancel.Token;
                 _Connected = true;
                 _GetDeviceMode();
                 UpdateDisplay();
@@ -370,6 +373,7 @@ namespace ASCOM.LORMELOR.APP.Classes
             }
             else
             {
+                if (ret == 1 && Connection.IsOpen) Connection.Close();
                 _Connecting = false;
                 _Connected = false;
                 return ret;
@@ -415,13 +419,13 @@ namespace ASCOM.LORMELOR.APP.Classes
 
                 ftStatus = myFtdiDevice.GetDeviceList(devList);
 
-                // Spins with no delay or limit until the driver fills in the first description.
-                // With devices present whose first entry never gets a description, this does not
-                // return.
-                while (devList[0].Description == "")
+                // Waits briefly, for a bounded number of tries, until the driver fills in the
+                // first description.
+                for (int Retry = 0; Retry < 10 && devList[0].Description == ""; Retry++)
 
                 {
 
+                    Thread.Sleep(100);
                     ftStatus = myFtdiDevice.GetDeviceList(devList);
 
                 }
@@ -518,13 +522,13 @@ namespace ASCOM.LORMELOR.APP.Classes
 
         /// <summary>
         /// Toggles only between Disabled and Enabled. Any other current state, such as Active,
-        /// becomes Disabled. The write itself goes through the DitherParameter setter, so it is
-        /// queued behind the current action.
+        /// becomes Disabled. The write itself is sent at once on the worker thread, within this
+        /// action.
         /// </summary>
         private void _SetDithering()
         {
             _DitherParameters.enable = _DitherParameters.enable == mg2_ditheringstate.Disabled ? mg2_ditheringstate.Enabled : mg2_ditheringstate.Disabled;
-            DitherParameter = _DitherParameters;
+            ReturnMessage = SetDitheringPrms(_DitherParametersTmp = _DitherParameters);
         }
         public void SetDithering()
         {
@@ -551,7 +555,7 @@ namespace ASCOM.LORMELOR.APP.Classes
             _DitherParameters.size[1] = (byte)PreDecimal;
             Console.WriteLine(x % PreDecimal);
             Console.WriteLine((int)(PreDecimal == 0 ? (byte)(x * 100) : Convert.ToByte((x % PreDecimal) * 100)));
-            DitherParameter = _DitherParameters;
+            ReturnMessage = SetDitheringPrms(_DitherParametersTmp = _DitherParameters);
         }
 
         public void IncreaseDitheringDiameter()
@@ -565,7 +569,7 @@ namespace ASCOM.LORMELOR.APP.Classes
             double PreDecimal = Math.Truncate(x);
             _DitherParameters.size[0] = PreDecimal == 0 ? (byte) (x * 100) : Convert.ToByte((x % PreDecimal) * 100);
             _DitherParameters.size[1] = (byte)PreDecimal;
-            DitherParameter = _DitherParameters;
+            ReturnMessage = SetDitheringPrms(_DitherParametersTmp = _DitherParameters);
         }
 
         public void Dither()
@@ -1171,7 +1175,7 @@ namespace ASCOM.LORMELOR.APP.Classes
 
             if (!ByteCompare(b, new byte[] { 0x00 }))
             {
-                if ((b[0] >> 4 & 0x1) == 1) return 0;
+                if (b.Length > 0 && (b[0] >> 4 & 0x1) == 1) return 0;
                 return 19;
             }
 
