@@ -261,7 +261,7 @@ namespace ASCOM.LORMELOR.APP.Classes
         /// </summary>
         private int _RefreshTime = 100;
         public int RefreshTime { get { return _RefreshTime; } }
-        private bool _Connected = false;
+        private volatile bool _Connected = false;
         private bool _ComplexFunctionRunning = false;
         private double _DitheringDiameter = 2.5;
         private int _DitheringExposures = 15;
@@ -334,10 +334,11 @@ namespace ASCOM.LORMELOR.APP.Classes
                 foreach (Actions item in BC.GetConsumingEnumerable(ct))
                 {
                     // Cancellation noticed after an item was taken returns here. This path skips
-                    // the reset in the catch block and leaves _Connected as it was.
+                    // the reset in the catch block but clears _Connected.
                     if (ct.IsCancellationRequested)
                     {
                         Console.WriteLine("Cancel requested");
+                        _Connected = false;
                         return;
                     }
                     Console.WriteLine(item);
@@ -529,8 +530,8 @@ namespace ASCOM.LORMELOR.APP.Classes
 
         /// <summary>
         /// The getter blocks its caller, polling every 100 ms, until the worker has run
-        /// GetDitherParams. Calling it from the worker thread would wait forever, because only the
-        /// worker sets the flag.
+        /// GetDitherParams or the device is marked disconnected. Calling it from the worker thread
+        /// would wait while connected, because only the worker sets the flag.
         /// </summary>
         public mg3_dithparams DitherParameter
         {
@@ -538,15 +539,14 @@ namespace ASCOM.LORMELOR.APP.Classes
             {
                 ReadDitherSettingsCompleted = false;
                 BC.Add(Actions.GetDitherParams);
-                while (!ReadDitherSettingsCompleted)
+                while (!ReadDitherSettingsCompleted && Connected)
                 {
                     Thread.Sleep(100);
                 }
                 return _DitherParameters;
             }
-            // Stores the value locally and queues a write. The worker-side helpers below go
-            // through this setter, so each change sends the whole local copy as a later
-            // SetDitherParams item.
+            // Stores the value locally and queues a write. The worker-side helpers below write
+            // the whole local copy to the device directly.
             set {
                 _DitherParameters = value;
                 BC.Add(Actions.SetDitherParams);
@@ -573,7 +573,7 @@ namespace ASCOM.LORMELOR.APP.Classes
             // Flips enable between 0 and 1, and any nonzero value counts as on. For example, 1
             // becomes 0, 2 becomes 0 and 0 becomes 1.
             _DitherParameters.enable = (Convert.ToBoolean(_DitherParameters.enable) ? 0 : 1);
-            DitherParameter = _DitherParameters;
+            ReturnMessage = SetDitheringPrms(ref _DitherParameters);
         }
 
         public void DecreaseDitheringDiameter()
@@ -586,7 +586,7 @@ namespace ASCOM.LORMELOR.APP.Classes
             // Steps the local copy by 0.1 with no bounds applied here. Repeated float steps can
             // drift slightly from exact tenths.
             _DitherParameters.diameter -= 0.1F;
-            DitherParameter = _DitherParameters;
+            ReturnMessage = SetDitheringPrms(ref _DitherParameters);
         }
 
         public bool IsDithering { get { return _IsDithering; } private set { _IsDithering = value; } }
@@ -598,7 +598,7 @@ namespace ASCOM.LORMELOR.APP.Classes
         private void _IncreaseDitheringDiameter()
         {
             _DitherParameters.diameter += 0.1F;
-            DitherParameter = _DitherParameters;
+            ReturnMessage = SetDitheringPrms(ref _DitherParameters);
         }
 
         public void DecreaseDitheringExposures()
@@ -611,7 +611,7 @@ namespace ASCOM.LORMELOR.APP.Classes
             // One step per call with no bounds applied here, so the value can reach zero or go
             // negative.
             _DitherParameters.period -= 1;
-            DitherParameter = _DitherParameters;
+            ReturnMessage = SetDitheringPrms(ref _DitherParameters);
         }
 
         public void IncreaseDitheringExposures()
@@ -622,7 +622,7 @@ namespace ASCOM.LORMELOR.APP.Classes
         private void _IncreaseDitheringExposures()
         {
             _DitherParameters.period += 1;
-            DitherParameter = _DitherParameters;
+            ReturnMessage = SetDitheringPrms(ref _DitherParameters);
         }
 
         public void SetDitheringDiameter(double Diameter)
@@ -637,7 +637,7 @@ namespace ASCOM.LORMELOR.APP.Classes
         {
             // Narrowed from double to float before it is written to the device.
             _DitherParameters.diameter = (float)_DitheringDiameter;
-            DitherParameter = _DitherParameters;
+            ReturnMessage = SetDitheringPrms(ref _DitherParameters);
         }
 
         public void SetDitheringExposures(int Exposures)
@@ -649,7 +649,7 @@ namespace ASCOM.LORMELOR.APP.Classes
         private void _SetDitheringExposures()
         {
             _DitherParameters.period = _DitheringExposures;
-            DitherParameter = _DitherParameters;
+            ReturnMessage = SetDitheringPrms(ref _DitherParameters);
         }
 
         public void ReadDitheringState()
