@@ -56,7 +56,18 @@ namespace ASCOM.LORMELOR.APP.Classes
         private static void ReceiveCallback(IAsyncResult AR)
         {
             Socket current = (Socket)AR.AsyncState;
-            int received = current.EndReceive(AR);
+            int received;
+            try
+            {
+                received = current.EndReceive(AR);
+            }
+            catch (SocketException)
+            {
+                // The peer reset the connection.
+                _Clients.Remove(current);
+                current.Close();
+                return;
+            }
             // Zero bytes means the peer closed the connection.
             if (received == 0)
             {
