@@ -208,9 +208,10 @@ namespace ASCOM.LORMELOR.APP.UI.Controls
             // Update Value
             if ((sender as System.Windows.Controls.TextBox) != null)
             {
-                // int.Parse throws FormatException on empty or non-numeric text and
-                // OverflowException outside the int range.
-                Value = int.Parse((sender as System.Windows.Controls.TextBox).Text, System.Globalization.CultureInfo.InvariantCulture);
+                // int.TryParse fails on empty or non-numeric text and outside the int
+                // range; the current value is then kept.
+                int parsed;
+                Value = int.TryParse((sender as System.Windows.Controls.TextBox).Text, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out parsed) ? parsed : _Value;
 
                 this.RaiseValueChanged();
             }
@@ -246,7 +247,8 @@ namespace ASCOM.LORMELOR.APP.UI.Controls
                 // The flag is set before the assignment so the setter accepts the value even
                 // though the text box still has focus.
                 _ValueChanged = true;
-                Value = int.Parse((sender as System.Windows.Controls.TextBox).Text, System.Globalization.CultureInfo.InvariantCulture);
+                int parsed;
+                Value = int.TryParse((sender as System.Windows.Controls.TextBox).Text, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out parsed) ? parsed : _Value;
 
                 this.RaiseValueChanged();
             }
