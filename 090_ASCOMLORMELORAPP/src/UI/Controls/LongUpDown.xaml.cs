@@ -155,8 +155,9 @@ namespace ASCOM.LORMELOR.APP.UI.Controls
             // Update Value
             if ((sender as System.Windows.Controls.TextBox) != null)
             {
-                // double.Parse throws FormatException on empty or non-numeric text.
-                Value = double.Parse((sender as System.Windows.Controls.TextBox).Text, CultureInfo.InvariantCulture);
+                // Text that does not parse (empty, "-" or ".") keeps the current value.
+                double parsed;
+                Value = double.TryParse((sender as System.Windows.Controls.TextBox).Text, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out parsed) ? parsed : _Value;
 
                 // Raise the event, which will bubble up through the element tree. 
                 RoutedEventArgs newEventArgs = new RoutedEventArgs(LongUpDown.ValueChangedLongEvent);
@@ -182,7 +183,8 @@ namespace ASCOM.LORMELOR.APP.UI.Controls
                 _ValueChanged = true;
                 // _ValueChanged is set just above, so this assignment is accepted while focused.
                 // The setter then clears the flag.
-                Value = double.Parse((sender as System.Windows.Controls.TextBox).Text, CultureInfo.InvariantCulture);
+                double parsed;
+                Value = double.TryParse((sender as System.Windows.Controls.TextBox).Text, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out parsed) ? parsed : _Value;
 
                 // Raise the event, which will bubble up through the element tree.
                 RoutedEventArgs newEventArgs = new RoutedEventArgs(LongUpDown.ValueChangedLongEvent);
