@@ -15,6 +15,7 @@ namespace ASCOM.LORMELOR.APP.UI
     public partial class Logger : Window
     {
         string folder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "LORMELOR.APP", "Logs");
+        private static readonly object fileLock = new object();
         /// <summary>
         /// The date is taken once, when the window is created, so one instance writes to a single
         /// file for its whole lifetime.
@@ -140,7 +141,10 @@ namespace ASCOM.LORMELOR.APP.UI
                 rtbLogger.ScrollToEnd();
             });
             // Newlines are removed because WriteLine adds its own, giving one file line per call.
-            AppednToFile(msgTime.Replace(Environment.NewLine, ""));            
+            lock (fileLock)
+            {
+                AppednToFile(msgTime.Replace(Environment.NewLine, ""));
+            }
         }
 
         private void AppednToFile(string msg)
