@@ -31,7 +31,7 @@ namespace ASCOM.LORMELOR.APP.UI.MG2
         private static Color AnimationColorDitheringEnabled = Color.FromArgb(255, 79, 218, 98);
         private static Color AnimationColorDitheringActive = Color.FromArgb(255, 46, 119, 55);
 
-        mg2_dithparams _DitherParams = new mg2_dithparams { size = new byte[1] };
+        mg2_dithparams _DitherParams = new mg2_dithparams { size = null };
         mg2_dithparams _DitherParamsTmp;
 
         // Thread
