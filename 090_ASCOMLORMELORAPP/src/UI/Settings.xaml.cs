@@ -315,11 +315,12 @@ namespace ASCOM.LORMELOR.APP.UI
         /// </summary>
         private void tbSecondCamera_PreviewMouseDown(object sender, MouseButtonEventArgs e)
         {
-            // A failed check only shows the message; the toggle event is not marked handled, so
-            // the toggle and the saved connect flag still change afterwards.
+            // A failed check shows the message; when switching on, the event is marked handled so
+            // the toggle and the saved connect flag stay off.
             if (!CanCamera2Connect(out string Error))
             {
                 System.Windows.MessageBox.Show(Error, "Error connecting Camera 2", MessageBoxButton.OK, MessageBoxImage.Hand);
+                e.Handled = !tbSecondCamera.IsToggled;
                 return;
             }
 
