@@ -146,7 +146,7 @@ namespace ASCOM.LocalServer
         {
             SetTextCallback d = new SetTextCallback(SetRaText);
 
-             string val = util.DegreesToDMS(value);        
+             string val = util.HoursToHMS(value);        
 
             try { this.Invoke(d, new object[] { val }); }
             catch { }
@@ -453,8 +453,7 @@ namespace ASCOM.LocalServer
             catch (System.Exception ex)
             {
                 MessageBox.Show(ex.Message);
-                // Rethrows after the message box, so the exception still leaves the event handler.
-                throw;
+                // The exception ends here after the message box and does not leave the event handler.
             }
         }
 
