@@ -202,7 +202,7 @@ namespace ASCOM.DalsaBex.Telescope
                         joReq.Add(new JProperty("onoff", "1"));
                     else
                         joReq.Add(new JProperty("onoff", "0"));
-                    joReq.Add(new JProperty("latitude", lat.ToString()));
+                    joReq.Add(new JProperty("latitude", lat.ToString(System.Globalization.CultureInfo.InvariantCulture)));
                 }
                 string sResp = SharedResources.SendMessage(joReq.ToString());
                 if (sResp != null)
@@ -308,8 +308,8 @@ namespace ASCOM.DalsaBex.Telescope
         }
 
         /// <summary>
-        /// Starts a goto. Coordinates are sent as strings formatted with the current culture, so a
-        /// comma decimal separator reaches the mount as written. Pressure and temperature are fixed
+        /// Starts a goto. Coordinates are sent as strings formatted with the invariant culture, so a
+        /// period is always the decimal separator. Pressure and temperature are fixed
         /// at 1013.25 and 20.
         /// </summary>
         public static bool Potocol_GotoStar(Int16 star, string name, float ra, float dec, float lon, float lat, float ele)
@@ -319,11 +319,11 @@ namespace ASCOM.DalsaBex.Telescope
                 JObject joReq = new JObject { { "instruction", "search" } };
                 joReq.Add("idx", star);
                 joReq.Add("name", name ?? "");
-                joReq.Add("ra", ra.ToString() ?? "");
-                joReq.Add("dec", dec.ToString() ?? "");
-                joReq.Add("longitude", lon.ToString() ?? "");
-                joReq.Add("latitude", lat.ToString() ?? "");
-                joReq.Add("altitude", ele.ToString() ?? "");
+                joReq.Add("ra", ra.ToString(System.Globalization.CultureInfo.InvariantCulture) ?? "");
+                joReq.Add("dec", dec.ToString(System.Globalization.CultureInfo.InvariantCulture) ?? "");
+                joReq.Add("longitude", lon.ToString(System.Globalization.CultureInfo.InvariantCulture) ?? "");
+                joReq.Add("latitude", lat.ToString(System.Globalization.CultureInfo.InvariantCulture) ?? "");
+                joReq.Add("altitude", ele.ToString(System.Globalization.CultureInfo.InvariantCulture) ?? "");
                 joReq.Add("atm_pressure", "1013.25");
                 joReq.Add("temp", "20");
                 string sResp = SharedResources.SendMessage(joReq.ToString());
