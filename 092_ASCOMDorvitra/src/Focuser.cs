@@ -74,7 +74,8 @@ namespace ASCOM.Dorvitra
         public void SetupDialog()
         {
             // The dialog still opens when connected. A changed key only takes effect on a later
-            // connect, because a motor is only created when none exists.
+            // connect: a motor left from a failed connect is released on OK, a connected one on
+            // disconnect.
             if (motor != null && motor.Connected)
                 System.Windows.Forms.MessageBox.Show("Already connected, just press OK");
             using (SetupDialogForm F = new SetupDialogForm(driverID))
@@ -90,6 +91,11 @@ namespace ASCOM.Dorvitra
                     traceState = F.TraceState;
                     selectedKey = F.SelectedKey;
                     WriteProfile();
+                    if (motor != null && !motor.Connected)
+                    {
+                        motor.Dispose();
+                        motor = null;
+                    }
                 }
             }
         }
@@ -174,6 +180,8 @@ namespace ASCOM.Dorvitra
                     // existing motor is reused with the key it was created with.
                     if (motor == null && !string.IsNullOrEmpty(selectedKey))
                         motor = new DorvitraMotor(driverID, selectedKey);
+                    if (motor == null)
+                        throw new NotConnectedException("No focuser key has been selected, open the setup dialog to choose one");
                     motor.Connected = true;
                 }
                 else // want to disconnect
