@@ -105,6 +105,10 @@ namespace ASCOM.Dorvitra
 					traceState = F.TraceState; // Update the state variable with the results of the form
 					this.selectedKey = F.SelectedKey;
 					WriteProfile();
+					if (motor != null && !motor.Connected) {
+						motor.Dispose();
+						motor = null;
+					}
 				}
 			}
 		}
@@ -215,8 +219,9 @@ namespace ASCOM.Dorvitra
 					if (string.IsNullOrEmpty(selectedKey))
 						throw new DriverException("no DorviTra device has been selected, use the setup dialog to select one");
 					// The motor is built lazily with the saved key and kept across a failed
-					// connect. Only a disconnect disposes it and sets it to null, so the next
-					// connect uses a fresh selectedKey.
+					// connect. A disconnect, or a key saved in the setup dialog while not
+					// connected, disposes it and sets it to null, so the next connect uses a
+					// fresh selectedKey.
 					if (motor == null)
 						motor = new DorvitraMotor(driverID, selectedKey);
 					motor.Connected = true;
@@ -366,9 +371,9 @@ namespace ASCOM.Dorvitra
 			SharedResources.tl.LogMessage("Move", Position.ToString());
 			CheckConnected("Move");
 			// The relative move is folded with %, which keeps the sign of the left operand in C#.
-			// A negative sum such as -30 stays -30, and AngleToSteps then treats it as below 160
-			// and produces a step count below 32767. TargetPosition reports the same -30.
+			// A negative result such as -30 is therefore shifted up by 360 to stay in [0, 360).
 			rotatorPosition = (Position + this.Position) % 360;
+			if (rotatorPosition < 0) rotatorPosition += 360;
 			MoveToTarget();
 		}
 
