@@ -528,11 +528,11 @@ namespace ASCOM.SelvaNo.FilterWheel
                 }
                 else
                 {
-                    // Hardware communication failed - return cached position if available
-                    LogMessage("Position Get", $"Hardware not responding, returning cached position: {_fwPosition}");
-                    // When the state read fails, the getter returns the last value set through
-                    // Position, not a position read from the hardware. This value starts at 0.
-                    return _fwPosition;
+                    // Hardware communication failed - the actual position cannot be read
+                    LogMessage("Position Get", "Hardware not responding, position unknown");
+                    // When the state read fails, the getter raises an error rather than
+                    // reporting a position that was not read from the hardware.
+                    throw new DriverException("Cannot read filter wheel state");
                 }
             }
 
@@ -557,8 +557,9 @@ namespace ASCOM.SelvaNo.FilterWheel
                 }
                 else
                 {
-                    // Hardware not responding - just cache the position for now
-                    LogMessage("Position Set", "Hardware not responding, updating cached position only");
+                    // Hardware not responding - the move cannot be sent
+                    LogMessage("Position Set", "Hardware not responding, move not sent");
+                    throw new DriverException("Cannot read filter wheel state");
                 }
 
                 // Cache the position (or update it after successful move)
