@@ -489,7 +489,7 @@ namespace ASCOM.PCFC
             // cmdHelp
             // 
             this.cmdHelp.Anchor = ((System.Windows.Forms.AnchorStyles)((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Right)));
-            this.cmdHelp.DialogResult = System.Windows.Forms.DialogResult.Cancel;
+            this.cmdHelp.DialogResult = System.Windows.Forms.DialogResult.None;
             this.cmdHelp.Location = new System.Drawing.Point(238, 310);
             this.cmdHelp.Name = "cmdHelp";
             this.cmdHelp.Size = new System.Drawing.Size(59, 25);
