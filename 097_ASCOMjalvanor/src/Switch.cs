@@ -307,6 +307,8 @@ namespace ASCOM.jalvanor
                     // In that case CommandString throws NotConnectedException out of this setter.
                     // model also keeps its value from a previous session, because a failed
                     // detection does not reset it.
+                    try
+                    {
                     if (model == 0)
                     {
                         string status = CommandString("PA", true);
@@ -439,6 +441,12 @@ namespace ASCOM.jalvanor
                         if (string.Equals(auto, "1", StringComparison.Ordinal))
                         { autodewon = true; }
                         else { autodewon = false; }
+                    }
+                    }
+                    catch
+                    {
+                        connectedState = false;
+                        throw;
                     }
 
                     // Starts the one-second polling thread only after the initial state has been
@@ -853,18 +861,18 @@ namespace ASCOM.jalvanor
                             dew1 = Convert.ToInt16(stat[9]);
                             dew2 = Convert.ToInt16(stat[10]);
 
-                            voltage = Convert.ToDouble(stat[2]);
+                            voltage = Convert.ToDouble(stat[2], CultureInfo.InvariantCulture);
                             tl.LogMessage("voltage", Convert.ToString(voltage));
 
                             // On model 0 the raw current field is scaled down by 65 and rounded to
                             // one decimal place. For example, a raw value of 130 gives 2.0 A and
                             // 100 gives 1.5 A. Models 1 and 3 use their current field unscaled.
-                            current = Math.Round(Convert.ToDouble(stat[3]) / 65, 1);
+                            current = Math.Round(Convert.ToDouble(stat[3], CultureInfo.InvariantCulture) / 65, 1);
                             tl.LogMessage("current", Convert.ToString(current));
 
                             try
                             {
-                                temp = Convert.ToDouble(stat[4]);
+                                temp = Convert.ToDouble(stat[4], CultureInfo.InvariantCulture);
                                 tl.LogMessage("temp", Convert.ToString(temp));
 
                                 // Humidity is parsed as an unsigned 16-bit integer. A fractional
@@ -874,7 +882,7 @@ namespace ASCOM.jalvanor
                                 hum = Convert.ToUInt16(stat[5]);
                                 tl.LogMessage("hum", Convert.ToString(hum));
 
-                                dp = Convert.ToDouble(stat[6]);
+                                dp = Convert.ToDouble(stat[6], CultureInfo.InvariantCulture);
                                 tl.LogMessage("dp", Convert.ToString(dp));
                             }
                             catch
@@ -930,10 +938,10 @@ namespace ASCOM.jalvanor
                             dew1 = Convert.ToInt16(stat[10]);
                             dew2 = Convert.ToInt16(stat[11]);
 
-                            voltage = Convert.ToDouble(stat[2]);
+                            voltage = Convert.ToDouble(stat[2], CultureInfo.InvariantCulture);
                             tl.LogMessage("voltage", Convert.ToString(voltage));
 
-                            current = Convert.ToDouble(stat[3]);
+                            current = Convert.ToDouble(stat[3], CultureInfo.InvariantCulture);
                             tl.LogMessage("current", Convert.ToString(current));
 
                             // Power is parsed as a 16-bit integer, so a reply with a decimal point
@@ -944,13 +952,13 @@ namespace ASCOM.jalvanor
 
                             try
                             {
-                                temp = Convert.ToDouble(stat[5]);
+                                temp = Convert.ToDouble(stat[5], CultureInfo.InvariantCulture);
                                 tl.LogMessage("temp", Convert.ToString(temp));
 
                                 hum = Convert.ToUInt16(stat[6]);
                                 tl.LogMessage("hum", Convert.ToString(hum));
 
-                                dp = Convert.ToDouble(stat[7]);
+                                dp = Convert.ToDouble(stat[7], CultureInfo.InvariantCulture);
                                 tl.LogMessage("dp", Convert.ToString(dp));
                             }
                             catch
@@ -1033,10 +1041,10 @@ namespace ASCOM.jalvanor
                             dew2 = Convert.ToInt16(stat[11]);
                             dew3 = Convert.ToInt16(stat[12]);
 
-                            voltage = Convert.ToDouble(stat[2]);
+                            voltage = Convert.ToDouble(stat[2], CultureInfo.InvariantCulture);
                             tl.LogMessage("voltage", Convert.ToString(voltage));
 
-                            current = Convert.ToDouble(stat[3]);
+                            current = Convert.ToDouble(stat[3], CultureInfo.InvariantCulture);
                             tl.LogMessage("current", Convert.ToString(current));
 
                             power = Convert.ToInt16(stat[4]);
@@ -1044,13 +1052,13 @@ namespace ASCOM.jalvanor
 
                             try
                             {
-                                temp = Convert.ToDouble(stat[5]);
+                                temp = Convert.ToDouble(stat[5], CultureInfo.InvariantCulture);
                                 tl.LogMessage("temp", Convert.ToString(temp));
 
                                 hum = Convert.ToUInt16(stat[6]);
                                 tl.LogMessage("hum", Convert.ToString(hum));
 
-                                dp = Convert.ToDouble(stat[7]);
+                                dp = Convert.ToDouble(stat[7], CultureInfo.InvariantCulture);
                                 tl.LogMessage("dp", Convert.ToString(dp));
                             }
                             catch
