@@ -413,7 +413,7 @@ namespace ASCOM.PerfectStar
                 {
                     // Appends the first four report bytes to the file, so the input report must be
                     // at least 4 bytes long.
-                    StreamWriter w = new StreamWriter("c:\\debug_test.txt",true);
+                    StreamWriter w = new StreamWriter(Path.Combine(Path.GetTempPath(), "debug_test.txt"),true);
 
                     w.WriteLine((int)inputReportBuffer[0]);
                     w.WriteLine((int)inputReportBuffer[1]);
