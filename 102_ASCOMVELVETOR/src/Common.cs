@@ -229,7 +229,7 @@ namespace ASCOM.VELVETOR
                 if (gv < minValue) gv = minValue;
                 if (gv > maxValue) gv = maxValue;
 
-                ed.Value = Convert.ToDecimal(Value.ToString());
+                ed.Value = gv;
                 ed.EditingControlFormattedValue = gv;
                 return;
             }
