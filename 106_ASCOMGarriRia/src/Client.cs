@@ -135,7 +135,7 @@ namespace ASCOM.GarriRia
                     m_recive_err = true;
                 }
             }
-            catch (IOException)
+            catch (IOException e) when (e.InnerException is SocketException se && (se.SocketErrorCode == SocketError.TimedOut || se.SocketErrorCode == SocketError.WouldBlock))
             {
                 Console.WriteLine("Receive: 受信タイムアウト");
                 SysLog.WriteLog(SysLog.LOGLEVEL.DEBUGINFO, "Receive", "Time out!");
