@@ -3,6 +3,7 @@ using System.Windows.Forms;
 using System.Net;
 using System.IO;
 using System.Text;
+using System.Globalization;
 using System.Threading;
 using Microsoft.Win32;
 
@@ -145,6 +146,7 @@ public class HttpCom
 	/// <param name="msec">駆動時間</param>
 	public void	SetMove(int dir, int msec)
 	{
+		lock (lockObj) {
 		bSetMoveBusy = true;							// 連続でモータ駆動命令が来ている
 		try {
 			// The stop time of each direction is tracked on its own, so pulses on different axes
@@ -173,6 +175,7 @@ public class HttpCom
 		finally {
 			bSetMoveBusy = false;
 		}
+		}
 	}
 
 	/// <summary>
@@ -198,7 +201,7 @@ public class HttpCom
 		cmd = cmd + "?ra=" + v.ToString();
 		val -= v;
 		val *= 60;
-		string str = val.ToString("f3");
+		string str = val.ToString("f3", CultureInfo.InvariantCulture);
 		// Zero-padding applies only to a one-character string, and "f3" output is never that
 		// short, so minutes below 10 are sent unpadded, for example "5.000".
 		if (str.Length == 1) {
@@ -211,7 +214,7 @@ public class HttpCom
 		cmd = cmd + "&dec=" + sign + v.ToString();
 		val -= v;
 		val *= 60;
-		str = val.ToString("f3");
+		str = val.ToString("f3", CultureInfo.InvariantCulture);
 		if (str.Length == 1) {
 			str = "0" + str;
 		}
@@ -250,7 +253,7 @@ public class HttpCom
 		val *= 60;
 		// This is the same encoding as Align but with five decimals of minutes. Example: dec
 		// -10.25 gives "dec=-10+15.00000".
-		string str = val.ToString("f5");
+		string str = val.ToString("f5", CultureInfo.InvariantCulture);
 		if (str.Length == 1) {
 			str = "0" + str;
 		}
@@ -261,7 +264,7 @@ public class HttpCom
 		cmd = cmd + "&dec=" + sign + v.ToString();
 		val -= v;
 		val *= 60;
-		str = val.ToString("f5");
+		str = val.ToString("f5", CultureInfo.InvariantCulture);
 		if (str.Length == 1) {
 			str = "0" + str;
 		}
@@ -987,8 +990,8 @@ public class HttpCom
 		ASCOM.DeviceInterface.PierSide	ret  = ASCOM.DeviceInterface.PierSide.pierUnknown;		// -1 = unknown
 		string							cmd  = strUrl + "calc_sideofpier";
 
-		cmd = cmd + "?ra="  + ra.ToString();
-		cmd = cmd + "&dec=" + dec.ToString();
+		cmd = cmd + "?ra="  + ra.ToString(CultureInfo.InvariantCulture);
+		cmd = cmd + "&dec=" + dec.ToString(CultureInfo.InvariantCulture);
 
 		for (int i=0; i<RETRY; i++) {
 			string reply = SendHttpCmd(cmd, false);
@@ -1095,9 +1098,9 @@ public class HttpCom
 		bool							ret  = false;
 		string							ax   = (axis == ASCOM.DeviceInterface.TelescopeAxes.axisPrimary)     ? "0" : "1";
 		float							rt   = (float)rate;
-		// The rate is formatted with the current culture, so a comma decimal separator would end
-		// up in the URL.
-		string							cmd  = strUrl + "move_axis?axis=" + ax + "&rate=" + rt.ToString();
+		// The rate is formatted with the invariant culture, so the URL always uses a dot as the
+		// decimal separator.
+		string							cmd  = strUrl + "move_axis?axis=" + ax + "&rate=" + rt.ToString(CultureInfo.InvariantCulture);
 
 
 		// ログ出力
