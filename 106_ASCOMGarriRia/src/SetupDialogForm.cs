@@ -6,6 +6,7 @@ namespace ASCOM.GarriRia
     using System.ComponentModel;
     using System.Diagnostics;
     using System.Drawing;
+    using System.Globalization;
     using System.Runtime.InteropServices;
     using System.Threading;
     using System.Windows.Forms;
@@ -448,11 +449,11 @@ namespace ASCOM.GarriRia
                 // Degrees and minutes must be whole numbers; seconds and timezone may have
                 // fractions in the current culture format.
                 lngi = int.Parse(this.txtLongitude0.Text);
-                lngi += int.Parse(this.txtLongitude1.Text) / 60d;
-                lngi += Double.Parse(this.txtLongitude2.Text) / 60 / 60;
+                lngi += (this.txtLongitude0.Text.Trim().StartsWith("-") ? -1 : 1) * int.Parse(this.txtLongitude1.Text) / 60d;
+                lngi += (this.txtLongitude0.Text.Trim().StartsWith("-") ? -1 : 1) * Double.Parse(this.txtLongitude2.Text) / 60 / 60;
                 lati = int.Parse(this.txtLatitude0.Text);
-                lati += int.Parse(this.txtLatitude1.Text) / 60d;
-                lati += Double.Parse(this.txtLatitude2.Text) / 60 / 60;
+                lati += (this.txtLatitude0.Text.Trim().StartsWith("-") ? -1 : 1) * int.Parse(this.txtLatitude1.Text) / 60d;
+                lati += (this.txtLatitude0.Text.Trim().StartsWith("-") ? -1 : 1) * Double.Parse(this.txtLatitude2.Text) / 60 / 60;
                 tmz = Double.Parse(this.txtTimeZone.Text);
                 bRet = true;
                 if (Math.Abs(lngi) > 180) {
@@ -583,7 +584,7 @@ namespace ASCOM.GarriRia
             float gr = (float)this.nudGuiderRa.Value;
             float gd = (float)this.nudGuiderDec.Value;
             // One decimal place, matching the boxes. Example: 0.5 and 0.8 give "$MTAGS=0.5,0.8".
-            string cmd = "$MTAGS=" + String.Format("{0:0.0}", gr) + "," +  String.Format("{0:0.0}", gd) ;
+            string cmd = "$MTAGS=" + String.Format(CultureInfo.InvariantCulture, "{0:0.0}", gr) + "," +  String.Format(CultureInfo.InvariantCulture, "{0:0.0}", gd) ;
             string result = this.tcpcom.SendTcpCmd(cmd);
             // Failure is reported only when the reply splits into exactly two parts with another
             // prefix. Replies with no '=' or with several raise no message.
