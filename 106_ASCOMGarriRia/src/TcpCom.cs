@@ -8,6 +8,7 @@ using ASCOM.Utilities;
 using System.Net.Security;
 using System.Threading;
 using System.Threading.Tasks;
+using System.Globalization;
 
 namespace ASCOM.GarriRia
 {
@@ -226,7 +227,7 @@ namespace ASCOM.GarriRia
                 if (++nPulsMove >= 10)
                 {
                     nPulsMove = 0;
-                    string cmd = "$MTMV2=3.0,"+string.Format("{0:0.0000}", dAxisRate[0])+","+ string.Format("{0:0.0000}", dAxisRate[1]);
+                    string cmd = "$MTMV2=3.0,"+string.Format(CultureInfo.InvariantCulture, "{0:0.0000}", dAxisRate[0])+","+ string.Format(CultureInfo.InvariantCulture, "{0:0.0000}", dAxisRate[1]);
                     SendTcpCmd(cmd, false);
                     // Once a zero rate has gone out, nothing is left to keep alive, so resending
                     // stops until the next accepted rate command.
@@ -261,10 +262,10 @@ namespace ASCOM.GarriRia
                 {
                     try
                     {
-                        dbgAz = double.Parse(data[6]);
-                        dbgAlt = double.Parse(data[7]);
-                        ram = double.Parse(data[8]);
-                        decm = double.Parse(data[9]);
+                        dbgAz = double.Parse(data[6], CultureInfo.InvariantCulture);
+                        dbgAlt = double.Parse(data[7], CultureInfo.InvariantCulture);
+                        ram = double.Parse(data[8], CultureInfo.InvariantCulture);
+                        decm = double.Parse(data[9], CultureInfo.InvariantCulture);
                         // Field 1 is "2" during a goto. GetTrackStatus reads "1" in the same field
                         // as tracking.
                         gotom = (data[1].Equals("2")) ? true : false;
@@ -295,8 +296,8 @@ namespace ASCOM.GarriRia
                     {
                         try
                         {
-                            ram = double.Parse(data[8]);
-                            decm = double.Parse(data[9]);
+                            ram = double.Parse(data[8], CultureInfo.InvariantCulture);
+                            decm = double.Parse(data[9], CultureInfo.InvariantCulture);
                             gotom = (data[1].Equals("2")) ? true : false;
                             bRet = true;
                         }
@@ -348,9 +349,9 @@ namespace ASCOM.GarriRia
         {
             bool ret = false;
             int al = 3;
-            // ra and dec are concatenated with the current culture's default double format, with
+            // ra and dec are concatenated with the invariant culture's default double format, with
             // no fixed number of decimals.
-            string data= "$ALIGN=" + al + "," + ra + "," + dec + ",no_name";
+            string data= "$ALIGN=" + al + "," + ra.ToString(CultureInfo.InvariantCulture) + "," + dec.ToString(CultureInfo.InvariantCulture) + ",no_name";
             String res = "";
             res = SendTcpCmd(data, false);
             if (res.IndexOf("$ALIGN") >= 0) { ret = true; }
@@ -366,7 +367,7 @@ namespace ASCOM.GarriRia
         {
             bool ret = false;
             int al = 3;
-			string data = "$MTTGT=" + al + "," + ra + "," + dec + ",no_name";
+			string data = "$MTTGT=" + al + "," + ra.ToString(CultureInfo.InvariantCulture) + "," + dec.ToString(CultureInfo.InvariantCulture) + ",no_name";
 			String res = "";
             res = SendTcpCmd(data, false);
             if (res.IndexOf("$MTTGT") >= 0) { ret = true; }
@@ -458,7 +459,7 @@ namespace ASCOM.GarriRia
             dRaRate = dAxisRate[0];
             dDecRate = dAxisRate[1];
 
-            string cmd = "$MTMV2=3.0," + string.Format("{0:0.0000}", dAxisRate[0]) + "," + string.Format("{0:0.0000}", dAxisRate[1]);
+            string cmd = "$MTMV2=3.0," + string.Format(CultureInfo.InvariantCulture, "{0:0.0000}", dAxisRate[0]) + "," + string.Format(CultureInfo.InvariantCulture, "{0:0.0000}", dAxisRate[1]);
             string res = SendTcpCmd(cmd, false);
             // Only an accepted command arms the keep-alive resend in OnTimer.
             if (res.IndexOf("$MTMV2") >= 0){ bret = true; nPulsMove = 0; }
@@ -482,7 +483,7 @@ namespace ASCOM.GarriRia
                 case 2: ra = -dRaRate; break;
                 case 3: ra = dRaRate; break;
             }
-            string cmd = "$MTMV1=" + string.Format("{0:0.000}", ms / 1000d) + "," + string.Format("{0:0.000}", ra) + "," + string.Format("{0:0.000}", dec);
+            string cmd = "$MTMV1=" + string.Format(CultureInfo.InvariantCulture, "{0:0.000}", ms / 1000d) + "," + string.Format(CultureInfo.InvariantCulture, "{0:0.000}", ra) + "," + string.Format(CultureInfo.InvariantCulture, "{0:0.000}", dec);
             string res = SendTcpCmd(cmd, false);
             // Sets the deadline that GetGuideStatus compares against Environment.TickCount.
             if (res.IndexOf("$MTMV1") >= 0) { bret = true; nTickCount = Environment.TickCount + ms; }
@@ -578,7 +579,7 @@ namespace ASCOM.GarriRia
             // Longitude and latitude are sent with three decimals and the time zone with one or
             // two, so 139.5056, 35.2583, 9 becomes "$SYLOC=139.506,35.258,9.0". The cached fields
             // change only when the reply has three fields.
-            string str = "$SYLOC=" + string.Format("{0:0.000}", longitude) + "," + string.Format("{0:0.000}", latitude) + "," + string.Format("{0:0.0#}", timezone);
+            string str = "$SYLOC=" + string.Format(CultureInfo.InvariantCulture, "{0:0.000}", longitude) + "," + string.Format(CultureInfo.InvariantCulture, "{0:0.000}", latitude) + "," + string.Format(CultureInfo.InvariantCulture, "{0:0.0#}", timezone);
             String res = SendTcpCmd(str, false);
             string[] cmdres1 = res.Split('=');
             if (cmdres1.Length==2 && cmdres1[0].IndexOf("$SYLOC")==0)
@@ -605,7 +606,7 @@ namespace ASCOM.GarriRia
                 // The time zone is cut to a whole number, so a reply of 5.5 is stored as 5.
                 // double.Parse on a bad field throws to the caller, because there is no catch
                 // here.
-                if (tms.Length == 3) { longitude = double.Parse(tms[0]); latitude = double.Parse(tms[1]); timezone = (int)double.Parse(tms[2]); dLongitude = longitude; dLatitude = latitude; dTimeZone = timezone; bRet = true; }
+                if (tms.Length == 3) { longitude = double.Parse(tms[0], CultureInfo.InvariantCulture); latitude = double.Parse(tms[1], CultureInfo.InvariantCulture); timezone = (int)double.Parse(tms[2], CultureInfo.InvariantCulture); dLongitude = longitude; dLatitude = latitude; dTimeZone = timezone; bRet = true; }
             }
             return (bRet);
         }
@@ -630,7 +631,7 @@ namespace ASCOM.GarriRia
                     int Minute = int.Parse(tms[4]);
                     // The seconds field may carry a fraction, so it is parsed as a float and
                     // truncated.
-                    int Second = (int)float.Parse(tms[5]);
+                    int Second = (int)float.Parse(tms[5], CultureInfo.InvariantCulture);
                     DateTime tmres = new DateTime(Year, Month, Day, Hour, Minute, Second);
                     TimeSpan sa = tm - tmres;
                     // The set counts as successful only if the mount's echoed time is within
@@ -657,7 +658,7 @@ namespace ASCOM.GarriRia
                     int Day = int.Parse(tms[2]);
                     int Hour = int.Parse(tms[3]);
                     int Minute = int.Parse(tms[4]);
-                    int Second = (int)float.Parse(tms[5]);
+                    int Second = (int)float.Parse(tms[5], CultureInfo.InvariantCulture);
                     // A seconds value of 60 is pulled back to 59 because DateTime does not accept
                     // 60.
                     if (Second >= 60) Second--;
@@ -680,7 +681,7 @@ namespace ASCOM.GarriRia
                 try
                 {
                     // The version is scaled by 100 and truncated, so "2.31" gives 231.
-                    ver =(int)( double.Parse(cmdres1[1]) * 100);
+                    ver =(int)( double.Parse(cmdres1[1], CultureInfo.InvariantCulture) * 100);
                     bRet = true;
                 }
                 catch 
@@ -703,7 +704,7 @@ namespace ASCOM.GarriRia
                 {
                     // A reply that fails to parse gives code 0. No usable reply leaves it at -1.
                     // Either value is still copied into nMountModel.
-                    code = int.Parse(cmdres1[1] );
+                    code = int.Parse(cmdres1[1].Split(',')[0] );
                     bRet = true;
                 }
                 catch
@@ -740,7 +741,7 @@ namespace ASCOM.GarriRia
                 {
                     try
                     {
-                        dWluVersion = double.Parse(tmpStr[1]);
+                        dWluVersion = double.Parse(tmpStr[1], CultureInfo.InvariantCulture);
                         bRet = true;
                     }
                     catch
@@ -856,8 +857,8 @@ namespace ASCOM.GarriRia
                     if (arr.Length != 2) { break; }
                     try
                     {
-                        dAtRa = float.Parse(arr[0]);
-                        dAtDec = float.Parse(arr[1]);
+                        dAtRa = float.Parse(arr[0], CultureInfo.InvariantCulture);
+                        dAtDec = float.Parse(arr[1], CultureInfo.InvariantCulture);
                         bRet = true;
                     }
                     catch { }
@@ -883,7 +884,7 @@ namespace ASCOM.GarriRia
                 }
                 if (tmpStr[0].Equals("$MTVER"))
                 {
-                    dFvMount = float.Parse(tmpStr[1]);
+                    dFvMount = float.Parse(tmpStr[1], CultureInfo.InvariantCulture);
                     // Turns on the nGetStat countdown in OnTimer.
                     bMtVer = true;
                     bRet = true;
@@ -911,7 +912,7 @@ namespace ASCOM.GarriRia
             ASCOM.DeviceInterface.PierSide ret = PierSide.pierUnknown;
             // Reply $MTCPI=0 means east, 1 means west, and -1 or NG means unknown. Any other
             // reply, including one without '=', leaves the result unknown.
-            string cmd = "$MTCPI?3," + string.Format("{0:0.0000}", ra) + "," + string.Format("{0:0.0000}", dec);
+            string cmd = "$MTCPI?3," + string.Format(CultureInfo.InvariantCulture, "{0:0.0000}", ra) + "," + string.Format(CultureInfo.InvariantCulture, "{0:0.0000}", dec);
             string res = SendTcpCmd(cmd, false);
             string[] tmpStr = res.Split('=');
             if (tmpStr.Length == 2)
@@ -989,7 +990,7 @@ namespace ASCOM.GarriRia
 			// together. The axis rate is scaled by 240 as in SetPulseSpeed.
 			dAxisRate[(int)axis] = rate / CsecPerDegree;
 
-			string cmd = "$MTMV2=3.0," + string.Format("{0:0.0000}", dAxisRate[0]) + "," + string.Format("{0:0.0000}", dAxisRate[1]);
+			string cmd = "$MTMV2=3.0," + string.Format(CultureInfo.InvariantCulture, "{0:0.0000}", dAxisRate[0]) + "," + string.Format(CultureInfo.InvariantCulture, "{0:0.0000}", dAxisRate[1]);
 			string res = SendTcpCmd(cmd, false);
             if (res.IndexOf("$MTMV2") >= 0) { bret = true; nPulsMove = 0; }
             else
@@ -1013,8 +1014,8 @@ namespace ASCOM.GarriRia
                 {
                     try
                     {
-                        dParkAz = double.Parse(data[6]);
-                        dParkAlt = double.Parse(data[7]);
+                        dParkAz = double.Parse(data[6], CultureInfo.InvariantCulture);
+                        dParkAlt = double.Parse(data[7], CultureInfo.InvariantCulture);
                         bRet = true;
                     }
                     catch { bRet = false; }
@@ -1032,7 +1033,7 @@ namespace ASCOM.GarriRia
 
             // Kind 2 target uses az/alt rather than ra/dec, with three decimals.
             int al = 2;
-            string data = "$MTTGT=" + al + "," + string.Format("{0:0.000}", dParkAz) + "," + string.Format("{0:0.000}", dParkAlt)+",no_name";
+            string data = "$MTTGT=" + al + "," + string.Format(CultureInfo.InvariantCulture, "{0:0.000}", dParkAz) + "," + string.Format(CultureInfo.InvariantCulture, "{0:0.000}", dParkAlt)+",no_name";
             
             String res = "";
             res = SendTcpCmd(data, false);
@@ -1063,8 +1064,8 @@ namespace ASCOM.GarriRia
                 {
                     try
                     {
-                        az = double.Parse(data[6]);
-                        alt = double.Parse(data[7]);
+                        az = double.Parse(data[6], CultureInfo.InvariantCulture);
+                        alt = double.Parse(data[7], CultureInfo.InvariantCulture);
                         bRet = true;
                     }
                     catch { bRet = false; }
@@ -1187,7 +1188,7 @@ namespace ASCOM.GarriRia
                         // looking for the CRLF that ends a reply.
                         string result0 = (Encoding.ASCII.GetString(data)).Trim(dmy);
                         int cr = result0.IndexOf("\r\n");
-                        retdata = result0.Substring(0, cr);
+                        retdata = (cr >= 0) ? result0.Substring(0, cr) : result0;
                     }
                     if (client.m_recive_err)
                     {
