@@ -236,9 +236,12 @@ namespace ASCOM.GarriRia
             // Clean up the trace logger and util objects
             try
             {
-                tl.Enabled = false;
-                tl.Dispose();
-                tl = null;
+                if (tl != null)
+                {
+                    tl.Enabled = false;
+                    tl.Dispose();
+                    tl = null;
+                }
                 utilities.Dispose();
                 utilities = null;
                 astroUtilities.Dispose();
@@ -1359,12 +1362,12 @@ namespace ASCOM.GarriRia
             {
                 // tracking state
                 bool tracking = true;
-                tl.LogMessage("Tracking", "Get - " + tracking.ToString());
+                if (tl != null) tl.LogMessage("Tracking", "Get - " + tracking.ToString());
                 return tracking;
             }
             set
             {
-                tl.LogMessage("Tracking Set", "Not implemented");
+                if (tl != null) tl.LogMessage("Tracking Set", "Not implemented");
                 throw new ASCOM.PropertyNotImplementedException("Tracking", true);
             }
         }
@@ -1516,7 +1519,7 @@ namespace ASCOM.GarriRia
             // message is a composite format string. Literal braces in it must be doubled or
             // string.Format throws.
             var msg = string.Format(message, args);
-            tl.LogMessage(identifier, msg);
+            if (tl != null) tl.LogMessage(identifier, msg);
         }
         #endregion
 
