@@ -58,6 +58,7 @@ namespace ASCOM.GarriRia {
             } catch (SocketException se) {
                 Console.WriteLine("受信エラー({0}/{1})", se.Message, se.ErrorCode);
                 SysLog.WriteLog(0, "UDP ReceiveCallback", "受信エラー(" + se.Message+ ", " + se.ErrorCode + ", " + nSeqNo++);
+                udpClose();
                 return;
             } catch (ObjectDisposedException) {
                 Console.WriteLine("Socketは閉じられています。");
@@ -84,12 +85,12 @@ namespace ASCOM.GarriRia {
                 strRxData = returnData.Substring(0, nCi);
                 SysLog.WriteLog(0, "UDP ReceiveCallback ok", "Rx>" + strRxData);
             }
-            // Set even after a short or empty reply, so a caller polling this flag sees that an
-            // answer came back and then reads strRxData, which may be "".
-            bRxReady = true;
             // One receive per connect: the socket is closed after the first reply, so udpConnect
             // must be called again before the next command expects an answer.
             udpClose();
+            // Set even after a short or empty reply, so a caller polling this flag sees that an
+            // answer came back and then reads strRxData, which may be "".
+            bRxReady = true;
         }
 
 
