@@ -143,7 +143,7 @@ namespace ASCOM.GarriRia
                     strVersion = str1[1];
                     try
                     {
-                        dVersion = float.Parse(strVersion);
+                        dVersion = float.Parse(strVersion, System.Globalization.CultureInfo.InvariantCulture);
                     }
                     catch (Exception)
                     {
