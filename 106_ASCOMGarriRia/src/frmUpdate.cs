@@ -268,12 +268,16 @@ namespace ASCOM.GarriRia
 									// gives 256, so the next chunk sent is 384.
 									if (bSendSyupdQ) {
 										bSendSyupdQ = false;
-										workinglimit = System.Convert.ToUInt32(rxs[1], 16);
-										nAddress = (int)(workinglimit & 0xFFFFF);
-										nAddress += 128;
-										nProcsSeqence = 5;
-										nWaitCt = WAITCT;
-										nRetry = 100;
+										try {
+											workinglimit = System.Convert.ToUInt32(rxs[1], 16);
+											nAddress = (int)(workinglimit & 0xFFFFF);
+											nAddress += 128;
+											nProcsSeqence = 5;
+											nWaitCt = WAITCT;
+											nRetry = 100;
+										} catch (System.Exception) {
+											retry = 2;
+										}
 									} else {
 										bSendSyupdQ = true;
 										retry = 2;
