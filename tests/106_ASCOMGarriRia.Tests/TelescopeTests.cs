@@ -139,6 +139,26 @@ public class TelescopeTests : IClassFixture<Unit>
         }
     }
 
+    // West and south: the minutes and seconds go away from zero with the degrees' sign.
+    [Fact]
+    public void SetupDialogSendsAWesternSouthernSite()
+    {
+        Drive(scope.SetupDialog,
+            f => Click(f, "cmdCheckConnect"),
+            f =>
+            {
+                Control<TextBox>(f, "txtLongitude0").Text = "-70";
+                Control<TextBox>(f, "txtLongitude1").Text = "30";
+                Control<TextBox>(f, "txtLongitude2").Text = "0";
+                Control<TextBox>(f, "txtLatitude0").Text = "-33";
+                Control<TextBox>(f, "txtLatitude1").Text = "15";
+                Control<TextBox>(f, "txtLatitude2").Text = "0";
+                return Click(f, "btnSiteInfo");
+            },
+            f => Click(f, "cmdCancel"));
+        Assert.StartsWith("$SYLOC=-70.5,-33.25,", Unit.Ask("$SYLOC?"));
+    }
+
     [Fact]
     public void UpdateWindowRefusesTheFirmwareThatIsNotHad()
     {
@@ -180,6 +200,25 @@ public class TelescopeTests : IClassFixture<Unit>
         Assert.Equal(51, Field(9), 3);
         Assert.Throws<InvalidValueException>(() => scope.TargetDeclination = 91);
         Assert.Throws<ValueNotSetException>(() => scope.SlewToTarget());
+    }
+
+    // A PC whose regional settings write a comma for the decimal point: the unit's commands and replies keep the dot.
+    [Fact]
+    public void SlewsAndSyncsWithCommaDecimals()
+    {
+        CultureInfo culture = Thread.CurrentThread.CurrentCulture;
+        Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+        try
+        {
+            double west = (scope.SiderealTime + 23) % 24;
+            scope.SlewToCoordinates(west, 30.5);
+            Assert.Equal(west, Field(8), 1e-3);
+            Assert.Equal(west, scope.RightAscension, 1e-3);
+            Assert.Equal(30.5, scope.Declination, 3);
+            scope.SyncToCoordinates(west, 31.25);
+            Assert.Equal(31.25, Field(9), 3);
+        }
+        finally { Thread.CurrentThread.CurrentCulture = culture; }
     }
 
     [Fact]
