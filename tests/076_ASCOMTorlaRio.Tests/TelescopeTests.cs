@@ -190,6 +190,29 @@ public class TelescopeTests : IDisposable
     }
 
     [Fact]
+    public void KeepsTheWholeSecondsOfTheSite()
+    {
+        Mount(false);
+        Telescope t = Connected();
+        t.SiteLatitude = 10.1;                                    // 10*06:00, not 10*05:59
+        t.SiteLongitude = 13.2;
+        Assert.Equal(10.1, t.SiteLatitude, 4);
+        Assert.Equal(13.2, t.SiteLongitude, 4);
+    }
+
+    [Fact]
+    public void DisconnectsAfterANetworkConnectThatFoundNoMount()
+    {
+        Mount(true);
+        string settings = Path.Combine(Work, "config", "TorlaRio", "TorlaRioSettings.xml");
+        File.WriteAllText(settings, File.ReadAllText(settings).Replace("127.0.0.1", "127.0.0.2"));   // no mount there
+        Telescope t = Connected();
+        Assert.False(t.Connected);
+        t.Connected = false;
+        Assert.False(TelescopeHardware.GetConnectionStatus());
+    }
+
+    [Fact]
     public void ConnectsOverTheNetworkAndUpdatesTheFirmwareFromAFile()
     {
         Mount(true, "1.3.9");
