@@ -128,6 +128,20 @@ public class FocuserTests : IDisposable
     }
 
     [Fact]
+    public void StaysDisconnectedWhenDisconnectedWhileRetrying()
+    {
+        Connect(0);
+        ReconnectEvery100ms();
+        Environment.SetEnvironmentVariable("EAF_COUNT", "0");
+        Assert.True(focuser.Connected);                                 // removed: the retries begin
+        focuser.Connected = false;
+        Environment.SetEnvironmentVariable("EAF_COUNT", null);
+        Thread.Sleep(600);
+        Assert.False(focuser.Connected);
+        Assert.Throws<NotConnectedException>(() => focuser.Position);
+    }
+
+    [Fact]
     public void DisconnectsAtOnceWhenNotToReconnect()
     {
         Settings.Default.Reconnect = false;
@@ -206,5 +220,28 @@ public class FocuserTests : IDisposable
         Assert.Equal("EAF(ID2)", Stored("EAFRname"));
         Assert.Equal("False", Stored("Reconnect"));
         Assert.Equal(EAFdll.EAF_ERROR_CODE.EAF_ERROR_CLOSED, EAFdll.GetBeep(2, out bool beep));  // the dialog closed it
+    }
+
+    [Fact]
+    public void SetupDialogBearsBoxesEmptiedToBeRetyped()
+    {
+        focuser = new Focuser();
+        using (var user = new User())
+        {
+            user.On<SetupDialogForm>(f =>
+            {
+                foreach (string box in new[] { "textBox_move_step", "textBox_maxstep", "textBox_backlash", "textBox_target_step" })
+                    User.Find<TextBox>(f, box).Text = "";
+                var move = User.Find<Button>(f, "button_move");
+                move.Focus();
+                move.PerformClick();                                              // nothing to move to
+                User.Find<TextBox>(f, "textBox_backlash").Text = "20";
+                EAFdll.GetBacklash(0, out int backlash);
+                Assert.Equal(20, backlash);
+                User.Find<Button>(f, "cmdOK").PerformClick();
+            });
+            focuser.SetupDialog();
+            Assert.Equal(new[] { "Step scale is [0, 60000]" }, user.Messages);
+        }
     }
 }
