@@ -71,7 +71,8 @@ public class WindowTests : MountTest
             Assert.Equal("Disconnet", TextOf("Button_Connect"));
             Assert.Equal("1.0.5", TextOf("label_FwVersion"));
             Assert.Equal("EQ", TextOf("ComboBox_WorkMode"));
-            WaitUntil(() => TextOf("label_DEC") == "90° 00' 00\"" && TextOf("label_volt") == "12 V" && TextOf("label_Lst") != "");
+            WaitUntil(() => TextOf("label_DEC") == "90° 00' 00\"" && TextOf("label_volt") == "12 V" && TextOf("label_Lst") != ""
+                && TextOf("label_RA") == new ASCOM.Utilities.Util().HoursToHMS(TelescopeHardware.RightAscension));
 
             // Site: DMS text to the mount; a bad elevation is shown and changes nothing.
             Ui(() =>
