@@ -355,6 +355,7 @@ namespace ASCOM.qfoc
             catch (Exception ex)
             {
                 Trace.WriteLine(string.Format("QFocuser connect :  error {0} port{1}", ex.Message, comName_test));
+                sp.Close();
                 label_auto.Text = label_auto.Text + "\r\n [" + comName_test + "]  failed :" + ex.Message;
             }
         }
