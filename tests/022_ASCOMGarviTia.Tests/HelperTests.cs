@@ -32,6 +32,7 @@ public class HelperTests : IDisposable
         Helper.Disconnect();
         Assert.False(Helper.ConnStatus || Helper.UserWantsConnected);
         Assert.Equal("", Helper.SendRoofCommand("shutterstatus"));      // not wanted: nothing sent
+        Assert.False(Helper.IsCommandSupported("!shutter getshutterbattery#"));  // no link: none
         controller.Dispose();
 
         controller = new Controller(Port, 10013);
