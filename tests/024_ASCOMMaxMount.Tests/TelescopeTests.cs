@@ -110,6 +110,8 @@ public class TelescopeTests : IDisposable
         Assert.Equal("No Description Available", t.Description);
         t.Connected = true;
         Assert.True(t.Connected);
+        new Telescope();                                 // a second client leaves the link open
+        Assert.True(t.Connected);
         Assert.Equal("MAXMOUNT", t.Name);
         Assert.Equal("MAXMOUNT     Rom 2.31  Jan 26 2012 10:15:00", t.Description);
         Assert.Equal("+90\u00df00:00", t.CommandString(":GD#", false));   // toggled to seconds by ":U#"
@@ -156,7 +158,7 @@ public class TelescopeTests : IDisposable
         t.Connected = true;
         Assert.Throws<InvalidValueException>(() => t.TargetDeclination);
         double east = t.SiderealTime + 0.2;
-        Assert.Equal(new[] { "Set Target Declination  +82\u00df00' 00\"" }, Answering(() => t.SlewToCoordinatesAsync(east + 24, 82)));
+        Assert.Empty(Answering(() => t.SlewToCoordinatesAsync(east + 24, 82)));
         Assert.True(t.Slewing);
         WaitWhile(() => t.Slewing);
         Assert.Equal(east, t.RightAscension, 1e-3);
@@ -169,7 +171,7 @@ public class TelescopeTests : IDisposable
         Assert.Equal(84.5, t.Declination, 6);
         Assert.Equal(PierSide.pierWest, t.SideOfPier);
 
-        Answering(() => t.SlewToCoordinates(east + 12, -70));   // below the horizon: refused, no move
+        Assert.Throws<ASCOM.InvalidOperationException>(() => t.SlewToCoordinates(east + 12, -70));   // below the horizon: refused, no move
         Assert.Equal(84.5, t.Declination, 6);
         Assert.Throws<Exception>(() => Answering(() => t.TargetDeclination = 95));
 
