@@ -78,7 +78,9 @@ public class CameraTests : IDisposable
         camera.Connected = true;
         Assert.Equal(2, camera.BinX);
         Assert.Equal(SensorType.RGGB, camera.SensorType);
-        Assert.Equal(1, camera.BayerOffsetX);
+        Assert.Equal(0, camera.BayerOffsetX);                            // RGGB: red at the origin
+        Assert.Equal(0, camera.BayerOffsetY);
+        Assert.Equal(3.75, camera.PixelSizeX, 2);                        // the sensor's own, whatever the bin
         var image = (int[,])Expose(0.1);
         Assert.Equal(new[] { 512, 384 }, new[] { image.GetLength(0), image.GetLength(1) });
     }
