@@ -140,7 +140,7 @@ public class FocuserTests : IDisposable
         Assert.False(focuser.IsMoving);
         Assert.InRange(focuser.Position, start + 1001, start + 8999);
         int halted = focuser.Position;
-        focuser.Move(60000);                                          // past MaxStep: the focuser stays
+        Assert.Throws<NotConnectedException>(() => focuser.Move(60000)); // past MaxStep: refused, the focuser stays
         Assert.Equal(halted, WaitForStop());
         focuser.Move(start);
         WaitForStop();
