@@ -197,6 +197,8 @@ public class FocuserTests : IDisposable
         Assert.Throws<NotConnectedException>(() => focuser.Move(100));
         Assert.StartsWith("QFocuser version  check failed []", MessageOf(() => focuser.Connected = true));
         Assert.False(focuser.Connected);
+        Assert.StartsWith("QFocuser version  check failed []", MessageOf(() => focuser.Connected = true));   // the port was closed
+        Assert.False(focuser.Connected);
     }
 
     [Fact]
