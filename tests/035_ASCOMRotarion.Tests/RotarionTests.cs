@@ -110,9 +110,13 @@ public class RotarionTests : IDisposable
             Assert.All(p[1], c => Assert.True(c.Checked));
             Button(f, "Cancel").PerformClick();
         });
-        Driver().SetupDialog();
+        var driver = Driver();
+        driver.SetupDialog();
         Assert.Null(failure);
         Assert.Equal("1", profile.GetValue(ProgId, "ActiveCombos"));
+        driver.Connected = true;
+        driver.Position = 27;                                   // all 4 x 7 combinations still on
+        driver.Connected = false;
     }
 
     [Fact]
