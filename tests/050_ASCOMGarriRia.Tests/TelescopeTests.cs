@@ -93,11 +93,11 @@ public class TelescopeTests : IDisposable
     }
 
     [Fact]
-    public void ConnectFailsQuietlyWhenTheUnitIsSilent()
+    public void ConnectFailsWhenTheUnitIsSilent()
     {
         device.Kill();
         device.WaitForExit();
-        scope.Connected = true;
+        Assert.Throws<DriverException>(() => scope.Connected = true);
         Assert.False(scope.Connected);
     }
 
@@ -142,6 +142,17 @@ public class TelescopeTests : IDisposable
         Assert.False(scope.Tracking);
         Assert.Equal(120, scope.Azimuth, 1);
         Assert.Equal(30, scope.Altitude, 1);
+    }
+
+    [Fact]
+    public void SyncsToTheTargetThatTheClientSet()
+    {
+        scope.Connected = true;
+        scope.TargetRightAscension = 3.5;
+        scope.TargetDeclination = 25;
+        scope.SyncToTarget();
+        Assert.Equal(3.5, Field("$MTSTA?", 8), 3);
+        Assert.Equal(25, Field("$MTSTA?", 9), 3);
     }
 
     [Fact]
