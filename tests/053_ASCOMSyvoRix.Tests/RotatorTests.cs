@@ -1,3 +1,4 @@
+using System.Globalization;
 using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
@@ -31,6 +32,17 @@ public class RotatorTests
         Assert.DoesNotContain(Application.OpenForms.Cast<Form>(), f => f.Name == "Form1");
         Assert.Equal(355, new Rotator().Position);          // kept in the Profile
     }, device => Assert.Contains("<- 1006852\n", device));
+
+    [Fact]
+    public void ReadsTheDeviceReportWhereTheDecimalMarkIsAComma() => Alone.Run("SyvoRix", () =>
+    {
+        Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+        var rotator = new Rotator();
+        rotator.Connected = true;
+        rotator.Move(6);                                    // reported as "6.00A"
+        Assert.Equal(6, rotator.Position);
+        rotator.Connected = false;
+    });
 
     [Fact]
     public void AddsBacklashWhenTheDirectionTurns() => Alone.Run("SyvoRix", () =>
@@ -103,6 +115,7 @@ public class RotatorTests
         Assert.Equal(10, rotator.MechanicalPosition);
         rotator.MoveMechanical(15);
         Assert.Equal(15, rotator.MechanicalPosition);
+        Assert.Equal(105, rotator.Position);                // the sync offset kept
         rotator.Connected = false;
     }, device => Assert.Contains("<- 1005710\n", device));
 
