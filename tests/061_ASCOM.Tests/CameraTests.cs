@@ -129,6 +129,20 @@ public class CameraTests : IDisposable
     }
 
     [Fact]
+    public void SetupDialogKeepsTheSavedGainWhileAnUndefinedPresetIsChosen()
+    {
+        using (var p = new Profile { DeviceType = "Camera" })
+        {
+            p.WriteValue(Id, "PresetIndex", "9", "NORRETIA268M-5f2e81");
+            p.WriteValue(Id, "Gain", "42", "NORRETIA268M-5f2e81");
+        }
+        decimal shown = 0;
+        Create(0, f => shown = Find<NumericUpDown>(f, "numUpDwGain").Value);
+        Assert.Equal(42, shown);
+        Assert.Equal("42", Saved("Gain", "NORRETIA268M-5f2e81"));
+    }
+
+    [Fact]
     public void ConnectsToTheSavedCameraOnlyWhenItIsThere()
     {
         Create(0).Connected = true;
