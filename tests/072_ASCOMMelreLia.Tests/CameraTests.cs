@@ -177,6 +177,25 @@ public class CameraTests : IDisposable
     }
 
     [Fact]
+    public void RefusesTheImageBeforeOneIsTaken()
+    {
+        camera.Connected = true;
+        Assert.Throws<ASCOM.InvalidOperationException>(() => camera.ImageArray);
+        Assert.Throws<ASCOM.InvalidOperationException>(() => camera.ImageArrayVariant);
+    }
+
+    [Fact]
+    public void SendsTheExposureTimeToACameraSwitchedTo()
+    {
+        camera.Connected = true;
+        Expose(0.4);
+        Reconnect("M640000022");
+        Expose(0.4);
+        PlayerOneCameraDLL.POAGetConfig(camera.CameraProp.cameraID, PlayerOneCameraDLL.POAConfig.POA_EXP, out double exposure, out bool _);
+        Assert.Equal(0.4, exposure);
+    }
+
+    [Fact]
     public void ReadsRegionsAtEachBinningAndFillsColumnsTheCameraCannotGive()
     {
         camera.Connected = true;
