@@ -172,11 +172,26 @@ public class SwitchTests : IDisposable
     {
         var good = new Switch { Connected = true };
         Store("Passcode", "wrong");
-        var wrong = new Switch { Connected = true };                   // only curl's time decides
+        var wrong = new Switch { Connected = true };                   // refused, as the switch answers 401
         wrong.SetSwitch(6, true);
         Assert.False(good.GetSwitch(6));
         Thread.Sleep(200);
         lock (requests) Assert.Contains("PUT /restapi/relay/outlets/6/state/ value=true -> 401 Unauthorized", requests);
+    }
+
+    [Fact]
+    public void ConnectFailsWhereTheSwitchRefusesOrIsNotThere()
+    {
+        Store("Passcode", "wrong");
+        var refused = new Switch { Connected = true };
+        Assert.False(refused.Connected);
+        Assert.False(refused.GetSwitch(0));                            // the 401 page is no state
+        Store("Passcode", "pa ss");
+        var free = new TcpListener(IPAddress.Loopback, 0);
+        free.Start();
+        Store("IP Address", "127.0.0.1:" + ((IPEndPoint)free.LocalEndpoint).Port);
+        free.Stop();
+        Assert.False(new Switch { Connected = true }.Connected);
     }
 
     [Fact]
