@@ -233,6 +233,27 @@ public class CameraTests : IDisposable
     }
 
     [Fact]
+    public void EachFixedPresetTakesItsOwnOffset()
+    {
+        Create();
+        var offsets = new int[3];
+        using (var user = new User())
+        {
+            user.On<SetupDialogForm>(f =>
+            {
+                for (int i = 0; i < 3; i++)
+                {
+                    Pick(Find<ComboBox>(f, "comboBox_PreSetting"), i);
+                    offsets[i] = Settings.Default.Offset;
+                }
+                Find<Button>(f, "cmdCancel").PerformClick();
+            });
+            camera.SetupDialog();
+        }
+        Assert.Equal(new[] { 10, 30, 50 }, offsets);                      // highest dynamic range, unity gain, lowest read noise
+    }
+
+    [Fact]
     public void SetupDialogPresetsAliasAndNoCamera()
     {
         string xml = Path.Combine(Directory.CreateDirectory(Path.Combine(root, "home", "ZWO")).FullName, "ZALDETIACameraConfig.xml");
