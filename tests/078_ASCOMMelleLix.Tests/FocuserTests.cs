@@ -3,6 +3,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Text;
 using System.Threading;
+using System.Threading.Tasks;
 using ASCOM;
 using ASCOM.MelleLix;
 using ASCOM.Utilities;
@@ -40,6 +41,8 @@ public class FocuserTests : IDisposable
         Directory.Delete(profile, true);
     }
 
+    void Signal(string name) => Process.Start("kill", "-" + name + " " + device.Id).WaitForExit();
+
     string Heard() { Thread.Sleep(300); lock (heard) return heard.ToString(); }
 
     // Position is read from the focuser at most once a second.
@@ -69,6 +72,20 @@ public class FocuserTests : IDisposable
         Assert.False(focuser.Connected);
         Thread.Sleep(1000);
         Assert.Throws<NotConnectedException>(() => focuser.Position);
+    }
+
+    [Fact]
+    public void AMissedReplyLeavesTheFocuserToOtherThreads()
+    {
+        focuser.Connected = true;
+        Signal("STOP");                                 // the focuser stops answering for a while
+        Assert.ThrowsAny<Exception>(() => focuser.IsMoving);
+        Assert.ThrowsAny<Exception>(() => focuser.Halt());
+        Signal("CONT");
+        Thread.Sleep(1000);
+        Task<int> position = Task.Run(() => focuser.Position);
+        Assert.True(position.Wait(5000));
+        Assert.Equal(32000, position.Result);
     }
 
     [Fact]
