@@ -212,6 +212,7 @@ public class FilterWheelTests : IDisposable
             Connect(3).Position = 1;
             Thread.Sleep(1500);
             Assert.Throws<InvalidValueException>(() => wheel.Position);
+            Assert.Equal("Communication Failure", Assert.Throws<DriverException>(() => wheel.Position = 2).Message);
             wheel.Connected = false;
             user.On<SetupDialogForm>(f =>
             {
