@@ -72,5 +72,8 @@ public class SetupDialogTests : IDisposable
         });
         Assert.Equal(Port, shown);
         Assert.True(FocuserB.logEnabled);
+
+        Setup(f => Find<Button>(f, "OkButton").PerformClick());   // OK alone keeps logging on
+        Assert.True(FocuserB.logEnabled);
     }
 }
