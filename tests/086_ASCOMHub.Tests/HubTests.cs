@@ -135,6 +135,7 @@ public class HubTests : IDisposable
             Assert.Equal(0, Find<ComboBox>(f, "comBox1").SelectedIndex);
             WhenShown(d => d.Name == "SetupDialogForm" && !(d is SetupDialogForm), d => Find<Button>(d, "OK_Button").PerformClick());
             Find<Button>(f, "setBut0").PerformClick();
+            Assert.NotEqual(Color.Black, Painted(f, "isSafePanel", Color.Black));   // set up, not connected: not counted
             Find<Button>(f, "conBut0").PerformClick();
             Assert.False(Find<ComboBox>(f, "comBox0").Enabled);
             Assert.Equal(Color.Lime, Painted(f, "isSafeLED0", Color.Lime));
