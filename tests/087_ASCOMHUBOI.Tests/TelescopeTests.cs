@@ -39,6 +39,19 @@ public class TelescopeTests : MountTest
     }
 
     [Fact]
+    public void SetupDialogStillSavesAfterAnotherClientIsDisposed()
+    {
+        var t = NewTelescope(false);
+        NewTelescope(false).Dispose();
+        WithWindow("SetupDialogForm", f =>
+        {
+            f.Controls.Find("comboBoxComPort", true)[0].Text = "COM7";
+            f.BeginInvoke(new Action(() => ((Button)f.Controls.Find("cmdOK", true)[0]).PerformClick()));
+        }, t.SetupDialog);
+        Assert.Equal("COM7", new Profile { DeviceType = "Telescope" }.GetValue(Telescope.driverID, "COM Port", "", ""));
+    }
+
+    [Fact]
     public void ConnectsCountsTheClientsAndClosesTheLinkWithTheLast()
     {
         Telescope first = NewTelescope(false);
