@@ -30,7 +30,9 @@ public class FocuserTests : IDisposable
     public void SetupDialogSelectsTheMotorThatConnects()
     {
         motor.Start("");
+        Motor.Select("Focuser", Id, motor.Port + "-none");
         focuser = new Focuser();
+        Assert.ThrowsAny<System.IO.IOException>(() => focuser.Connected = true);   // no motor at that port
         Motor.OnDialog(f =>
         {
             Motor.Find<ComboBox>(f, "comboBoxKey").Text = motor.Port;
@@ -87,6 +89,7 @@ public class FocuserTests : IDisposable
     {
         focuser = new Focuser();
         Assert.Throws<NotConnectedException>(() => focuser.Position);
+        Assert.Throws<NotConnectedException>(() => focuser.Connected = true);     // no motor selected
         Connect();
         Assert.Throws<InvalidValueException>(() => focuser.Move(50001));
         Assert.Throws<InvalidValueException>(() => focuser.Move(-1));

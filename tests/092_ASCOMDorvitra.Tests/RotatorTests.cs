@@ -54,6 +54,22 @@ public class RotatorTests : IDisposable
     }
 
     [Fact]
+    public void SetupDialogAfterAFailedConnectSelectsTheMotorThatConnects()
+    {
+        Motor.Select("Rotator", Id, motor.Port + "-none");
+        rotator = new Rotator();
+        Assert.ThrowsAny<System.IO.IOException>(() => rotator.Connected = true);   // no motor at that port
+        Motor.OnDialog(f =>
+        {
+            Motor.Find<ComboBox>(f, "comboBoxKey").Text = motor.Port;
+            Motor.Find<Button>(f, "cmdOK").PerformClick();
+        });
+        rotator.SetupDialog();
+        rotator.Connected = true;
+        Assert.Equal(0f, rotator.Position);
+    }
+
+    [Fact]
     public void MovesAbsoluteAndRelative()
     {
         Connect();
@@ -64,6 +80,7 @@ public class RotatorTests : IDisposable
         Assert.Equal(90f, WaitForStop(), 2);
         Assert.Equal(90f, rotator.TargetPosition);
         rotator.Move(-120);
+        Assert.Equal(330f, rotator.TargetPosition);
         Assert.Equal(330f, WaitForStop(), 2);
         rotator.Move(60);                           // past 360 to 30
         Assert.Equal(30f, WaitForStop(), 2);
