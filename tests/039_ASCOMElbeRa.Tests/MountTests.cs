@@ -24,7 +24,7 @@ public class MountTests : IDisposable
 
     public void Dispose()
     {
-        try { if (telescope.Connected) telescope.Connected = false; }   // a second disconnect would fail
+        try { if (telescope.Connected) telescope.Connected = false; }
         finally { Mount.Stop(device, Port); }
     }
 
@@ -52,6 +52,7 @@ public class MountTests : IDisposable
         second.Connected = false;
         Assert.False(telescope.Connected);
         Assert.Throws<NotConnectedException>(() => telescope.RightAscension);
+        telescope.Connected = false;                       // a second disconnect does nothing
     }
 
     [Fact]
@@ -165,6 +166,20 @@ public class MountTests : IDisposable
     }
 
     [Fact]
+    public void AltAzSlewChecksItsOwnAltitudeNotTheTarget()
+    {
+        telescope.Connected = true;
+        telescope.Tracking = false;
+        telescope.TargetRightAscension = (Lst + 12) % 24;     // a target below the horizon, left from before
+        telescope.TargetDeclination = -60.0;
+        telescope.SlewToAltAz(0.0, 52.0);
+        Assert.Equal(52.0, telescope.Altitude, 0);
+        telescope.TargetDeclination = 80.0;
+        Assert.Throws<ASCOM.InvalidOperationException>(() => telescope.SlewToAltAz(180.0, -10.0));
+        telescope.Tracking = true;
+    }
+
+    [Fact]
     public void SyncsInTheMountOrWithDriverOffsets()
     {
         telescope.Connected = true;
@@ -256,6 +271,18 @@ public class MountTests : IDisposable
         Assert.InRange(telescope.Declination - 60.0, 0.003, 0.005);
         Assert.InRange((telescope.RightAscension - 2.0) * 15 * 3600, 4.0, 11.0);
         Mount.WaitFor(() => Mount.Setting("GuideRateDeclination") == "57", 3000);
+    }
+
+    [Fact]
+    public void PulseGuideOfNoDurationEndsGuidingAndKeepsTracking()
+    {
+        telescope.Connected = true;
+        telescope.SyncToCoordinates(2.0, 60.0);
+        telescope.PulseGuide(GuideDirections.guideNorth, 0);
+        telescope.PulseGuide(GuideDirections.guideEast, 0);
+        Assert.False(telescope.IsPulseGuiding);
+        Thread.Sleep(2000);
+        Assert.Equal(2.0, telescope.RightAscension, 1e-4);     // RA tracks on: it does not drift
     }
 
     [Fact]
