@@ -222,6 +222,17 @@ public class TelescopeTests : IDisposable
     }
 
     [Fact]
+    public void StoppingOneAxisLeavesTheOtherMoving()
+    {
+        Telescope scope = Connect();
+        scope.MoveAxis(TelescopeAxes.axisPrimary, 1.0);
+        scope.MoveAxis(TelescopeAxes.axisSecondary, 0);
+        Assert.True(scope.Slewing);
+        scope.AbortSlew();
+        Assert.False(scope.Slewing);
+    }
+
+    [Fact]
     public void SetsTrackingSiteAndClock()
     {
         Telescope scope = Connect();
