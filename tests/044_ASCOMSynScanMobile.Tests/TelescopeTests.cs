@@ -244,7 +244,7 @@ public class TelescopeTests : IDisposable
     static void Check(Form form, string box, bool value) => ((CheckBox)form.Controls[box]).Checked = value;
 
     [Fact]
-    public void AdvancedSetupSavesOnOkAndResetsOtherwise()
+    public void AdvancedSetupSavesOnOkAndDiscardsChangesOtherwise()
     {
         var t = new Telescope();
         WithSetup(t, form =>
@@ -262,10 +262,9 @@ public class TelescopeTests : IDisposable
             Check(form, "cbRealtimeLog", false);
             form.Close();
         });
-        Assert.False(Settings.Default.Test_LiveLog);
-        Assert.False(Settings.Default.Test_ShowStats);         // back to its default, too
-        Settings.Default.Reload();
-        Assert.False(Settings.Default.Test_ShowStats);
+        Assert.True(Settings.Default.Test_LiveLog);            // back to the saved value
+        Assert.True(Settings.Default.Test_ShowStats);
+        Settings.Default.Reset();                              // the defaults saved again
     }
 
     [Fact]
