@@ -106,7 +106,7 @@ public class CameraTests : IDisposable
         Assert.Equal(320, camera.CameraXSize);
         Assert.Equal("COLOUR-B", camera.SensorName);
         Assert.Equal(ASCOM.DeviceInterface.SensorType.RGGB, camera.SensorType);
-        Assert.Equal(1, camera.BayerOffsetX);
+        Assert.Equal(0, camera.BayerOffsetX);                               // GBRG: red in the first column
         camera.Connected = false;
         Assert.Throws<NotConnectedException>(() => camera.ImageReady);
     }
@@ -142,9 +142,22 @@ public class CameraTests : IDisposable
         // (100 e/s x 0.4 s / 2 e/ADU + offset 10) x 16 from 12 bits: RAW16 little-endian comes back whole
         Assert.Equal(480, image[0, 0]);
         Assert.True(image[639, 479] > image[0, 0]);
-        Assert.Throws<ASCOM.InvalidOperationException>(() => camera.ImageArray);   // taken once
+        Assert.Equal(image, (int[,])camera.ImageArray);                     // read again until the next exposure
         Assert.True(Expose(0.8)[0, 0] > image[0, 0]);
         camera.StopExposure();
+        Assert.Equal(ASCOM.DeviceInterface.CameraStates.cameraIdle, camera.CameraState);
+    }
+
+    [Fact]
+    public void TheFrameEndsTheExposureAndItsTimesStayReadable()
+    {
+        Create().Connected = true;
+        Expose(0.2);
+        Assert.Equal(ASCOM.DeviceInterface.CameraStates.cameraIdle, camera.CameraState);
+        Assert.Equal(0.2, camera.LastExposureDuration);
+        Assert.InRange(DateTime.Parse(camera.LastExposureStartTime), DateTime.UtcNow.AddSeconds(-5), DateTime.UtcNow);
+        camera.StartExposure(0.2, true);
+        camera.AbortExposure();
         Assert.Equal(ASCOM.DeviceInterface.CameraStates.cameraIdle, camera.CameraState);
     }
 
