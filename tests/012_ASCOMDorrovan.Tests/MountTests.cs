@@ -7,6 +7,12 @@ using ASCOM.DeviceInterface;
 using ASCOM.Dorrovan;
 using Xunit;
 
+// This run's settings: the mount's clock is set from the PC on connect, which an aligned mount refuses.
+static partial class Mount
+{
+    static partial void Settings() => Setting("UsePCTime", "True");
+}
+
 // The mount core (DorrovanMount with its serial link, throttles, pulse guiding and PEC) through the Telescope as a
 // client creates it, talking to the stand-in mount.
 public class MountTests : IDisposable
