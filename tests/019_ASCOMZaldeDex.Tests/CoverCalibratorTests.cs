@@ -162,6 +162,7 @@ public class CoverCalibratorTests : IDisposable
         Settings.Default.MyComPort = "/tmp/ttyZaldeDexNone";
         panel.Connected = true;
         Assert.False(panel.Connected);
+        Assert.Throws<NotConnectedException>(() => panel.CalibratorOn(100));   // not sent, so not reported done
     }
 
     [Fact]
