@@ -1278,7 +1278,7 @@ namespace ASCOM.SytedorFD_v2
             // btn_focus_out
             // 
             this.btn_focus_out.BackColor = System.Drawing.Color.DarkSlateGray;
-            resources.ApplyResources((object)this.btn_focus_out, "btn_focus_out");
+            resources.ApplyResources(this.btn_focus_out, "btn_focus_out");
             this.btn_focus_out.ForeColor = System.Drawing.SystemColors.ButtonHighlight;
             this.btn_focus_out.Name = "btn_focus_out";
             this.btn_focus_out.UseVisualStyleBackColor = false;
@@ -1288,7 +1288,7 @@ namespace ASCOM.SytedorFD_v2
             // btn_target_go
             // 
             this.btn_target_go.BackColor = System.Drawing.Color.FromArgb(50, 50, 50);
-            resources.ApplyResources((object)this.btn_target_go, "btn_target_go");
+            resources.ApplyResources(this.btn_target_go, "btn_target_go");
             this.btn_target_go.ForeColor = System.Drawing.Color.CadetBlue;
             this.btn_target_go.Name = "btn_target_go";
             this.btn_target_go.UseVisualStyleBackColor = false;
@@ -1296,39 +1296,39 @@ namespace ASCOM.SytedorFD_v2
             // 
             // LabelTemp
             // 
-            resources.ApplyResources((object)this.LabelTemp, "LabelTemp");
+            resources.ApplyResources(this.LabelTemp, "LabelTemp");
             this.LabelTemp.ForeColor = System.Drawing.Color.Gainsboro;
             this.LabelTemp.Name = "LabelTemp";
             // 
             // LabelPosition
             // 
             this.LabelPosition.BackColor = System.Drawing.Color.Transparent;
-            resources.ApplyResources((object)this.LabelPosition, "LabelPosition");
+            resources.ApplyResources(this.LabelPosition, "LabelPosition");
             this.LabelPosition.ForeColor = System.Drawing.Color.Gainsboro;
             this.LabelPosition.Name = "LabelPosition";
             // 
             // LabelTarget
             // 
-            resources.ApplyResources((object)this.LabelTarget, "LabelTarget");
+            resources.ApplyResources(this.LabelTarget, "LabelTarget");
             this.LabelTarget.ForeColor = System.Drawing.Color.Gainsboro;
             this.LabelTarget.Name = "LabelTarget";
             // 
             // LabelTempNum
             // 
-            resources.ApplyResources((object)this.LabelTempNum, "LabelTempNum");
+            resources.ApplyResources(this.LabelTempNum, "LabelTempNum");
             this.LabelTempNum.ForeColor = System.Drawing.Color.CadetBlue;
             this.LabelTempNum.Name = "LabelTempNum";
             // 
             // LabelProductName
             // 
             this.LabelProductName.BackColor = System.Drawing.Color.Transparent;
-            resources.ApplyResources((object)this.LabelProductName, "LabelProductName");
+            resources.ApplyResources(this.LabelProductName, "LabelProductName");
             this.LabelProductName.ForeColor = System.Drawing.SystemColors.ButtonHighlight;
             this.LabelProductName.Name = "LabelProductName";
             // 
             // LabelPositionNum
             // 
-            resources.ApplyResources((object)this.LabelPositionNum, "LabelPositionNum");
+            resources.ApplyResources(this.LabelPositionNum, "LabelPositionNum");
             this.LabelPositionNum.ForeColor = System.Drawing.Color.CadetBlue;
             this.LabelPositionNum.Name = "LabelPositionNum";
             // 
@@ -1337,7 +1337,7 @@ namespace ASCOM.SytedorFD_v2
             this.panelbottom.BackColor = System.Drawing.Color.FromArgb(36, 36, 36);
             this.panelbottom.Controls.Add((System.Windows.Forms.Control)this.lbTime);
             this.panelbottom.Controls.Add((System.Windows.Forms.Control)this.LabelProductName);
-            resources.ApplyResources((object)this.panelbottom, "panelbottom");
+            resources.ApplyResources(this.panelbottom, "panelbottom");
             this.panelbottom.ForeColor = System.Drawing.SystemColors.ActiveCaption;
             this.panelbottom.Name = "panelbottom";
             this.panelbottom.MouseDown += new MouseEventHandler(this.CtrlPad_MouseDown);
@@ -1347,46 +1347,46 @@ namespace ASCOM.SytedorFD_v2
             // 
             // lbTime
             // 
-            resources.ApplyResources((object)this.lbTime, "lbTime");
+            resources.ApplyResources(this.lbTime, "lbTime");
             this.lbTime.ForeColor = System.Drawing.SystemColors.ButtonFace;
             this.lbTime.Name = "lbTime";
             // 
             // LabelVersion
             // 
-            resources.ApplyResources((object)this.LabelVersion, "LabelVersion");
+            resources.ApplyResources(this.LabelVersion, "LabelVersion");
             this.LabelVersion.BackColor = System.Drawing.Color.FromArgb(35, 35, 35);
             this.LabelVersion.ForeColor = System.Drawing.Color.CadetBlue;
             this.LabelVersion.Name = "LabelVersion";
             // 
             // lbUserNum
             // 
-            resources.ApplyResources((object)this.lbUserNum, "lbUserNum");
+            resources.ApplyResources(this.lbUserNum, "lbUserNum");
             this.lbUserNum.BackColor = System.Drawing.Color.Transparent;
             this.lbUserNum.ForeColor = System.Drawing.SystemColors.Menu;
             this.lbUserNum.Name = "lbUserNum";
             // 
             // TextBox_SerialRead
             // 
-            resources.ApplyResources((object)this.TextBox_SerialRead, "TextBox_SerialRead");
+            resources.ApplyResources(this.TextBox_SerialRead, "TextBox_SerialRead");
             this.TextBox_SerialRead.Name = "TextBox_SerialRead";
             // 
             // LabelCommand
             // 
-            resources.ApplyResources((object)this.LabelCommand, "LabelCommand");
+            resources.ApplyResources(this.LabelCommand, "LabelCommand");
             this.LabelCommand.ForeColor = System.Drawing.Color.Gainsboro;
             this.LabelCommand.Name = "LabelCommand";
             // 
             // TextBoxCommand
             // 
             this.TextBoxCommand.BackColor = System.Drawing.Color.FromArgb(250, 250, 250);
-            resources.ApplyResources((object)this.TextBoxCommand, "TextBoxCommand");
+            resources.ApplyResources(this.TextBoxCommand, "TextBoxCommand");
             this.TextBoxCommand.ForeColor = System.Drawing.Color.FromArgb(10, 10, 10);
             this.TextBoxCommand.Name = "TextBoxCommand";
             // 
             // BtnSendCommand
             // 
             this.BtnSendCommand.BackColor = System.Drawing.Color.FromArgb(50, 50, 50);
-            resources.ApplyResources((object)this.BtnSendCommand, "BtnSendCommand");
+            resources.ApplyResources(this.BtnSendCommand, "BtnSendCommand");
             this.BtnSendCommand.ForeColor = System.Drawing.SystemColors.ActiveCaption;
             this.BtnSendCommand.Name = "BtnSendCommand";
             this.BtnSendCommand.UseVisualStyleBackColor = false;
@@ -1395,20 +1395,20 @@ namespace ASCOM.SytedorFD_v2
             // lbHumidity
             // 
             this.lbHumidity.BackColor = System.Drawing.Color.Transparent;
-            resources.ApplyResources((object)this.lbHumidity, "lbHumidity");
+            resources.ApplyResources(this.lbHumidity, "lbHumidity");
             this.lbHumidity.ForeColor = System.Drawing.Color.Gainsboro;
             this.lbHumidity.Name = "lbHumidity";
             // 
             // labelHumidityNum
             // 
-            resources.ApplyResources((object)this.labelHumidityNum, "labelHumidityNum");
+            resources.ApplyResources(this.labelHumidityNum, "labelHumidityNum");
             this.labelHumidityNum.ForeColor = System.Drawing.Color.CadetBlue;
             this.labelHumidityNum.Name = "labelHumidityNum";
             // 
             // btnHome
             // 
             this.btnHome.BackColor = System.Drawing.Color.FromArgb(50, 50, 50);
-            resources.ApplyResources((object)this.btnHome, "btnHome");
+            resources.ApplyResources(this.btnHome, "btnHome");
             this.btnHome.ForeColor = System.Drawing.Color.CadetBlue;
             this.btnHome.Name = "btnHome";
             this.btnHome.UseVisualStyleBackColor = false;
@@ -1416,14 +1416,14 @@ namespace ASCOM.SytedorFD_v2
             // 
             // lbSetCurrentPos
             // 
-            resources.ApplyResources((object)this.lbSetCurrentPos, "lbSetCurrentPos");
+            resources.ApplyResources(this.lbSetCurrentPos, "lbSetCurrentPos");
             this.lbSetCurrentPos.ForeColor = System.Drawing.Color.Gainsboro;
             this.lbSetCurrentPos.Name = "lbSetCurrentPos";
             // 
             // btnSetCurrentPos
             // 
             this.btnSetCurrentPos.BackColor = System.Drawing.Color.FromArgb(50, 50, 50);
-            resources.ApplyResources((object)this.btnSetCurrentPos, "btnSetCurrentPos");
+            resources.ApplyResources(this.btnSetCurrentPos, "btnSetCurrentPos");
             this.btnSetCurrentPos.ForeColor = System.Drawing.Color.CadetBlue;
             this.btnSetCurrentPos.Name = "btnSetCurrentPos";
             this.btnSetCurrentPos.UseVisualStyleBackColor = false;
@@ -1432,7 +1432,7 @@ namespace ASCOM.SytedorFD_v2
             // btnStop
             // 
             this.btnStop.BackColor = System.Drawing.Color.FromArgb(150, 40, 40);
-            resources.ApplyResources((object)this.btnStop, "btnStop");
+            resources.ApplyResources(this.btnStop, "btnStop");
             this.btnStop.ForeColor = System.Drawing.SystemColors.ControlLight;
             this.btnStop.Name = "btnStop";
             this.btnStop.UseVisualStyleBackColor = false;
@@ -1441,7 +1441,7 @@ namespace ASCOM.SytedorFD_v2
             // btn_focus_in
             // 
             this.btn_focus_in.BackColor = System.Drawing.Color.DarkSlateGray;
-            resources.ApplyResources((object)this.btn_focus_in, "btn_focus_in");
+            resources.ApplyResources(this.btn_focus_in, "btn_focus_in");
             this.btn_focus_in.ForeColor = System.Drawing.SystemColors.ButtonHighlight;
             this.btn_focus_in.Name = "btn_focus_in";
             this.btn_focus_in.UseVisualStyleBackColor = false;
@@ -1458,7 +1458,7 @@ namespace ASCOM.SytedorFD_v2
             this.panelLeft.Controls.Add((System.Windows.Forms.Control)this.lbUserNum);
             this.panelLeft.Controls.Add((System.Windows.Forms.Control)this.btn_focus_out);
             this.panelLeft.Controls.Add((System.Windows.Forms.Control)this.btnHome);
-            resources.ApplyResources((object)this.panelLeft, "panelLeft");
+            resources.ApplyResources(this.panelLeft, "panelLeft");
             this.panelLeft.Name = "panelLeft";
             this.panelLeft.MouseDown += new MouseEventHandler(this.CtrlPad_MouseDown);
             this.panelLeft.MouseLeave += new EventHandler(this.CtrlPad_MouseLeave);
@@ -1467,7 +1467,7 @@ namespace ASCOM.SytedorFD_v2
             // 
             // chkBoxInvert
             // 
-            resources.ApplyResources((object)this.chkBoxInvert, "chkBoxInvert");
+            resources.ApplyResources(this.chkBoxInvert, "chkBoxInvert");
             this.chkBoxInvert.ForeColor = System.Drawing.SystemColors.ButtonHighlight;
             this.chkBoxInvert.Name = "chkBoxInvert";
             this.chkBoxInvert.UseVisualStyleBackColor = true;
@@ -1476,7 +1476,7 @@ namespace ASCOM.SytedorFD_v2
             // lbState
             // 
             this.lbState.BackColor = System.Drawing.Color.Transparent;
-            resources.ApplyResources((object)this.lbState, "lbState");
+            resources.ApplyResources(this.lbState, "lbState");
             this.lbState.ForeColor = System.Drawing.Color.CadetBlue;
             this.lbState.Name = "lbState";
             // 
@@ -1485,7 +1485,7 @@ namespace ASCOM.SytedorFD_v2
             this.panelTemp.BackColor = System.Drawing.Color.FromArgb(30, 30, 30);
             this.panelTemp.Controls.Add((System.Windows.Forms.Control)this.LabelTempNum);
             this.panelTemp.Controls.Add((System.Windows.Forms.Control)this.LabelTemp);
-            resources.ApplyResources((object)this.panelTemp, "panelTemp");
+            resources.ApplyResources(this.panelTemp, "panelTemp");
             this.panelTemp.Name = "panelTemp";
             this.panelTemp.MouseDown += new MouseEventHandler(this.CtrlPad_MouseDown);
             this.panelTemp.MouseLeave += new EventHandler(this.CtrlPad_MouseLeave);
@@ -1497,7 +1497,7 @@ namespace ASCOM.SytedorFD_v2
             this.panelHumi.BackColor = System.Drawing.Color.FromArgb(30, 30, 30);
             this.panelHumi.Controls.Add((System.Windows.Forms.Control)this.labelHumidityNum);
             this.panelHumi.Controls.Add((System.Windows.Forms.Control)this.lbHumidity);
-            resources.ApplyResources((object)this.panelHumi, "panelHumi");
+            resources.ApplyResources(this.panelHumi, "panelHumi");
             this.panelHumi.Name = "panelHumi";
             this.panelHumi.MouseDown += new MouseEventHandler(this.CtrlPad_MouseDown);
             this.panelHumi.MouseLeave += new EventHandler(this.CtrlPad_MouseLeave);
@@ -1515,7 +1515,7 @@ namespace ASCOM.SytedorFD_v2
             this.panelSet.Controls.Add((System.Windows.Forms.Control)this.lbSetCurrentPos);
             this.panelSet.Controls.Add((System.Windows.Forms.Control)this.btn_target_go);
             this.panelSet.Controls.Add((System.Windows.Forms.Control)this.btnSetCurrentPos);
-            resources.ApplyResources((object)this.panelSet, "panelSet");
+            resources.ApplyResources(this.panelSet, "panelSet");
             this.panelSet.Name = "panelSet";
             this.panelSet.MouseDown += new MouseEventHandler(this.CtrlPad_MouseDown);
             this.panelSet.MouseLeave += new EventHandler(this.CtrlPad_MouseLeave);
@@ -1525,14 +1525,14 @@ namespace ASCOM.SytedorFD_v2
             // lbID
             // 
             this.lbID.BackColor = System.Drawing.Color.Transparent;
-            resources.ApplyResources((object)this.lbID, "lbID");
+            resources.ApplyResources(this.lbID, "lbID");
             this.lbID.ForeColor = System.Drawing.Color.CadetBlue;
             this.lbID.Name = "lbID";
             // 
             // numericUpDownSetCurrentPos
             // 
             this.numericUpDownSetCurrentPos.BackColor = System.Drawing.SystemColors.InfoText;
-            resources.ApplyResources((object)this.numericUpDownSetCurrentPos, "numericUpDownSetCurrentPos");
+            resources.ApplyResources(this.numericUpDownSetCurrentPos, "numericUpDownSetCurrentPos");
             this.numericUpDownSetCurrentPos.ForeColor = System.Drawing.SystemColors.Menu;
             this.numericUpDownSetCurrentPos.Maximum = new decimal(new int[] {
             999999,
@@ -1549,7 +1549,7 @@ namespace ASCOM.SytedorFD_v2
             // numericUpDown_Position
             // 
             this.numericUpDown_Position.BackColor = System.Drawing.SystemColors.InfoText;
-            resources.ApplyResources((object)this.numericUpDown_Position, "numericUpDown_Position");
+            resources.ApplyResources(this.numericUpDown_Position, "numericUpDown_Position");
             this.numericUpDown_Position.ForeColor = System.Drawing.SystemColors.Menu;
             this.numericUpDown_Position.Maximum = new decimal(new int[] {
             999999,
@@ -1567,7 +1567,7 @@ namespace ASCOM.SytedorFD_v2
             // btnStop2
             // 
             this.btnStop2.BackColor = System.Drawing.Color.FromArgb(150, 40, 40);
-            resources.ApplyResources((object)this.btnStop2, "btnStop2");
+            resources.ApplyResources(this.btnStop2, "btnStop2");
             this.btnStop2.ForeColor = System.Drawing.Color.WhiteSmoke;
             this.btnStop2.Name = "btnStop2";
             this.btnStop2.UseVisualStyleBackColor = false;
@@ -1578,7 +1578,7 @@ namespace ASCOM.SytedorFD_v2
             this.panelPos.BackColor = System.Drawing.Color.FromArgb(30, 30, 30);
             this.panelPos.Controls.Add((System.Windows.Forms.Control)this.LabelPosition);
             this.panelPos.Controls.Add((System.Windows.Forms.Control)this.LabelPositionNum);
-            resources.ApplyResources((object)this.panelPos, "panelPos");
+            resources.ApplyResources(this.panelPos, "panelPos");
             this.panelPos.Name = "panelPos";
             this.panelPos.MouseDown += new MouseEventHandler(this.CtrlPad_MouseDown);
             this.panelPos.MouseLeave += new EventHandler(this.CtrlPad_MouseLeave);
@@ -1591,7 +1591,7 @@ namespace ASCOM.SytedorFD_v2
             this.panelLimit.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle;
             this.panelLimit.Controls.Add((System.Windows.Forms.Control)this.btnBoxSetNegLim);
             this.panelLimit.Controls.Add((System.Windows.Forms.Control)this.btnBoxSetPosLim);
-            resources.ApplyResources((object)this.panelLimit, "panelLimit");
+            resources.ApplyResources(this.panelLimit, "panelLimit");
             this.panelLimit.Name = "panelLimit";
             this.panelLimit.MouseDown += new MouseEventHandler(this.CtrlPad_MouseDown);
             this.panelLimit.MouseLeave += new EventHandler(this.CtrlPad_MouseLeave);
@@ -1601,7 +1601,7 @@ namespace ASCOM.SytedorFD_v2
             // btnBoxSetNegLim
             // 
             this.btnBoxSetNegLim.BackColor = System.Drawing.Color.FromArgb(50, 50, 50);
-            resources.ApplyResources((object)this.btnBoxSetNegLim, "btnBoxSetNegLim");
+            resources.ApplyResources(this.btnBoxSetNegLim, "btnBoxSetNegLim");
             this.btnBoxSetNegLim.ForeColor = System.Drawing.Color.CadetBlue;
             this.btnBoxSetNegLim.Name = "btnBoxSetNegLim";
             this.btnBoxSetNegLim.UseVisualStyleBackColor = false;
@@ -1610,7 +1610,7 @@ namespace ASCOM.SytedorFD_v2
             // btnBoxSetPosLim
             // 
             this.btnBoxSetPosLim.BackColor = System.Drawing.Color.FromArgb(50, 50, 50);
-            resources.ApplyResources((object)this.btnBoxSetPosLim, "btnBoxSetPosLim");
+            resources.ApplyResources(this.btnBoxSetPosLim, "btnBoxSetPosLim");
             this.btnBoxSetPosLim.ForeColor = System.Drawing.Color.CadetBlue;
             this.btnBoxSetPosLim.Name = "btnBoxSetPosLim";
             this.btnBoxSetPosLim.UseVisualStyleBackColor = false;
@@ -1619,7 +1619,7 @@ namespace ASCOM.SytedorFD_v2
             // NumLimitPos
             // 
             this.NumLimitPos.BackColor = System.Drawing.Color.Transparent;
-            resources.ApplyResources((object)this.NumLimitPos, "NumLimitPos");
+            resources.ApplyResources(this.NumLimitPos, "NumLimitPos");
             this.NumLimitPos.ForeColor = System.Drawing.Color.CadetBlue;
             this.NumLimitPos.Name = "NumLimitPos";
             this.NumLimitPos.MouseDown += new MouseEventHandler(this.CtrlPad_MouseDown);
@@ -1630,35 +1630,35 @@ namespace ASCOM.SytedorFD_v2
             // NumLimitNeg
             // 
             this.NumLimitNeg.BackColor = System.Drawing.Color.Transparent;
-            resources.ApplyResources((object)this.NumLimitNeg, "NumLimitNeg");
+            resources.ApplyResources(this.NumLimitNeg, "NumLimitNeg");
             this.NumLimitNeg.ForeColor = System.Drawing.Color.CadetBlue;
             this.NumLimitNeg.Name = "NumLimitNeg";
             // 
             // lbLimit
             // 
             this.lbLimit.BackColor = System.Drawing.Color.Transparent;
-            resources.ApplyResources((object)this.lbLimit, "lbLimit");
+            resources.ApplyResources(this.lbLimit, "lbLimit");
             this.lbLimit.ForeColor = System.Drawing.Color.Gainsboro;
             this.lbLimit.Name = "lbLimit";
             // 
             // lbSetLimitNeg
             // 
             this.lbSetLimitNeg.BackColor = System.Drawing.Color.Transparent;
-            resources.ApplyResources((object)this.lbSetLimitNeg, "lbSetLimitNeg");
+            resources.ApplyResources(this.lbSetLimitNeg, "lbSetLimitNeg");
             this.lbSetLimitNeg.ForeColor = System.Drawing.Color.Gainsboro;
             this.lbSetLimitNeg.Name = "lbSetLimitNeg";
             // 
             // lbSetLimitPos
             // 
             this.lbSetLimitPos.BackColor = System.Drawing.Color.Transparent;
-            resources.ApplyResources((object)this.lbSetLimitPos, "lbSetLimitPos");
+            resources.ApplyResources(this.lbSetLimitPos, "lbSetLimitPos");
             this.lbSetLimitPos.ForeColor = System.Drawing.Color.Gainsboro;
             this.lbSetLimitPos.Name = "lbSetLimitPos";
             // 
             // btnFormClose
             // 
             this.btnFormClose.BackColor = System.Drawing.Color.CadetBlue;
-            resources.ApplyResources((object)this.btnFormClose, "btnFormClose");
+            resources.ApplyResources(this.btnFormClose, "btnFormClose");
             this.btnFormClose.Name = "btnFormClose";
             this.btnFormClose.UseVisualStyleBackColor = false;
             this.btnFormClose.Click += new EventHandler(this.btnFormClose_Click);
@@ -1676,7 +1676,7 @@ namespace ASCOM.SytedorFD_v2
             this.panelCenter.Controls.Add((System.Windows.Forms.Control)this.lbLimit);
             this.panelCenter.Controls.Add((System.Windows.Forms.Control)this.lbSetLimitPos);
             this.panelCenter.Controls.Add((System.Windows.Forms.Control)this.btnSetLimitPos);
-            resources.ApplyResources((object)this.panelCenter, "panelCenter");
+            resources.ApplyResources(this.panelCenter, "panelCenter");
             this.panelCenter.Name = "panelCenter";
             this.panelCenter.MouseDown += new MouseEventHandler(this.CtrlPad_MouseDown);
             this.panelCenter.MouseLeave += new EventHandler(this.CtrlPad_MouseLeave);
@@ -1686,7 +1686,7 @@ namespace ASCOM.SytedorFD_v2
             // numericUpDownLimitNeg
             // 
             this.numericUpDownLimitNeg.BackColor = System.Drawing.SystemColors.InfoText;
-            resources.ApplyResources((object)this.numericUpDownLimitNeg, "numericUpDownLimitNeg");
+            resources.ApplyResources(this.numericUpDownLimitNeg, "numericUpDownLimitNeg");
             this.numericUpDownLimitNeg.ForeColor = System.Drawing.SystemColors.Menu;
             this.numericUpDownLimitNeg.Maximum = new decimal(new int[] {
             100000000,
@@ -1708,7 +1708,7 @@ namespace ASCOM.SytedorFD_v2
             // numericUpDownLimitPos
             // 
             this.numericUpDownLimitPos.BackColor = System.Drawing.SystemColors.InfoText;
-            resources.ApplyResources((object)this.numericUpDownLimitPos, "numericUpDownLimitPos");
+            resources.ApplyResources(this.numericUpDownLimitPos, "numericUpDownLimitPos");
             this.numericUpDownLimitPos.ForeColor = System.Drawing.SystemColors.Menu;
             this.numericUpDownLimitPos.Maximum = new decimal(new int[] {
             100000000,
@@ -1730,7 +1730,7 @@ namespace ASCOM.SytedorFD_v2
             // btnSetLimitNeg
             // 
             this.btnSetLimitNeg.BackColor = System.Drawing.Color.FromArgb(50, 50, 50);
-            resources.ApplyResources((object)this.btnSetLimitNeg, "btnSetLimitNeg");
+            resources.ApplyResources(this.btnSetLimitNeg, "btnSetLimitNeg");
             this.btnSetLimitNeg.ForeColor = System.Drawing.Color.CadetBlue;
             this.btnSetLimitNeg.Name = "btnSetLimitNeg";
             this.btnSetLimitNeg.UseVisualStyleBackColor = false;
@@ -1739,7 +1739,7 @@ namespace ASCOM.SytedorFD_v2
             // btnSetLimitPos
             // 
             this.btnSetLimitPos.BackColor = System.Drawing.Color.FromArgb(50, 50, 50);
-            resources.ApplyResources((object)this.btnSetLimitPos, "btnSetLimitPos");
+            resources.ApplyResources(this.btnSetLimitPos, "btnSetLimitPos");
             this.btnSetLimitPos.ForeColor = System.Drawing.Color.CadetBlue;
             this.btnSetLimitPos.Name = "btnSetLimitPos";
             this.btnSetLimitPos.UseVisualStyleBackColor = false;
@@ -1748,7 +1748,7 @@ namespace ASCOM.SytedorFD_v2
             // btnClearLimit
             // 
             this.btnClearLimit.BackColor = System.Drawing.Color.FromArgb(50, 50, 50);
-            resources.ApplyResources((object)this.btnClearLimit, "btnClearLimit");
+            resources.ApplyResources(this.btnClearLimit, "btnClearLimit");
             this.btnClearLimit.ForeColor = System.Drawing.Color.CadetBlue;
             this.btnClearLimit.Name = "btnClearLimit";
             this.btnClearLimit.UseVisualStyleBackColor = false;
@@ -1758,7 +1758,7 @@ namespace ASCOM.SytedorFD_v2
             // 
             this.lbSetLimit.BackColor = System.Drawing.Color.Transparent;
             this.lbSetLimit.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle;
-            resources.ApplyResources((object)this.lbSetLimit, "lbSetLimit");
+            resources.ApplyResources(this.lbSetLimit, "lbSetLimit");
             this.lbSetLimit.ForeColor = System.Drawing.Color.Gainsboro;
             this.lbSetLimit.Name = "lbSetLimit";
             // 
@@ -1770,7 +1770,7 @@ namespace ASCOM.SytedorFD_v2
             this.panelAdvanced.Controls.Add((System.Windows.Forms.Control)this.btnFormClose);
             this.panelAdvanced.Controls.Add((System.Windows.Forms.Control)this.panelCenter);
             this.panelAdvanced.Controls.Add((System.Windows.Forms.Control)this.panelLimit);
-            resources.ApplyResources((object)this.panelAdvanced, "panelAdvanced");
+            resources.ApplyResources(this.panelAdvanced, "panelAdvanced");
             this.panelAdvanced.Name = "panelAdvanced";
             this.panelAdvanced.MouseDown += new MouseEventHandler(this.CtrlPad_MouseDown);
             this.panelAdvanced.MouseLeave += new EventHandler(this.CtrlPad_MouseLeave);
@@ -1785,7 +1785,7 @@ namespace ASCOM.SytedorFD_v2
             this.menuStripMain.Items.AddRange(new System.Windows.Forms.ToolStripItem[] {
             this.generalToolStripMenuItem,
             this.advencedToolStripMenuItem});
-            resources.ApplyResources((object)this.menuStripMain, "menuStripMain");
+            resources.ApplyResources(this.menuStripMain, "menuStripMain");
             this.menuStripMain.Name = "menuStripMain";
             this.menuStripMain.MouseDown += new MouseEventHandler(this.CtrlPad_MouseDown);
             this.menuStripMain.MouseLeave += new EventHandler(this.CtrlPad_MouseLeave);
@@ -1798,38 +1798,38 @@ namespace ASCOM.SytedorFD_v2
             this.homeToolStripMenuItem,
             this.stopToolStripMenuItem,
             this.exitToolStripMenuItem});
-            resources.ApplyResources((object)this.generalToolStripMenuItem, "generalToolStripMenuItem");
+            resources.ApplyResources(this.generalToolStripMenuItem, "generalToolStripMenuItem");
             this.generalToolStripMenuItem.ForeColor = System.Drawing.SystemColors.ButtonFace;
             this.generalToolStripMenuItem.Name = "generalToolStripMenuItem";
             // 
             // homeToolStripMenuItem
             // 
             this.homeToolStripMenuItem.Name = "homeToolStripMenuItem";
-            resources.ApplyResources((object)this.homeToolStripMenuItem, "homeToolStripMenuItem");
+            resources.ApplyResources(this.homeToolStripMenuItem, "homeToolStripMenuItem");
             this.homeToolStripMenuItem.Click += new EventHandler(this.homeToolStripMenuItem_Click);
             // 
             // stopToolStripMenuItem
             // 
             this.stopToolStripMenuItem.Name = "stopToolStripMenuItem";
-            resources.ApplyResources((object)this.stopToolStripMenuItem, "stopToolStripMenuItem");
+            resources.ApplyResources(this.stopToolStripMenuItem, "stopToolStripMenuItem");
             this.stopToolStripMenuItem.Click += new EventHandler(this.stopToolStripMenuItem_Click);
             // 
             // exitToolStripMenuItem
             // 
             this.exitToolStripMenuItem.Name = "exitToolStripMenuItem";
-            resources.ApplyResources((object)this.exitToolStripMenuItem, "exitToolStripMenuItem");
+            resources.ApplyResources(this.exitToolStripMenuItem, "exitToolStripMenuItem");
             this.exitToolStripMenuItem.Click += new EventHandler(this.exitToolStripMenuItem_Click);
             // 
             // advencedToolStripMenuItem
             // 
             this.advencedToolStripMenuItem.ForeColor = System.Drawing.SystemColors.ButtonFace;
             this.advencedToolStripMenuItem.Name = "advencedToolStripMenuItem";
-            resources.ApplyResources((object)this.advencedToolStripMenuItem, "advencedToolStripMenuItem");
+            resources.ApplyResources(this.advencedToolStripMenuItem, "advencedToolStripMenuItem");
             this.advencedToolStripMenuItem.Click += new EventHandler(this.advencedToolStripMenuItem_Click);
             // 
             // lbClose
             // 
-            resources.ApplyResources((object)this.lbClose, "lbClose");
+            resources.ApplyResources(this.lbClose, "lbClose");
             this.lbClose.BackColor = System.Drawing.Color.FromArgb(64, 64, 64);
             this.lbClose.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle;
             this.lbClose.FlatStyle = System.Windows.Forms.FlatStyle.Popup;
@@ -1839,7 +1839,7 @@ namespace ASCOM.SytedorFD_v2
             // 
             // lbMinimize
             // 
-            resources.ApplyResources((object)this.lbMinimize, "lbMinimize");
+            resources.ApplyResources(this.lbMinimize, "lbMinimize");
             this.lbMinimize.BackColor = System.Drawing.Color.FromArgb(64, 64, 64);
             this.lbMinimize.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle;
             this.lbMinimize.FlatStyle = System.Windows.Forms.FlatStyle.Popup;
@@ -1849,13 +1849,13 @@ namespace ASCOM.SytedorFD_v2
             // 
             // pictureBoxASCOM
             // 
-            resources.ApplyResources((object)this.pictureBoxASCOM, "pictureBoxASCOM");
+            resources.ApplyResources(this.pictureBoxASCOM, "pictureBoxASCOM");
             this.pictureBoxASCOM.Name = "pictureBoxASCOM";
             this.pictureBoxASCOM.TabStop = false;
             // 
             // pictureBoxSytedor
             // 
-            resources.ApplyResources((object)this.pictureBoxSytedor, "pictureBoxSytedor");
+            resources.ApplyResources(this.pictureBoxSytedor, "pictureBoxSytedor");
             this.pictureBoxSytedor.Name = "pictureBoxSytedor";
             this.pictureBoxSytedor.TabStop = false;
             // 
@@ -1865,7 +1865,7 @@ namespace ASCOM.SytedorFD_v2
             // 
             // CtrlPad
             // 
-            resources.ApplyResources((object)this, "$this");
+            resources.ApplyResources(this, "$this");
             this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
             this.BackColor = System.Drawing.Color.FromArgb(50, 50, 50);
             this.Controls.Add((System.Windows.Forms.Control)this.pictureBoxASCOM);
