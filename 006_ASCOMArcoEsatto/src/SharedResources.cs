@@ -202,10 +202,10 @@ namespace ASCOM.ArcoEsatto
         {
             string res = ERR;
 
-            SerialPort primaryPort = PrimarySerial;
+            SerialPort port = PrimarySerial;
             if (isSec)
             {
-                primaryPort = SecondarySerial;
+                port = SecondarySerial;
             }
 
             // A single lock covers both ports, so only one exchange runs at a time across the two
@@ -217,7 +217,7 @@ namespace ASCOM.ArcoEsatto
 
                 if (enLogging) tl.LogMessage("SendMessage", "sending to serial: " + tmp);
 
-                if (!primaryPort.IsOpen)
+                if (!port.IsOpen)
                 {
                     tl.LogMessage("SendMessage", "COM not connected");
                     return ERR;
@@ -225,13 +225,13 @@ namespace ASCOM.ArcoEsatto
 
                 // Drops stale bytes left from earlier traffic, so ReadLine returns the reply to
                 // this request and not an older line.
-                if (primaryPort.BytesToRead > 0)
+                if (port.BytesToRead > 0)
                 {
-                    primaryPort.DiscardInBuffer();
+                    port.DiscardInBuffer();
                 }
 
-                primaryPort.WriteLine(tmp);
-                res = primaryPort.ReadLine();
+                port.WriteLine(tmp);
+                res = port.ReadLine();
 
                 res = res.Trim();
 
@@ -250,17 +250,17 @@ namespace ASCOM.ArcoEsatto
         public static void InitSerial(bool isSec)
         {
 
-            SerialPort primaryPort = PrimarySerial;
+            SerialPort port = PrimarySerial;
             string comPort = Properties.Settings.Default.COMport;
             if (isSec)
             {
-                primaryPort = SecondarySerial;
+                port = SecondarySerial;
                 comPort = Properties.Settings.Default.COMportSecondary;
             }
 
             tl.LogMessage("InitSerial", "connecting to com: " + comPort);
 
-            if (primaryPort.IsOpen)
+            if (port.IsOpen)
             {
                 tl.LogMessage("InitSerial", "COM already connected, skipping init");
                 return;
@@ -273,19 +273,19 @@ namespace ASCOM.ArcoEsatto
                 throw new InvalidValueException("No COM port provided");
             }
 
-            primaryPort.PortName = comPort;
-            primaryPort.BaudRate = 115200;
-            primaryPort.Parity = Parity.None;
-            primaryPort.StopBits = StopBits.One;
-            primaryPort.DataBits = 8;
-            primaryPort.Handshake = Handshake.None;
-            primaryPort.ReadTimeout = 500;
-            primaryPort.WriteTimeout = 500;
+            port.PortName = comPort;
+            port.BaudRate = 115200;
+            port.Parity = Parity.None;
+            port.StopBits = StopBits.One;
+            port.DataBits = 8;
+            port.Handshake = Handshake.None;
+            port.ReadTimeout = 500;
+            port.WriteTimeout = 500;
             // Both WriteLine and ReadLine use this terminator, so the device has to end its
             // replies with CR LF.
-            primaryPort.NewLine = "\r\n";
+            port.NewLine = "\r\n";
 
-            primaryPort.Open();
+            port.Open();
 
         }
 
@@ -295,13 +295,13 @@ namespace ASCOM.ArcoEsatto
         /// </summary>
         public static void De_initSerial(bool isSec)
         {
-            SerialPort primaryPort = PrimarySerial;
+            SerialPort port = PrimarySerial;
             if (isSec)
             {
-                primaryPort = SecondarySerial;
+                port = SecondarySerial;
             }
-            primaryPort.Close();
-            primaryPort.Dispose();
+            port.Close();
+            port.Dispose();
 
         }
 
@@ -546,7 +546,7 @@ namespace ASCOM.ArcoEsatto
                     bool isDouble = double.TryParse(param.Replace(',', '.'), NumberStyles.Any, CultureInfo.InvariantCulture, out double valueDouble);
                     // Index 2 exists because this branch only runs when there are at least three
                     // parts. It is true only for commands addressed to MOT1.
-                    bool primaryPort = splittedKeyPath[2].ToString() == "MOT1";
+                    bool isMot1 = splittedKeyPath[2].ToString() == "MOT1";
                     onlyKeyPath = onlyKeyPath + '.' + currentKey.ToUpper();
                     if (i > 1)
                     {
@@ -591,7 +591,7 @@ namespace ASCOM.ArcoEsatto
                             {
                                 // MOT1 commands send whole numbers. Others keep the fraction, for
                                 // example a rotator angle of 12.5 degrees.
-                                if (primaryPort)
+                                if (isMot1)
                                 {
                                     currNode.Add(currentKey, (int)valueDouble);
                                 }
@@ -1104,7 +1104,7 @@ namespace ASCOM.ArcoEsatto
             bool value;
             double currPos = double.Parse(CmdSerial("get*MOT2*POSITION_DEG", isSec, true));
             currPos = Math.Round(currPos, 2, MidpointRounding.AwayFromZero);
-            if (currPos < -180 || currPos > 180)
+            if (currPos < MinAbsPos || currPos > MaxAbsPos)
             {
                 value = false;
             }
