@@ -450,9 +450,9 @@ namespace ASCOM.ArcoEsatto
                 CheckConnected("MaxStep");
                 // This goes through MaxIncrement, so each read repeats the connection check and
                 // the serial query.
-                int l = MaxIncrement;
-                SharedResources.tl.LogMessage("Focuser/MaxStep Get", "Same as MaxIncrement: " + l.ToString());
-                return l;
+                int maxStep = MaxIncrement;
+                SharedResources.tl.LogMessage("Focuser/MaxStep Get", "Same as MaxIncrement: " + maxStep.ToString());
+                return maxStep;
             }
         }
 
@@ -505,14 +505,14 @@ namespace ASCOM.ArcoEsatto
             {
                 CheckConnected("StepSize");
 
-                string l = SharedResources.CmdSerial($"get*modname", false, true);
+                string model = SharedResources.CmdSerial($"get*modname", false, true);
 
                 // Upper-casing lets replies such as "Esatto3" match the cases below. Any other
                 // name falls to the default and returns 0.
-                l = l.ToUpper(); //in maiuscolo per case-insensitive match
+                model = model.ToUpper(); //in maiuscolo per case-insensitive match
                 float res;
 
-                switch (l)
+                switch (model)
                 {
                     case "ESATTO2":
                         // These are float literals widened to double on return, so callers get the
@@ -631,7 +631,7 @@ namespace ASCOM.ArcoEsatto
                         throw new ASCOM.PropertyNotImplementedException("Focuser/Temperature  probe not connected");
 
                     }
-                    else if (res < (double)-120)
+                    else if (res < -120)
                     {
                         SharedResources.tl.LogMessage("Focuser/Temperature Get", "probe not connected " + "(" + extT.ToString() + ")");
                         throw new ASCOM.PropertyNotImplementedException("Focuser/Temperature  probe not connected");
