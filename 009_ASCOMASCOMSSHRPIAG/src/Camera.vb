@@ -310,7 +310,7 @@ Public Class Camera
                 Else
                     ' Every connect puts the camera back to the full 2048 x 1536 frame at bin
                     ' 1.
-                    SetFrame(0, 0, 2048, 1536)
+                    SetFrame(0, 0, m_iCameraXSize, m_iCameraYSize)
                     SetBinning(1)
                     HighVolumeUSB(0)
                 End If
@@ -369,7 +369,7 @@ Public Class Camera
             ndx = 0
             ' Only 2x2 binning calls BinImage. At bin 1 the buffer is cropped as it stands.
             If (m_iBinX = 2) Then
-                BinImage(bImage(0), 2048, 1536)
+                BinImage(bImage(0), m_iCameraXSize, m_iCameraYSize)
             End If
 
             For j = 0 To m_iNumY - 1
@@ -411,7 +411,7 @@ Public Class Camera
             Dim bImage() As Byte = CType(Me.bImage.Clone(), Byte())
             ndx = 0
             If (m_iBinX = 2) Then
-                BinImage(bImage(0), 2048, 1536)
+                BinImage(bImage(0), m_iCameraXSize, m_iCameraYSize)
             End If
             '
             ' The optimization has been moved here and the array changed
