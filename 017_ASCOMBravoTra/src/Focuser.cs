@@ -257,7 +257,7 @@ namespace ASCOM.BravoTra
                         ConnectedState = true;
                         tl.LogMessage(S, "Connected to controller");
                         tl.LogMessage(S, "Execute delay on connect");
-                        int i3 = Convert.ToInt32(Settings.Default.DelayOnConnect);
+                        int delaySeconds = Convert.ToInt32(Settings.Default.DelayOnConnect);
                         // With a TFT display the wait is a fixed 10 s and DelayOnConnect is
                         // ignored. Otherwise DelayOnConnect seconds are waited so the controller
                         // is ready before the first command.
@@ -268,7 +268,7 @@ namespace ASCOM.BravoTra
                         }
                         else
                         {
-                            PauseForTime(i3, 0);
+                            PauseForTime(delaySeconds, 0);
                         }
                         tl.LogMessage(S, "Find BravoTraFocuser controller");
                         // The order matters: ":02#" must return "OK" before anything else is
