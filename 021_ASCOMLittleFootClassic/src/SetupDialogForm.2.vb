@@ -1,4 +1,0 @@
-Partial Public Class SetupDialogForm
-    Inherits System.Windows.Forms.Form
-
-End Class
