@@ -307,19 +307,19 @@ namespace Zaldelio.SDK
 		
         public Int32[] Scan()
         {
-            Int32 num;
+            Int32 count;
             // The native scan reports at most AO_FOCUSER_MAX_NUM ids, which is why the buffer has
             // this size.
             Int32[] idsTemp = new Int32[AO_FOCUSER_MAX_NUM];
-            AOReturn ret = x64 ? AOFocuserScan64(out num, idsTemp) : AOFocuserScan(out num, idsTemp);
+            AOReturn ret = x64 ? AOFocuserScan64(out count, idsTemp) : AOFocuserScan(out count, idsTemp);
             if (ret != AOReturn.AO_SUCCESS)
             {
-                num = 0;
+                count = 0;
             }
-            // The scan fills a buffer sized for AO_FOCUSER_MAX_NUM ids, and only the first num
+            // The scan fills a buffer sized for AO_FOCUSER_MAX_NUM ids, and only the first count
             // entries are copied out. A failed scan therefore returns an empty array, never null.
-            Int32[] ids = new Int32[num];
-            Array.Copy(idsTemp, ids, num);
+            Int32[] ids = new Int32[count];
+            Array.Copy(idsTemp, ids, count);
             return ids;
         }
 
@@ -534,16 +534,16 @@ namespace Zaldelio.SDK
             // The return code is not checked here. Because the buffer starts zeroed, a failed call
             // leaves an empty string to be split.
             GetSDKVersion(version);
-            string str = System.Text.Encoding.Default.GetString(version).TrimEnd('\0');
-            string[] str2 = str.Split('.');
+            string versionText = System.Text.Encoding.Default.GetString(version).TrimEnd('\0');
+            string[] parts = versionText.Split('.');
             // Missing minor or patch parts count as 0, so shorter version strings still convert.
-            string minor = str2.Length > 1 ? str2[1] : "0";
-            string patch = str2.Length > 2 ? str2[2] : "0";
+            string minor = parts.Length > 1 ? parts[1] : "0";
+            string patch = parts.Length > 2 ? parts[2] : "0";
             // Packs major, minor and patch into one number as bytes 3, 2 and 1, with the low byte
             // always 0. For example, "1.2.3" gives 0x01020300, and "2" alone gives 0x02000000.
             // Each part must fit in a byte to keep the packing, and Convert.ToUInt32 throws on a
             // part that is not a number.
-            return Convert.ToUInt32(str2[0]) << 24 | Convert.ToUInt32(minor) << 16 | Convert.ToUInt32(patch) << 8;
+            return Convert.ToUInt32(parts[0]) << 24 | Convert.ToUInt32(minor) << 16 | Convert.ToUInt32(patch) << 8;
         }
     }
 }
