@@ -330,8 +330,8 @@ namespace ASCOM.Pelvedex
                         if (this.cam_.Open("@" + this.camid_))
                         {
                             {
-                                UInt32 dw1 = 0;
-                                this.cam_.get_ExpTimeRange(out this.nMinExp_, out this.nMaxExp_, out dw1);
+                                UInt32 nDefExp = 0;
+                                this.cam_.get_ExpTimeRange(out this.nMinExp_, out this.nMaxExp_, out nDefExp);
                                 // Nebulosity3 is given a minimum exposure of at least 1000 µs.
                                 if ((this.nMinExp_ < 1000) && System.Diagnostics.Process.GetCurrentProcess().ProcessName.Contains("Nebulosity3"))
                                 {
@@ -369,8 +369,8 @@ namespace ASCOM.Pelvedex
                                     // again_ is a percentage from 0 to 100 of the gain range. The
                                     // integer division happens before the multiply, so for example
                                     // min 100, max 5000 and 50 % gives 49 * 50 + 100 = 2550.
-                                    var v2 = (ushort)(((nMax - nMin) / 100) * this.again_ + nMin);
-                                    this.cam_.put_ExpoAGain(v2);
+                                    var gain = (ushort)(((nMax - nMin) / 100) * this.again_ + nMin);
+                                    this.cam_.put_ExpoAGain(gain);
                                 }
                             }
 
@@ -405,17 +405,17 @@ namespace ASCOM.Pelvedex
                             }
 
                             {
-                                int dw1 = 0, dw2 = 0;
-                                this.cam_.get_Resolution(0, out dw1, out dw2);
+                                int width = 0, height = 0;
+                                this.cam_.get_Resolution(0, out width, out height);
                                 int nStride;
                                 // The colour and mono buffer rows are padded to 4 bytes. Raw data
                                 // is unpadded and uses 2 bytes per pixel when bitdepth_ is set.
                                 // The buffer is sized at full resolution, so any later window fits
                                 // in it.
-                                nStride = ((dw1 * (this.mono_ ? 8 : 24) + 31) / 32 * 4) * dw2;
+                                nStride = ((width * (this.mono_ ? 8 : 24) + 31) / 32 * 4) * height;
                                 if (this.raw_)
                                 {
-                                    nStride = dw1 * dw2 * (this.bitdepth_ ? 2 : 1);
+                                    nStride = width * height * (this.bitdepth_ ? 2 : 1);
                                 }
                                 this.buf_ = new byte[nStride];
 
@@ -425,15 +425,15 @@ namespace ASCOM.Pelvedex
                                 // sensor size.
                                 if (BinUtil.maxHardwareBin(this.tinst_.model) > 1)
                                 {
-                                    this.xWidth_ = this.xWidthReal_ = (dw1 / this.bin_);
-                                    this.yHeight_ = this.yHeightReal_ = (dw2 / this.bin_);
+                                    this.xWidth_ = this.xWidthReal_ = (width / this.bin_);
+                                    this.yHeight_ = this.yHeightReal_ = (height / this.bin_);
                                 }
                                 else
                                 {
-                                    this.xWidth_ = BinUtil.Binning(BinUtil.Round24(dw1), this.bin_);
-                                    this.xWidthReal_ = BinUtil.Binning(dw1, this.bin_);
-                                    this.yHeight_ = BinUtil.Binning(BinUtil.Round24(dw2), this.bin_);
-                                    this.yHeightReal_ = BinUtil.Binning(dw2, this.bin_);
+                                    this.xWidth_ = BinUtil.Binning(BinUtil.Round24(width), this.bin_);
+                                    this.xWidthReal_ = BinUtil.Binning(width, this.bin_);
+                                    this.yHeight_ = BinUtil.Binning(BinUtil.Round24(height), this.bin_);
+                                    this.yHeightReal_ = BinUtil.Binning(height, this.bin_);
                                 }
 
                                 this.xOffset_ = this.xOffsetReal_ = this.yOffset_ = this.yOffsetReal_ = 0;
