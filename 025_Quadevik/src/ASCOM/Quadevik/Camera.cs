@@ -347,8 +347,8 @@ namespace ASCOM.Quadevik
                                 // An unparsable value yields 0, which the check below raises to 1.
                                 // The upper bound comes from BinUtil.maxbin for this model.
                                 short.TryParse(P.GetValue(driverID, "Bin", tinst_.model.name, bin_.ToString()), out bin_);
-                                if (bin_ < (short)1)
-                                    bin_ = (short)1;
+                                if (bin_ < 1)
+                                    bin_ = 1;
                                 else if (bin_ > BinUtil.maxbin(tinst_.model))
                                     bin_ = BinUtil.maxbin(tinst_.model);
                             }
@@ -640,7 +640,7 @@ namespace ASCOM.Quadevik
                         {
                             // The camera reports tenths of a degree. Example: 235 gives 23.5 °C.
                             // Throws when the model has no reading or the read fails.
-                            return (double)(temperature / 10.0);
+                            return temperature / 10.0;
                         }
                     }
                 }
