@@ -141,12 +141,12 @@ namespace ASCOM.ZenlaRia
                         throw new ASCOM.DriverException("zenlariacam.dll is missing.");
                     if (string.IsNullOrEmpty(id_))
                     {
-                        Tcam.DeviceV2[] tcam0 = EnumUtil.EnumFilterWheel();
-                        if (tcam0.Length <= 0)
+                        Tcam.DeviceV2[] wheels = EnumUtil.EnumFilterWheel();
+                        if (wheels.Length <= 0)
                             throw new ASCOM.DriverException("No filter wheel found.");
                         // With no chosen id, the first enumerated wheel is used, and the id is
                         // kept for later reconnects.
-                        id_ = tcam0[0].id;
+                        id_ = wheels[0].id;
                     }
                     // The stored slot count goes in and the wheel may report another. When it
                     // differs, names and offsets are reloaded so their length follows the
