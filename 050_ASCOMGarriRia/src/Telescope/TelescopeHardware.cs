@@ -936,9 +936,9 @@ namespace ASCOM.GarriRia.Telescope
                 // The client's guide rate is in degrees per second and the mount takes
                 // sidereal-rate units. The RA speed currently on the device is sent back unchanged
                 // alongside the new Dec speed, because one command sets both.
-                double value2 = TelescopeUtil.ConvertDegreePerSecondToSiderealRate(value);
-                LogMessage("GuideRateDeclination Set", $"{value2.ToString()}");
-                if (!device.SetAutoguideSpeed(device.guideSpeedRA, (float)value2))
+                double siderealRate = TelescopeUtil.ConvertDegreePerSecondToSiderealRate(value);
+                LogMessage("GuideRateDeclination Set", $"{siderealRate.ToString()}");
+                if (!device.SetAutoguideSpeed(device.guideSpeedRA, (float)siderealRate))
                    throw new DriverException("Failed to send command");                
             }
         }
@@ -955,9 +955,9 @@ namespace ASCOM.GarriRia.Telescope
             {
                 // Same pairing as the Dec setter. The current Dec speed is resent so that only the
                 // RA speed changes.
-                double value2 = TelescopeUtil.ConvertDegreePerSecondToSiderealRate(value);
-                LogMessage("GuideRateRightAscension Set", $"{value2.ToString()}");
-                if (!device.SetAutoguideSpeed((float)value2, device.guideSpeedDEC))
+                double siderealRate = TelescopeUtil.ConvertDegreePerSecondToSiderealRate(value);
+                LogMessage("GuideRateRightAscension Set", $"{siderealRate.ToString()}");
+                if (!device.SetAutoguideSpeed((float)siderealRate, device.guideSpeedDEC))
                     throw new DriverException("Failed to send command");
             }
         }
@@ -984,7 +984,7 @@ namespace ASCOM.GarriRia.Telescope
             {
                 case TelescopeAxes.axisPrimary:
                     AxisRates rates = new AxisRates(TelescopeAxes.axisPrimary);
-                    bool flag = false;
+                    bool primaryRateAllowed = false;
                     foreach (IRate r in rates)
                     {
                         // A rate of zero is always accepted, since it stops the axis. Otherwise
@@ -992,11 +992,11 @@ namespace ASCOM.GarriRia.Telescope
                         // rates are checked by magnitude and the sign is kept for direction.
                         if (Rate.Equals(0) || (r.Maximum >= Math.Abs(Rate) && r.Minimum <= Math.Abs(Rate)))
                         {
-                            flag = true;
+                            primaryRateAllowed = true;
                             break;
                         }
                     }
-                    if (!flag)
+                    if (!primaryRateAllowed)
                         throw new InvalidValueException("MoveAxis Primary");
                     // Only this axis's stored rate changes. The command below sends both stored
                     // rates together, so the other axis keeps whatever rate it was last given.
@@ -1004,16 +1004,16 @@ namespace ASCOM.GarriRia.Telescope
                     break;
                 case TelescopeAxes.axisSecondary:
                     AxisRates axisRates = new AxisRates(TelescopeAxes.axisSecondary);
-                    bool flag2 = false;
+                    bool secondaryRateAllowed = false;
                     foreach (IRate r in axisRates)
                     {
                         if (Rate.Equals(0) || (r.Maximum >= Math.Abs(Rate) && r.Minimum <= Math.Abs(Rate)))
                         {
-                            flag2 = true;
+                            secondaryRateAllowed = true;
                             break;
                         }
                     }
-                    if (!flag2)
+                    if (!secondaryRateAllowed)
                         throw new InvalidValueException("MoveAxis Secondary");
                     _axisSecondaryRate = RateValue;
                     break;
