@@ -376,7 +376,7 @@ namespace ASCOM.ZalteVan
 
                         // Opens the extra window for the ZalteVan model. It must run after the
                         // position and voltage reads, because those fill the static fields.
-                        OnTimedEvent3();
+                        OpenConsoleForm();
                         // DoEvents lets pending Windows messages run before the connection is
                         // reported.
                         System.Windows.Forms.Application.DoEvents();
@@ -529,7 +529,7 @@ namespace ASCOM.ZalteVan
                         comPort = "COM" + objSerial.Port.ToString();
                         WriteProfile();
 
-                        OnTimedEvent3();
+                        OpenConsoleForm();
                         System.Windows.Forms.Application.DoEvents();
                         connectedState = true;
 
@@ -552,7 +552,7 @@ namespace ASCOM.ZalteVan
 
 
 
-        private void OnTimedEvent3()
+        private void OpenConsoleForm()
         {
             if (model == "ZalteVan")     //open Wandererconsole if the WC is detected to V4, and start multithreading.
             {
@@ -609,8 +609,7 @@ namespace ASCOM.ZalteVan
         {
             get
             {
-                string name = "WelriDexs All-in-one(1) 1.0";
-                return name;
+                return "WelriDexs All-in-one(1) 1.0";
             }
         }
         #endregion
@@ -728,10 +727,10 @@ namespace ASCOM.ZalteVan
                 objSerial.ReceiveTimeout = 28;
                 // This read is outside the try, so a timeout here leaves the method with
                 // coverstatus still at 10.
-                string temp2 = objSerial.ReceiveTerminated("A");
+                string reply = objSerial.ReceiveTerminated("A");
                 try
                 {
-                if (temp2 == "ErrorA")
+                if (reply == "ErrorA")
                 {
                     System.Windows.Forms.MessageBox.Show("Please configure the WelriDex V3 in WandererConsole first! \n请在WandererConsole中设置开合位置！");
                     // On an error the cover is treated as still open.
