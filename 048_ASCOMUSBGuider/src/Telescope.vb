@@ -815,7 +815,7 @@ Public Class Telescope
     Public Sub PulseGuide(ByVal Direction As GuideDirections, ByVal Duration As Integer) Implements ITelescopeV3.PulseGuide
         ' Pulse Guide timing based on RA and DEC rates set in setup dialog
 
-        Dim sk6 As Helper.Profile
+        Dim driverProfile As Helper.Profile
         Dim afac As Single
         Dim bfac As Single
         Dim NowDur As String = ""
@@ -824,7 +824,7 @@ Public Class Telescope
 
         ' The reversal and aggressiveness settings are read from the profile on every pulse,
         ' so changes saved in the setup dialog apply to the next pulse without reconnecting.
-        sk6 = New Helper.Profile
+        driverProfile = New Helper.Profile
         afac = 1
         bfac = 1
         ' pg is set before any work and cleared only after the response arrives.
@@ -833,12 +833,12 @@ Public Class Telescope
         pg = True
 
         'Guiding Manager Variables...
-        If (sk6.GetValue(ID, "RARev") = 1) Then RARev = 1 Else RARev = 0
-        If (sk6.GetValue(ID, "DECRev") = 1) Then DecRev = 1 Else DecRev = 0
+        If (driverProfile.GetValue(ID, "RARev") = 1) Then RARev = 1 Else RARev = 0
+        If (driverProfile.GetValue(ID, "DECRev") = 1) Then DecRev = 1 Else DecRev = 0
 
-        NowDur = sk6.GetValue(ID, "RAAgg")
+        NowDur = driverProfile.GetValue(ID, "RAAgg")
         Dim DurString As String
-        DurString = sk6.GetValue(ID, "DECAgg")
+        DurString = driverProfile.GetValue(ID, "DECAgg")
         ' The stored aggressiveness values are tenths. The registration default "10" gives a
         ' factor of 1.0 and "15" gives 1.5. Val reads the leading number of the string, so an
         ' empty or non-numeric value gives 0 and the pulse duration becomes 0.
