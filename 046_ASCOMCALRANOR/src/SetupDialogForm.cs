@@ -257,12 +257,12 @@ namespace ASCOM.CALRANOR
           {
             int nStrLen = valInfo.nTextSize / 2;
             string valText = chNull;
-            string valText_1 = chNull;
-            string valText_2 = chNull;
+            string firstLine = chNull;
+            string secondLine = chNull;
             valText = Marshal.PtrToStringAnsi(valInfo.pText);
-            valText_1 = valText.Substring(0, Math.Min(nStrLen, valText.Length));
-            valText_2 = valText.Length > nStrLen ? valText.Substring(nStrLen, Math.Min(nStrLen, valText.Length - nStrLen)) : "";
-            this.Label_FSN.Text = valText_1 + "\r\n" + valText_2;
+            firstLine = valText.Substring(0, Math.Min(nStrLen, valText.Length));
+            secondLine = valText.Length > nStrLen ? valText.Substring(nStrLen, Math.Min(nStrLen, valText.Length - nStrLen)) : "";
+            this.Label_FSN.Text = firstLine + "\r\n" + secondLine;
           }
           else
           {
@@ -827,7 +827,7 @@ namespace ASCOM.CALRANOR
     private void trackBar_Gain_Scroll(object sender, EventArgs e)
     {
       int nValue = trackBar_Gain.Value;
-      int nValue_1 = 0;
+      int currentHdGainCap = 0;
 
       textBox_Gain.Text = nValue.ToString();
 
@@ -843,11 +843,11 @@ namespace ASCOM.CALRANOR
         else if (nImgMode > 0)
         {
           // The current HDGAIN_CAP is read first so it is written only when it differs.
-          TUCAMERA.TUCamera.TUCAM_Capa_GetValue(m_opCam.hIdxTUCam, (int)TUIDC.TUIDC_HDGAIN_CAP, ref nValue_1);
+          TUCAMERA.TUCamera.TUCAM_Capa_GetValue(m_opCam.hIdxTUCam, (int)TUIDC.TUIDC_HDGAIN_CAP, ref currentHdGainCap);
           if (nValue == 3)
           {
             TUCAMERA.TUCamera.TUCAM_Prop_SetValue(m_opCam.hIdxTUCam, (int)TUIDP.TUIDP_GLOBALGAIN, 0, 0);
-            if (nValue_1 != 1)
+            if (currentHdGainCap != 1)
             {
               TUCAMERA.TUCamera.TUCAM_Capa_SetValue(m_opCam.hIdxTUCam, (int)TUIDC.TUIDC_HDGAIN_CAP, 1);
             }
@@ -857,14 +857,14 @@ namespace ASCOM.CALRANOR
             TUCAMERA.TUCamera.TUCAM_Prop_SetValue(m_opCam.hIdxTUCam, (int)TUIDP.TUIDP_GLOBALGAIN, nValue, 0);
             if (nImgMode > 1)
             {
-              if (nValue_1 != 2)
+              if (currentHdGainCap != 2)
               {
                 TUCAMERA.TUCamera.TUCAM_Capa_SetValue(m_opCam.hIdxTUCam, (int)TUIDC.TUIDC_HDGAIN_CAP, 2);
               }
             }
             else
             {
-              if (nValue_1 != 0)
+              if (currentHdGainCap != 0)
               {
                 TUCAMERA.TUCamera.TUCAM_Capa_SetValue(m_opCam.hIdxTUCam, (int)TUIDC.TUIDC_HDGAIN_CAP, 0);
               }
