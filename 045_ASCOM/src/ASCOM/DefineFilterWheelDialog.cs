@@ -111,19 +111,19 @@ namespace ASCOM
             // The slot count is set first because the loop bounds below read it back from the
             // interface.
             iface_.setSlot(arr_[comboBox1.SelectedIndex]);
-            int[] arr1 = new int[iface_.getSlot()];
-            string[] arr2 = new string[iface_.getSlot()];
+            int[] offsets = new int[iface_.getSlot()];
+            string[] names = new string[iface_.getSlot()];
             for (int i = 0; i < iface_.getSlot(); ++i)
             {
                 if (dataGridView1[2, i].Value != null)
-                    int.TryParse((string)dataGridView1[2, i].Value, out arr1[i]);
+                    int.TryParse((string)dataGridView1[2, i].Value, out offsets[i]);
                 if (dataGridView1[1, i].Value != null)
-                    arr2[i] = (string)dataGridView1[1, i].Value;
+                    names[i] = (string)dataGridView1[1, i].Value;
                 else
-                    arr2[i] = "";
+                    names[i] = "";
             }
-            iface_.setName(arr2);
-            iface_.setOffset(arr1);
+            iface_.setName(names);
+            iface_.setOffset(offsets);
         }
 
         protected override void Dispose(bool disposing)
