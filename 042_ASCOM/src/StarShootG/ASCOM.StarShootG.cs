@@ -372,14 +372,14 @@ namespace ASCOM.StarShootG
                                 cam_.put_Mode(false);
                             }
                             cam_.put_Option(Toupcam.eOPTION.OPTION_RAW, raw_ ? 1 : 0);
-                            ushort[] arr0 = new ushort[4];
-                            ushort[] arr1 = new ushort[4];
-                            arr1[0] = 255;
-                            arr1[1] = 255;
-                            arr1[2] = 255;
-                            arr1[3] = 255;
+                            ushort[] low = new ushort[4];
+                            ushort[] high = new ushort[4];
+                            high[0] = 255;
+                            high[1] = 255;
+                            high[2] = 255;
+                            high[3] = 255;
                             // The level range is set to 0..255 on all four channels.
-                            cam_.put_LevelRange(arr0, arr1);
+                            cam_.put_LevelRange(low, high);
                             // The colour or mono buffer is sized at full resolution with 4-byte
                             // row padding. Raw uses 1 or 2 bytes per pixel, depending on the bit
                             // depth.
@@ -1139,14 +1139,14 @@ namespace ASCOM.StarShootG
         {
             get
             {
-                return (int)xWidth_;
+                return xWidth_;
             }
             set
             {
                 if (value < 0)
                     throw new InvalidValueException("NumX");
                 CheckConnected("NumX");
-                xWidth_ = (int)value;
+                xWidth_ = value;
                 SetXRoi();
             }
         }
@@ -1155,14 +1155,14 @@ namespace ASCOM.StarShootG
         {
             get
             {
-                return (int)yHeight_;
+                return yHeight_;
             }
             set
             {
                 if (value < 0)
                     throw new InvalidValueException("NumY");
                 CheckConnected("NumY");
-                yHeight_ = (int)value;
+                yHeight_ = value;
                 SetYRoi();
             }
         }
@@ -1359,7 +1359,7 @@ namespace ASCOM.StarShootG
                 if (value < 0)
                     throw new InvalidValueException("StartX < 0");
                 CheckConnected("StartX");
-                xOffset_ = (int)value;
+                xOffset_ = value;
                 SetXRoi();
             }
         }
@@ -1376,7 +1376,7 @@ namespace ASCOM.StarShootG
                 if (value < 0)
                     throw new InvalidValueException("StartY < 0");
                 CheckConnected("StartY");
-                yOffset_ = (int)value;
+                yOffset_ = value;
                 SetYRoi();
             }
         }
