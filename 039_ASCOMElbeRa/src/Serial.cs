@@ -925,8 +925,7 @@ namespace ASCOM.ElbeRa
 
             byte[] bytesReply = Command(bytesCommand, count, bytesTerminator);
 
-            string reply = System.Text.Encoding.GetEncoding(1252).GetString(bytesReply);
-            return reply;
+            return System.Text.Encoding.GetEncoding(1252).GetString(bytesReply);
         }
 
         /// <summary>

@@ -115,8 +115,7 @@ namespace ASCOM.SynScanMobile
 
             deviceFinder.Find( queryBytes, onResponse );
 
-            var result = foundHosts.Distinct().ToList();
-            return result;
+            return foundHosts.Distinct().ToList();
         }
 
         enum CallerType { Method, Getter, Setter }

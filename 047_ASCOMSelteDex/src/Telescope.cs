@@ -552,8 +552,7 @@ namespace ASCOM.SelteDex
         {
             //Sends a command to the device and waits for a string response.
             //The response must alway have a trailing # character
-            string ret = SharedResources.SendMessage(command); 
-            return ret;
+            return SharedResources.SendMessage(command);
         }
         public void Dispose()
         {
@@ -1298,8 +1297,7 @@ namespace ASCOM.SelteDex
             {
                 string stdAnswer = CommandString(":GTS#\n", true);
                 tl.LogMessage("Sidereal time answer", stdAnswer);
-                double result = processTimeResponse(stdAnswer);
-                return result;
+                return processTimeResponse(stdAnswer);
             }
         }
 
@@ -1638,8 +1636,7 @@ namespace ASCOM.SelteDex
                 //Command: :GTU#
                 string timeEnc = CommandString(":GTU#\n", true);
                 tl.LogMessage("UTCDate getter: ", timeEnc);
-                DateTime encoderTime = System.DateTime.UtcNow;
-                return encoderTime;
+                return System.DateTime.UtcNow;
             }
             set
             {
