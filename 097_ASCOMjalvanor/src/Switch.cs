@@ -340,11 +340,11 @@ namespace ASCOM.jalvanor
                         // For models 1 and 3, field 8 carries one character per 12V output: "1011"
                         // means outputs 1, 3 and 4 are on. The field must have at least four
                         // characters or indexing throws.
-                        char[] array = stat[8].ToCharArray();
-                        string power1 = new string(array[0], 1);
-                        string power2 = new string(array[1], 1);
-                        string power3 = new string(array[2], 1);
-                        string power4 = new string(array[3], 1);
+                        char[] powerFlags = stat[8].ToCharArray();
+                        string power1 = new string(powerFlags[0], 1);
+                        string power2 = new string(powerFlags[1], 1);
+                        string power3 = new string(powerFlags[2], 1);
+                        string power4 = new string(powerFlags[3], 1);
 
                         if (string.Equals(power1, "1", StringComparison.Ordinal))
                         { power1on = true; }
@@ -380,11 +380,11 @@ namespace ASCOM.jalvanor
                     {
                         string status = CommandString("PA", true);
                         string[] stat = status.Split(':');
-                        char[] array = stat[8].ToCharArray();
-                        string power1 = new string(array[0], 1);
-                        string power2 = new string(array[1], 1);
-                        string power3 = new string(array[2], 1);
-                        string power4 = new string(array[3], 1);
+                        char[] powerFlags = stat[8].ToCharArray();
+                        string power1 = new string(powerFlags[0], 1);
+                        string power2 = new string(powerFlags[1], 1);
+                        string power3 = new string(powerFlags[2], 1);
+                        string power4 = new string(powerFlags[3], 1);
 
                         if (string.Equals(power1, "1", StringComparison.Ordinal))
                         { power1on = true; }
@@ -404,13 +404,13 @@ namespace ASCOM.jalvanor
                         // Model 3 reports the six USB ports as one six-character field 9, one
                         // character per port, so "110000" means ports 1 and 2 are on. Auto-dew
                         // moves to field 21.
-                        char[] array2 = stat[9].ToCharArray();
-                        string usb1 = new string(array2[0], 1);
-                        string usb2 = new string(array2[1], 1);
-                        string usb3 = new string(array2[2], 1);
-                        string usb4 = new string(array2[3], 1);
-                        string usb5 = new string(array2[4], 1);
-                        string usb6 = new string(array2[5], 1);
+                        char[] usbFlags = stat[9].ToCharArray();
+                        string usb1 = new string(usbFlags[0], 1);
+                        string usb2 = new string(usbFlags[1], 1);
+                        string usb3 = new string(usbFlags[2], 1);
+                        string usb4 = new string(usbFlags[3], 1);
+                        string usb5 = new string(usbFlags[4], 1);
+                        string usb6 = new string(usbFlags[5], 1);
 
                         if (string.Equals(usb1, "1", StringComparison.Ordinal))
                         { usb1on = true; }
@@ -901,11 +901,11 @@ namespace ASCOM.jalvanor
                         {
                             string status = CommandString("PA", true);
                             string[] stat = status.Split(':');
-                            char[] array = stat[8].ToCharArray();
-                            string power1 = new string(array[0], 1);
-                            string power2 = new string(array[1], 1);
-                            string power3 = new string(array[2], 1);
-                            string power4 = new string(array[3], 1);
+                            char[] powerFlags = stat[8].ToCharArray();
+                            string power1 = new string(powerFlags[0], 1);
+                            string power2 = new string(powerFlags[1], 1);
+                            string power3 = new string(powerFlags[2], 1);
+                            string power4 = new string(powerFlags[3], 1);
 
                             if (string.Equals(power1, "1", StringComparison.Ordinal))
                             { power1on = true; }
@@ -977,11 +977,11 @@ namespace ASCOM.jalvanor
                         {
                             string status = CommandString("PA", true);
                             string[] stat = status.Split(':');
-                            char[] array = stat[8].ToCharArray();
-                            string power1 = new string(array[0], 1);
-                            string power2 = new string(array[1], 1);
-                            string power3 = new string(array[2], 1);
-                            string power4 = new string(array[3], 1);
+                            char[] powerFlags = stat[8].ToCharArray();
+                            string power1 = new string(powerFlags[0], 1);
+                            string power2 = new string(powerFlags[1], 1);
+                            string power3 = new string(powerFlags[2], 1);
+                            string power4 = new string(powerFlags[3], 1);
 
                             if (string.Equals(power1, "1", StringComparison.Ordinal))
                             { power1on = true; }
@@ -999,13 +999,13 @@ namespace ASCOM.jalvanor
                             { power4on = true; }
                             else { power4on = false; }
 
-                            char[] array2 = stat[9].ToCharArray();
-                            string usb1 = new string(array2[0], 1);
-                            string usb2 = new string(array2[1], 1);
-                            string usb3 = new string(array2[2], 1);
-                            string usb4 = new string(array2[3], 1);
-                            string usb5 = new string(array2[4], 1);
-                            string usb6 = new string(array2[5], 1);
+                            char[] usbFlags = stat[9].ToCharArray();
+                            string usb1 = new string(usbFlags[0], 1);
+                            string usb2 = new string(usbFlags[1], 1);
+                            string usb3 = new string(usbFlags[2], 1);
+                            string usb4 = new string(usbFlags[3], 1);
+                            string usb5 = new string(usbFlags[4], 1);
+                            string usb6 = new string(usbFlags[5], 1);
 
                             if (string.Equals(usb1, "1", StringComparison.Ordinal))
                             { usb1on = true; }
