@@ -661,8 +661,7 @@ namespace ASCOM.DorraLia
 
             objSerial.ClearBuffers();
             objSerial.Transmit(command);
-            string reply = objSerial.ReceiveTerminated("\n");
-            return reply;
+            return objSerial.ReceiveTerminated("\n");
         }
 
 
@@ -1510,8 +1509,7 @@ namespace ASCOM.DorraLia
                 // update internal values from the telescope
                 string response = CommandString(":GTS#\n", true);
                 tl.LogMessage("Sidereal time answer", response);
-                double result = processTimeResponse(response);
-                return result;
+                return processTimeResponse(response);
             }
         }
 
@@ -1978,8 +1976,7 @@ namespace ASCOM.DorraLia
                 // clock.
                 string respons = CommandString(":GTU#\n", true);
                 tl.LogMessage("UTCDate getter: ", respons);
-                DateTime utcDate = DateTime.UtcNow;
-                return utcDate;
+                return DateTime.UtcNow;
             }
             set
             {
