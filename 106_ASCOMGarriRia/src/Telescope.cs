@@ -256,8 +256,7 @@ namespace ASCOM.GarriRia
             {
                 // Connection state comes from the shared tcpcom instance and not from
                 // connectedState, so every driver instance reports the same link.
-                bool status = tcpcom.bConnect;
-                return status;
+                return tcpcom.bConnect;
             }
             set
             {
@@ -279,8 +278,7 @@ namespace ASCOM.GarriRia
         {
             get
             {
-                string driverInfo = "ASCOM Northwind StarBookTEN Telescope driver " + strVersion;
-                return driverInfo;
+                return "ASCOM Northwind StarBookTEN Telescope driver " + strVersion;
             }
         }
 
@@ -289,8 +287,7 @@ namespace ASCOM.GarriRia
             get
             {
                 Version version = System.Reflection.Assembly.GetExecutingAssembly().GetName().Version;
-                string driverVersion = String.Format(CultureInfo.InvariantCulture, "{0}.{1}", version.Major, version.Minor);
-                return driverVersion;
+                return String.Format(CultureInfo.InvariantCulture, "{0}.{1}", version.Major, version.Minor);
             }
         }
 
@@ -307,8 +304,7 @@ namespace ASCOM.GarriRia
         {
             get
             {
-                string name = "StarBookTEN";
-                return name;
+                return "StarBookTEN";
             }
         }
 
