@@ -348,9 +348,9 @@ namespace ASCOM.WandererMaster
                     // The digits of the detected name give the port number, for example "COM12"
                     // gives 12. If no port answered, num stays empty and the setter returns with
                     // connectedState still false and no exception.
-                    for (int i_1 = 0; i_1 < port.Length; i_1++)
+                    for (int charIndex = 0; charIndex < port.Length; charIndex++)
                     {
-                        char x = port[i_1];
+                        char x = port[charIndex];
                         if (x >= '0' & x <= '9')
                         {
                             num += x.ToString();
