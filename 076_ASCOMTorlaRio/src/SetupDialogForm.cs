@@ -166,11 +166,11 @@ namespace ASCOM.TorlaRio
             {
                 // The Chinese labels before the combo boxes are shorter, so both combo boxes move
                 // 30 px left to sit next to them.
-                int num = -30;
-                Point point = new Point(this.comboBoxBeforeMeridian.Location.X + num, this.comboBoxBeforeMeridian.Location.Y);
-                Point point2 = new Point(this.comboBoxAfterMeridian.Location.X + num, this.comboBoxAfterMeridian.Location.Y);
-                this.comboBoxBeforeMeridian.Location = point;
-                this.comboBoxAfterMeridian.Location = point2;
+                int offsetX = -30;
+                Point beforeLocation = new Point(this.comboBoxBeforeMeridian.Location.X + offsetX, this.comboBoxBeforeMeridian.Location.Y);
+                Point afterLocation = new Point(this.comboBoxAfterMeridian.Location.X + offsetX, this.comboBoxAfterMeridian.Location.Y);
+                this.comboBoxBeforeMeridian.Location = beforeLocation;
+                this.comboBoxAfterMeridian.Location = afterLocation;
             }
             // The custom park group stays hidden after layout, so its handlers are not reachable
             // from this form as shown.
@@ -406,12 +406,12 @@ namespace ASCOM.TorlaRio
 
         private string GetTitle()
         {
-            string str = Assembly.GetExecutingAssembly().GetName().Version.ToString();
+            string version = Assembly.GetExecutingAssembly().GetName().Version.ToString();
             if (TelescopeHardware.m_bIsChinese)
             {
-                return ("ZALDETIA Mount " + str + " 设置");
+                return ("ZALDETIA Mount " + version + " 设置");
             }
-            return ("ZALDETIA Mount " + str + " Setup");
+            return ("ZALDETIA Mount " + version + " Setup");
         }
 
         private void SetUI(DataProc.CMD_ACTION action, string strData)
@@ -548,12 +548,12 @@ namespace ASCOM.TorlaRio
             this.showGetResult(DataProc.CMD_ACTION.GET_DATETIME, dateTimeStr);
             string data = TelescopeHardware.GetTimeZone();
             this.showGetResult(DataProc.CMD_ACTION.GET_TIMEZONE, data);
-            string str3 = TelescopeHardware.GetLati();
-            this.showGetResult(DataProc.CMD_ACTION.GET_LATI, str3);
-            string str4 = TelescopeHardware.GetLongi();
-            this.showGetResult(DataProc.CMD_ACTION.GET_LONGI, str4);
-            string str5 = TelescopeHardware.GetVoltage();
-            this.showGetResult(DataProc.CMD_ACTION.GET_VOLTAGE, str5);
+            string latitude = TelescopeHardware.GetLati();
+            this.showGetResult(DataProc.CMD_ACTION.GET_LATI, latitude);
+            string longitude = TelescopeHardware.GetLongi();
+            this.showGetResult(DataProc.CMD_ACTION.GET_LONGI, longitude);
+            string voltage = TelescopeHardware.GetVoltage();
+            this.showGetResult(DataProc.CMD_ACTION.GET_VOLTAGE, voltage);
             string raString = TelescopeHardware.GetRAString();
             this.showGetResult(DataProc.CMD_ACTION.GET_RA, raString);
             string decString = TelescopeHardware.GetDecString();
@@ -568,9 +568,9 @@ namespace ASCOM.TorlaRio
             this.showGetResult(DataProc.CMD_ACTION.GET_PIER, pierSide);
             double fGuideRate = TelescopeHardware.GetGuideRate();
             WriteToLog("TelescopeHardware.GetGuideRate() fGuideRate: ", fGuideRate.ToString());
-            string str12 = ZALDETIACommon.ConvertDoubleToText(fGuideRate, 1);
-            WriteToLog("GetInitValue showGetResult strGuideRate", str12);
-            this.showGetResult(DataProc.CMD_ACTION.GET_GUIDE_RATE, str12);
+            string guideRateText = ZALDETIACommon.ConvertDoubleToText(fGuideRate, 1);
+            WriteToLog("GetInitValue showGetResult strGuideRate", guideRateText);
+            this.showGetResult(DataProc.CMD_ACTION.GET_GUIDE_RATE, guideRateText);
             string trackSpeed;
             // Unknown rates are shown as sidereal, so the combo box always holds one of its three
             // items.
@@ -621,21 +621,21 @@ namespace ASCOM.TorlaRio
                 this.gbMeridianBehavior.Enabled = false;
                 if (TelescopeHardware.GetStatus().Contains("G"))
                 {
-                    string str16 = TelescopeHardware.GetMeridianFlipBehavior();
+                    string meridianBehavior = TelescopeHardware.GetMeridianFlipBehavior();
                     // In the meridian reply, character 1 equal to '1' means the stop is after the
                     // meridian; anything else is treated as before. Characters 3–4 hold the stop
                     // angle in degrees.
-                    if (str16[1] == '1')
+                    if (meridianBehavior[1] == '1')
                     {
                         this.radioButtonAfterMeridian.Checked = true;
                         this.radioButtonBeforeMeridian.Checked = false;
                         this.comboBoxAfterMeridian.Enabled = true;
                         this.comboBoxBeforeMeridian.Enabled = false;
-                        int num = Convert.ToInt32(str16.Substring(3, 2));
+                        int stopAngle = Convert.ToInt32(meridianBehavior.Substring(3, 2));
                         // FindString matches by prefix, so the angle 1 also matches "10°"… items.
                         // It returns the first hit, which is "1°" because that item is listed
                         // first.
-                        this.comboBoxAfterMeridian.SelectedIndex = this.comboBoxAfterMeridian.FindString(num.ToString());
+                        this.comboBoxAfterMeridian.SelectedIndex = this.comboBoxAfterMeridian.FindString(stopAngle.ToString());
                     }
                     else
                     {
@@ -643,8 +643,8 @@ namespace ASCOM.TorlaRio
                         this.radioButtonBeforeMeridian.Checked = true;
                         this.comboBoxAfterMeridian.Enabled = false;
                         this.comboBoxBeforeMeridian.Enabled = true;
-                        int num2 = Convert.ToInt32(str16.Substring(3, 2));
-                        this.comboBoxBeforeMeridian.SelectedIndex = this.comboBoxBeforeMeridian.FindString(num2.ToString());
+                        int stopAngle = Convert.ToInt32(meridianBehavior.Substring(3, 2));
+                        this.comboBoxBeforeMeridian.SelectedIndex = this.comboBoxBeforeMeridian.FindString(stopAngle.ToString());
                     }
                     // The group is enabled only after the controls reflect the mount's state. From
                     // here on, user changes are sent to the mount.
@@ -828,76 +828,76 @@ namespace ASCOM.TorlaRio
                 // otherwise the typed text would be replaced every second.
                 if (!(this.m_bIsLongitudeInputing || this.m_bIsLatitudeInputing))
                 {
-                    string str3 = TelescopeHardware.GetLati();
-                    this.FreshUI(DataProc.CMD_ACTION.GET_LATI, str3);
-                    string str4 = TelescopeHardware.GetLongi();
-                    this.FreshUI(DataProc.CMD_ACTION.GET_LONGI, str4);
+                    string latitude = TelescopeHardware.GetLati();
+                    this.FreshUI(DataProc.CMD_ACTION.GET_LATI, latitude);
+                    string longitude = TelescopeHardware.GetLongi();
+                    this.FreshUI(DataProc.CMD_ACTION.GET_LONGI, longitude);
                 }
                 if (this.bIsClose)
                 {
                     break;
                 }
-                string str5 = TelescopeHardware.GetRAString();
-                this.FreshUI(DataProc.CMD_ACTION.GET_RA, str5);
+                string raString = TelescopeHardware.GetRAString();
+                this.FreshUI(DataProc.CMD_ACTION.GET_RA, raString);
                 if (this.bIsClose)
                 {
                     break;
                 }
-                string str6 = TelescopeHardware.GetDecString();
-                this.FreshUI(DataProc.CMD_ACTION.GET_DEC, str6);
+                string decString = TelescopeHardware.GetDecString();
+                this.FreshUI(DataProc.CMD_ACTION.GET_DEC, decString);
                 if (this.bIsClose)
                 {
                     break;
                 }
-                string str7 = TelescopeHardware.GetAZString();
-                this.FreshUI(DataProc.CMD_ACTION.GET_AZ, str7);
+                string azString = TelescopeHardware.GetAZString();
+                this.FreshUI(DataProc.CMD_ACTION.GET_AZ, azString);
                 if (this.bIsClose)
                 {
                     break;
                 }
-                string str8 = TelescopeHardware.GetALString();
-                this.FreshUI(DataProc.CMD_ACTION.GET_AL, str8);
+                string altString = TelescopeHardware.GetALString();
+                this.FreshUI(DataProc.CMD_ACTION.GET_AL, altString);
                 if (this.bIsClose)
                 {
                     break;
                 }
-                string str9 = TelescopeHardware.GetLSTString();
-                this.FreshUI(DataProc.CMD_ACTION.GET_LST, str9);
+                string lstString = TelescopeHardware.GetLSTString();
+                this.FreshUI(DataProc.CMD_ACTION.GET_LST, lstString);
                 if (this.bIsClose)
                 {
                     break;
                 }
-                string str10 = TelescopeHardware.GetPierSide();
-                this.FreshUI(DataProc.CMD_ACTION.GET_PIER, str10);
+                string pierSide = TelescopeHardware.GetPierSide();
+                this.FreshUI(DataProc.CMD_ACTION.GET_PIER, pierSide);
                 if (this.bIsClose)
                 {
                     break;
                 }
-                string str11 = TelescopeHardware.GetVoltage();
-                this.FreshUI(DataProc.CMD_ACTION.GET_VOLTAGE, str11);
+                string voltage = TelescopeHardware.GetVoltage();
+                this.FreshUI(DataProc.CMD_ACTION.GET_VOLTAGE, voltage);
                 if (this.bIsClose)
                 {
                     break;
                 }
-                string str12;
+                string trackSpeed;
                 switch (TelescopeHardware.GetTrackRate())
                 {
                     case DataProc.TRACK_RATE.driveSidereal:
-                        str12 = SharedResources.SiderealRateText;
+                        trackSpeed = SharedResources.SiderealRateText;
                         break;
 
                     case DataProc.TRACK_RATE.driveLunar:
-                        str12 = SharedResources.LunarRateText;
+                        trackSpeed = SharedResources.LunarRateText;
                         break;
 
                     case DataProc.TRACK_RATE.driveSolar:
-                        str12 = SharedResources.SolarRateText;
+                        trackSpeed = SharedResources.SolarRateText;
                         break;
                     default:
-                        str12 = SharedResources.SiderealRateText;
+                        trackSpeed = SharedResources.SiderealRateText;
                         break;
                 }
-                this.FreshUI(DataProc.CMD_ACTION.GET_TRACK_RATE, str12);
+                this.FreshUI(DataProc.CMD_ACTION.GET_TRACK_RATE, trackSpeed);
                 if (!this.bIsClose)
                 {
                     Thread.Sleep(1000);
@@ -954,8 +954,8 @@ namespace ASCOM.TorlaRio
             userSettings.Size_Default = base.Size;
             // Stored together with the size so ChangeFormSize can convert it to the next session's
             // display scale.
-            float num = ((float)this.btnOpenLog.Height) / 23f;
-            userSettings.Size_Scale = num;
+            float currentScale = ((float)this.btnOpenLog.Height) / 23f;
+            userSettings.Size_Scale = currentScale;
         }
 
         private void ShowDaylightSavingStatus(string strDaylightSavingStatus)
@@ -1093,13 +1093,13 @@ namespace ASCOM.TorlaRio
             TimeZoneInfo.ClearCachedData();
             DateTime now = TelescopeHardware.GetLocalTime();
             this.WriteToLog("Local time", now.ToString());
-            string str = now.ToString("HH:mm:ss");
+            string timeText = now.ToString("HH:mm:ss");
             int month = now.Month;
             int day = now.Day;
             int year = now.Year;
-            string str2 = string.Format("{0:D4}-{1:D2}-{2:D2}", year, month, day);
-            this.WriteToLog("Local time", str2 + " " + str);
-            this.FreshUI(DataProc.CMD_ACTION.GET_DATETIME, str2 + " " + str);
+            string dateText = string.Format("{0:D4}-{1:D2}-{2:D2}", year, month, day);
+            this.WriteToLog("Local time", dateText + " " + timeText);
+            this.FreshUI(DataProc.CMD_ACTION.GET_DATETIME, dateText + " " + timeText);
             int nHour = 0;
             int nMinute = 0;
             this.GetTimeZone(out nHour, out nMinute);
@@ -1125,15 +1125,15 @@ namespace ASCOM.TorlaRio
 
         private bool GetTimeZone(out int nHour, out int nMinute)
         {
-            string str = TimeZoneInfo.Local.ToString();
+            string zoneName = TimeZoneInfo.Local.ToString();
             // TimeZoneInfo.Local.ToString() returns the display name, such as "(UTC+08:00) …".
             // Characters 4–6 hold the signed hour ("+08") and characters 8–9 hold the minutes
             // ("00"). The method returns true only when both parts parse.
-            bool flag = int.TryParse(str.Substring(4, 3), out nHour);
+            bool hourParsed = int.TryParse(zoneName.Substring(4, 3), out nHour);
             // For a name like "(UTC-03:30) …", nHour is -3 and nMinute is 30. The minutes carry no
             // sign, so the sign lives only in nHour.
-            bool flag2 = int.TryParse(str.Substring(8, 2), out nMinute);
-            return (flag && flag2);
+            bool minuteParsed = int.TryParse(zoneName.Substring(8, 2), out nMinute);
+            return (hourParsed && minuteParsed);
         }
 
         private void btnSyncFromPC_Click(object sender, EventArgs e)
@@ -1227,9 +1227,9 @@ namespace ASCOM.TorlaRio
             {
                 bNegative = true;
             }
-            int index = strText.IndexOf(DEGREE_TEXT);
-            int num2;
-            if (!int.TryParse(strText.Substring(0, index), out num2))
+            int degreeIndex = strText.IndexOf(DEGREE_TEXT);
+            int degree;
+            if (!int.TryParse(strText.Substring(0, degreeIndex), out degree))
             {
                 this.WriteToLog("Set " + strType, strType + ": degree value is not correct");
                 return false;
@@ -1238,48 +1238,48 @@ namespace ASCOM.TorlaRio
             // must each be 0–59.
             if (strType == "LONGITUDE")
             {
-                if ((num2 < -180) || (num2 > 180))
+                if ((degree < -180) || (degree > 180))
                 {
                     this.WriteToLog("Set " + strType, strType + ": degree value is not correct");
                     return false;
                 }
             }
-            else if ((num2 < -90) || (num2 > 90))
+            else if ((degree < -90) || (degree > 90))
             {
                 this.WriteToLog("Set " + strType, strType + ": degree value is not correct");
                 return false;
             }
-            int startIndex = strText.IndexOf(MINUTE_TEXT);
-            int num4;
+            int minuteIndex = strText.IndexOf(MINUTE_TEXT);
+            int minute;
             // The minutes are the text between "°" and "'", and the seconds are the text between
             // "'" and "\"". A symbol out of order gives a negative length and throws.
-            if (!int.TryParse(strText.Substring(index + 1, (startIndex - index) - 1), out num4))
+            if (!int.TryParse(strText.Substring(degreeIndex + 1, (minuteIndex - degreeIndex) - 1), out minute))
             {
                 this.WriteToLog("Set " + strType, strType + ": minute value is not correct");
                 return false;
             }
-            if ((num4 < 0) || (num4 >= 60))
+            if ((minute < 0) || (minute >= 60))
             {
                 this.WriteToLog("Set " + strType, strType + ": minute value is not correct");
                 return false;
             }
-            int num5 = strText.IndexOf(SECOND_TEXT);
-            int num6;
-            if (!int.TryParse(strText.Substring(startIndex + 1, (num5 - startIndex) - 1), out num6))
+            int secondIndex = strText.IndexOf(SECOND_TEXT);
+            int second;
+            if (!int.TryParse(strText.Substring(minuteIndex + 1, (secondIndex - minuteIndex) - 1), out second))
             {
                 this.WriteToLog("Set " + strType, strType + ": second value is not correct");
                 return false;
             }
-            if ((num6 < 0) || (num6 >= 60))
+            if ((second < 0) || (second >= 60))
             {
                 this.WriteToLog("Set " + strType, strType + ": second value is not correct");
                 return false;
             }
             // The degree value is returned without its sign, and the sign is carried only in
             // bNegative. This keeps "-0°30'0\"", whose parsed degree is 0, negative.
-            nDegree = Math.Abs(num2);
-            nMinute = num4;
-            nSecond = num6;
+            nDegree = Math.Abs(degree);
+            nMinute = minute;
+            nSecond = second;
             return true;
         }
 
@@ -1365,18 +1365,18 @@ namespace ASCOM.TorlaRio
         {
             // The height of btnOpenLog divided by its designed 23 px gives the current display
             // scale, for example 46/23 = 2.0 at 200%. SaveSettings stores the same ratio.
-            float num = ((float)this.btnOpenLog.Height) / 23f;
-            float num4 = userSettings.Size_Scale;
+            float currentScale = ((float)this.btnOpenLog.Height) / 23f;
+            float savedScale = userSettings.Size_Scale;
             // The saved size is rescaled by the ratio of the current scale to the saved scale. A
             // form saved at 1.0 and reopened at 2.0 doubles in size. A saved scale of 0 gives an
             // infinite factor.
-            float num2 = num / num4;
+            float scaleFactor = currentScale / savedScale;
             Size size = userSettings.Size_Default;
             // A zero or negative saved size falls back to the designer size captured in the
             // constructor.
             if (size.Width > 0)
             {
-                base.Width = (int)(size.Width * num2);
+                base.Width = (int)(size.Width * scaleFactor);
             }
             else
             {
@@ -1384,7 +1384,7 @@ namespace ASCOM.TorlaRio
             }
             if (size.Height > 0)
             {
-                base.Height = (int)(size.Height * num2);
+                base.Height = (int)(size.Height * scaleFactor);
             }
             else
             {
