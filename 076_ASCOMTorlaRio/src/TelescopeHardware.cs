@@ -988,7 +988,7 @@ namespace ASCOM.TorlaRio
                 double guidRate = dataProc_Driver.GetGuideRate();
                 // Turns a multiple of sidereal into degrees per second: rate × 15.041084 arcsec/s
                 // ÷ 3600. For example, 0.5× gives 0.5 × 15.041084 / 3600 ≈ 0.002089 deg/s.
-                double answ = (double)(guidRate * 15.041084) / DEGREES_TO_ARCSEC;
+                double answ = (guidRate * 15.041084) / DEGREES_TO_ARCSEC;
                 WriteToLog("GuideRateDeclination", guidRate.ToString() + " xSidereal = " + answ.ToString() + " deg/sec");
                 WriteToLog("GuideRateDeclination", answ.ToString());
                 return answ;
@@ -999,7 +999,7 @@ namespace ASCOM.TorlaRio
                 WriteToLog("GuideRateDeclination Set", value.ToString());
                 // The inverse of the getter. 0.002089 deg/s × 3600 / 15.041084 ≈ 0.5× sidereal,
                 // the unit SetGuideRate takes.
-                double rate = (double)(value * DEGREES_TO_ARCSEC / 15.041084);
+                double rate = value * DEGREES_TO_ARCSEC / 15.041084;
                 WriteToLog("GuideRateDeclination Set", value.ToString() + " deg/sec = " + rate.ToString() + " xSidereal");
 
                 // One guide rate is shared by both axes, so setting it here also changes
@@ -1017,7 +1017,7 @@ namespace ASCOM.TorlaRio
             {
                 WriteToLog("GuideRateRightAscension Get", "");
                 double guidRate = dataProc_Driver.GetGuideRate();
-                double answ = (double)(guidRate * 15.041084) / DEGREES_TO_ARCSEC;
+                double answ = (guidRate * 15.041084) / DEGREES_TO_ARCSEC;
                 WriteToLog("GuideRateRightAscension", guidRate.ToString() + " xSidereal = " + answ.ToString() + " deg/sec");
                 WriteToLog("GuideRateRightAscension", answ.ToString());
                 return answ;
@@ -1025,7 +1025,7 @@ namespace ASCOM.TorlaRio
             set
             {
                 WriteToLog("GuideRateRightAscension Set", value.ToString());
-                double rate = (double)(value * DEGREES_TO_ARCSEC / 15.041084);
+                double rate = value * DEGREES_TO_ARCSEC / 15.041084;
                 WriteToLog("GuideRateRightAscension Set", value.ToString() + " deg/sec = " + rate.ToString() + " xSidereal");
 
                 // Shares the mount's single guide rate with GuideRateDeclination.
@@ -1056,7 +1056,7 @@ namespace ASCOM.TorlaRio
             // The sign only chooses the direction below; the mount receives the speed as a
             // magnitude.
             double Rate_pos = Math.Abs(Rate);
-            double rateExpect = (double)(Rate_pos * DEGREES_TO_ARCSEC / 15.041084);
+            double rateExpect = Rate_pos * DEGREES_TO_ARCSEC / 15.041084;
             string message = string.Format("{0} deg/sec == {1}x Sidereal", Rate_pos, rateExpect);
             WriteToLog("MoveAxis", message);
 
@@ -1954,12 +1954,12 @@ namespace ASCOM.TorlaRio
                     // The offset reply is read as "±hh?mm". For example, "-05:30" gives -5 - 30/60
                     // = -5.5 h and "+08:00" gives 8 h. An offset hour of 0 takes the negative
                     // branch, so the minutes are subtracted.
-                    int i1 = int.Parse(TL.Substring(0, 3));
-                    int i2 = int.Parse(TL.Substring(4, 2));
-                    if (i1 > 0)
-                        d = i1 + i2 / 60.0;
+                    int offsetHours = int.Parse(TL.Substring(0, 3));
+                    int offsetMinutes = int.Parse(TL.Substring(4, 2));
+                    if (offsetHours > 0)
+                        d = offsetHours + offsetMinutes / 60.0;
                     else
-                        d = i1 - i2 / 60.0;
+                        d = offsetHours - offsetMinutes / 60.0;
                 }
                 catch (FormatException)
                 {
@@ -2974,10 +2974,10 @@ namespace ASCOM.TorlaRio
             {
                 if (strMountDate.Length >= 8)
                 {
-                    bool b1 = int.TryParse(strMountDate.Substring(0, 2), out nMonth);
-                    bool b2 = int.TryParse(strMountDate.Substring(3, 2), out nDay);
-                    bool b3 = int.TryParse(strMountDate.Substring(6, 2), out nYear);
-                    if (b1 == false || b2 == false || b3 == false)
+                    bool monthParsed = int.TryParse(strMountDate.Substring(0, 2), out nMonth);
+                    bool dayParsed = int.TryParse(strMountDate.Substring(3, 2), out nDay);
+                    bool yearParsed = int.TryParse(strMountDate.Substring(6, 2), out nYear);
+                    if (monthParsed == false || dayParsed == false || yearParsed == false)
                     {
                         WriteToLog("GetMountDate", "Failed to parse date: " + strMountDate);
                     }
@@ -2997,32 +2997,32 @@ namespace ASCOM.TorlaRio
             else
                 nYear = nYear + 2100;
 
-            string str = dataProc_Driver.GetTime();
-            WriteToLog("GetMountTime", "Mount time: " + str);
+            string strMountTime = dataProc_Driver.GetTime();
+            WriteToLog("GetMountTime", "Mount time: " + strMountTime);
             int nSecond = 0;
             int nMinute = 0;
             int nHour = 0;
             try
             {
-                if (str.Length >= 8)
+                if (strMountTime.Length >= 8)
                 {
-                    bool b1 = int.TryParse(str.Substring(0, 2), out nHour);
-                    bool b2 = int.TryParse(str.Substring(3, 2), out nMinute);
-                    bool b3 = int.TryParse(str.Substring(6, 2), out nSecond);
-                    if (b1 == false || b2 == false || b3 == false)
+                    bool hourParsed = int.TryParse(strMountTime.Substring(0, 2), out nHour);
+                    bool minuteParsed = int.TryParse(strMountTime.Substring(3, 2), out nMinute);
+                    bool secondParsed = int.TryParse(strMountTime.Substring(6, 2), out nSecond);
+                    if (hourParsed == false || minuteParsed == false || secondParsed == false)
                     {
-                        WriteToLog("GetMountTime", "Failed to parse time: " + str);
+                        WriteToLog("GetMountTime", "Failed to parse time: " + strMountTime);
                     }
                 }
                 else
                 {
-                    WriteToLog("GetMountTime", "Failed to parse time: " + str);
+                    WriteToLog("GetMountTime", "Failed to parse time: " + strMountTime);
                 }
                 
             }
             catch (FormatException)
             {
-                throw new InvalidOperationException("GetMountTime, unexpected value getting Local Time: " + str);
+                throw new InvalidOperationException("GetMountTime, unexpected value getting Local Time: " + strMountTime);
             }
 
             // A zero in the year, month or day, for example after a short or unreadable reply, is
@@ -3072,8 +3072,8 @@ namespace ASCOM.TorlaRio
                 WriteToLog("ParseTimeZoneResult", "Invalid TimeZone: " + strTimeZone);
                 return false;
             }
-            int i1, i2;
-            if (int.TryParse(strTimeZone.Substring(0,3), out i1) && int.TryParse(strTimeZone.Substring(4,2), out i2))
+            int hours, minutes;
+            if (int.TryParse(strTimeZone.Substring(0,3), out hours) && int.TryParse(strTimeZone.Substring(4,2), out minutes))
             {
                 return true;
             }
@@ -3117,12 +3117,12 @@ namespace ASCOM.TorlaRio
             // The parse below reads Windows' display form of the zone, "(UTC+08:00) ..."; Mono names the zone by its
             // abbreviation ("CST"), so that form is made from the zone's offset.
             TimeSpan offset = System.TimeZoneInfo.Local.BaseUtcOffset;
-            string t = "(UTC" + (offset < TimeSpan.Zero ? "-" : "+") + offset.ToString(@"hh\:mm") + ")";
-            WriteToLog("GetLocalTimeZone", t);
+            string zoneName = "(UTC" + (offset < TimeSpan.Zero ? "-" : "+") + offset.ToString(@"hh\:mm") + ")";
+            WriteToLog("GetLocalTimeZone", zoneName);
 
-            bool t1 = int.TryParse(t.Substring(4, 3), out nHour);
-            bool t2 = int.TryParse(t.Substring(8, 2), out nMinute);
-            return t1 && t2;
+            bool hourParsed = int.TryParse(zoneName.Substring(4, 3), out nHour);
+            bool minuteParsed = int.TryParse(zoneName.Substring(8, 2), out nMinute);
+            return hourParsed && minuteParsed;
         }
         public static void CheckDateTime()
         {
