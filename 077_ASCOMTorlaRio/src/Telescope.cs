@@ -148,8 +148,7 @@ namespace ASCOM.TorlaRio
         public string Description
         {
             get {
-                string s = "ZALDETIA Mount";
-                return s;
+                return "ZALDETIA Mount";
             }
         }
 
@@ -192,8 +191,7 @@ namespace ASCOM.TorlaRio
         {
             get
             {
-                string s = "ZALDETIA Mount";
-                return s;
+                return "ZALDETIA Mount";
             }
         }
 
