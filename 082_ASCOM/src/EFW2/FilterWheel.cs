@@ -233,8 +233,7 @@ namespace ASCOM.EFW2
         {
             get
             {
-                string d = driverDescription;
-                return d;
+                return driverDescription;
             }
         }
 
@@ -337,10 +336,10 @@ namespace ASCOM.EFW2
                 // strings, each an integer, because int.Parse throws FormatException otherwise.
                 int[] offset = new int[EFWInfo.slotNum];
                 string[] offsets = EFWdll.getFocusOffset(EFWInfo.slotNum, Settings.Default.FocusOffsets);//get users' saved value,if failure,replace with 0
-                int num = 0;
-                foreach (var offset1 in offsets)
+                int slot = 0;
+                foreach (var offsetText in offsets)
                 {
-                    offset[num++] = int.Parse(offset1);
+                    offset[slot++] = int.Parse(offsetText);
                 }
                 return offset;
             }
@@ -469,8 +468,8 @@ namespace ASCOM.EFW2
                         strKey += string.Format("{0:x2}", serial.id[i]);
                     if (strKey == EFW.EMPTY_SN)
                         strKey = EFW.EMPTY_SN;
-                    bool bOut = Convert.ToBoolean(ini.readValue(strKey, "Unidirectional"));
-                    EFWdll.SetDirection(EFWInfo.ID, bOut);
+                    bool bUnid = Convert.ToBoolean(ini.readValue(strKey, "Unidirectional"));
+                    EFWdll.SetDirection(EFWInfo.ID, bUnid);
                 }
 
             }
