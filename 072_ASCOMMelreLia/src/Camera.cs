@@ -1108,19 +1108,19 @@ namespace ASCOM.MelreLia
             {
                 CheckConnected("GainMax Get");
 
-                int g0 = -1;
-                int g1 = -1;
-                int g2 = -1;
-                int g3 = -1;
-                int g4 = -1;
+                int offsetHighestDR = -1;
+                int offsetUnityGain = -1;
+                int gainLowestRN = -1;
+                int offsetLowestRN = -1;
+                int hcGain = -1;
                 // If the third value returned here is not negative, it caps the maximum gain below
                 // the SDK's configured range.
-                POA.PlayerOneSDK.PlayerOneCameraDLL.POAGetGainOffset(cameraProp.cameraID,out g0, out g1, out g2, out g3, out g4);
+                POA.PlayerOneSDK.PlayerOneCameraDLL.POAGetGainOffset(cameraProp.cameraID,out offsetHighestDR, out offsetUnityGain, out gainLowestRN, out offsetLowestRN, out hcGain);
                 int dummy = 0, max = 0;
                 GetConfigRange(cameraProp.cameraID, POA.PlayerOneSDK.PlayerOneCameraDLL.POAConfig.POA_GAIN, out dummy, out max);
-                if (g2 > -1)
+                if (gainLowestRN > -1)
                 {
-                    max = (g2 < max) ? g2 : max;
+                    max = (gainLowestRN < max) ? gainLowestRN : max;
                 }
 
                 LogMessage("GainMax Get", max.ToString());
