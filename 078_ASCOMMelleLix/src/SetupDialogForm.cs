@@ -696,16 +696,16 @@ namespace ASCOM.MelleLix
                 }
             }
             serialPort1.ClearBuffers();
-            string TextBox2String = zeroposition.Text.Trim();
+            string positionText = zeroposition.Text.Trim();
             int steps;
-            if (!int.TryParse(TextBox2String, out steps) || steps < 0 || steps > 99999)
+            if (!int.TryParse(positionText, out steps) || steps < 0 || steps > 99999)
                 return;
-            string s4st = string.Format("{0:00000}", steps);
-            string command4 = ":S0" + s4st + "#";
-            serialPort1.Transmit(command4);
+            string paddedSteps = string.Format("{0:00000}", steps);
+            string command = ":S0" + paddedSteps + "#";
+            serialPort1.Transmit(command);
             // The position shown and stored is the value that was sent. No reply is read to
             // confirm it.
-            currposition.Text = TextBox2String;
+            currposition.Text = positionText;
             Focuser.absolutePos = steps;
             // The short wait lets the device take the command before anything else is sent.
             System.Threading.Thread.Sleep(200);
