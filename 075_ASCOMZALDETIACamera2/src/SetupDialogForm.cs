@@ -2207,12 +2207,12 @@ namespace ASCOM.ZALDETIACamera2
                         {
                             caption = "Are you sure you want to delete the log ?";
                         }
-                        DialogResult result2 = MessageBox.Show(caption,
+                        DialogResult result = MessageBox.Show(caption,
                                                           "Delete Log",
                                                           MessageBoxButtons.YesNo,
                                                           MessageBoxIcon.Question);
 
-                        if (result2 == DialogResult.Yes)
+                        if (result == DialogResult.Yes)
                         {
                             DirectoryInfo folderInfo = new DirectoryInfo(strFolder);
                             System.IO.Directory.GetFileSystemEntries(strFolder);
