@@ -184,12 +184,12 @@ namespace ASCOM.Dorrovan
 
                 case "telescope:pecgetdata":
                 case "pecgetdata":
-                    int[] data2 = DorrovanMount.PecData;
+                    int[] pecData = DorrovanMount.PecData;
                     sb = new StringBuilder();
                     // The loop variable i shadows nothing here because it sits in its own switch
                     // section. The output has the same comma form as AuxCommand, for example
                     // {-3,0,4} becomes "-3,0,4".
-                    foreach (int i in data2)
+                    foreach (int i in pecData)
                         sb.AppendFormat("{0},", i);
                     return sb.ToString().TrimEnd(new char[] { ',', ' ' });
 
