@@ -47,7 +47,7 @@ namespace AM5Install
                 // Copies the class's default value, its display name, onto the AppID entry.
                 oSubkey.SetValue("", oKey.GetValue(""));
                 oSubkey.SetValue("AppId", sAPPID);
-                oSubkey.SetValue("AuthenticationLevel", (int)1, RegistryValueKind.DWord);
+                oSubkey.SetValue("AuthenticationLevel", 1, RegistryValueKind.DWord);
 
                 if (exeName != "")
                 {
