@@ -132,12 +132,12 @@ namespace ASCOM.PriraDex
             // earlier scan.
             gateway.QueryCameras();
             List<CameraConnectionDetails> cameraList = new List<CameraConnectionDetails>();
-            uint num, num2;
+            uint count, index;
             // USB cameras are listed first, then network cameras. A caller that keeps a list
             // position depends on this order.
-            for (num = gateway.USBCameraCount, num2 = 0U; num2 < num; num2 += 1U)
+            for (count = gateway.USBCameraCount, index = 0U; index < count; index += 1U)
             {
-                var cam = gateway.GetUSBCamera(num2);
+                var cam = gateway.GetUSBCamera(index);
                 cameraList.Add(new CameraConnectionDetails()
                 {
                     serialString = cam.GetSerial(),
@@ -145,9 +145,9 @@ namespace ASCOM.PriraDex
                     camera = cam
                 });
             }
-            for (num = gateway.NetCameraCount, num2 = 0U; num2 < num; num2 += 1U)
+            for (count = gateway.NetCameraCount, index = 0U; index < count; index += 1U)
             {
-                var cam = gateway.GetNetCamera(num2);
+                var cam = gateway.GetNetCamera(index);
                 cameraList.Add(new CameraConnectionDetails()
                 {
                     serialString = cam.GetSerial(),
@@ -879,7 +879,7 @@ namespace ASCOM.PriraDex
                     throw new NotConnectedException();
 
                 // Update readout mode
-                sensor.readoutMode = (ushort)expOptions.readoutMode;
+                sensor.readoutMode = expOptions.readoutMode;
 
                 var cal = sensor.Calibration;
                 tl.LogMessage("ElectronsPerADU Get Get", $"{cal.eGain} e-/ADU");
@@ -1296,7 +1296,7 @@ namespace ASCOM.PriraDex
             {
                 tl.LogMessage("PercentCompleted Get", 100.ToString());
                 // Progress is always reported as 100.
-                return (Int16)100;
+                return 100;
             }
         }
 
