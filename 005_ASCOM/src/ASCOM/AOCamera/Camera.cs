@@ -457,7 +457,7 @@ namespace ASCOM.AOCamera
             {
                 CheckConnected("Zaldelio camera is not connected");
                 tl.LogMessage("CameraXSize Get", cameraInfo.maxWidth.ToString());
-                return (int)cameraInfo.maxWidth;
+                return cameraInfo.maxWidth;
             }
         }
 
@@ -467,7 +467,7 @@ namespace ASCOM.AOCamera
             {
                 CheckConnected("Zaldelio camera is not connected");
                 tl.LogMessage("CameraYSize Get", cameraInfo.maxHeight.ToString());
-                return (int)cameraInfo.maxHeight;
+                return cameraInfo.maxHeight;
             }
         }
 
@@ -731,9 +731,9 @@ namespace ASCOM.AOCamera
                     for (int i = 0; i < cameraFormat.width; i++)
                     {
                         if (cameraFormat.pixelFormat == AOCameraWrapper.AOCameraPixelFormat.AO_CAMERA_PIXEL_RAW16)
-                            cameraImageArrayVariant[i, j] = (Int32)((frameData[cameraFormat.width * j * 2 + i * 2 + 1] << 8) + frameData[cameraFormat.width * j * 2 + i * 2]);
+                            cameraImageArrayVariant[i, j] = (frameData[cameraFormat.width * j * 2 + i * 2 + 1] << 8) + frameData[cameraFormat.width * j * 2 + i * 2];
                         else
-                            cameraImageArrayVariant[i, j] = (Int32)(frameData[cameraFormat.width * j + i] << 8);
+                            cameraImageArrayVariant[i, j] = frameData[cameraFormat.width * j + i] << 8;
                     }
                 }
 
