@@ -1261,8 +1261,7 @@ namespace ASCOM.Dorrovan
             val = (int)Math.IEEERemainder(val, 65536);
 
             // The two bytes are big-endian: high byte first.
-            byte[] bresult = new byte[] { (byte)(val >> 8), (byte)(val & 0xff) };
-            return bresult;
+            return new byte[] { (byte)(val >> 8), (byte)(val & 0xff) };
         }
 
         /// <summary>
@@ -1276,8 +1275,7 @@ namespace ASCOM.Dorrovan
             // the little-endian BitConverter output in reverse.
             int result = (int)(deg * 0x1000000 / 360);
             byte[] barray = BitConverter.GetBytes(result);
-            byte[] bresult = new byte[] { barray[2], barray[1], barray[0] };
-            return bresult;
+            return new byte[] { barray[2], barray[1], barray[0] };
         }
 
         private static double DegRad(double deg)
@@ -3458,7 +3456,7 @@ namespace ASCOM.Dorrovan
                     // plus zero.
                     if (rightAscensionRate != 0.0)
                     {
-                        MCRate(DeviceId.azm, (int)sideral);
+                        MCRate(DeviceId.azm, sideral);
                     }
                     else
                     {
