@@ -442,18 +442,18 @@ namespace ASCOM.ZaldeDex
 
         public bool ReadBrightness()
         {
-            string response = "Read Brightness";
-            tl.LogMessage(response, "Get Brightness");
+            string identifier = "Read Brightness";
+            tl.LogMessage(identifier, "Get Brightness");
 
             Interfacemutex.WaitOne();
-            string response2 = GetResponse(">J#", 2000);
+            string response = GetResponse(">J#", 2000);
             Interfacemutex.ReleaseMutex();
 
-            tl.LogMessage(response, "response: " + response2);
+            tl.LogMessage(identifier, "response: " + response);
 
             // An empty string means no reply or a read timeout, because GetResponse returns "" in
             // those cases.
-            if (response2 == "")
+            if (response == "")
             {
                 ShutDownPort("ERROR 05 No response");
                 throw new ASCOM.DriverException("ERROR 05 No response");
@@ -462,13 +462,13 @@ namespace ASCOM.ZaldeDex
 
             try
             {
-                brightness = Convert.ToInt32(response2);
+                brightness = Convert.ToInt32(response);
 
                 // Values outside 0–255 are clamped to 255 rather than rejected, so Brightness
                 // always stays within MaxBrightness.
-                if (brightness < 0 || brightness > 255)
+                if (brightness < 0 || brightness > MaxBrightness)
                 {
-                    brightness = 255;
+                    brightness = MaxBrightness;
                 }
 
                 PauseForTime(0, 20);
@@ -487,15 +487,15 @@ namespace ASCOM.ZaldeDex
 
 
 
-            string response = "Read Status";
-            tl.LogMessage(response, "Get Lite's status");
+            string identifier = "Read Status";
+            tl.LogMessage(identifier, "Get Lite's status");
 
             Interfacemutex.WaitOne();
-            string response2 = GetResponse(">S#", 2000);
+            string response = GetResponse(">S#", 2000);
             Interfacemutex.ReleaseMutex();
-            tl.LogMessage(response, "response: " + response2);
+            tl.LogMessage(identifier, "response: " + response);
 
-            if (response2 == "")
+            if (response == "")
             {
                 ShutDownPort("ERROR 04 Invalid Response");
                 throw new ASCOM.DriverException("ERROR 04 No response");
@@ -505,7 +505,7 @@ namespace ASCOM.ZaldeDex
             {
                 // Only the first character of the reply is parsed as the on/off state; anything
                 // after it is ignored.
-                lightStatus = Convert.ToInt16(response2.Substring(0, 1));
+                lightStatus = Convert.ToInt16(response.Substring(0, 1));
 
                 PauseForTime(0, 20);
                 return true;
