@@ -101,15 +101,13 @@ namespace ASCOM.AltAzDS
         public bool CommandBool(string command, bool raw)
         {
             CheckRealDriverExists();
-            bool retVal = SharedResources.RealTelescope.CommandBool(command, raw);
-            return retVal;
+            return SharedResources.RealTelescope.CommandBool(command, raw);
         }
 
         public string CommandString(string command, bool raw)
         {
             CheckRealDriverExists();
-            string retVal = SharedResources.RealTelescope.CommandString(command, raw);
-            return retVal;
+            return SharedResources.RealTelescope.CommandString(command, raw);
         }
 
         public void Dispose()
