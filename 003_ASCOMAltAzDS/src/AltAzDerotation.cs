@@ -280,8 +280,8 @@ namespace ASCOM.AltAzDS
                 for (int index = 0; index < invocationList.Count<Delegate>(); ++index)
                 {
                     EventHandler thisDelegate = (EventHandler)invocationList[index];
-                    object[] objArray = new object[0];
-                    thisDelegate.BeginInvoke((object)null, EventArgs.Empty, new AsyncCallback(EndAsyncEvent), objArray);
+                    object[] asyncState = new object[0];
+                    thisDelegate.BeginInvoke(null, EventArgs.Empty, new AsyncCallback(EndAsyncEvent), asyncState);
                 }
             }
         }
