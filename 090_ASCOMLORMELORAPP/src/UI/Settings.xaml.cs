@@ -96,7 +96,7 @@ namespace ASCOM.LORMELOR.APP.UI
                     // checks; a failure to create or connect the driver is only logged and the
                     // saved connect flag stays set.
                     Camera.SecondCamera = new DriverAccess.Camera(_UserSettings.SecondDriverId);
-                    ((DriverAccess.Camera)Camera.SecondCamera).Connected = true;
+                    Camera.SecondCamera.Connected = true;
                 } catch (Exception exception)
                 {
                     MainWindow.logger.Error(exception, "Could not connect second camera: {0}");
@@ -336,7 +336,7 @@ namespace ASCOM.LORMELOR.APP.UI
                         if (Camera.SecondCamera == null)
                         {
                             Camera.SecondCamera = new DriverAccess.Camera(_UserSettings.SecondDriverId);
-                            ((DriverAccess.Camera)Camera.SecondCamera).Connected = true;
+                            Camera.SecondCamera.Connected = true;
                         }
                     }));
                 }

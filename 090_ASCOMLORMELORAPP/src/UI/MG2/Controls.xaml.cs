@@ -46,7 +46,7 @@ namespace ASCOM.LORMELOR.APP.UI.MG2
         );
         public string DitherButtonColor
         {
-            set { SetValue(DitherButtonColorProperty, (String)value); }
+            set { SetValue(DitherButtonColorProperty, value); }
             get { return (String)GetValue(DitherButtonColorProperty); }
         }
 
@@ -58,7 +58,7 @@ namespace ASCOM.LORMELOR.APP.UI.MG2
         );
         public string DitherButtonContent
         {
-            set { SetValue(DitherButtonContentProperty, (String)value); }
+            set { SetValue(DitherButtonContentProperty, value); }
             get { return (String)GetValue(DitherButtonContentProperty); }
         }
 
