@@ -36,7 +36,7 @@ namespace ASCOM.SyvoRix
 
         private bool Movingstate;
 
-        private Form1 M;
+        private Form1 controlPanel;
 
         internal static bool GoZero;
 
@@ -264,7 +264,7 @@ namespace ASCOM.SyvoRix
                     // Setting Connected to true opens the numbered port at 19200 baud with RTS and
                     // DTR off, matching the probe settings.
                     objSerial.Connected = true; //open the port
-                    OnTimedEvent3();
+                    ShowControlPanel();
                     System.Windows.Forms.Application.DoEvents();
                     connectedState = true;
                     // The reversal coefficient is set only here from the profile string, which
@@ -288,8 +288,8 @@ namespace ASCOM.SyvoRix
                 }
                 else
                 {
-                    // M is the form created by OnTimedEvent3 on connect.
-                    M.Close();
+                    // controlPanel is the form created by ShowControlPanel on connect.
+                    controlPanel.Close();
                     SP.Close();
                     LogMessage("Connected Set", "Disconnecting from port {0}", comPort);
                     objSerial.Connected = false;
@@ -299,14 +299,14 @@ namespace ASCOM.SyvoRix
                 }
             }
         }
-        private void OnTimedEvent3()
+        private void ShowControlPanel()
         {
             // ShowDialog runs on a thread-pool thread, so connect does not wait for the form to
             // close.
-            M = new Form1();
+            controlPanel = new Form1();
 
             // Shows the Form asynchronously. Returns immediately.
-            Task.Run(() => { M.ShowDialog(); });
+            Task.Run(() => { controlPanel.ShowDialog(); });
         }
         public string Description
         {
@@ -385,10 +385,10 @@ namespace ASCOM.SyvoRix
                 haltcommand = false;
                 float backlashdirection = 0;
 
-                float binarycombine;
+                float requestedTravel;
                 // Keep the requested travel before backlash is added; the progress loop spreads
                 // this value, not the padded one.
-                binarycombine = Position;
+                requestedTravel = Position;
                 // Backlash compensation applies only when this move's sign is opposite to the
                 // previous one's. With no previous move, positionhistory is 0, the product is 0
                 // and no compensation is added. Example with backlash 0.5: previous +5, request
@@ -408,9 +408,9 @@ namespace ASCOM.SyvoRix
                 float almostfinalpos;
                 almostfinalpos = Position * 1142;
 
-                float oldpos = (float)rotatorPosition;
+                float oldpos = rotatorPosition;
 
-                float oldmechpos = (float)mechanicalPosition;
+                float oldmechpos = mechanicalPosition;
                 int steps = Math.Abs((int)Position);
                 objSerial.ClearBuffers();
 
@@ -418,7 +418,7 @@ namespace ASCOM.SyvoRix
                 // when reversed, then offset by 1000000. Example: Position 10 gives 1011420, or
                 // 988580 when reversed.
                 int finalpos = reversecoefficient * (int)almostfinalpos + 1000000;
-                if ((float)mechanicalPosition + Position < 0)
+                if (mechanicalPosition + Position < 0)
                 {
                     tl.LogMessage("Move", Position.ToString());
 
@@ -440,30 +440,30 @@ namespace ASCOM.SyvoRix
                         break;
                     }
                     System.Threading.Thread.Sleep(220);
-                    rotatorPosition = rotatorPosition + (float)(binarycombine / steps);
+                    rotatorPosition = rotatorPosition + requestedTravel / steps;
 
 
-                    mechanicalPosition = mechanicalPosition + (float)(binarycombine / steps);
+                    mechanicalPosition = mechanicalPosition + requestedTravel / steps;
                 }
 
                 // ASCOM Serial timeouts are in seconds; the device's report of the travel made,
                 // ending in 'A', has 5 s to arrive.
                 objSerial.ReceiveTimeout = 5;
                 string[] responses = new string[] { objSerial.ReceiveTerminated("A") };
-                string[] mmm = responses[0].Split('A');
+                string[] reportParts = responses[0].Split('A');
                 // The reported travel is truncated to two decimals, e.g. "12.345" gives 1234 and
                 // then 12.34. The reverse sign is applied again, and backlashdirection removes the
                 // padding. In the example above, a report of -10.5 moves the position by -10.5 +
                 // 0.5 = -10.
-                double output = Convert.ToDouble(mmm[0], CultureInfo.InvariantCulture) * 100;
-                mmm[0] = ((int)output).ToString();
+                double output = Convert.ToDouble(reportParts[0], CultureInfo.InvariantCulture) * 100;
+                reportParts[0] = ((int)output).ToString();
 
-                rotatorPosition = oldpos + reversecoefficient * (float)Convert.ToDouble(mmm[0]) / 100 + backlashdirection;
+                rotatorPosition = oldpos + reversecoefficient * (float)Convert.ToDouble(reportParts[0]) / 100 + backlashdirection;
 
-                mechanicalPosition = oldmechpos + reversecoefficient * (float)Convert.ToDouble(mmm[0]) / 100 + backlashdirection;
+                mechanicalPosition = oldmechpos + reversecoefficient * (float)Convert.ToDouble(reportParts[0]) / 100 + backlashdirection;
                 // Only the rotator position wraps into [0, 360), e.g. -10 gives 350. The
                 // mechanical position is left unwrapped here.
-                rotatorPosition = (float)astroUtilities.Range((double)rotatorPosition, 0, true, 360, false);
+                rotatorPosition = (float)astroUtilities.Range(rotatorPosition, 0, true, 360, false);
 
                 Movingstate = false;
 
@@ -501,8 +501,8 @@ namespace ASCOM.SyvoRix
                 // e.g. 10.9 to 11.1 gives 1 step.
                 int steps = Math.Abs((int)Position - (int)rotatorPosition);
 
-                float oldpos = (float)rotatorPosition;
-                float oldmechpos = (float)mechanicalPosition;
+                float oldpos = rotatorPosition;
+                float oldmechpos = mechanicalPosition;
 
                 float almostfinalpos;
                 almostfinalpos = (Position - rotatorPosition) * 1142;
@@ -524,20 +524,20 @@ namespace ASCOM.SyvoRix
                         break;
                     }
                     System.Threading.Thread.Sleep(220);
-                    rotatorPosition = rotatorPosition + (float)(totaltravel / steps);
-                    mechanicalPosition = mechanicalPosition + (float)(totaltravel / steps);
+                    rotatorPosition = rotatorPosition + totaltravel / steps;
+                    mechanicalPosition = mechanicalPosition + totaltravel / steps;
                 }
                 objSerial.ReceiveTimeout = 5;
                 string[] responses = new string[] { objSerial.ReceiveTerminated("A") };
-                string[] mmm = responses[0].Split('A');
+                string[] reportParts = responses[0].Split('A');
 
-                double output = Convert.ToDouble(mmm[0], CultureInfo.InvariantCulture) * 100;
-                mmm[0] = ((int)output).ToString();
+                double output = Convert.ToDouble(reportParts[0], CultureInfo.InvariantCulture) * 100;
+                reportParts[0] = ((int)output).ToString();
 
-                rotatorPosition = oldpos + reversecoefficient * (float)Convert.ToDouble(mmm[0]) / 100 + backlashdirection;
-                mechanicalPosition = oldmechpos + reversecoefficient * (float)Convert.ToDouble(mmm[0]) / 100 + backlashdirection;
+                rotatorPosition = oldpos + reversecoefficient * (float)Convert.ToDouble(reportParts[0]) / 100 + backlashdirection;
+                mechanicalPosition = oldmechpos + reversecoefficient * (float)Convert.ToDouble(reportParts[0]) / 100 + backlashdirection;
 
-                rotatorPosition = (float)astroUtilities.Range((double)rotatorPosition, 0, true, 360, false);
+                rotatorPosition = (float)astroUtilities.Range(rotatorPosition, 0, true, 360, false);
                 Movingstate = false;
 
                 WritePosition();
@@ -677,8 +677,8 @@ namespace ASCOM.SyvoRix
             // Computed after the backlash padding, from whole-number parts, as in MoveAbsolute.
             int steps = Math.Abs((int)Position - (int)mechanicalPosition);
 
-            float oldpos = (float)rotatorPosition;
-            float oldmechpos = (float)mechanicalPosition;
+            float oldpos = rotatorPosition;
+            float oldmechpos = mechanicalPosition;
 
             float almostfinalpos;
             almostfinalpos = (Position - mechanicalPosition) * 1142;
@@ -701,24 +701,24 @@ namespace ASCOM.SyvoRix
                         break;
                     }
                     System.Threading.Thread.Sleep(220);
-                    mechanicalPosition = mechanicalPosition + (float)(totaltravel / steps);
-                    rotatorPosition = rotatorPosition + (float)(totaltravel / steps);
-                    rotatorPosition = (float)astroUtilities.Range((double)rotatorPosition, 0, true, 360, false);
+                    mechanicalPosition = mechanicalPosition + totaltravel / steps;
+                    rotatorPosition = rotatorPosition + totaltravel / steps;
+                    rotatorPosition = (float)astroUtilities.Range(rotatorPosition, 0, true, 360, false);
 
                 }
                 objSerial.ReceiveTimeout = 5;
                 string[] responses = new string[] { objSerial.ReceiveTerminated("A") };
-                string[] mmm = responses[0].Split('A');
+                string[] reportParts = responses[0].Split('A');
 
-                double output = Convert.ToDouble(mmm[0], CultureInfo.InvariantCulture) * 100;
-                mmm[0] = ((int)output).ToString();
+                double output = Convert.ToDouble(reportParts[0], CultureInfo.InvariantCulture) * 100;
+                reportParts[0] = ((int)output).ToString();
 
                 // The mechanical report is applied first; both positions move by the same reported
                 // amount.
-                mechanicalPosition = oldmechpos + reversecoefficient * (float)Convert.ToDouble(mmm[0]) / 100 + backlashdirection;
-                rotatorPosition = oldpos + reversecoefficient * (float)Convert.ToDouble(mmm[0]) / 100 + backlashdirection;
+                mechanicalPosition = oldmechpos + reversecoefficient * (float)Convert.ToDouble(reportParts[0]) / 100 + backlashdirection;
+                rotatorPosition = oldpos + reversecoefficient * (float)Convert.ToDouble(reportParts[0]) / 100 + backlashdirection;
 
-                rotatorPosition = (float)astroUtilities.Range((double)rotatorPosition, 0, true, 360, false);
+                rotatorPosition = (float)astroUtilities.Range(rotatorPosition, 0, true, 360, false);
 
                 Movingstate = false;
 
@@ -727,8 +727,8 @@ namespace ASCOM.SyvoRix
 
                 // After the position is saved, both values are normalised again. The sky position
                 // keeps the value derived from the device report.
-                mechanicalPosition = (float)astroUtilities.Range((double)mechanicalPosition, 0, true, 360, false);
-                rotatorPosition = (float)astroUtilities.Range((double)rotatorPosition, 0, true, 360, false);
+                mechanicalPosition = (float)astroUtilities.Range(mechanicalPosition, 0, true, 360, false);
+                rotatorPosition = (float)astroUtilities.Range(rotatorPosition, 0, true, 360, false);
 
             }
 
@@ -740,7 +740,7 @@ namespace ASCOM.SyvoRix
             // Sync redefines only the sky position; the mechanical position is unchanged. The new
             // value is persisted on the next WritePosition.
             rotatorPosition = Position;
-            rotatorPosition = (float)astroUtilities.Range((double)Position, 0, true, 360, false);
+            rotatorPosition = (float)astroUtilities.Range(Position, 0, true, 360, false);
         }
 
 
