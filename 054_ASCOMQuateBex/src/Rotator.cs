@@ -49,7 +49,7 @@ namespace ASCOM.QuateBex
         internal static int reversecoefficient;
         internal static bool haltcommand;
         bool Movingstate;
-        private Form1 M;
+        private Form1 controlPanel;
         internal static bool GoZero;
         internal static double backlash;
         internal static string firmware;
@@ -250,7 +250,7 @@ namespace ASCOM.QuateBex
                     };
                     // Form1 is shown modally on a pool thread, so this setter does not wait for it
                     // to close.
-                    OnTimedEvent3();
+                    ShowControlPanel();
                     Application.DoEvents();
                     connectedState = true;
                     // The stored "true"/"false" string sets both ReverseState and the ±1 factor
@@ -273,7 +273,7 @@ namespace ASCOM.QuateBex
                 }
                 else
                 {
-                    M.Close();
+                    controlPanel.Close();
                     SP.Close();
                     LogMessage("Connected Set", "Disconnecting from port {0}", comPort);
                     objSerial.Connected = false;
@@ -282,19 +282,17 @@ namespace ASCOM.QuateBex
                 }
             }
         }
-        private void OnTimedEvent3()
+        private void ShowControlPanel()
         {
-            M = new Form1();
-            Task.Run(() => M.ShowDialog());
+            controlPanel = new Form1();
+            Task.Run(() => controlPanel.ShowDialog());
         }
 
         public string Description
         {
             get
             {
-                string s;
-                s = "QuateBex  ASCOM driver";
-                return s;
+                return "QuateBex  ASCOM driver";
             }
         }
 
@@ -302,9 +300,7 @@ namespace ASCOM.QuateBex
         {
             get
             {
-                string s;
-                s = "Device Firmware : " + firmware;
-                return s;
+                return "Device Firmware : " + firmware;
             }
         }
 
@@ -312,9 +308,7 @@ namespace ASCOM.QuateBex
         {
             get
             {
-                string s;
-                s = "V1.6";
-                return s;
+                return "V1.6";
             }
         }
 
@@ -443,13 +437,13 @@ namespace ASCOM.QuateBex
                 }
 
                 objSerial.ReceiveTimeout = 10;
-                String rend = "0";
+                String reply = "0";
                 try
                 {
                     // The device answers with the travel it completed, in degrees, ended by 'A'.
                     // ReceiveTimeout is in seconds, so a silent device is waited on for 10 s
                     // before it is treated as unpowered.
-                    rend = objSerial.ReceiveTerminated("A");
+                    reply = objSerial.ReceiveTerminated("A");
                 }
                 catch (Exception e)
                 {
@@ -460,7 +454,7 @@ namespace ASCOM.QuateBex
                     return;
                 }
                
-                string[] output = rend.Split('A');
+                string[] output = reply.Split('A');
                 // Without a halt, a reply more than one degree short of the whole-degree request
                 // is reported as cable wrap. A 30° request answered with 28 warns; one answered
                 // with 29 does not. The position is still updated from the reply.
@@ -545,10 +539,10 @@ namespace ASCOM.QuateBex
                 }
 
                 objSerial.ReceiveTimeout = 10;
-                String rend = "0";
+                String reply = "0";
                 try
                 {
-                    rend = objSerial.ReceiveTerminated("A");
+                    reply = objSerial.ReceiveTerminated("A");
                 }
                 catch (Exception e)
                 {
@@ -558,7 +552,7 @@ namespace ASCOM.QuateBex
                     return;
                 }
                 
-                string[] output = rend.Split('A');
+                string[] output = reply.Split('A');
                 if (Math.Abs((float)Convert.ToDouble(output[0])) < Math.Abs((int)goPosition) -1 && haltcommand == false)
                 {
                     
@@ -740,10 +734,10 @@ namespace ASCOM.QuateBex
                 }
 
                 objSerial.ReceiveTimeout = 10;
-                String rend = "0";
+                String reply = "0";
                 try
                 {
-                    rend = objSerial.ReceiveTerminated("A");
+                    reply = objSerial.ReceiveTerminated("A");
                 }
                 catch (Exception e)
                 {
@@ -753,7 +747,7 @@ namespace ASCOM.QuateBex
                     return;
                 }
                
-                string[] output = rend.Split('A');
+                string[] output = reply.Split('A');
                 if (Math.Abs((float)Convert.ToDouble(output[0])) < Math.Abs((int)(Position - previousMPosition)) - 1 && haltcommand == false)
                 {
                    
