@@ -1738,15 +1738,15 @@ namespace ASCOM.TitanTCS
 
                 // Current field values serve as defaults, so a missing profile entry keeps the
                 // built-in value, for example COM1 or 192.168.4.1.
-                string s1 = p.GetValue(driverID, logType_ProfileName, string.Empty, logType.ToString());
-                string s2 = p.GetValue(driverID, useConsole_ProfileName, string.Empty, useConsole.ToString());
-                string s3 = p.GetValue(driverID, isWifi_ProfileName, string.Empty, isWifi.ToString());
-                string s4 = p.GetValue(driverID, Reconnect_ProfileName, string.Empty, comReconnect.ToString());
+                string logTypeText = p.GetValue(driverID, logType_ProfileName, string.Empty, logType.ToString());
+                string useConsoleText = p.GetValue(driverID, useConsole_ProfileName, string.Empty, useConsole.ToString());
+                string isWifiText = p.GetValue(driverID, isWifi_ProfileName, string.Empty, isWifi.ToString());
+                string reconnectText = p.GetValue(driverID, Reconnect_ProfileName, string.Empty, comReconnect.ToString());
 
-                logType = MyUtil.LogTypeFromString(s1);
-                useConsole = Convert.ToBoolean(s2);
-                isWifi = Convert.ToBoolean(s3);
-                comReconnect = Convert.ToBoolean(s4);
+                logType = MyUtil.LogTypeFromString(logTypeText);
+                useConsole = Convert.ToBoolean(useConsoleText);
+                isWifi = Convert.ToBoolean(isWifiText);
+                comReconnect = Convert.ToBoolean(reconnectText);
 
                 comPort = p.GetValue(driverID, comPort_ProfileName, string.Empty, comPort);
 
