@@ -249,7 +249,7 @@ namespace ASCOM.GalraLix
             int position = startpos;
             while (position < bufferLength)
             {
-                char c = buffer[(int)position];
+                char c = buffer[position];
                 if (c < '0' || c > '9') break;
                 value = value * 10 + ((int)c - (int)'0');
                 position++;
@@ -692,8 +692,7 @@ namespace ASCOM.GalraLix
             this.objSerial.Transmit(command);
             // This blocks until "\n" arrives or the serial receive timeout expires. The terminator
             // is included in the returned text.
-            var reply = this.objSerial.ReceiveTerminated("\n");
-            return reply;
+            return this.objSerial.ReceiveTerminated("\n");
         }
         
         public void Dispose()
@@ -889,8 +888,7 @@ namespace ASCOM.GalraLix
         {
             get
             {
-                double retVal = 0.0;
-                return retVal;
+                return 0.0;
             }
         }
 
@@ -1479,8 +1477,7 @@ namespace ASCOM.GalraLix
                 var answer = CommandString(":GTS#\n", true);
                 tl.LogMessage("Sidereal time answer", answer);
 
-                var retVal = processTimeResponse(answer);
-                return retVal;
+                return processTimeResponse(answer);
             }
         }
 
@@ -1823,8 +1820,7 @@ namespace ASCOM.GalraLix
 
                 tl.LogMessage("UTCDate getter: ", answer);
 
-                DateTime utcDate = DateTime.UtcNow;
-                return utcDate;
+                return DateTime.UtcNow;
             }
             set
             {
