@@ -262,8 +262,7 @@ namespace ASCOM.PELSAVEL
         {
             if (command.Contains("get_offset"))
             {
-                string s = Common.curoffset.ToString();
-                return s;
+                return Common.curoffset.ToString();
             }
             if (command.Contains("set_offset"))
             {
@@ -1570,8 +1569,7 @@ namespace ASCOM.PELSAVEL
                 }
                 // This is the UTC time at which StartExposure began the exposure, formatted as an
                 // ISO-style timestamp.
-                string exposureStartString = exposureStart.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss");
-                return exposureStartString;
+                return exposureStart.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss");
             }
         }
 
@@ -2053,7 +2051,7 @@ namespace ASCOM.PELSAVEL
                         // Environment.TickCount is a signed millisecond counter that wraps. Taking
                         // the difference of the two int values still gives the right elapsed time
                         // across one wrap.
-                        passedTime = ((int)afterTime - (int)curTime);
+                        passedTime = afterTime - curTime;
                     }
                 }                
             }
