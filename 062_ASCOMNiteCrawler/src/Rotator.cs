@@ -370,7 +370,7 @@ namespace ASCOM.NiteCrawler
 
             // Converts sky angle to mechanical by removing the sync offset. Example: target 10,
             // SyncOffset 30 gives -20, wrapped to 340.
-            float angle = RangeAngle((float)(target - niteCrawler.SyncOffset), 0, 360);
+            float angle = RangeAngle(target - niteCrawler.SyncOffset, 0, 360);
             Log.Message("MoveAbsolute", "Set {0}, targetTurns {1}", target, angle);
             MoveHardware(angle, "MoveAbsolute");
         }
