@@ -251,11 +251,7 @@ Imports System.Windows.Forms
     ''' </summary>
     Public ReadOnly Property AtHome() As Boolean Implements ITelescope.AtHome
         Get
-            Dim bAtHome_ As Boolean
-
-            bAtHome_ = False
-
-            Return bAtHome_
+            Return False
         End Get
     End Property
 
@@ -265,11 +261,7 @@ Imports System.Windows.Forms
             ' or SetTracking.
             CheckConnected()
 
-            Dim bAtPark_ As Boolean
-
-            bAtPark_ = m_bParked
-
-            Return bAtPark_
+            Return m_bParked
 
         End Get
     End Property
@@ -1001,11 +993,7 @@ GetOut:
 
     Public Property DeclinationRate() As Double Implements ITelescope.DeclinationRate
         Get
-            Dim dDeclinationRate As Double
-
-            dDeclinationRate = 0.0
-
-            Return CDbl(dDeclinationRate)
+            Return 0.0
         End Get
         Set(ByVal Value As Double)
             Throw New ASCOM.PropertyNotImplementedException("DeclinationRate", True)
@@ -1051,11 +1039,7 @@ GetOut:
 
     Public ReadOnly Property EquatorialSystem() As EquatorialCoordinateType Implements ITelescope.EquatorialSystem
         Get
-            Dim equatorialSystem_ As EquatorialCoordinateType
-
-            equatorialSystem_ = EquatorialCoordinateType.equLocalTopocentric
-
-            Return equatorialSystem_
+            Return EquatorialCoordinateType.equLocalTopocentric
         End Get
     End Property
 
@@ -1095,11 +1079,7 @@ GetOut:
 
     Public ReadOnly Property IsPulseGuiding() As Boolean Implements ITelescope.IsPulseGuiding
         Get
-            Dim IsPulseGuiding_ As Boolean
-
-            IsPulseGuiding_ = False
-
-            Return IsPulseGuiding_
+            Return False
         End Get
     End Property
 
@@ -1119,9 +1099,7 @@ GetOut:
     ''' </summary>
     Public ReadOnly Property Display() As String
         Get
-            Dim strDisplayed As String
-            strDisplayed = CommandString("YGd")
-            Return strDisplayed
+            Return CommandString("YGd")
 
         End Get
     End Property
@@ -1607,11 +1585,7 @@ Park_Exit:
 
     Public Property RightAscensionRate() As Double Implements ITelescope.RightAscensionRate
         Get
-            Dim RightAscensionRate_ As Double
-
-            RightAscensionRate_ = 0.0
-
-            Return RightAscensionRate_
+            Return 0.0
         End Get
         Set(ByVal value As Double)
             Throw New ASCOM.PropertyNotImplementedException("RightAscensionRate", True)
