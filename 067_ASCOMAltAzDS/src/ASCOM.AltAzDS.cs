@@ -94,15 +94,13 @@ namespace ASCOM.AltAzDS
 		public bool CommandBool(string command, bool raw)
 		{
 			CheckRealDriverExists();
-			bool ret = SharedResources.Core2.Rotator.CommandBool(command, raw);
-			return ret;
+			return SharedResources.Core2.Rotator.CommandBool(command, raw);
 		}
 
 		public string CommandString(string command, bool raw)
 		{
 			CheckRealDriverExists();
-			string ret = SharedResources.Core2.Rotator.CommandString(command, raw);
-			return ret;
+			return SharedResources.Core2.Rotator.CommandString(command, raw);
 		}
 
 		public void Dispose()
@@ -383,15 +381,13 @@ namespace ASCOM.AltAzDS
         public bool CommandBool(string command, bool raw)
         {
             CheckRealDriverExists();
-            bool ret = SharedResources.Core1.Rotator.CommandBool(command, raw);
-            return ret;
+            return SharedResources.Core1.Rotator.CommandBool(command, raw);
         }
 
         public string CommandString(string command, bool raw)
         {
             CheckRealDriverExists();
-            string ret = SharedResources.Core1.Rotator.CommandString(command, raw);
-            return ret;
+            return SharedResources.Core1.Rotator.CommandString(command, raw);
         }
 
         public void Dispose()
@@ -696,15 +692,13 @@ namespace ASCOM.AltAzDS
 		public bool CommandBool(string command, bool raw)
 		{
 			CheckRealDriverExists();
-			bool ret = SharedResources.Core1.Telescope.CommandBool(command, raw);
-			return ret;
+			return SharedResources.Core1.Telescope.CommandBool(command, raw);
 		}
 
 		public string CommandString(string command, bool raw)
 		{
 			CheckRealDriverExists();
-			string ret = SharedResources.Core1.Telescope.CommandString(command, raw);
-			return ret;
+			return SharedResources.Core1.Telescope.CommandString(command, raw);
 		}
 
 		public void Dispose()
