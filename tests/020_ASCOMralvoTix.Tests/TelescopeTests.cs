@@ -130,9 +130,9 @@ public class TelescopeTests : IDisposable
         Assert.Equal(ra, scope.RightAscension, 1e-5);
         Assert.Equal(68.5, scope.Declination, 5);
         scope.SyncToCoordinates((ra + 0.25) % 24, 69);
-        Assert.Equal((ra + 0.25) % 24, scope.RightAscension, 1e-5);
         Sent(":CM#");
-        Wait(() => Math.Abs(scope.Declination - 69) < 1e-5);              // the companion's next state write
+        Wait(() => Math.Abs(scope.RightAscension - (ra + 0.25) % 24) < 1e-5 // the companion's state write after the sync:
+            && Math.Abs(scope.Declination - 69) < 1e-5);                   // one from before it can still land first
         double alt = scope.Altitude + 2, az = scope.Azimuth - 3;
         scope.SlewToAltAz(az, alt);                                        // sent as right ascension and declination
         Assert.Equal(alt, scope.Altitude, 1e-1);
