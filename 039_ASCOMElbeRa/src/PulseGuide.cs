@@ -170,18 +170,8 @@ namespace ASCOM.ElbeRa
                 }
                 else
                 {
-                    // A zero or negative duration ends guiding at once and starts no timed task:
-                    // RA goes back to the tracking rate, Dec gets a zero rate.
-                    if (axis == DeviceId.azm)
-                    {
-                        ElbeRaMount.TrackingRate = ElbeRaMount.trackingRate;
-                        isAzmGuiding = false;
-                    }
-                    else
-                    {
-                        ElbeRaMount.AuxCommand(axis, msgId, 0, 0);
-                        isAltGuiding = false;
-                    }
+                    // A zero or negative duration ends guiding at once and starts no timed task.
+                    EndGuide(axis, msgId);
                 }
             }
             catch (Exception ex)
@@ -217,6 +207,24 @@ namespace ASCOM.ElbeRa
                 this.cancellationToken = cancellationToken;
             }
         }
+        /// <summary>
+        /// Ends guiding on one axis: RA goes back to the tracking rate, Dec gets a zero rate. The
+        /// axis's guiding flag is cleared even when the mount command fails.
+        /// </summary>
+        static void EndGuide(DeviceId axis, MessageId msgId)
+        {
+            try
+            {
+                if (axis == DeviceId.azm) ElbeRaMount.TrackingRate = ElbeRaMount.trackingRate;
+                else ElbeRaMount.AuxCommand(axis, msgId, 0, 0);
+            }
+            finally
+            {
+                if (axis == DeviceId.azm) isAzmGuiding = false;
+                else isAltGuiding = false;
+            }
+        }
+
         static void timeGuideTask(object data)
         {
             try
@@ -250,14 +258,8 @@ namespace ASCOM.ElbeRa
             {
                 Log.Issue("timeGuideTask","Exception {0}", ex);
                 GuideData d = (GuideData)data;
-                try
-                {
-                    if (d.axis == DeviceId.azm) ElbeRaMount.TrackingRate = ElbeRaMount.trackingRate;
-                    else ElbeRaMount.AuxCommand(d.axis, d.msgId, 0, 0);
-                }
+                try { EndGuide(d.axis, d.msgId); }
                 catch { }
-                if (d.axis == DeviceId.azm) isAzmGuiding = false;
-                else isAltGuiding = false;
             }
         }
 
