@@ -11,6 +11,8 @@ namespace ASCOM.GarriRia.Update
     {
         private const int MAX_SEND_SIZE = 128;
 
+        private static bool IsExcluded(uint address) => address >= 0xfe7f5d00 && address <= 0xfe7f5dff;
+
         private MotorolaSRecord[] _firmwareUpdateData;
 
         private bool _isReadFileCompleted;
@@ -90,7 +92,7 @@ namespace ASCOM.GarriRia.Update
                     }
 
                     // Records in this address range are never sent to the device.
-                    if (record.address >= 0xfe7f5d00 && record.address <= 0xfe7f5dff)
+                    if (IsExcluded(record.address))
                     {
                         continue;
                     }
@@ -146,7 +148,7 @@ namespace ASCOM.GarriRia.Update
                         yield return updateQuery;
                     }
                     else if (_firmwareUpdateData[i + 1].address - startAddress > MAX_SEND_SIZE
-                             || (_firmwareUpdateData[i + 1].address >= 0xfe7f5d00 && _firmwareUpdateData[i + 1].address <= 0xfe7f5dff))
+                             || IsExcluded(_firmwareUpdateData[i + 1].address))
                     {
                         var data = buffer.ToArray();
                         var updateQuery = new UpdateQuery(MAX_SEND_SIZE, startAddress, data);
