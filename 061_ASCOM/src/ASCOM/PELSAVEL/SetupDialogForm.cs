@@ -1425,12 +1425,10 @@ namespace ASCOM.PELSAVEL
                 comboBox_presets.Items.Add(Common.presetKeywordList[i]);
             }
 
-            // Items.Clear above leaves SelectedIndex at -1, so each of these assignments that
-            // changes the index raises comboBox_presets_SelectedIndexChanged. That handler loads
-            // the preset's gain and offset over the values just set from Common.curgain and
-            // Common.curoffset, unless the preset's keyword is "-Undefined-".
-            if (comboBox_presets.SelectedIndex == -1 && Common.presetIndex == 0)
-                comboBox_presets.SelectedIndex = 0;
+            // Items.Clear above leaves SelectedIndex at -1, so this assignment raises
+            // comboBox_presets_SelectedIndexChanged. That handler loads the saved preset's gain
+            // and offset over the values just set from Common.curgain and Common.curoffset,
+            // unless the preset's keyword is "-Undefined-".
             comboBox_presets.SelectedIndex = Convert.ToInt32(Common.presetIndex);
 
             //speed
