@@ -296,7 +296,6 @@ namespace ASCOM.DigitalLoggers1
 				catch (InvalidOperationException)
 				{
 				}
-				ReturnStatus = false;
 			}
 			else if (process.ExitCode != 0)
 			{
