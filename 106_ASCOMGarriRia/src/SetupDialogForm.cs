@@ -448,12 +448,14 @@ namespace ASCOM.GarriRia
             {
                 // Degrees and minutes must be whole numbers; seconds and timezone may have
                 // fractions in the current culture format.
+                int longitudeSign = this.txtLongitude0.Text.Trim().StartsWith("-") ? -1 : 1;
                 lngi = int.Parse(this.txtLongitude0.Text);
-                lngi += (this.txtLongitude0.Text.Trim().StartsWith("-") ? -1 : 1) * int.Parse(this.txtLongitude1.Text) / 60d;
-                lngi += (this.txtLongitude0.Text.Trim().StartsWith("-") ? -1 : 1) * Double.Parse(this.txtLongitude2.Text) / 60 / 60;
+                lngi += longitudeSign * int.Parse(this.txtLongitude1.Text) / 60d;
+                lngi += longitudeSign * Double.Parse(this.txtLongitude2.Text) / 60 / 60;
+                int latitudeSign = this.txtLatitude0.Text.Trim().StartsWith("-") ? -1 : 1;
                 lati = int.Parse(this.txtLatitude0.Text);
-                lati += (this.txtLatitude0.Text.Trim().StartsWith("-") ? -1 : 1) * int.Parse(this.txtLatitude1.Text) / 60d;
-                lati += (this.txtLatitude0.Text.Trim().StartsWith("-") ? -1 : 1) * Double.Parse(this.txtLatitude2.Text) / 60 / 60;
+                lati += latitudeSign * int.Parse(this.txtLatitude1.Text) / 60d;
+                lati += latitudeSign * Double.Parse(this.txtLatitude2.Text) / 60 / 60;
                 tmz = Double.Parse(this.txtTimeZone.Text);
                 bRet = true;
                 if (Math.Abs(lngi) > 180) {
