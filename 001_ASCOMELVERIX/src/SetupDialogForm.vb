@@ -9,9 +9,10 @@ Public Class SetupDialogForm
     Private Sub OK_Button_Click(sender As Object, e As EventArgs) Handles OK_Button.Click ' OK button event handler
         ' Store the new values of the user settings when the OK button is clicked
         SafetyMonitor.traceState = chkTrace.Checked
-        ' An empty box falls back to the default rather than converting an empty string.
-        If txtMaxDiffSecs.TextLength > 0 Then
-            SafetyMonitor.diffSecsMax = Convert.ToInt32(txtMaxDiffSecs.Text)
+        ' An empty box, or a value that does not fit an Integer, falls back to the default.
+        Dim parsedSecs As Integer
+        If txtMaxDiffSecs.TextLength > 0 AndAlso Integer.TryParse(txtMaxDiffSecs.Text, parsedSecs) Then
+            SafetyMonitor.diffSecsMax = parsedSecs
         Else
             SafetyMonitor.diffSecsMax = CInt(SafetyMonitor.diffSecsMaxDefault)
         End If
