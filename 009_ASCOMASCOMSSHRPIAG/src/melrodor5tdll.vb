@@ -7,7 +7,7 @@ Module melrodor5tdll
     ''' <summary>
     ''' Milliseconds since Windows started; the counter wraps after about 49.7 days.
     ''' </summary>
-    Public Declare Function GetTickCount Lib "kernel32" () As Long
+    Public Declare Function GetTickCount Lib "kernel32" () As UInteger
 
     ''' <summary>
     ''' A nonzero bAlertable lets the wait end early when an APC or I/O completion routine is queued
