@@ -267,7 +267,7 @@ Partial Public Class SetupDialogForm
             '
             ' Read speed
             '
-            If ctrRoboFocuser.MotorSettings <> Chr(nudRoboDutyCycle.Value) & Chr(nudRoboStepDelay.Value) & Chr(nudRoboStepSize.Value) & Chr(0) & Chr(0) & Chr(0) Then
+            If ctrRoboFocuser.MotorSettings <> Chr(nudRoboDutyCycle.Value) & Chr(nudRoboStepDelay.Value) & Chr(nudRoboStepSize.Value) Then
                 ' Motor settings are packed one character per value in this order: duty cycle,
                 ' step delay, step size.
                 RoboFocuserMotorSettings = Chr(nudRoboDutyCycle.Value) & Chr(nudRoboStepDelay.Value) & Chr(nudRoboStepSize.Value) & "000"
