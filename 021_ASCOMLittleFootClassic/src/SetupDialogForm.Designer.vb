@@ -647,7 +647,7 @@ Partial Class SetupDialogForm
         'nudDegLatitude
         '
         Me.nudDegLatitude.Location = New System.Drawing.Point(162, 29)
-        Me.nudDegLatitude.Maximum = New Decimal(New Integer() {180, 0, 0, 0})
+        Me.nudDegLatitude.Maximum = New Decimal(New Integer() {90, 0, 0, 0})
         Me.nudDegLatitude.Name = "nudDegLatitude"
         Me.nudDegLatitude.Size = New System.Drawing.Size(49, 20)
         Me.nudDegLatitude.TabIndex = 70

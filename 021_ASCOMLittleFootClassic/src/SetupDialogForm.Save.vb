@@ -150,7 +150,8 @@ Partial Public Class SetupDialogForm
             '
             ' Calculate Latitude als double
             '
-            Dim dblLatitude As Double = CInt(nudDegLatitude.Value) + CInt(nudMinLatitude.Value) / 60
+            ' The degrees stop at 90, and minutes past 90 degrees are dropped.
+            Dim dblLatitude As Double = Math.Min(CInt(nudDegLatitude.Value) + CInt(nudMinLatitude.Value) / 60, 90)
             ' Index 1 is "S" only because of the order the items are added in
             ' SetupDialogForm_Load.
             If cbxLatitude.SelectedIndex = 1 Then dblLatitude = -dblLatitude
