@@ -183,7 +183,7 @@ Imports System.IO.Ports
     ' values raise 403 before anything is sent.
     If Duration > 0 And Duration < 10000 Then
       If Not ctrStatus.AtPark Then
-        Dim strDuration As String = Format(Duration, "0000") & "#"
+        Dim strDuration As String = Format(Duration, "0000")
 
         Select Case Direction
           Case GuideDirections.guideNorth
