@@ -133,8 +133,9 @@ Module modTelescopeFunction
         End If
 
         ' Status Tracking
-        If ctrStatus.TrackingRate = 0 Then
-            ' Tracking is reported only at rate 0 while not slewing.
+        If ctrStatus.TrackingRate <= 2 Then
+            ' The controller's rates 0 to 2 (sidereal, solar, lunar) mean tracking, any other is off.
+            ' Tracking is reported only while not slewing.
             If ctrStatus.Slewing = False Then
                 ctrStatus.Tracking = True
             Else
@@ -320,6 +321,7 @@ Module modTelescopeFunction
             ' True always selects the sidereal rate command.
             If Value Then
                 TelescopeCommandBlind("#0T#")
+                ctrStatus.TrackingRate = 0
             Else
                 TelescopeCommandBlind("#-1T#")
             End If
