@@ -284,9 +284,13 @@ Public Class FormMain
     End Sub
 
     Private Sub tbMoveToPos_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles tbMoveToPos.KeyDown
-        ' Enter sends the box text as typed after confirmation; no numeric check runs on this
-        ' path.
+        ' Enter sends the box text as typed after a numeric check and confirmation, as the Move
+        ' button does.
         If e.KeyCode = Keys.Enter Then
+            If Not IsNumeric(tbMoveToPos.Text) Then
+                MsgBox("Move setting must be numeric.", , "Error")
+                Exit Sub
+            End If
             ' Show messages
             Dim message As String = "Move to " & tbMoveToPos.Text & " ?"
             Dim caption As String = "Message"
