@@ -4,13 +4,13 @@ Imports System.Runtime.InteropServices.Marshal
 
 Module MELRODOR5IIDLL
 
-    Public Declare Function GetTickCount Lib "kernel32" Alias "GetTickCount" () As Long
-    Public Declare Function timeGetTime Lib "winmm.dll" Alias "timeGetTime" () As Long
+    Public Declare Function GetTickCount Lib "kernel32" Alias "GetTickCount" () As UInteger
+    Public Declare Function timeGetTime Lib "winmm.dll" Alias "timeGetTime" () As UInteger
     ''' <summary>
     ''' Sets the system-wide timer resolution to uPeriod milliseconds, which sharpens SleepEx and
     ''' timeGetTime.
     ''' </summary>
-    Public Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uPeriod As Long) As Long
+    Public Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uPeriod As Integer) As Integer
 
     '  True timing
     Public Declare Function SetWindowPos Lib "user32" (ByVal h As Integer, ByVal hb As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal cx As Integer, ByVal cy As Integer, ByVal f As Integer) As Integer
@@ -18,7 +18,7 @@ Module MELRODOR5IIDLL
     ''' <summary>
     ''' A nonzero bAlertable lets a queued APC end the sleep early.
     ''' </summary>
-    Public Declare Function SleepEx Lib "kernel32" Alias "SleepEx" (ByVal dwMilliseconds As Long, ByVal bAlertable As Long) As Long
+    Public Declare Function SleepEx Lib "kernel32" Alias "SleepEx" (ByVal dwMilliseconds As Integer, ByVal bAlertable As Integer) As Integer
     Public m_frmSetup As SetupDialogForm
     Public Const SWP_NOMOVE As Long = &H2S
     Public Const SWP_NOSIZE As Long = &H1S
