@@ -14,6 +14,8 @@ Public Class Form1
             driver = New DriverAccess.Focuser(My.Settings.DriverId)
             SetUIState()
         Else
+            driver = Nothing
+            SetUIState()
             ButtonProp.Enabled = False
         End If
     End Sub
@@ -65,7 +67,10 @@ Public Class Form1
         LComPort = LabelComPort.Text : LAGFbox = LabelAGFbox.Text : LMoveTime = LabelMoveTime.Text : LLastCmd = LabelLastCmd.Text : LFocusMotor = LabelFocusMotor.Text : LLastMove = LabelLastMove.Text
         If My.Settings.DriverId <> "" Then
             driver = New DriverAccess.Focuser(My.Settings.DriverId)
-            SetProps()
+            Try 'a driver may answer these only once connected
+                SetProps()
+            Catch ex As Exception
+            End Try
         Else
             buttonConnect.Enabled = False
             ButtonProp.Enabled = False
@@ -136,7 +141,11 @@ Public Class Form1
     End Sub
 
     Private Sub ButtonFocusSet_Click(sender As Object, e As EventArgs) Handles ButtonFocusSet.Click
-        FocusPos = CInt(TextBoxPos.Text)
+        Dim newPos As Integer
+        If Not Integer.TryParse(TextBoxPos.Text, newPos) Then Return
+        If newPos < 0 Then newPos = 0
+        If newPos > MaxStep Then newPos = MaxStep
+        FocusPos = newPos
         driver.Move(FocusPos)
         TimerIsMoving.Enabled = True
     End Sub
@@ -146,6 +155,7 @@ Public Class Form1
     ''' the move details.
     ''' </summary>
     Private Sub TimerIsMoving_Tick(sender As Object, e As EventArgs) Handles TimerIsMoving.Tick
+        If Not IsConnected Then Return
         LabelMoving.Visible = True
         If Not driver.IsMoving Then
             LabelMoving.Visible = False
