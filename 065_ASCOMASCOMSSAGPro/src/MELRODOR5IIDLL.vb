@@ -1,11 +1,11 @@
 Module MELRODOR5IIDLL
     Public m_frmSetup As SetupDialogForm
 
-    Public Declare Function GetTickCount Lib "kernel32" () As Long
-    Public Declare Function timeGetTime Lib "winmm.dll" () As Long
-    Public Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uPeriod As Long) As Long
+    Public Declare Function GetTickCount Lib "kernel32" () As UInteger
+    Public Declare Function timeGetTime Lib "winmm.dll" () As UInteger
+    Public Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uPeriod As Integer) As Integer
     Public Declare Function SetWindowPos Lib "user32" (ByVal h As Integer, ByVal hb As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal cx As Integer, ByVal cy As Integer, ByVal f As Integer) As Integer
-    Public Declare Function SleepEx Lib "kernel32" (ByVal dwMilliseconds As Long, ByVal bAlertable As Long) As Long
+    Public Declare Function SleepEx Lib "kernel32" (ByVal dwMilliseconds As Integer, ByVal bAlertable As Integer) As Integer
 
     Public Declare Sub CancelExposure Lib "SSAGProDLL.DLL" ()
 
