@@ -298,7 +298,7 @@ Public Class FormPEC
             Return MyBase.ProcessDialogKey(keyData)
 
         Catch Ex As Exception
-
+            MessageBox.Show("Unexpected Error : " & Ex.Message())
         End Try
 
     End Function
@@ -525,7 +525,7 @@ Public Class FormPEC
             cTelescope.CommandBool("YSP1,0", False)
 
         Else
-            cTelescope.CommandBool("YSP1,0", False)
+            cTelescope.CommandBool("YSP0,0", False)
 
         End If
 
