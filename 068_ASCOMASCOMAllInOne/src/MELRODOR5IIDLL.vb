@@ -7,9 +7,9 @@ Module MELRODOR5IIDLL
     ''' </summary>
     Public m_frmSetup As SetupDialogForm
     ' Win API Functions for operating system timing
-    Public Declare Function GetTickCount Lib "kernel32" () As Long
-    Public Declare Function timeGetTime Lib "winmm.dll" () As Long
-    Public Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uPeriod As Long) As Long
+    Public Declare Function GetTickCount Lib "kernel32" () As UInteger
+    Public Declare Function timeGetTime Lib "winmm.dll" () As UInteger
+    Public Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uPeriod As Integer) As Integer
     Public Declare Function SetWindowPos Lib "user32" (ByVal h As Integer, ByVal hb As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal cx As Integer, ByVal cy As Integer, ByVal f As Integer) As Integer
     Public Const SWP_NOMOVE As Long = &H2
     Public Const SWP_NOSIZE As Long = &H1
@@ -26,7 +26,7 @@ Module MELRODOR5IIDLL
     Public Const HWND_NOTOPMOST As Long = -2
 
     ' Supplied Timer Declaration
-    Declare Function SleepEx Lib "kernel32" (ByVal dwMilliseconds As Long, ByVal bAlertable As Long) As Long
+    Declare Function SleepEx Lib "kernel32" (ByVal dwMilliseconds As Integer, ByVal bAlertable As Integer) As Integer
 
     ' CameraControlDLL Function Declarations
     Declare Sub CancelExposure Lib "AllInOneDLL.DLL" ()
