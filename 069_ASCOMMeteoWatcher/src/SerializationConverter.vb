@@ -27,6 +27,7 @@ Friend NotInheritable Class SerializationConverter
         ''' </summary>
         Public Shared [String] As Type = GetType([String])
         Public Shared [Byte] As Type = GetType([Byte])
+        Public Shared [Char] As Type = GetType([Char])
         Public Shared [Boolean] As Type = GetType([Boolean])
         Public Shared [UInt16] As Type = GetType([UInt16])
         Public Shared [UInt32] As Type = GetType([UInt32])
@@ -86,6 +87,8 @@ Friend NotInheritable Class SerializationConverter
             ElseIf c = "/" Then
                 ' JSON allows "/" to be escaped, and a JSON reader turns "\/" back into "/".
                 builder.Append("\/")
+            ElseIf AscW(c) < 32 Then
+                builder.Append("\u").Append(AscW(c).ToString("x4", CultureInfo.InvariantCulture))
             Else
                 builder.Append(c)
             End If
@@ -238,6 +241,8 @@ Friend NotInheritable Class SerializationConverter
                     ' The "r" format round-trips the exact value. The invariant culture always
                     ' uses "." as the decimal mark, so 1.5 never comes out as "1,5".
                     builder.Append(String.Format(CultureInfo.InvariantCulture, "{0:r}", value))
+                ElseIf TypeOf (value) Is [Char] Then
+                    BuildString(DirectCast(value, [Char]).ToString(), builder)
                 Else
                     ' Integers are written with the invariant culture and no group separators.
                     builder.Append(String.Format(CultureInfo.InvariantCulture, "{0}", value))
@@ -283,9 +288,9 @@ Friend NotInheritable Class SerializationConverter
             Case SerializeAsType.[Enum]
                 ' we have no problem with this one
                 builder.Append(""""c)
-                ' Unboxing to Integer works only for enums whose underlying type is Integer;
-                ' other enums throw InvalidCastException.
-                Dim intValue As Integer = DirectCast(value, Integer)
+                ' The numeric value is taken in the enum's own underlying type, whatever
+                ' that type is.
+                Dim intValue As [Object] = Convert.ChangeType(value, [Enum].GetUnderlyingType(value.GetType()), CultureInfo.InvariantCulture)
                 Dim stringValue As [String] = DirectCast(value, [Enum]).ToString()
                 '/// Enum to string
                 If [String].IsNullOrEmpty(stringValue) OrElse stringValue = "0" Then
@@ -362,7 +367,7 @@ Friend NotInheritable Class SerializationConverter
     ''' so every index does. _generics is set only for classes.
     ''' </summary>
     Public Function GetGenericType(index As Integer) As Type
-        If index < 0 OrElse index >= Me._generics.Length Then
+        If Me._generics Is Nothing OrElse index < 0 OrElse index >= Me._generics.Length Then
             Return Nothing
         Else
             Return Me._generics(index)
@@ -411,7 +416,7 @@ Friend NotInheritable Class SerializationConverter
     ' caches string to type delegate if found
     Private Sub SetTypeProperties(t As Type)
         ' Primitives are Boolean, Byte, SByte, Char, the sized integers, IntPtr, UIntPtr,
-        ' Single and Double. SByte, Char, IntPtr and UIntPtr get no parse delegate, so
+        ' Single and Double. SByte, IntPtr and UIntPtr get no parse delegate, so
         ' ConvertFrom returns their default for any text. Decimal and Date are not primitive
         ' and land in the structure branch.
         If t.IsValueType And t.IsPrimitive And Not t.IsEnum Then
@@ -422,6 +427,9 @@ Friend NotInheritable Class SerializationConverter
                 Me._stringToTypeDelegate = Function(value) Conversion.ToBoolean(value)
             ElseIf t Is Types.[Byte] Then
                 Me._stringToTypeDelegate = Function(value) Conversion.ToByte(value)
+            ElseIf t Is Types.[Char] Then
+                ' A Char is written as a one-character string; other text gives the default.
+                Me._stringToTypeDelegate = Function(value) If(value.Length = 1, value(0), ChrW(0))
             ElseIf t Is Types.[UInt16] Then
                 Me._stringToTypeDelegate = Function(value) Conversion.ToUInt16(value)
             ElseIf t Is Types.[UInt32] Then
@@ -583,7 +591,7 @@ Friend NotInheritable Class SerializationConverter
             Return _defaultObject
         End If
         If Me._typeConverter IsNot Nothing Then
-            Return Me._typeConverter.ConvertFrom(value)
+            Return Me._typeConverter.ConvertFrom(Nothing, CultureInfo.InvariantCulture, value)
         End If
 
         If Not (Me._stringToTypeDelegate Is Nothing) Then
