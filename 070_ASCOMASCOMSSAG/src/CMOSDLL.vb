@@ -1,12 +1,12 @@
 Module CMOSDLL
-    Declare Function GetTickCount Lib "kernel32" () As Long
+    Declare Function GetTickCount Lib "kernel32" () As UInteger
 
     ''' <summary>
     ''' Millisecond clock that the camera uses for guide-pulse end times and the expected exposure
     ''' end.
     ''' </summary>
-    Declare Function timeGetTime Lib "winmm.dll" () As Long
-    Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uPeriod As Long) As Long
+    Declare Function timeGetTime Lib "winmm.dll" () As UInteger
+    Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uPeriod As Integer) As Integer
     Public Declare Function SetWindowPos Lib "user32" (ByVal h As Integer, ByVal hb As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal cx As Integer, ByVal cy As Integer, ByVal f As Integer) As Integer
 
     Public Const SWP_NOMOVE As Long = 2
@@ -21,7 +21,7 @@ Module CMOSDLL
     Public Const HWND_NOTOPMOST As Long = -2
 
     Public m_frmSetup As SetupDialogForm
-    Declare Function SleepEx Lib "kernel32" Alias "SleepEx" (ByVal dwMilliseconds As Long, ByVal bAlertable As Long) As Long
+    Declare Function SleepEx Lib "kernel32" Alias "SleepEx" (ByVal dwMilliseconds As Integer, ByVal bAlertable As Integer) As Integer
 
     ''' <summary>
     ''' Passing the first element ByRef hands the native code the address of the start of the
