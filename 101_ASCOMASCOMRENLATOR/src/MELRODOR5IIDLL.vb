@@ -4,15 +4,15 @@ Option Explicit On
 
 Module MELRODOR5IIDLL
     Public m_frmSetup As SetupDialogForm
-    Declare Function GetTickCount Lib "kernel32" () As Long
-    Declare Function SleepEx Lib "kernel32" (ByVal dwMilliseconds As Long, ByVal bAlertable As Long) As Long
+    Declare Function GetTickCount Lib "kernel32" () As UInteger
+    Declare Function SleepEx Lib "kernel32" (ByVal dwMilliseconds As Integer, ByVal bAlertable As Integer) As Integer
 
-    Declare Function timeGetTime Lib "winmm.dll" () As Long
+    Declare Function timeGetTime Lib "winmm.dll" () As UInteger
     ''' <summary>
     ''' Sets the minimum timer resolution system-wide, which also affects how finely SleepEx
     ''' waits.
     ''' </summary>
-    Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uPeriod As Long) As Long
+    Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uPeriod As Integer) As Integer
 
     Public Const SWP_NOMOVE As Long = &H2
     Public Const SWP_NOSIZE As Long = &H1
