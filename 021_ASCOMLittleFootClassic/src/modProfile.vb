@@ -5,7 +5,7 @@ Option Explicit On
 ''' </summary>
 Module modProfile
 #Region "Win32"
-    Public Declare Function GetTickCount Lib "kernel32" () As Long
+    Public Declare Function GetTickCount Lib "kernel32" () As UInteger
 #End Region
 
 #Region "Declarations"
