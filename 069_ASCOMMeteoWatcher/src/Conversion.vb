@@ -183,7 +183,7 @@ Friend NotInheritable Class Conversion
             Return 0
         End If
         Dim newValue As Double
-        If Not Double.TryParse(value, newValue) Then
+        If Not Double.TryParse(value, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, newValue) Then
             Return 0
         End If
         ' Values are clamped to the Single range, so "1e39" gives Single.MaxValue.
@@ -201,8 +201,8 @@ Friend NotInheritable Class Conversion
             Return 0
         End If
         Dim newValue As Double
-        ' The current culture decides the decimal mark accepted here.
-        If Not Double.TryParse(value, newValue) Then
+        ' Read with the invariant culture, as the numbers are written: "." is the decimal mark.
+        If Not Double.TryParse(value, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, newValue) Then
             Return 0
         End If
         Return CDbl(newValue)
