@@ -107,7 +107,7 @@ Public Class SafetyMonitorTests
     End Sub
 
     <Fact>
-    Public Sub CancelKeepsTheSettingsAndAnEmptyBoxTakesTheDefault()
+    Public Sub CancelKeepsTheSettingsAndAnEmptyOrOverlongBoxTakesTheDefault()
         SafetyMonitor.diffSecsMax = 90
         Setup(Sub(d)
                   Assert.Equal("None yet", d.lblSldFile.Text)
@@ -119,6 +119,12 @@ Public Class SafetyMonitorTests
         Assert.False(SafetyMonitor.traceState)
         Setup(Sub(d)
                   d.txtMaxDiffSecs.Text = ""
+                  d.OK_Button.PerformClick()
+              End Sub)
+        Assert.Equal(60, SafetyMonitor.diffSecsMax)
+        SafetyMonitor.diffSecsMax = 90
+        Setup(Sub(d)
+                  d.txtMaxDiffSecs.Text = "99999999999"
                   d.OK_Button.PerformClick()
               End Sub)
         Assert.Equal(60, SafetyMonitor.diffSecsMax)
