@@ -263,10 +263,14 @@ Public Class DriverTests
         scope.Connected = False
         scope.Connected = True                                ' read back from the controller
         Assert.Equal(DriveRates.driveSolar, scope.TrackingRate)
+        Assert.True(scope.Tracking)
         scope.TrackingRate = DriveRates.driveLunar
         Assert.Equal(2, Asc(status()(12)))
         scope.Tracking = False
         Assert.Equal(255, Asc(status()(12)))
+        scope.Tracking = True                                 ' sidereal again
+        scope.TrackingRate = DriveRates.driveLunar
+        Assert.Equal(2, Asc(status()(12)))
         scope.SideOfPier = PierSide.pierWest
         Assert.Equal(32, Asc(status()(11)) And 32)
         scope.SideOfPier = PierSide.pierEast
@@ -345,6 +349,33 @@ Public Class DriverTests
         Assert.True(Received("<- 6:Ss0"))
         Assert.True(Received("<- FP001211"))
         Assert.False(scope.Connected)                         ' as it was before the dialog
+    End Sub
+
+    <Fact>
+    Public Sub SetupDialogKeepsAnUnchangedRoboFocuserMotor()
+        StartDevice("photo")
+        Save("SetupSelectFocuserType", "False")
+        Dim duty As Decimal
+        Using Script(Function()
+                         Dim f As SetupDialogForm = Dialog()
+                         If f Is Nothing Then Return False
+                         Click(f.btnConnect)
+                         Return True
+                     End Function,
+                     Function()
+                         Dim f As SetupDialogForm = Dialog()
+                         If Not f.btnSet.Enabled Then Return False             ' connected and loaded
+                         duty = f.nudRoboDutyCycle.Value
+                         Click(f.btnSet)
+                         Return True
+                     End Function)
+            Call New Focuser().SetupDialog()
+        End Using
+        Assert.Equal(100D, duty)                              ' read from the controller
+        Assert.True(Received("<- >-9595Y"))                   ' sent after the settings
+        SyncLock m_Log
+            Assert.Equal({"<- FC000000"}, m_Log.Where(Function(l) l.StartsWith("<- FC")).Select(Function(l) l.Substring(0, 11)))
+        End SyncLock
     End Sub
 
     <Fact>
