@@ -98,6 +98,9 @@ Public Class PadTests
         m.OnPad(Sub() pad.tbMoveToPos.Text = "1800")
         m.Raise(pad.tbMoveToPos, "KeyDown", New KeyEventArgs(Keys.Enter))
         Assert.Equal(1800, m.Settled())
+        m.OnPad(Sub() pad.tbMoveToPos.Text = "18OO")
+        m.Raise(pad.tbMoveToPos, "KeyDown", New KeyEventArgs(Keys.Enter))
+        Assert.Equal("Move setting must be numeric.", m.LastBox)
 
         m.OnPad(Sub() pad.tbJog.Text = "150")
         m.Click(pad.btnJogP)
