@@ -190,6 +190,33 @@ Public Class TestWindowTests
         Assert.False(form.LabelMoving.Visible)
     End Sub
 
+    ' A typo leaves the focuser where it is; a position past MaxStep goes to MaxStep.
+    <Fact>
+    Public Sub SetPositionTakesANumberWithinZeroAndMaxStep()
+        ShowWindow(Landano)
+        Click("buttonConnect")
+        form.TextBoxPos.Text = "12OO"
+        Click("ButtonFocusSet")
+        Assert.False(form.TimerIsMoving.Enabled)
+        form.TextBoxPos.Text = "2000"
+        Click("ButtonFocusSet")
+        Assert.Equal("1500", WhenStopped())
+    End Sub
+
+    ' The poll waits while disconnected and, connected again, shows where the move ended.
+    <Fact>
+    Public Sub DisconnectDuringAMoveAndConnectAgainShowsWhereItEnded()
+        ShowWindow(Landano)
+        Click("buttonConnect")
+        form.TextBoxPos.Text = "1200"
+        Click("ButtonFocusSet")
+        Click("buttonConnect")
+        Thread.Sleep(250)
+        Application.DoEvents()
+        Click("buttonConnect")
+        Assert.Equal("1200", WhenStopped())
+    End Sub
+
     <Fact>
     Public Sub PropertiesOpensTheDriversSetupWhileDisconnected()
         ShowWindow(Landano)
@@ -207,8 +234,7 @@ Public Class TestWindowTests
 
     ' A driver that refuses to connect: the error is shown and the window stays disconnected. One that connects but
     ' has none of the LANDANO members answers with its own not-implemented errors: the first is shown, the one of
-    ' the SOLROREL button's state is left unhandled. (Its properties can't be read before connecting, so it is
-    ' chosen after the start: saved, it fails the window's load.)
+    ' the SOLROREL button's state is left unhandled.
     <Fact>
     Public Sub ConnectShowsTheDriversErrors()
         Environment.SetEnvironmentVariable("EAF_COUNT", "0")
@@ -227,5 +253,13 @@ Public Class TestWindowTests
         Assert.Equal("Error connection to driver." & vbCrLf & "Property read StepSize is not implemented in this driver.", message)
         Assert.Equal("Disconnect", Text("buttonConnect"))
         Assert.True(Find(Of Button)("ButtonFocusIn").Enabled)
+    End Sub
+
+    ' Saved, 081's focuser still opens the window, which shows what it answers before connecting.
+    <Fact>
+    Public Sub ASavedDriverThatAnswersOnlyWhenConnectedOpensTheWindow()
+        ShowWindow("ASCOM.EAF.Focuser")
+        Assert.True(form.Visible)
+        Assert.Equal("GARRINIX Focuser (1)", Text("Label1"))
     End Sub
 End Class
