@@ -85,7 +85,14 @@ Public Class TelescopeTests
     ' else runs the next step, which returns False while its window is not there yet. Past a minute every
     ' window is closed, so that a test fails instead of hanging.
     Private Shared Function Script(ByVal ParamArray steps As Func(Of Boolean)()) As Windows.Forms.Timer
+        Return Script(New DialogResult() {}, steps)
+    End Function
+
+    ' As above, but the message boxes get the given answers in turn (Yes once they are used up).
+    Private Shared Function Script(ByVal answers As DialogResult(), ByVal ParamArray steps As Func(Of Boolean)()) As Windows.Forms.Timer
         Dim queue As New Queue(Of Func(Of Boolean))(steps)
+        Dim replies As New Queue(Of DialogResult)(answers)
+        Dim answered As Form = Nothing
         Dim sw As Stopwatch = Stopwatch.StartNew()
         Dim timer As New Windows.Forms.Timer With {.Interval = 300}
         AddHandler timer.Tick,
@@ -93,7 +100,11 @@ Public Class TelescopeTests
                 For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
                     If sw.ElapsedMilliseconds > 60000 Then f.BeginInvoke(Sub() f.Close())
                     If f.GetType().Name = "MessageBoxForm" Then
-                        f.BeginInvoke(Sub() f.DialogResult = DialogResult.Yes)
+                        If f IsNot answered Then
+                            answered = f
+                            Dim reply As DialogResult = If(replies.Count > 0, replies.Dequeue(), DialogResult.Yes)
+                            f.BeginInvoke(Sub() f.DialogResult = reply)
+                        End If
                         Return
                     End If
                 Next
@@ -366,6 +377,21 @@ Public Class TelescopeTests
         Assert.Equal("", m_Scope.CommandString(""))
         Assert.Equal("", m_Scope.CommandString("#:YPD#", True))    ' the PEC download starts: its "1" is dropped
         Assert.Equal(40, m_Scope.CommandString("o", True).Length)
+    End Sub
+
+    <Fact>
+    Public Sub PecStaysOffWhenTheUserSaysNoAfterSaving()
+        m_Scope.Connected = True
+        Dim pec As New FormPEC(m_Scope)
+        pec.Show()
+        ' Save new PEC? Yes; PEC Saved: OK; Switch PEC On? No.
+        Using Script(New DialogResult() {DialogResult.Yes, DialogResult.OK, DialogResult.No})
+            pec.cmbStartIN.Text = "3"
+            pec.chkAutoStartPEC.Checked = True
+            Assert.True(PumpUntil(Function() pec.lblPulsarDisplay.Text.Contains("New PEC data saved"), 40000))
+        End Using
+        pec.Close()
+        Assert.Equal("0,0", m_Scope.CommandString("YGP"))
     End Sub
 
     <Fact>
