@@ -1,9 +1,11 @@
 Imports System.Collections
 Imports System.Collections.Generic
 Imports System.ComponentModel
+Imports System.Drawing
 Imports System.Globalization
 Imports System.Linq
 Imports System.Text
+Imports System.Threading
 Imports ASCOM.MeteoWatcher
 Imports Xunit
 
@@ -11,6 +13,11 @@ Public Enum SkyState
     Unknown = 0
     Clear = 1
     Cloudy = 2
+End Enum
+
+Public Enum Gust As Byte
+    Calm = 0
+    Strong = 200
 End Enum
 
 ' A reading as a driver would write it: its public properties, less the hidden ones.
@@ -81,12 +88,14 @@ Public Class SerializationTests
         Assert.Equal("1234567", Write(1234567L))
         Assert.Equal("""2 (Cloudy)""", Write(SkyState.Cloudy))
         Assert.Equal("""0 (Unknown)""", Write(SkyState.Unknown))
+        Assert.Equal("""200 (Strong)""", Write(Gust.Strong))
+        Assert.Equal("""N""", Write("N"c))
         Assert.Equal("""2024-03-05T22:10:07.250+00:00""", Write(New Date(2024, 3, 5, 22, 10, 7, 250, DateTimeKind.Utc)))
         Assert.Equal("""roof\/7""", Write(New Endpoint With {.Name = "roof", .Port = 7}))
         Assert.Equal("null", Write(Nothing, GetType(Reading)))
         Dim b As New StringBuilder()
-        SerializationConverter.BuildString("a""b\c" & vbCrLf & vbTab, b)
-        Assert.Equal("""a\""b\\c\r\n\t""", b.ToString())
+        SerializationConverter.BuildString("a""b\c" & vbCrLf & vbTab & ChrW(27), b)
+        Assert.Equal("""a\""b\\c\r\n\t\u001b""", b.ToString())
     End Sub
 
     <Fact>
@@ -99,6 +108,7 @@ Public Class SerializationTests
         Assert.Equal(False, Read(GetType(Boolean), "yes"))
         Assert.Equal("text", Read(GetType(String), "text"))
         Assert.Equal(2, Read(GetType(SkyState), "2 (Cloudy)"))
+        Assert.Equal("N"c, Read(GetType(Char), "N"))
         Dim e As Endpoint = CType(Read(GetType(Endpoint), "mast/9"), Endpoint)
         Assert.Equal("mast", e.Name)
         Assert.Equal(9, e.Port)
@@ -106,6 +116,18 @@ Public Class SerializationTests
         Assert.Equal(d, Read(GetType(Date), Conversion.FromDate(d)))
         Assert.Equal(New Date(2000, 1, 1), Read(GetType(Date), "30/11/2023"))
         Assert.Equal(0, Read(GetType(Integer), Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub ReadsBackWhatItWroteUnderACommaCulture()
+        Dim before As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+        Try
+            Assert.Equal(-12.25, Read(GetType(Double), Write(-12.25)))
+            Assert.Equal(New Point(3, -4), Read(GetType(Point), Write(New Point(3, -4)).Trim(""""c)))
+        Finally
+            Thread.CurrentThread.CurrentCulture = before
+        End Try
     End Sub
 
     <Fact>
@@ -134,7 +156,9 @@ Public Class SerializationTests
         Assert.Null(list.GetGenericType(1))
         Assert.Equal(SerializeAsType.Date, SerializationConverter.GetSerializationConverter(GetType(Date)).SerializeAsType)
         Assert.Equal(SerializeAsType.Structure, SerializationConverter.GetSerializationConverter(GetType(Decimal)).SerializeAsType)
-        Assert.Equal(SerializeAsType.Interface, SerializationConverter.GetSerializationConverter(GetType(IComparable)).SerializeAsType)
+        Dim comparable As SerializationConverter = SerializationConverter.GetSerializationConverter(GetType(IComparable))
+        Assert.Equal(SerializeAsType.Interface, comparable.SerializeAsType)
+        Assert.Null(comparable.GetGenericType(0))
         Assert.Equal(0.0, SerializationConverter.GetSerializationConverter(GetType(Double)).CreateDefault())
         Assert.IsType(Of Reading)(SerializationConverter.GetSerializationConverter(GetType(Reading)).CreateDefault())
     End Sub
