@@ -79,7 +79,7 @@ Imports System.IO.Ports
   Private bolSetTargetRightAscension As Boolean = False
   Private dblTargetDeclination As Double
   Private dblTargetRightAscension As Double
-  Private lonIsPulseGuide As Long
+  Private lonPulseGuideEnd As Long
   Private shtSlewSettleTime As Short
 #End Region
 
@@ -198,7 +198,7 @@ Imports System.IO.Ports
 
         ' The deadline is set even when Direction matched no case and nothing was sent, so
         ' IsPulseGuiding then reports true for Duration milliseconds anyway.
-        lonIsPulseGuide = GetTickCount() + Duration
+        lonPulseGuideEnd = GetTickCount() + Duration
 
       Else
         Err.Raise(vbObjectError + &H406, "LittleFootExpress", "Methode PulseGuide() ...scope is parked! ErrorCode: 406")
@@ -490,19 +490,19 @@ Imports System.IO.Ports
 
   Public ReadOnly Property SiderealTime() As Double Implements ITelescope.SiderealTime
     Get
-      Dim dblHourAngle As Double
+      Dim dblSiderealTime As Double
 
       CheckConnect(DriverType.Telescope, "Property Get SiderealTime")
 
       ' Sidereal time and UTCDate are selected by ASCOMHardware, not by the ASCOMFirmware flag
       ' that the site properties use.
       If ASCOMHardware Then
-        dblHourAngle = modTelescopeFunction.SiderealTimeHardware
+        dblSiderealTime = modTelescopeFunction.SiderealTimeHardware
       Else
-        dblHourAngle = modTelescopeFunction.SiderealTimeSoftware()
+        dblSiderealTime = modTelescopeFunction.SiderealTimeSoftware()
       End If
 
-      Return dblHourAngle
+      Return dblSiderealTime
 
     End Get
   End Property
@@ -679,7 +679,7 @@ Imports System.IO.Ports
 
       ' True only while the tick count is still below the deadline stored by PulseGuide. No
       ' command is sent to the mount to ask whether it is still guiding.
-      If lonIsPulseGuide > GetTickCount() Then
+      If lonPulseGuideEnd > GetTickCount() Then
         Return (True)
       Else
         Return (False)
