@@ -130,8 +130,7 @@ Public Class Focuser
     ReadOnly Property Position() As Integer Implements ASCOM.Interface.IFocuser.Position
         Get
             CheckConnect(DriverType.Focuser, "Property Get Position")
-            ' CInt raises OverflowException for a position outside the Integer range.
-            Return CInt(ctrActiveFocuser.Position)
+            Return ctrActiveFocuser.Position
         End Get
     End Property
 
