@@ -68,9 +68,9 @@ Module modFocuserFunction
     End Property
 
     Public Sub Move(ByVal Value As Long)
-        Dim lonPosition As Long
+        Dim lonTargetPosition As Long
         Dim lonBacklashValue As Long
-        Dim lonNewPositionValue As Long
+        Dim lonStepDelta As Long
 
         CheckConnect(DriverType.Focuser, "Methode Move")
 
@@ -78,30 +78,30 @@ Module modFocuserFunction
         ' the reverse. For example, at position 1000 an absolute 1200 and a relative 200 both give
         ' target 1200 and delta 200.
         If ctrActiveFocuser.Absolute Then
-            lonPosition = Value
-            lonNewPositionValue = Value - ctrActiveFocuser.Position
+            lonTargetPosition = Value
+            lonStepDelta = Value - ctrActiveFocuser.Position
         Else
-            lonPosition = Value + ctrActiveFocuser.Position
-            lonNewPositionValue = Value
+            lonTargetPosition = Value + ctrActiveFocuser.Position
+            lonStepDelta = Value
         End If
 
-        If lonPosition < ctrActiveFocuser.Position And ctrActiveFocuser.Backlash < 0 Then
+        If lonTargetPosition < ctrActiveFocuser.Position And ctrActiveFocuser.Backlash < 0 Then
             lonBacklashValue = ctrActiveFocuser.Backlash
         End If
-        If lonPosition > ctrActiveFocuser.Position And ctrActiveFocuser.Backlash > 0 Then
+        If lonTargetPosition > ctrActiveFocuser.Position And ctrActiveFocuser.Backlash > 0 Then
             lonBacklashValue = ctrActiveFocuser.Backlash
         End If
 
         ' The range check includes the overshoot, so target plus backlash must stay within 1 to
         ' MaxStep.
-        If lonPosition + lonBacklashValue < 1 Or lonPosition + lonBacklashValue > ctrActiveFocuser.MaxStep Then
+        If lonTargetPosition + lonBacklashValue < 1 Or lonTargetPosition + lonBacklashValue > ctrActiveFocuser.MaxStep Then
             Err.Raise(-2147220477, "LittleFootExpress", "Methode Move  ...value out of range. ErrorCode: 403")
         End If
 
-        If lonNewPositionValue <> 0 Then
+        If lonStepDelta <> 0 Then
             If Not SetupSelectFocuserType Then
                 ' This path gets the absolute target only; the backlash legs here are not sent.
-                Call RoboFocuserMove(lonPosition)
+                Call RoboFocuserMove(lonTargetPosition)
             Else
                 ' Focuser Bewegung erkennen
                 ctrActiveFocuser.AbortMove = False
@@ -110,7 +110,7 @@ Module modFocuserFunction
                 Call FocuserHandBox.ChangePosition()
 
                 ' move focuser
-                Call MoveToPosition(lonNewPositionValue + lonBacklashValue)
+                Call MoveToPosition(lonStepDelta + lonBacklashValue)
                 Call MoveToPosition(-lonBacklashValue)
                 ' Focuserbewegung zuende
                 ctrActiveFocuser.AbortMove = False
