@@ -95,7 +95,7 @@ Module modFocuserFunction
         ' The range check includes the overshoot, so target plus backlash must stay within 1 to
         ' MaxStep.
         If lonTargetPosition + lonBacklashValue < 1 Or lonTargetPosition + lonBacklashValue > ctrActiveFocuser.MaxStep Then
-            Err.Raise(-2147220477, "LittleFootExpress", "Methode Move  ...value out of range. ErrorCode: 403")
+            Err.Raise(SCODE_VALUE_OUT_OF_RANGE, "LittleFootExpress", "Methode Move  ...value out of range. ErrorCode: 403")
         End If
 
         If lonStepDelta <> 0 Then
