@@ -161,7 +161,7 @@ Module modSerial
     Private Function CommandString(ByVal Value As String, ByVal Output As Boolean) As String
 
         Dim Transrec As String = ""
-        Dim Reading As Boolean
+        Dim ReplyComplete As Boolean
         Dim Received As String
 
         ' Not 0 is -1, so this branch runs whenever no focuser move is active. During a move
@@ -176,14 +176,14 @@ Module modSerial
                 ' status, otherwise text up to "#" with the "#" removed.
                 If Mid(Value, 1, 1) = "F" Then
                     Transrec = HelperSerial.ReceiveCounted(9)
-                    Reading = True
+                    ReplyComplete = True
                 ElseIf InStr(Value, "VX") <> 0 Then
                     Transrec = HelperSerial.ReceiveCounted(13)
-                    Reading = True
+                    ReplyComplete = True
                 Else
                     Transrec = HelperSerial.ReceiveTerminated("#")
                     If Not Transrec = "" Then Transrec = Mid(Transrec, 1, Len(Transrec) - 1)
-                    Reading = True
+                    ReplyComplete = True
                 End If
             End If
             GoTo Exit_Function
@@ -199,7 +199,7 @@ Module modSerial
 
         ' Reads one character at a time. "#" ends a telescope reply and is not stored. "I" and "O"
         ' end the read only for the empty poll command.
-        Do Until Reading
+        Do Until ReplyComplete
             Received = HelperSerial.ReceiveCounted(1)
 
             If intFocuser = 0 Then
@@ -212,17 +212,17 @@ Module modSerial
                         FocuserHandBox.ChangePosition()
                         If Value = "" Then
                             Transrec = "I"
-                            Reading = True
+                            ReplyComplete = True
                         End If
                     Case "O"
                         ctrActiveFocuser.Position += 1
                         FocuserHandBox.ChangePosition()
                         If Value = "" Then
                             Transrec = "O"
-                            Reading = True
+                            ReplyComplete = True
                         End If
                     Case Is = "#"
-                        Reading = True
+                        ReplyComplete = True
                     Case Else
                         Transrec &= Received
                 End Select
@@ -232,7 +232,7 @@ Module modSerial
                 ' Counts from 1 for the "F", so a frame is complete at 9 characters in total.
                 If intFocuser = 9 Then
                     intFocuser = 0
-                    Reading = True
+                    ReplyComplete = True
                 End If
             End If
         Loop
