@@ -31,15 +31,15 @@ Module modSerial
         Select Case drvDriverType
             Case DriverType.NoDriver
                 If Connected(DriverType.Focuser) = False And Connected(DriverType.Telescope) = False Then
-                    Err.Raise(-2147220462, "LittleFootExpress", Message & " ...not connected ErrorCode: 412")
+                    Err.Raise(SCODE_NOT_CONNECTED, "LittleFootExpress", Message & " ...not connected ErrorCode: 412")
                 End If
             Case DriverType.Focuser
                 If Connected(DriverType.Focuser) = False Then
-                    Err.Raise(-2147220460, "LittleFootExpress", Message & " ...focuser not connected ErrorCode: 414")
+                    Err.Raise(SCODE_FOCUSER_NOT_CONNECTED, "LittleFootExpress", Message & " ...focuser not connected ErrorCode: 414")
                 End If
             Case DriverType.Telescope
                 If Connected(DriverType.Telescope) = False Then
-                    Err.Raise(-2147220461, "LittleFootExpress", Message & " ...scope not connected ErrorCode: 413")
+                    Err.Raise(SCODE_SCOPE_NOT_CONNECTED, "LittleFootExpress", Message & " ...scope not connected ErrorCode: 413")
                 End If
         End Select
 
