@@ -249,8 +249,7 @@ Module modProfile
         Get
             CheckConnect(DriverType.Focuser, "Property Get RoboFocuserMaxStep()")
             ' Only three characters after the two-character prefix are returned.
-            Dim s As String = Mid(FocuserCommandString("FC000000"), 3, 3)
-            Return s
+            Return Mid(FocuserCommandString("FC000000"), 3, 3)
         End Get
         Set(ByVal value As String)
             CheckConnect(DriverType.Focuser, "Property Set RoboFocuserMaxStep()")
@@ -264,8 +263,7 @@ Module modProfile
         Get
             ' Only characters 5-8 of the FP reply are returned. The setter still pads to six
             ' characters.
-            Dim s As String = Mid(FocuserCommandString("FP000000"), 5, 4)
-            Return s
+            Return Mid(FocuserCommandString("FP000000"), 5, 4)
         End Get
         Set(ByVal value As String)
             FocuserCommandBlind("FP" & Right("000000" & value, 6))
