@@ -9,7 +9,7 @@ Public Class frmFocuserHandBox
   ''' <summary>
   ''' Offset that btnZero takes away from the focuser position before showing it in labPosition.
   ''' </summary>
-  Private lngPosition As Long
+  Private lngZeroOffset As Long
 
   Private Sub btnConnect_Click(ByVal Sender As System.Object, ByVal SystemEventArgs As System.EventArgs) Handles btnConnect.Click
     ' Toggles the link, then refreshes, because EnabledForm reads Link for button text and
@@ -25,8 +25,8 @@ Public Class frmFocuserHandBox
   Private Sub btnZero_Click(ByVal Sender As System.Object, ByVal SystemEventArgs As System.EventArgs) Handles btnZero.Click
     ' Takes the current position as the new zero. At 1200 the label shows 0, and at 1350 it shows
     ' 150.
-    lngPosition = ctrActiveFocuser.Position
-    labPosition.Text = NormalizeLong(ctrActiveFocuser.Position - lngPosition)
+    lngZeroOffset = ctrActiveFocuser.Position
+    labPosition.Text = NormalizeLong(ctrActiveFocuser.Position - lngZeroOffset)
   End Sub
 
   Public Sub ChangeAbsolute()
@@ -57,7 +57,7 @@ Public Class frmFocuserHandBox
 
   Public Sub ChangePosition()
     labCurrentPosition.Text = NormalizeLong(ctrActiveFocuser.Position)
-    labPosition.Text = NormalizeLong(ctrActiveFocuser.Position - lngPosition)
+    labPosition.Text = NormalizeLong(ctrActiveFocuser.Position - lngZeroOffset)
 
     ' "/" gives a Double, so the thirds are not rounded. With MaxStep 3000, below 1000 marks the
     ' inner area red and above 2000 the outer area red.

@@ -123,14 +123,14 @@ Module modUtil
         ' is likely that the application developer would not anticipate multi-threading and
         ' could easily cause problems with the code (which is not written with multi-thread
         ' use in mind!)
-        Dim frmTest As New SetupDialogForm
+        Dim frmSetup As New SetupDialogForm
         ' EnabledForm is called before and after the dialog so the hand box sees the changed
         ' flags.
         If ASCOMSetupDriverActive = DriverType.NoDriver Then
             ASCOMSetupDriverActive = drvDriverID
             ASCOMSetupFormActive = True
             FocuserHandBox.EnabledForm()
-            frmTest.ShowDialog()
+            frmSetup.ShowDialog()
             ASCOMSetupDriverActive = DriverType.NoDriver
             ASCOMSetupFormActive = False
             FocuserHandBox.EnabledForm()
