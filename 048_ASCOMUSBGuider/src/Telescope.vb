@@ -816,17 +816,17 @@ Public Class Telescope
         ' Pulse Guide timing based on RA and DEC rates set in setup dialog
 
         Dim driverProfile As Helper.Profile
-        Dim afac As Single
-        Dim bfac As Single
-        Dim NowDur As String = ""
+        Dim raFactor As Single
+        Dim decFactor As Single
+        Dim raAggText As String = ""
         Dim RARev As Int32
         Dim DecRev As Int32
 
         ' The reversal and aggressiveness settings are read from the profile on every pulse,
         ' so changes saved in the setup dialog apply to the next pulse without reconnecting.
         driverProfile = New Helper.Profile
-        afac = 1
-        bfac = 1
+        raFactor = 1
+        decFactor = 1
         ' pg is set before any work and cleared only after the response arrives.
         ' IsPulseGuiding, read from another call, reports True for the full duration of this
         ' method.
@@ -836,25 +836,25 @@ Public Class Telescope
         If (driverProfile.GetValue(ID, "RARev") = 1) Then RARev = 1 Else RARev = 0
         If (driverProfile.GetValue(ID, "DECRev") = 1) Then DecRev = 1 Else DecRev = 0
 
-        NowDur = driverProfile.GetValue(ID, "RAAgg")
-        Dim DurString As String
-        DurString = driverProfile.GetValue(ID, "DECAgg")
+        raAggText = driverProfile.GetValue(ID, "RAAgg")
+        Dim decAggText As String
+        decAggText = driverProfile.GetValue(ID, "DECAgg")
         ' The stored aggressiveness values are tenths. The registration default "10" gives a
         ' factor of 1.0 and "15" gives 1.5. Val reads the leading number of the string, so an
         ' empty or non-numeric value gives 0 and the pulse duration becomes 0.
-        afac = Val(NowDur) / 10
-        bfac = Val(DurString) / 10
+        raFactor = Val(raAggText) / 10
+        decFactor = Val(decAggText) / 10
 
         If Direction = GuideDirections.guideSouth Or Direction = GuideDirections.guideNorth Then
             ' Declination directions are scaled by the DECAgg factor and right ascension
             ' directions by the RAAgg factor. CInt rounds to the nearest integer and sends
             ' halves to the even neighbour. For example, 500 * 1.5 gives 750, and 5 * 0.5
             ' gives 2.5, which becomes 2.
-            Duration = CInt(Duration * bfac)
-            Format(bfac, "0.0")
+            Duration = CInt(Duration * decFactor)
+            Format(decFactor, "0.0")
         Else
-            Duration = CInt(Duration * afac)
-            Format(afac, "0.0")
+            Duration = CInt(Duration * raFactor)
+            Format(raFactor, "0.0")
         End If
         Dim dh As Byte
         Dim dl As Byte
