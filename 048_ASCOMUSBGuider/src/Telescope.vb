@@ -348,7 +348,7 @@ Public Class Telescope
 
                 Dim _find1 As Int32 = AHid_Find(_OBS_OUT_PIPE)
 
-                If _find1 = 0 Then
+                If _find1 = AHID_OK Then
                     _connected1 = True
                     _attached1 = True
 
@@ -373,7 +373,7 @@ Public Class Telescope
 
                 Dim _find2 As Int32 = AHid_Find(_OBS_IN_PIPE)
 
-                If _find2 = 0 Then
+                If _find2 = AHID_OK Then
                     _connected2 = True
                     _attached2 = True
 
@@ -1257,7 +1257,7 @@ Public Class Telescope
 
         '  Open the input report (IN report) for READ request
 
-        If AHid_Read(_OBS_IN_PIPE, BufferIn, _repSize1, written) = 0 Then
+        If AHid_Read(_OBS_IN_PIPE, BufferIn, _repSize1, written) = AHID_OK Then
 
             ' These responses are the only source of RespCode. The wait loops in Connected and
             ' PulseGuide depend on it.
