@@ -529,24 +529,21 @@ Public Class Telescope
     Public ReadOnly Property Altitude() As Double Implements ITelescopeV3.Altitude
         Get
             TL.LogMessage("Altitude", "0")
-            Altitude = 0
-            Return Altitude
+            Return 0
         End Get
     End Property
 
     Public ReadOnly Property ApertureArea() As Double Implements ITelescopeV3.ApertureArea
         Get
             TL.LogMessage("ApertureArea Get", "0")
-            ApertureArea = 0
-            Return ApertureArea
+            Return 0
         End Get
     End Property
 
     Public ReadOnly Property ApertureDiameter() As Double Implements ITelescopeV3.ApertureDiameter
         Get
             TL.LogMessage("ApertureDiameter Get", "0")
-            ApertureDiameter = 0
-            Return ApertureDiameter
+            Return 0
         End Get
     End Property
 
