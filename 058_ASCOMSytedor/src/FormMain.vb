@@ -162,9 +162,7 @@ Public Class FormMain
 
     'timer to run everything else...always running
     Private Sub tmrMain_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrMain.Tick
-        ' IsOpen.ToString yields "True" or "False", which is converted back to Boolean for this
-        ' comparison, so this branch runs exactly when the port is closed.
-        If SerialPort1.IsOpen.ToString = False Then
+        If SerialPort1.IsOpen = False Then
             ' lbcmd, lbConnect, lbMoving and ckSleep are hidden here but never shown in the open
             ' branch.
             lbcmd.Visible = False
