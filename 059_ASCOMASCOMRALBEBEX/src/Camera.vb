@@ -371,7 +371,7 @@ Public Class Camera
                     MELRODOR5IIDLL.closeUSB()
                     GenEx("Could not Connect", -2147220477)
                 End If
-                MELRODOR5IIDLL.SetWindowPos(CInt(MELRODOR5IIDLL.m_frmSetup.Handle), -1, 0, 0, 0, 0, 3)
+                MELRODOR5IIDLL.SetWindowPos(CInt(MELRODOR5IIDLL.m_frmSetup.Handle), MELRODOR5IIDLL.HWND_TOPMOST, 0, 0, 0, 0, MELRODOR5IIDLL.FLAGS)
                 MELRODOR5IIDLL.SetSpeed(0)
                 MELRODOR5IIDLL.SetFrame(1280, 960, 0, 0)
 
@@ -801,7 +801,7 @@ Public Class Camera
     Public Sub SetupDialog() Implements ASCOM.Interface.ICamera.SetupDialog
         m_LastError = ""
 
-        MELRODOR5IIDLL.SetWindowPos(CInt(MELRODOR5IIDLL.m_frmSetup.Handle), -1, 0, 0, 0, 0, 3)
+        MELRODOR5IIDLL.SetWindowPos(CInt(MELRODOR5IIDLL.m_frmSetup.Handle), MELRODOR5IIDLL.HWND_TOPMOST, 0, 0, 0, 0, MELRODOR5IIDLL.FLAGS)
 
         ' While connected, the bit and bin options are locked, since they are only applied
         ' when connecting.
