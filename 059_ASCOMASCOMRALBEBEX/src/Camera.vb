@@ -399,11 +399,7 @@ Public Class Camera
 
     Public ReadOnly Property Description() As String Implements ASCOM.Interface.ICamera.Description
         Get
-            Dim s_csDriverInfo As String
-
-            s_csDriverInfo = "CMOS MELRODOR5L-II Camera"
-
-            Description = s_csDriverInfo
+            Description = "CMOS MELRODOR5L-II Camera"
         End Get
     End Property
 
