@@ -443,7 +443,7 @@ Public Class Camera
             ' pixel; 8-bit reads fill only the first 1228800 bytes.
             Dim bb(2457600) As Byte
             If (MELRODOR5IIDLL.m_frmSetup.CheckBox1.Checked = True) Then
-                MELRODOR5IIDLL.getFrameData(bb(0), CUInt(2457600))
+                MELRODOR5IIDLL.getFrameData(bb(0), 2457600)
                 Dim j As Integer = 0
                 Dim m As Integer
 
@@ -477,7 +477,7 @@ Public Class Camera
                 Next
             Else
                 Dim i, j As Integer
-                MELRODOR5IIDLL.getFrameData(bb(0), CUInt(1228800))
+                MELRODOR5IIDLL.getFrameData(bb(0), 1228800)
                 If (MELRODOR5IIDLL.m_frmSetup.CheckBox2.Checked = True) Then
                     ' Connected always sets the device frame to 1280x960 and StartExposure
                     ' never changes it, so binning and sub-frame cutting are done here in
@@ -523,7 +523,7 @@ Public Class Camera
             End If
             Dim iarr(m_iNumX - 1, m_iNumY - 1) As Object
             Dim bb(2457600) As Byte
-            MELRODOR5IIDLL.getFrameData(bb(0), CUInt(2457600))
+            MELRODOR5IIDLL.getFrameData(bb(0), 2457600)
 
 
             Dim i, j, k As Integer
