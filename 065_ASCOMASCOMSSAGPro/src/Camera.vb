@@ -143,9 +143,7 @@ Imports ASCOM.[Interface]
     End Sub
     Public Property BinX() As Short Implements ICamera.BinX
         Get
-            Dim iTemp As Short
-            iTemp = m_iBinX
-            BinX = iTemp
+            Return m_iBinX
         End Get
         Set(ByVal value As Short)
             If (value > m_iMaxBinX) Or (value < 1) Then GenEx("Invalid Binning mode", &H80040405)
@@ -166,9 +164,7 @@ Imports ASCOM.[Interface]
 
     Public Property BinY() As Short Implements ICamera.BinY
         Get
-            Dim iTemp As Short
-            iTemp = m_iBinY
-            BinY = iTemp
+            Return m_iBinY
         End Get
         Set(ByVal value As Short)
             If (value > m_iMaxBinY) Or (value < 1) Then GenEx("Invalid Binning mode", &H80040405)
@@ -202,68 +198,55 @@ Imports ASCOM.[Interface]
 
     Public ReadOnly Property CameraXSize() As Integer Implements ICamera.CameraXSize
         Get
-            Dim iTemp As Integer
-            iTemp = m_iCameraXSize
-            CameraXSize = iTemp
+            Return m_iCameraXSize
         End Get
     End Property
 
     Public ReadOnly Property CameraYSize() As Integer Implements ICamera.CameraYSize
         Get
-            Dim iTemp As Integer
-            iTemp = m_iCameraYSize
-            CameraYSize = iTemp
+            Return m_iCameraYSize
         End Get
     End Property
 
     Public ReadOnly Property CanAbortExposure() As Boolean Implements ICamera.CanAbortExposure
         Get
-            Dim bTemp As Boolean = True
-            CanAbortExposure = bTemp
+            Return True
         End Get
     End Property
 
     Public ReadOnly Property CanAsymmetricBin() As Boolean Implements ICamera.CanAsymmetricBin
         Get
-            Dim bTemp As Boolean = False
-            CanAsymmetricBin = bTemp
+            Return False
         End Get
     End Property
 
     Public ReadOnly Property CanGetCoolerPower() As Boolean Implements ICamera.CanGetCoolerPower
         Get
-            Dim bTemp As Boolean = False
-            CanGetCoolerPower = bTemp
+            Return False
         End Get
     End Property
 
     Public ReadOnly Property CanPulseGuide() As Boolean Implements ICamera.CanPulseGuide
         Get
-            Dim bTemp As Boolean = True
-
-            CanPulseGuide = bTemp
+            Return True
         End Get
     End Property
 
     Public ReadOnly Property CanSetCCDTemperature() As Boolean Implements ICamera.CanSetCCDTemperature
         Get
-            Dim bTemp As Boolean = False
-            CanSetCCDTemperature = bTemp
+            Return False
         End Get
     End Property
 
     Public ReadOnly Property CanStopExposure() As Boolean Implements ICamera.CanStopExposure
         Get
-            Dim bTemp As Boolean = False
-            CanStopExposure = bTemp
+            Return False
         End Get
     End Property
 
     Public Property Connected() As Boolean Implements ICamera.Connected
         Get
-            Dim bTemp As Boolean
-            bTemp = m_bConnected
-            Connected = bTemp
+            Return m_bConnected
         End Get
         Set(ByVal Value As Boolean)
             If Value = False Then
@@ -325,33 +308,25 @@ Imports ASCOM.[Interface]
 
     Public ReadOnly Property Description() As String Implements ICamera.Description
         Get
-            Dim sDescription As String
-            sDescription = "CMOS MELRODOR5L-II Camera"
-
-            Description = sDescription
+            Return "CMOS MELRODOR5L-II Camera"
         End Get
     End Property
 
     Public ReadOnly Property ElectronsPerADU() As Double Implements ICamera.ElectronsPerADU
         Get
-            Dim electrons As Double
-
-            electrons = 1
-            ElectronsPerADU = electrons
+            Return 1
         End Get
     End Property
 
     Public ReadOnly Property FullWellCapacity() As Double Implements ICamera.FullWellCapacity
         Get
-            Dim Capacity As Double = 65535 'FULL_WELL_CAPACITY
-            FullWellCapacity = Capacity
+            Return 65535 'FULL_WELL_CAPACITY
         End Get
     End Property
 
     Public ReadOnly Property HasShutter() As Boolean Implements ICamera.HasShutter
         Get
-            Dim bHasShutter As Boolean = False
-            HasShutter = bHasShutter
+            Return False
         End Get
     End Property
 
@@ -517,9 +492,7 @@ Imports ASCOM.[Interface]
                 GenEx("No error occured yet", &H80040403)
 
             End If
-            Dim sTemp As String
-            sTemp = m_LastError
-            LastError = sTemp
+            LastError = m_LastError
             ' Reading LastError clears it, so each error is reported once.
             m_LastError = ""
         End Get
@@ -533,9 +506,7 @@ Imports ASCOM.[Interface]
                 GenEx("No exposure made yet", &H80040403)
 
             End If
-            Dim dTemp As Double
-            dTemp = m_dLastExposureDuration
-            LastExposureDuration = dTemp
+            Return m_dLastExposureDuration
         End Get
     End Property
 
@@ -544,40 +515,31 @@ Imports ASCOM.[Interface]
             If (m_LastExposure = "") Then
                 GenEx("No exposure made yet", &H80040403)
             End If
-            Dim sTemp As String
-            sTemp = m_LastExposure
-            LastExposureStartTime = sTemp
+            Return m_LastExposure
         End Get
     End Property
 
     Public ReadOnly Property MaxADU() As Integer Implements ICamera.MaxADU
         Get
-            Dim iTemp As Integer = 255
-            MaxADU = iTemp
+            Return 255
         End Get
     End Property
 
     Public ReadOnly Property MaxBinX() As Short Implements ICamera.MaxBinX
         Get
-            Dim iTemp As Short
-            iTemp = m_iMaxBinX
-            MaxBinX = iTemp
+            Return m_iMaxBinX
         End Get
     End Property
 
     Public ReadOnly Property MaxBinY() As Short Implements ICamera.MaxBinY
         Get
-            Dim iTemp As Short
-            iTemp = m_iMaxBinY
-            MaxBinY = iTemp
+            Return m_iMaxBinY
         End Get
     End Property
 
     Public Property NumX() As Integer Implements ICamera.NumX
         Get
-            Dim iTemp As Integer
-            iTemp = m_iNumX
-            NumX = iTemp
+            Return m_iNumX
         End Get
         Set(ByVal Value As Integer)
             m_iNumX = Value
@@ -586,9 +548,7 @@ Imports ASCOM.[Interface]
 
     Public Property NumY() As Integer Implements ICamera.NumY
         Get
-            Dim iTemp As Integer
-            iTemp = m_iNumY
-            NumY = iTemp
+            Return m_iNumY
         End Get
         Set(ByVal Value As Integer)
             m_iNumY = Value
@@ -597,15 +557,13 @@ Imports ASCOM.[Interface]
 
     Public ReadOnly Property PixelSizeX() As Double Implements ICamera.PixelSizeX
         Get
-            Dim tmp As Double = m_dPixelSizeX
-            PixelSizeX = tmp
+            Return m_dPixelSizeX
         End Get
     End Property
 
     Public ReadOnly Property PixelSizeY() As Double Implements ICamera.PixelSizeY
         Get
-            Dim tmp As Double = m_dPixelSizeY
-            PixelSizeY = tmp
+            Return m_dPixelSizeY
         End Get
     End Property
 
@@ -621,10 +579,7 @@ Imports ASCOM.[Interface]
 
     Public Property StartX() As Integer Implements ICamera.StartX
         Get
-            Dim iTemp As Integer
-
-            iTemp = m_iStartX
-            StartX = iTemp
+            Return m_iStartX
         End Get
         Set(ByVal value As Integer)
             m_iStartX = value
@@ -633,9 +588,7 @@ Imports ASCOM.[Interface]
 
     Public Property StartY() As Integer Implements ICamera.StartY
         Get
-            Dim iTemp As Integer
-            iTemp = m_iStartY
-            StartY = iTemp
+            Return m_iStartY
         End Get
         Set(ByVal value As Integer)
             m_iStartY = value
