@@ -374,7 +374,7 @@ Imports ASCOM.[Interface]
                     For k As Integer = 0 To m_iNumX - 1
                         ' Only the first byte of each two-byte pixel is used. It is scaled by
                         ' 256, so a byte of 200 gives 51200, and the second byte is skipped.
-                        returnArray(k, j) = CInt(imgArray(si) * 256)
+                        returnArray(k, j) = imgArray(si) * 256
                         si += 2
 
                     Next
