@@ -279,9 +279,9 @@ Imports ASCOM.[Interface]
                     SetBit(8)
                 End If
 
-                ' With the Win32 meaning of these arguments, -1 keeps the form topmost and 3
-                ' leaves its size and position unchanged.
-                SetWindowPos(CInt(m_frmSetup.Handle), -1, 0, 0, 0, 0, 3)
+                ' With the Win32 meaning of these arguments, HWND_TOPMOST keeps the form topmost
+                ' and FLAGS leaves its size and position unchanged.
+                SetWindowPos(CInt(m_frmSetup.Handle), HWND_TOPMOST, 0, 0, 0, 0, FLAGS)
 
                 SetSpeed(0)
                 SetFrame(1280, 960, 0, 0)
@@ -653,7 +653,7 @@ Imports ASCOM.[Interface]
 
     Public Sub SetupDialog() Implements ICamera.SetupDialog
         m_LastError = ""
-        SetWindowPos(CInt(m_frmSetup.Handle), -1, 0, 0, 0, 0, 3)
+        SetWindowPos(CInt(m_frmSetup.Handle), HWND_TOPMOST, 0, 0, 0, 0, FLAGS)
         If m_bConnected Then
             m_frmSetup.CheckBox1.Enabled = False
         Else
