@@ -256,7 +256,7 @@ Imports ASCOM.[Interface]
                 ' state.
                 SetBit(8)
                 SetSpeed(0)
-                SetFrame(1280, 960, 0, 0)
+                SetFrame(m_iCameraXSize, m_iCameraYSize, 0, 0)
                 closeUSB()
                 m_frmSetup.Hide()
                 m_bConnected = False
@@ -284,7 +284,7 @@ Imports ASCOM.[Interface]
                 SetWindowPos(CInt(m_frmSetup.Handle), HWND_TOPMOST, 0, 0, 0, 0, FLAGS)
 
                 SetSpeed(0)
-                SetFrame(1280, 960, 0, 0)
+                SetFrame(m_iCameraXSize, m_iCameraYSize, 0, 0)
 
             End If
         End Set
@@ -387,7 +387,7 @@ Imports ASCOM.[Interface]
                 If (m_iBinX = 2) Then
                     ' Bin2x2 is given the full unbinned size. The crop that follows then
                     ' indexes rows with the binned width, 640 at bin 2.
-                    Bin2x2(imgArray(0), 8, 1280, 960)
+                    Bin2x2(imgArray(0), 8, m_iCameraXSize, m_iCameraYSize)
                 End If
 
                 Dim siof As Integer = 0
