@@ -175,7 +175,7 @@ Friend NotInheritable Class Conversion
         If Not Long.TryParse(value, newValue) Then
             Return 0
         End If
-        Return CLng(newValue)
+        Return newValue
     End Function
     <DebuggerStepThrough()> _
     Public Shared Function ToSingle(value As [String]) As [Single]
@@ -205,7 +205,7 @@ Friend NotInheritable Class Conversion
         If Not Double.TryParse(value, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, newValue) Then
             Return 0
         End If
-        Return CDbl(newValue)
+        Return newValue
     End Function
     <DebuggerStepThrough()> _
     Public Shared Function FromDate(value As Date) As [String]
