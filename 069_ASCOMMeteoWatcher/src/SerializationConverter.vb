@@ -115,7 +115,7 @@ Friend NotInheritable Class SerializationConverter
             End If
             ' Only a JsonSerializationAttribute gives a non-Nothing result, so any other
             ' attribute falls through to the next iteration.
-            serializationAttributes = TryCast(TryCast(oAttribute, JsonSerializationAttribute), JsonSerializationAttribute)
+            serializationAttributes = TryCast(oAttribute, JsonSerializationAttribute)
             If serializationAttributes IsNot Nothing AndAlso serializationAttributes.JsonSerializationTypes = JsonSerializationTypes.None Then
                 Return False
             End If
@@ -266,8 +266,7 @@ Friend NotInheritable Class SerializationConverter
                         builder.Append("null")
                         Return True
                     End If
-                    Dim stringValue As [String] = TryCast(s, [String])
-                    BuildString(stringValue, builder)
+                    BuildString(s, builder)
                 End If
                 Exit Select
 
@@ -315,8 +314,7 @@ Friend NotInheritable Class SerializationConverter
                     If s Is Nothing Then
                         Return False
                     End If
-                    Dim stringValue As [String] = TryCast(s, [String])
-                    BuildString(stringValue, builder)
+                    BuildString(s, builder)
                 End If
                 Exit Select
         End Select
