@@ -119,7 +119,7 @@ Imports System.Runtime.InteropServices
     Private Sub GenEx(ByVal s As String, ByVal code As Integer)
         m_LastError = s
 
-        Throw New DriverException(s, CInt(code))
+        Throw New DriverException(s, code)
     End Sub
 
     Private Sub CheckConnected()
@@ -638,12 +638,12 @@ Imports System.Runtime.InteropServices
 
         ' Rounds the unbinned width up to a multiple of 4. For example, NumX 321 at bin 2 gives
         ' 642, which becomes 644, so _widthCorrect is 2.
-        _width = CInt(m_iNumX * m_iBinX)
+        _width = m_iNumX * m_iBinX
         'Width should be multiple of 4 Long
         If _width Mod 4 > 0 Then
             _width = _width + 4 - (_width Mod 4)
         End If
-        _widthCorrect = CInt((_width - m_iNumX * m_iBinX))
+        _widthCorrect = (_width - m_iNumX * m_iBinX)
         ' The full 1280 x 1024 window is always programmed, and the requested subframe is cut out
         ' only at readout. Duration is sent in ms, so 0.5 s becomes 500.
         ProgramCamera(CInt(Duration * 1000), 0, 0, 1280, 1024, iGain, iGain, iGain, iGain)
