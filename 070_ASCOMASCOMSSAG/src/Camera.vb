@@ -646,7 +646,7 @@ Imports System.Runtime.InteropServices
         _widthCorrect = (_width - m_iNumX * m_iBinX)
         ' The full 1280 x 1024 window is always programmed, and the requested subframe is cut out
         ' only at readout. Duration is sent in ms, so 0.5 s becomes 500.
-        ProgramCamera(CInt(Duration * 1000), 0, 0, 1280, 1024, iGain, iGain, iGain, iGain)
+        ProgramCamera(CInt(Duration * 1000), 0, 0, m_iCameraXSize, m_iCameraYSize, iGain, iGain, iGain, iGain)
 
         ' This is a local-time stamp. Once it is non-empty, ImageReady and LastExposureStartTime
         ' treat an exposure as started.
