@@ -178,19 +178,19 @@ Imports HidLibrary
 
     Public ReadOnly Property SupportedActions() As ArrayList Implements IFocuserV2.SupportedActions
         Get
-            Dim testribble As New ArrayList
-            testribble.Add("Move")
-            testribble.Add("TempComp Get/Set")
-            testribble.Add("Connected Get/Set")
-            testribble.Add("Link Get/Set")
-            testribble.Add("Interface Version Get")
-            testribble.Add("Name Get")
-            testribble.Add("Absolute Get")
-            testribble.Add("IsMoving Get")
-            testribble.Add("MaxIncrement Get")
-            testribble.Add("MaxStep Get")
-            testribble.Add("Position Get")
-            Return testribble
+            Dim actions As New ArrayList
+            actions.Add("Move")
+            actions.Add("TempComp Get/Set")
+            actions.Add("Connected Get/Set")
+            actions.Add("Link Get/Set")
+            actions.Add("Interface Version Get")
+            actions.Add("Name Get")
+            actions.Add("Absolute Get")
+            actions.Add("IsMoving Get")
+            actions.Add("MaxIncrement Get")
+            actions.Add("MaxStep Get")
+            actions.Add("Position Get")
+            Return actions
         End Get
     End Property
 
