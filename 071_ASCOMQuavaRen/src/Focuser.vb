@@ -200,8 +200,7 @@ Imports HidLibrary
     ''' </summary>
     Public Function Action(ByVal ActionName As String, ByVal ActionParameters As String) As String Implements IFocuserV2.Action
         '' Returns a String response.  
-        Dim StringResponse As String = ""
-        Return StringResponse
+        Return ""
     End Function
 
     Public Sub CommandBlind(ByVal Command As String, Optional ByVal Raw As Boolean = False) Implements IFocuserV2.CommandBlind
@@ -209,13 +208,11 @@ Imports HidLibrary
     End Sub
 
     Public Function CommandBool(ByVal Command As String, Optional ByVal Raw As Boolean = False) As Boolean Implements IFocuserV2.CommandBool
-        Dim RetVal As Boolean = True
-        Return RetVal
+        Return True
     End Function
 
     Public Function CommandString(ByVal Command As String, Optional ByVal Raw As Boolean = False) As String Implements IFocuserV2.CommandString
-        Dim StringResponse As String = ""
-        Return StringResponse
+        Return ""
     End Function
 
     Public Sub Dispose() Implements IFocuserV2.Dispose
@@ -546,12 +543,9 @@ Imports HidLibrary
         Get
             Dim p As New Helper.Profile
             p.DeviceTypeV = "Focuser"
-            Dim res As Double
             ' The profile text is converted to Double implicitly and throws if it is not
             ' numeric.
-            res = p.GetValue(s_csDriverID, "StepSize")
-
-            StepSize = res
+            Return p.GetValue(s_csDriverID, "StepSize")
         End Get
     End Property
 
