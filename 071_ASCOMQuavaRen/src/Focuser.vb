@@ -224,7 +224,7 @@ Imports HidLibrary
     Public Sub Move(ByVal Value As Integer) Implements IFocuserV2.Move
         Dim command As Integer
         Dim replybytes As HidDeviceData
-        Dim diff, temp, ht, lt As Integer
+        Dim diff, ht, lt As Integer
         Dim curr As Integer
         Dim speed As Integer
         Dim rev As String
@@ -241,8 +241,7 @@ Imports HidLibrary
         ' diff is Value minus the stored LastPos. For example, LastPos 5000 and Value 5300
         ' give diff 300. Only its sign picks the direction; its size becomes the step count.
         diff = -1 * (curr - Value)
-        temp = diff
-        mystep = Math.Abs(temp)
+        mystep = Math.Abs(diff)
         ' StepMode 0 halves the count before sending. Assigning the Double result back to an
         ' Integer rounds ties to even, so a difference of 301 becomes 150.
         If tmode = 0 Then
@@ -316,7 +315,6 @@ Imports HidLibrary
             Return LinkStatus
         End Get
         Set(ByVal value As Boolean)
-            Dim errnum As Integer
             Dim p As New Helper.Profile
             p.DeviceTypeV = "Focuser"
             ' Disconnecting only clears LinkStatus; the device handle is left as it is.
@@ -326,8 +324,7 @@ Imports HidLibrary
                 ' Only the first device matching the vendor and product IDs is used.
                 HidDeviceList = HidDevices.Enumerate(&H4D8, &HF976)
                 If HidDeviceList.Length = 0 Then
-                    errnum = myErr_COULD_NOT_LINK
-                    Err.Raise(vbObjectError + errnum, "ASCOM LandaTec Focus Driver", "No LandaTec Unit Detected.")
+                    Err.Raise(vbObjectError + myErr_COULD_NOT_LINK, "ASCOM LandaTec Focus Driver", "No LandaTec Unit Detected.")
                     LinkStatus = False
                     Exit Property
                 End If
