@@ -322,9 +322,9 @@ Imports HidLibrary
                 LinkStatus = False
             Else
                 ' Only the first device matching the vendor and product IDs is used.
-                HidDeviceList = HidDevices.Enumerate(&H4D8, &HF976)
+                HidDeviceList = HidDevices.Enumerate(VendorID, ProductID)
                 If HidDeviceList.Length = 0 Then
-                    Err.Raise(vbObjectError + myErr_COULD_NOT_LINK, "ASCOM LandaTec Focus Driver", "No LandaTec Unit Detected.")
+                    Err.Raise(vbObjectError + myErr_COULD_NOT_LINK, ERR_SOURCE, "No LandaTec Unit Detected.")
                     LinkStatus = False
                     Exit Property
                 End If
@@ -338,15 +338,15 @@ Imports HidLibrary
                 ' IsMoving is reset to "0" on every connect, clearing a flag left by an
                 ' interrupted move. The other keys are only created when missing, so stored
                 ' settings survive.
-                If p.GetValue("ASCOM.QuavaRen.Focuser", "IsMoving") = Nothing Then
-                    p.CreateSubKey("ASCOM.QuavaRen.Focuser", "IsMoving")
-                    p.WriteValue("ASCOM.QuavaRen.Focuser", "IsMoving", "0")
+                If p.GetValue(s_csDriverID, "IsMoving") = Nothing Then
+                    p.CreateSubKey(s_csDriverID, "IsMoving")
+                    p.WriteValue(s_csDriverID, "IsMoving", "0")
                 Else
-                    p.WriteValue("ASCOM.QuavaRen.Focuser", "IsMoving", "0")
+                    p.WriteValue(s_csDriverID, "IsMoving", "0")
                 End If
-                If p.GetValue("ASCOM.QuavaRen.Focuser", "FSpeed") = Nothing Then
-                    p.CreateSubKey("ASCOM.QuavaRen.Focuser", "FSpeed")
-                    p.WriteValue("ASCOM.QuavaRen.Focuser", "FSpeed", "5")
+                If p.GetValue(s_csDriverID, "FSpeed") = Nothing Then
+                    p.CreateSubKey(s_csDriverID, "FSpeed")
+                    p.WriteValue(s_csDriverID, "FSpeed", "5")
                 End If
                 If p.GetValue(s_csDriverID, "RevDirs") = Nothing Then
                     p.CreateSubKey(s_csDriverID, "RevDirs")
