@@ -58,8 +58,6 @@ Public Class Focuser
     ''' return value is always True.
     ''' </summary>
     Private Function fillbuffer(ByVal b1 As Byte, Optional ByVal b2 As Byte = 0, Optional ByVal b3 As Byte = 0, Optional ByVal b4 As Byte = 0, Optional ByVal b5 As Byte = 0, Optional ByVal b6 As Byte = 0) As Boolean
-        Dim result As Boolean = True
-
         BufferOut(0) = &H0
         BufferOut(1) = b1
         BufferOut(2) = b2
@@ -68,7 +66,7 @@ Public Class Focuser
         BufferOut(5) = b5
         BufferOut(6) = b6
 
-        Return result
+        Return True
     End Function
 
     Private Sub emptybuffer()
@@ -202,22 +200,18 @@ Public Class Focuser
     End Sub
 
     Public Function Action(ByVal ActionName As String, ByVal ActionParameters As String) As String Implements IFocuserV2.Action
-        Dim result As String = ""
-
-        Return result
+        Return ""
     End Function
 
     Public Sub CommandBlind(ByVal Command As String, Optional ByVal Raw As Boolean = False) Implements IFocuserV2.CommandBlind
     End Sub
 
     Public Function CommandBool(ByVal Command As String, Optional ByVal Raw As Boolean = False) As Boolean Implements IFocuserV2.CommandBool
-        Dim result As Boolean = True
-        Return result
+        Return True
     End Function
 
     Public Function CommandString(ByVal Command As String, Optional ByVal Raw As Boolean = False) As String Implements IFocuserV2.CommandString
-        Dim result As String = ""
-        Return result
+        Return ""
     End Function
 
     Public Sub Dispose() Implements IFocuserV2.Dispose
@@ -350,9 +344,7 @@ Public Class Focuser
     Public Property Connected() As Boolean Implements IFocuserV2.Connected
         Get
             ' Reports consts.LinkStatus as it stands and does not query the device.
-            Dim result As Boolean = consts.LinkStatus
-
-            Return result
+            Return consts.LinkStatus
         End Get
         Set(value As Boolean)
             Dim ascomProfile As New ASCOM.Helper.Profile
@@ -478,38 +470,29 @@ Public Class Focuser
 
     Public ReadOnly Property Description() As String Implements IFocuserV2.Description
         Get
-            Dim result As String = "LandaTec v2.1 ASCOM Driver (c)2018 Cynotix.  This driver supports third party software interfacing with the LandaTec stepper controller unit"
-
-            Return result
+            Return "LandaTec v2.1 ASCOM Driver (c)2018 Cynotix.  This driver supports third party software interfacing with the LandaTec stepper controller unit"
         End Get
     End Property
     Public ReadOnly Property DriverInfo() As String Implements IFocuserV2.DriverInfo
         Get
-            Dim result As String = "LandaTec v2.1 ASCOM Driver (c)2018 Cynotix"
-
-            Return result
+            Return "LandaTec v2.1 ASCOM Driver (c)2018 Cynotix"
         End Get
     End Property
     Public ReadOnly Property DriverVersion() As String Implements IFocuserV2.DriverVersion
         Get
             Dim assembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
             ' Only major.minor are reported, e.g. 2.1. Build and revision are dropped.
-            Dim result As String = assembly.GetName().Version.Major.ToString() + "." + assembly.GetName().Version.Minor.ToString()
-            Return result
+            Return assembly.GetName().Version.Major.ToString() + "." + assembly.GetName().Version.Minor.ToString()
         End Get
     End Property
     Public ReadOnly Property InterfaceVersion() As Short Implements IFocuserV2.InterfaceVersion
         Get
-            Dim result As Short = 2
-
-            Return result
+            Return 2
         End Get
     End Property
     Public ReadOnly Property Name() As String Implements IFocuserV2.Name
         Get
-            Dim result As String = "LandaTec"
-
-            Return result
+            Return "LandaTec"
         End Get
     End Property
     Public ReadOnly Property SupportedActions() As System.Collections.ArrayList Implements IFocuserV2.SupportedActions
@@ -522,9 +505,7 @@ Public Class Focuser
 
     Public ReadOnly Property Absolute() As Boolean Implements IFocuserV2.Absolute
         Get
-            Dim result As Boolean = True
-
-            Return result
+            Return True
         End Get
     End Property
 
@@ -555,16 +536,12 @@ Public Class Focuser
     End Property
     Public ReadOnly Property MaxIncrement() As Integer Implements IFocuserV2.MaxIncrement
         Get
-            Dim result As Integer
-            result = 5000
-            Return result
+            Return 5000
         End Get
     End Property
     Public ReadOnly Property MaxStep() As Integer Implements IFocuserV2.MaxStep
         Get
-            Dim result As Integer
-            result = 65535
-            Return result
+            Return 65535
         End Get
     End Property
 
@@ -586,13 +563,11 @@ Public Class Focuser
 
     Public ReadOnly Property StepSize() As Double Implements IFocuserV2.StepSize
         Get
-            Dim result As Double
             Dim m_ascom As New ASCOM.Helper.ProfileClass
             m_ascom.DeviceTypeV = "Focuser"
             ' The string from the profile is converted to Double implicitly, so a non-numeric
             ' StepSize throws here.
-            result = m_ascom.GetValue(s_csDriverID, "StepSize")
-            Return result
+            Return m_ascom.GetValue(s_csDriverID, "StepSize")
         End Get
     End Property
     Public Property TempComp() As Boolean Implements IFocuserV2.TempComp
@@ -646,8 +621,7 @@ Public Class Focuser
     End Property
     Public ReadOnly Property TempCompAvailable() As Boolean Implements IFocuserV2.TempCompAvailable
         Get
-            Dim result As Boolean = True
-            Return result
+            Return True
         End Get
     End Property
     Public ReadOnly Property Temperature() As Double Implements IFocuserV2.Temperature
