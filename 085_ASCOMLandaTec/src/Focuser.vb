@@ -511,12 +511,12 @@ Public Class Focuser
 
     Public ReadOnly Property IsMoving() As Boolean Implements IFocuserV2.IsMoving
         Get
-            Dim m_ascom As New ASCOM.Helper.ProfileClass
-            m_ascom.DeviceTypeV = "Focuser"
+            Dim ascomProfile As New ASCOM.Helper.ProfileClass
+            ascomProfile.DeviceTypeV = "Focuser"
             Dim result As Boolean
 
             ' Any stored value other than "0" counts as moving, including an empty one.
-            If (m_ascom.GetValue(s_csDriverID, "IsMoving") = "0") Then
+            If (ascomProfile.GetValue(s_csDriverID, "IsMoving") = "0") Then
                 result = False
             Else
                 result = True
@@ -563,11 +563,11 @@ Public Class Focuser
 
     Public ReadOnly Property StepSize() As Double Implements IFocuserV2.StepSize
         Get
-            Dim m_ascom As New ASCOM.Helper.ProfileClass
-            m_ascom.DeviceTypeV = "Focuser"
+            Dim ascomProfile As New ASCOM.Helper.ProfileClass
+            ascomProfile.DeviceTypeV = "Focuser"
             ' The string from the profile is converted to Double implicitly, so a non-numeric
             ' StepSize throws here.
-            Return m_ascom.GetValue(s_csDriverID, "StepSize")
+            Return ascomProfile.GetValue(s_csDriverID, "StepSize")
         End Get
     End Property
     Public Property TempComp() As Boolean Implements IFocuserV2.TempComp
