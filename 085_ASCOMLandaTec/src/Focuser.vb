@@ -361,11 +361,9 @@ Public Class Focuser
             'open hid
             HidDeviceList = HidDevices.Enumerate(VendorID, ProductID)
             If HidDeviceList.Length = 0 Then
-                Dim lErrNumber As Integer
-                lErrNumber = myErr_COULD_NOT_LINK
                 ' Err.Raise throws to the client with vbObjectError + 1 when no unit with
                 ' these IDs is present.
-                Err.Raise(vbObjectError + lErrNumber, "ASCOM LandaTec Focus Driver", "No LandaTec Unit Detected.")
+                Err.Raise(vbObjectError + myErr_COULD_NOT_LINK, "ASCOM LandaTec Focus Driver", "No LandaTec Unit Detected.")
                 consts.LinkStatus = False
                 Return
             End If
