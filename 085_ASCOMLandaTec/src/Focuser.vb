@@ -363,7 +363,7 @@ Public Class Focuser
             If HidDeviceList.Length = 0 Then
                 ' Err.Raise throws to the client with vbObjectError + 1 when no unit with
                 ' these IDs is present.
-                Err.Raise(vbObjectError + myErr_COULD_NOT_LINK, "ASCOM LandaTec Focus Driver", "No LandaTec Unit Detected.")
+                Err.Raise(vbObjectError + myErr_COULD_NOT_LINK, consts.ERR_SOURCE, "No LandaTec Unit Detected.")
                 consts.LinkStatus = False
                 Return
             End If
@@ -391,73 +391,73 @@ Public Class Focuser
                 ascomProfile.WriteValue(s_csDriverID, "FSpeed", "5")
             End If
 
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "RevDirs") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "RevDirs")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "RevDirs", "0")
+            If (ascomProfile.GetValue(s_csDriverID, "RevDirs") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "RevDirs")
+                ascomProfile.WriteValue(s_csDriverID, "RevDirs", "0")
             End If
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "Preset1") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "Preset1")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "Preset1", "1000")
+            If (ascomProfile.GetValue(s_csDriverID, "Preset1") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "Preset1")
+                ascomProfile.WriteValue(s_csDriverID, "Preset1", "1000")
             End If
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "Preset2") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "Preset2")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "Preset2", "2000")
+            If (ascomProfile.GetValue(s_csDriverID, "Preset2") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "Preset2")
+                ascomProfile.WriteValue(s_csDriverID, "Preset2", "2000")
             End If
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "Preset3") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "Preset3")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "Preset3", "3000")
+            If (ascomProfile.GetValue(s_csDriverID, "Preset3") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "Preset3")
+                ascomProfile.WriteValue(s_csDriverID, "Preset3", "3000")
             End If
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "Preset4") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "Preset4")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "Preset4", "4000")
+            If (ascomProfile.GetValue(s_csDriverID, "Preset4") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "Preset4")
+                ascomProfile.WriteValue(s_csDriverID, "Preset4", "4000")
             End If
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "LastPos") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "LastPos")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "LastPos", "5000")
+            If (ascomProfile.GetValue(s_csDriverID, "LastPos") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "LastPos")
+                ascomProfile.WriteValue(s_csDriverID, "LastPos", "5000")
             End If
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "Slewmode") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "Slewmode")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "Slewmode", "0")
+            If (ascomProfile.GetValue(s_csDriverID, "Slewmode") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "Slewmode")
+                ascomProfile.WriteValue(s_csDriverID, "Slewmode", "0")
             End If
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "Steps") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "Steps")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "Steps", "10")
+            If (ascomProfile.GetValue(s_csDriverID, "Steps") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "Steps")
+                ascomProfile.WriteValue(s_csDriverID, "Steps", "10")
             End If
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "Slope") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "Slope")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "Slope", "0")
+            If (ascomProfile.GetValue(s_csDriverID, "Slope") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "Slope")
+                ascomProfile.WriteValue(s_csDriverID, "Slope", "0")
             End If
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "CorF") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "CorF")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "CorF", "C")
-            End If
-
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "StepMode") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "StepMode")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "StepMode", "0")
+            If (ascomProfile.GetValue(s_csDriverID, "CorF") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "CorF")
+                ascomProfile.WriteValue(s_csDriverID, "CorF", "C")
             End If
 
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "Ignore") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "Ignore")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "Ignore", "0")
-            End If
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "Disable") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "Disable")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "Disable", "0")
-            End If
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "StepSize") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "StepSize")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "StepSize", "4")
+            If (ascomProfile.GetValue(s_csDriverID, "StepMode") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "StepMode")
+                ascomProfile.WriteValue(s_csDriverID, "StepMode", "0")
             End If
 
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "USBLock") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "USBLock")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "USBLock", "0")
+            If (ascomProfile.GetValue(s_csDriverID, "Ignore") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "Ignore")
+                ascomProfile.WriteValue(s_csDriverID, "Ignore", "0")
+            End If
+            If (ascomProfile.GetValue(s_csDriverID, "Disable") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "Disable")
+                ascomProfile.WriteValue(s_csDriverID, "Disable", "0")
+            End If
+            If (ascomProfile.GetValue(s_csDriverID, "StepSize") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "StepSize")
+                ascomProfile.WriteValue(s_csDriverID, "StepSize", "4")
             End If
 
-            If (ascomProfile.GetValue("ASCOM.LandaTec.Focuser", "IsTemp") = Nothing) Then
-                ascomProfile.CreateSubKey("ASCOM.LandaTec.Focuser", "IsTemp")
-                ascomProfile.WriteValue("ASCOM.LandaTec.Focuser", "IsTemp", "0")
+            If (ascomProfile.GetValue(s_csDriverID, "USBLock") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "USBLock")
+                ascomProfile.WriteValue(s_csDriverID, "USBLock", "0")
+            End If
+
+            If (ascomProfile.GetValue(s_csDriverID, "IsTemp") = Nothing) Then
+                ascomProfile.CreateSubKey(s_csDriverID, "IsTemp")
+                ascomProfile.WriteValue(s_csDriverID, "IsTemp", "0")
             End If
 
             consts.LinkStatus = True
