@@ -68,11 +68,11 @@ Public Class Camera
         'build the driver version text for the setup dialog
         Dim Assy As System.Reflection.Assembly
         Assy = System.Reflection.Assembly.GetExecutingAssembly
-        Dim NameArray As String = Assy.FullName
+        Dim fullName As String = Assy.FullName
         ' FullName looks like "Name, Version=a.b.c.d, Culture=...". Everything after the first
         ' comma is kept, then cut at the next comma, giving "Driver Version=a.b.c.d".
-        NameArray = Mid(NameArray, InStr(NameArray, ",") + 1)
-        Dim SN As String = "Driver " & Trim(Left(NameArray, InStr(NameArray, ",") - 1))
+        fullName = Mid(fullName, InStr(fullName, ",") + 1)
+        Dim caption As String = "Driver " & Trim(Left(fullName, InStr(fullName, ",") - 1))
         m_iBinX = 1
         m_iBinY = 1
         m_LastExposure = ""
@@ -111,7 +111,7 @@ Public Class Camera
         If IsNothing(m_frmSetup) Then
             m_frmSetup = New SetupDialogForm()
         End If
-        m_frmSetup.Label2.Text = SN
+        m_frmSetup.Label2.Text = caption
 
 
         m_dSetCCDTemperature = 0
