@@ -616,7 +616,7 @@ Public Class Camera
 
     Public Sub StartExposure(ByVal Duration As Double, ByVal Light As Boolean) Implements ICamera.StartExposure
         m_LastError = ""
-        Dim res As Integer
+        Dim gain As Integer
         Dim so As Integer
         so = m_iBinX
 
@@ -633,7 +633,7 @@ Public Class Camera
         m_LastExposure = Format(Now(), "yyyy-MM-ddTHH:mm:ss")
 
         ' Gain comes from the setup dialog's control, not from a driver property.
-        res = m_frmSetup.gain.Value
+        gain = m_frmSetup.gain.Value
 
         ' The row width is rounded up to a multiple of 4. For example, NumX=1001 at bin 1
         ' gives 1004 and a correction of 3.
@@ -644,9 +644,9 @@ Public Class Camera
         _widthCorrect = (_width - (m_iNumX * m_iBinX))
 
         'set gain
-        If m_gain <> res Then
-            SetGain(res)
-            m_gain = res
+        If m_gain <> gain Then
+            SetGain(gain)
+            m_gain = gain
         End If
 
         ' This sends camera defaults and a full 1280x1024 frame. The constructor sets m_resset
