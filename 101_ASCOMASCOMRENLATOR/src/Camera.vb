@@ -443,7 +443,7 @@ Public Class Camera
             Dim res As Integer = isExposing()
             ' An image is ready only after an exposure has been started and the camera reports
             ' it is no longer exposing.
-            ImageReady = CBool(m_LastExposure <> "") And (res = 0)
+            ImageReady = (m_LastExposure <> "") And (res = 0)
         End Get
     End Property
 
