@@ -297,9 +297,9 @@ Public Class Camera
                     GenEx("Could not Connect", &H80040403)
                 End If
 
-                ' This is reached only after a successful open because GenEx throws. -1 makes
-                ' the dialog topmost, and flags 3 keep its position and size.
-                SetWindowPos(m_frmSetup.Handle, -1, 0, 0, 0, 0, 3)
+                ' This is reached only after a successful open because GenEx throws.
+                ' HWND_TOPMOST makes the dialog topmost, and FLAGS keep its position and size.
+                SetWindowPos(m_frmSetup.Handle, HWND_TOPMOST, 0, 0, 0, 0, FLAGS)
             End If
         End Set
     End Property
@@ -610,7 +610,7 @@ Public Class Camera
     Public Sub SetupDialog() Implements ICamera.SetupDialog
         m_LastError = ""
         'keep the dialog on top
-        SetWindowPos(m_frmSetup.Handle, -1, 0, 0, 0, 0, 3)
+        SetWindowPos(m_frmSetup.Handle, HWND_TOPMOST, 0, 0, 0, 0, FLAGS)
         m_frmSetup.ShowDialog()
     End Sub
 
