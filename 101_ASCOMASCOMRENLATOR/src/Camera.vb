@@ -657,7 +657,7 @@ Public Class Camera
             SetVMirror(0)
             SetLineremoval(0)
             SetBlackLevel(1)
-            SetFrame(1280, 1024, 0, 0)
+            SetFrame(m_iCameraXSize, m_iCameraYSize, 0, 0)
             m_resset = True
         End If
         'flip
