@@ -487,7 +487,7 @@ Imports System.Windows.Forms
 
             ' Only exceptions whose message starts with "Timed" are swallowed. Everything else
             ' is rethrown to the caller.
-            If ex.Message.ToString.StartsWith("Timed") = True Then
+            If ex.Message.StartsWith("Timed") = True Then
                 ' Time-outs are ignored
             Else
                 Throw ex
@@ -563,7 +563,7 @@ Imports System.Windows.Forms
                 frmStatus.lstError.Items.Add("Error " & ex.Message & " CommandBool = " & strCommand)
             End If
 
-            If ex.Message.ToString.StartsWith("Timed") = True Then
+            If ex.Message.StartsWith("Timed") = True Then
                 ' Time-outs are ignored
             Else
                 Throw ex
@@ -855,7 +855,7 @@ GetOut:
 
             ' On a timeout the result starts as "". If the status window's throw box is
             ' checked the timeout is rethrown; otherwise one more terminated read is tried.
-            If ex.Message.ToString.StartsWith("Timed") = True Then
+            If ex.Message.StartsWith("Timed") = True Then
 
                 CommandString = ""
 
