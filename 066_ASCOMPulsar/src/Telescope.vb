@@ -727,14 +727,14 @@ the_end:
 
                 ' The "Read Speed" shown is the time between successive CommandString calls,
                 ' not the round trip of one command.
-                Dim se As Long = sTimer.ElapsedMilliseconds
-                If g_iSpeedCommandCount > 0 Then
-                    Dim se1 As Long = se - g_iSpeedCommandCount
-                    frmStatus.gbCommand.Text = "Command Data ( Read Speed " & se1.ToString & " ms)"
+                Dim lElapsed As Long = sTimer.ElapsedMilliseconds
+                If g_lLastCommandTime > 0 Then
+                    Dim lSinceLast As Long = lElapsed - g_lLastCommandTime
+                    frmStatus.gbCommand.Text = "Command Data ( Read Speed " & lSinceLast.ToString & " ms)"
                     frmStatus.gbCommand.Refresh()
                 End If
 
-                g_iSpeedCommandCount = sTimer.ElapsedMilliseconds
+                g_lLastCommandTime = sTimer.ElapsedMilliseconds
             End If
 
             If blnFrmStatusOpen Then

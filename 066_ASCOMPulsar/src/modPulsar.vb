@@ -67,7 +67,7 @@ Module modPulsar
 
     Public blnParkingWait As Boolean
 
-    Public g_iSpeedCommandCount As Long
+    Public g_lLastCommandTime As Long
     Public g_iPulseGuideOffSet As Integer
 
     Public clsD As Telescope = Nothing
