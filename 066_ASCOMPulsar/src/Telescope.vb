@@ -1379,17 +1379,17 @@ Park_Exit:
 
         Dim i As Integer
         i = 0
-        Dim strCommand_ As String = ""
+        Dim strReply As String = ""
         Do
-            strCommand_ = CommandString("YGk")
-            If strCommand_ = "1" Then
+            strReply = CommandString("YGk")
+            If strReply = "1" Then
                 m_bParked = True
                 Return True
             End If
             ' An empty reply is retried, up to four reads in total. If every read is empty,
             ' False is returned and m_bParked is left as it was. Any non-empty reply other
             ' than "1" clears it.
-            If strCommand_ = "" Then
+            If strReply = "" Then
                 i = i + 1
             Else
                 m_bParked = False
