@@ -1409,9 +1409,9 @@ Park_Exit:
             sTimer.Start()
         End If
 
-        Dim sTimeX As Long
-        Dim sTimeZ As Long
-        Dim sTimeS As Long
+        Dim sTimeMoveDone As Long
+        Dim sTimeMoveSent As Long
+        Dim sTimeStart As Long
 
         ' When the PEC window is open and guiding is not started there, the pulse is dropped
         ' without an error.
@@ -1422,7 +1422,7 @@ Park_Exit:
                 Exit Sub
             End If
 
-            sTimeS = sTimer.ElapsedMilliseconds
+            sTimeStart = sTimer.ElapsedMilliseconds
         End If
 
 
@@ -1480,7 +1480,7 @@ Park_Exit:
 
             g_iPulseGuideOffSet = 0
 
-            sTimeZ = sTimer.ElapsedMilliseconds()
+            sTimeMoveSent = sTimer.ElapsedMilliseconds()
 
             CommandBlind("M" & strCode)
 
@@ -1489,7 +1489,7 @@ Park_Exit:
             ' thread only after the wait.
             m_Util.WaitForMilliseconds(Duration)
 
-            sTimeX = sTimer.ElapsedMilliseconds()
+            sTimeMoveDone = sTimer.ElapsedMilliseconds()
 
             If m_bBlindActive Then
                 If blnFrmStatusOpen Then
@@ -1509,7 +1509,7 @@ Park_Exit:
 
 
             If blnFrmPECOpen = True Then
-                frmPEC.lblMessage.Text = "Last movement took " & (sTimeX - sTimeZ) & "ms. Total " & (sTimer.ElapsedMilliseconds() - sTimeS) & "ms"
+                frmPEC.lblMessage.Text = "Last movement took " & (sTimeMoveDone - sTimeMoveSent) & "ms. Total " & (sTimer.ElapsedMilliseconds() - sTimeStart) & "ms"
                 frmPEC.lblMovement.Text = "Movement : None"
                 Application.DoEvents()
 
