@@ -1684,11 +1684,11 @@ Park_Exit:
     Public Property SiteLatitude() As Double Implements ITelescope.SiteLatitude
 
         Get
-            Dim Teststr As String
+            Dim strLatitude As String
 
-            Teststr = CommandString("Gt")
+            strLatitude = CommandString("Gt")
 
-            Dim x = m_Util.DMSToDegrees(Teststr)
+            Dim x = m_Util.DMSToDegrees(strLatitude)
 
             SiteLatitude = x
 
@@ -1704,10 +1704,10 @@ Park_Exit:
 
     Public Property SiteLongitude() As Double Implements ITelescope.SiteLongitude
         Get
-            Dim Teststr As String
+            Dim strLongitude As String
 
-            Teststr = CommandString("Gg")
-            Dim x = m_Util.DMSToDegrees(Teststr)
+            strLongitude = CommandString("Gg")
+            Dim x = m_Util.DMSToDegrees(strLongitude)
             ' The controller's value is negated and then folded into -180..180. A reading of
             ' 75 gives -75, and a reading of 200 gives -200 + 360 = 160.
             x = -x ' negate it
