@@ -2554,7 +2554,7 @@ retry:
                 If strInBuffer.ToUpper.StartsWith("PULSAR") = True Then
 
                     Dim strtemp As String
-                    Dim strdc As String = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
+                    Dim strDecimalSeparator As String = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
 
 
                     ' The version is taken as four characters starting at index 8. A shorter
@@ -2562,7 +2562,7 @@ retry:
                     strtemp = strInBuffer.Substring(8, 4)
                     ' The point is swapped for the culture's decimal separator, so IsNumeric
                     ' and CDbl work under comma-decimal settings.
-                    strtemp = strtemp.Replace(".", strdc)
+                    strtemp = strtemp.Replace(".", strDecimalSeparator)
 
                     If IsNumeric(strtemp) Then
 
