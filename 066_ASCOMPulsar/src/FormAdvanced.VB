@@ -578,7 +578,7 @@ Partial Public Class FormAdvanced
             End If
             lblStatus.Text = "Status : Updating AutoStops "
             lblStatus.Refresh()
-            Dim strAnswer As DialogResult
+            Dim Response As DialogResult
             Dim strGlobal As String = "0"
             Dim strLocal As String = "0"
             If chkAutoStopGlobal.Checked Then strGlobal = "1"
@@ -611,8 +611,8 @@ Partial Public Class FormAdvanced
 
             lblStatus.Text = "Status : Finished Updating Controller"
             lblStatus.Refresh()
-            strAnswer = MessageBox.Show("Do you wish to save these settings for future use Y/N?", "Pulsar Advanced Settings", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
-            If strAnswer = DialogResult.No Then
+            Response = MessageBox.Show("Do you wish to save these settings for future use Y/N?", "Pulsar Advanced Settings", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+            If Response = DialogResult.No Then
                 btnSaveSettings.Enabled = False
             Else
                 ' Save to settings file for future use
