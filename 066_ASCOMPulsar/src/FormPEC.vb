@@ -210,15 +210,15 @@ Public Class FormPEC
 
         ' Look in the Profile to get the value of PulseDuration.
         ' If it has no value in the Profile, set the default to 100ms.
-        Dim temp As String
-        temp = m_Profile.GetValue(s_csDriverID, "PulseDuration")
+        Dim strDuration As String
+        strDuration = m_Profile.GetValue(s_csDriverID, "PulseDuration")
         ' An empty or missing profile value falls back to 100 ms, which is also written back so
         ' the next load finds it.
-        If temp = "" Then
+        If strDuration = "" Then
             cmbDuration.Text = "100"
             m_Profile.WriteValue(s_csDriverID, "PulseDuration", cmbDuration.Text)
         Else
-            cmbDuration.Text = temp
+            cmbDuration.Text = strDuration
         End If
 
         cmbStartIN.Text = "5"
