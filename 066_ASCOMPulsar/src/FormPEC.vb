@@ -578,20 +578,20 @@ Public Class FormPEC
     Private Sub btnCommandString_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCommandString.Click
         txtViewPEC.Text = ""
 
-        Dim filereponse As String
-        filereponse = cTelescope.CommandString(txtCommand.Text, False)
+        Dim strReply As String
+        strReply = cTelescope.CommandString(txtCommand.Text, False)
 
-        txtViewPEC.Text = filereponse
+        txtViewPEC.Text = strReply
 
     End Sub
 
     Private Sub btnCommandBool_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCommandBool.Click
         txtViewPEC.Text = ""
-        Dim filereponse As String
+        Dim strReply As String
         ' The Boolean result is converted to "True" or "False" for display.
-        filereponse = cTelescope.CommandBool(txtCommand.Text, False)
+        strReply = cTelescope.CommandBool(txtCommand.Text, False)
 
-        txtViewPEC.Text = filereponse
+        txtViewPEC.Text = strReply
 
     End Sub
 
@@ -603,7 +603,7 @@ Public Class FormPEC
         Dim abytebuffer As Byte()
         Dim intRead As Integer
         Dim intI As Integer
-        Dim fileponse As String
+        Dim strReply As String
         Dim StrHexCode As String = ""
         Dim MyAsciiEncoding As New System.Text.ASCIIEncoding()
 
@@ -614,8 +614,8 @@ Public Class FormPEC
             ' INITIAL Start Sequence to kick of PEC to start transferring PEC data
             m_Serial.Transmit("#:YPD#")
             txtViewPEC.Text = "Sent Transmit #:YPD#" & vbCrLf
-            fileponse = m_Serial.Receive()
-            txtViewPEC.Text = txtViewPEC.Text & "Receive : " & fileponse & vbCrLf 'test Logger
+            strReply = m_Serial.Receive()
+            txtViewPEC.Text = txtViewPEC.Text & "Receive : " & strReply & vbCrLf 'test Logger
             ' End Start Sequence
 
             m_Util.WaitForMilliseconds(200)
