@@ -18,7 +18,7 @@ Public Class FormStatus
         Me.lstError.HideSelection = False
         Me.lstError.FullRowSelect = True
         With lstError
-            .Columns.Add("Error", CInt(400), HorizontalAlignment.Left)
+            .Columns.Add("Error", 400, HorizontalAlignment.Left)
         End With
 
         ' The title is set once at load and does not follow later changes to the flag.

@@ -72,27 +72,27 @@ Imports System.ComponentModel
         If strPulseGuide = "" Then strPulseGuide = "250"
         ' The pulse guide controls are hidden but still loaded and saved, so the stored value
         ' survives.
-        cmbPulseGuide.Text = CStr(strPulseGuide)
+        cmbPulseGuide.Text = strPulseGuide
         strSecOffset = m_Profile.GetValue(s_csDriverID, "SecOffset")
         If strSecOffset = "" Then strSecOffset = "0"
-        cmbSecOffset.Text = CStr(strSecOffset)
+        cmbSecOffset.Text = strSecOffset
 
         strTrackingRate = m_Profile.GetValue(s_csDriverID, "TrackingRate")
         If strTrackingRate = "" Then strTrackingRate = "Sidereal Rate"
-        cmbTrackingRate.Text = CStr(strTrackingRate)
+        cmbTrackingRate.Text = strTrackingRate
         strPollingRate = m_Profile.GetValue(s_csDriverID, "PollingRate")
         If strPollingRate = "" Then strPollingRate = "Normal"
-        cmbPollingRate.Text = CStr(strPollingRate)
+        cmbPollingRate.Text = strPollingRate
         strSettleTime = m_Profile.GetValue(s_csDriverID, "SettleTime")
         If strSettleTime = "" Then strSettleTime = "10"
-        cmbSettleTime.Text = CStr(strSettleTime)
+        cmbSettleTime.Text = strSettleTime
 
         strAutoUnPark = m_Profile.GetValue(s_csDriverID, "AutoUnPark")
         If strAutoUnPark = "" Then strAutoUnPark = "True"
         chkAutoUnPark.Checked = CBool(strAutoUnPark)
         strAutomatedTracking = m_Profile.GetValue(s_csDriverID, "AutomatedTracking")
         If strAutomatedTracking = "" Then strAutomatedTracking = "Do Nothing"
-        cmbAutomatedTracking.Text = CStr(strAutomatedTracking)
+        cmbAutomatedTracking.Text = strAutomatedTracking
 
     End Sub
 
