@@ -129,6 +129,14 @@ Public Class DriverTests
         Return If(f IsNot Nothing AndAlso f.Visible, f, Nothing)
     End Function
 
+    ' A script's first step: Connect in the setup dialog once it shows.
+    Private Shared Function ConnectsOnceShown() As Boolean
+        Dim f As SetupDialogForm = Dialog()
+        If f Is Nothing Then Return False
+        Click(f.btnConnect)
+        Return True
+    End Function
+
     Private Shared Sub Click(ByVal button As Button)
         button.FindForm().BeginInvoke(Sub() button.PerformClick())
     End Sub
@@ -356,12 +364,7 @@ Public Class DriverTests
         StartDevice("photo")
         Save("SetupSelectFocuserType", "False")
         Dim duty As Decimal
-        Using Script(Function()
-                         Dim f As SetupDialogForm = Dialog()
-                         If f Is Nothing Then Return False
-                         Click(f.btnConnect)
-                         Return True
-                     End Function,
+        Using Script(AddressOf ConnectsOnceShown,
                      Function()
                          Dim f As SetupDialogForm = Dialog()
                          If Not f.btnSet.Enabled Then Return False             ' connected and loaded
@@ -408,12 +411,7 @@ Public Class DriverTests
     Public Sub SetupDialogHandBoxLinksTheFocuser()
         StartDevice("universal")
         Dim position As String = "", linked As Boolean
-        Using Script(Function()
-                         Dim f As SetupDialogForm = Dialog()
-                         If f Is Nothing Then Return False
-                         Click(f.btnConnect)
-                         Return True
-                     End Function,
+        Using Script(AddressOf ConnectsOnceShown,
                      Function()
                          Dim f As SetupDialogForm = Dialog()
                          If Not f.btnSet.Enabled Then Return False             ' connected and loaded
