@@ -191,13 +191,11 @@ namespace ASCOM.StarBookTen
                 if (msec <= 200)
                 {
                     System.Threading.Thread.Sleep(msec);
+                    // After the sleep, the short move's stop time is shifted back by msec, which
+                    // ends it. Other active directions keep their own stop times.
+                    tmMoveStop[dir] -= (TimeSpan.FromMilliseconds(msec));
                     for (int i = 0; i < 4; i++)
                     {
-                        // After the sleep, every stop time is shifted back by msec. This ends the
-                        // short move and also shortens any other active directions by the same
-                        // amount. For example, with east due to stop at now+500, a 150 ms north
-                        // pulse leaves east due at now+350 after the sleep.
-                        tmMoveStop[i] -= (TimeSpan.FromMilliseconds(msec));
                         if (tmMoveStop[i] > DateTime.Now)
                         {
                             nMoveDir[i] = 1;
@@ -1023,9 +1021,10 @@ namespace ASCOM.StarBookTen
                 string msg = resp.Substring(nPos);
                 if (msg.Length >= 11)
                 {
-                    // msg[11] is the first character after "MOUNTCODE=". A leading '-' keeps 11
-                    // characters, which is only one character after '='.
-                    if (msg[11] == '-')
+                    // msg[10] is the first character after "MOUNTCODE=". A single-digit value
+                    // ends at msg[10], followed by the "-->" of the comment or by nothing, and
+                    // keeps 11 characters.
+                    if (msg.Length == 11 || msg[11] == '-')
                     {
                         resp = msg.Substring(0, 11);
                     }
