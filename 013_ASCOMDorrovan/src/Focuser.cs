@@ -405,7 +405,9 @@ namespace ASCOM.Dorrovan
         public void Halt()
         {
             Log.LogMessageFormat("Focuser", "Halt");
-            // Stops the focuser by sending a single zero byte with the move-focus command.
+            // Stops the focuser by sending a single zero byte with the move-focus command. The count
+            // tells a move thread waiting on its overshoot leg not to start the final leg.
+            Interlocked.Increment(ref haltCount);
             DorrovanMount.AuxCommand(focusMotor, MessageId.MC_MOVE_POS, 1, new byte[] { 0 });
             // Expects no return
         }
@@ -500,14 +502,16 @@ namespace ASCOM.Dorrovan
             // The move runs on its own thread so Move returns at once, as asynchronous moves
             // require. IsBackground stops a pending move loop from keeping the process alive at
             // exit.
-            Thread t = new Thread(() => MoveTask(target)) { IsBackground = true };
+            int halts = haltCount;
+            Thread t = new Thread(() => MoveTask(target, halts)) { IsBackground = true };
             t.Start();
         }
 
         /// <summary>
-        /// Runs on the move thread started by Move. target is already clamped.
+        /// Runs on the move thread started by Move. target is already clamped; halts is the Halt
+        /// count when Move was called.
         /// </summary>
-        private void MoveTask(int target)
+        private void MoveTask(int target, int halts)
         {
             bool waitBacklash = false;
             // Backlash compensation ends every move travelling in the direction of backlash's
@@ -535,6 +539,8 @@ namespace ASCOM.Dorrovan
                     if (!IsMoving)
                     {
                         waitBacklash = false;
+                        // A Halt since Move stopped the overshoot leg, so the move ends there.
+                        if (halts != haltCount) return;
                         // Sets moving back to true before the final leg, so clients don't see
                         // IsMoving go false in the gap between the two legs and think the move is
                         // finished.
@@ -669,6 +675,11 @@ namespace ASCOM.Dorrovan
         /// Static, shared by all instances, matching the static throttled values it guards.
         /// </summary>
         private static readonly object lockObj = new object();
+
+        /// <summary>
+        /// Counts Halt calls in every instance, as one focuser serves them all.
+        /// </summary>
+        private static int haltCount;
 
         /// <summary>
         /// Static, so every Focuser instance shares one moving flag and one query. updateInterval

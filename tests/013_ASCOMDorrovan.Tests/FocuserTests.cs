@@ -52,8 +52,8 @@ public class FocuserTests : IDisposable
         MoveAndWait(70000);
     }
 
-    [Fact]
-    public void EndsEveryMoveInTheBacklashDirection()
+    /// <summary>Sets the backlash in the setup dialog, as its user would.</summary>
+    void SetBacklash(int backlash)
     {
         var timer = new System.Windows.Forms.Timer { Interval = 200 };
         timer.Tick += (s, e) =>
@@ -61,12 +61,18 @@ public class FocuserTests : IDisposable
             Form form = Application.OpenForms.OfType<SetupFocuserDialog>().FirstOrDefault(f => f.Visible);
             if (form == null) return;
             timer.Stop();
-            ((NumericUpDown)form.Controls["backlash"]).Value = 300;
+            ((NumericUpDown)form.Controls["backlash"]).Value = backlash;
             form.AcceptButton.PerformClick();
         };
         timer.Start();
         focuser.SetupDialog();
-        using (var p = new ASCOM.Utilities.Profile { DeviceType = "Focuser" }) Assert.Equal("300", p.GetValue(Mount.FocuserId, "Backlash"));
+        using (var p = new ASCOM.Utilities.Profile { DeviceType = "Focuser" }) Assert.Equal(backlash.ToString(), p.GetValue(Mount.FocuserId, "Backlash"));
+    }
+
+    [Fact]
+    public void EndsEveryMoveInTheBacklashDirection()
+    {
+        SetBacklash(300);
         focuser.Connected = true;
         // The focuser runs 10000 steps a second and the driver looks once a second whether a leg has ended: each
         // overshoot ends 0.2 s into a second, so that it rests there long enough to be seen.
@@ -75,11 +81,14 @@ public class FocuserTests : IDisposable
         Assert.Equal(0, MoveAndWait(200));                         // the overshoot stops at 0
     }
 
-    [Fact]
-    public void HaltStopsAMove()
+    [Theory]
+    [InlineData(55000, 25000, 50000)]                           // upwards: straight there
+    [InlineData(2000, 3000, 12000)]                             // downwards: halted on the way past it, not taken back up
+    public void HaltStopsAMove(int target, int low, int high)
     {
+        SetBacklash(300);
         focuser.Connected = true;
-        focuser.Move(55000);
+        focuser.Move(target);
         Thread.Sleep(1500);
         focuser.Halt();
         Thread.Sleep(600);
@@ -87,7 +96,7 @@ public class FocuserTests : IDisposable
         Assert.False(focuser.IsMoving);
         Thread.Sleep(600);
         Assert.Equal(position, focuser.Position);
-        Assert.InRange(position, 25000, 50000);
+        Assert.InRange(position, low, high);
     }
 
     [Fact]
