@@ -52,10 +52,9 @@ Module modSerial
 
         Set(ByVal Value As Boolean)
 
-            ' The flag is set before the port opens. Port speed and number are applied only when
+            ' The flag is set once the port is open. Port speed and number are applied only when
             ' the port is not already open, so a second driver joins the existing session.
             If Value Then
-                bolConnected(drvDriverType) = True
                 If Not HelperSerial.Connected Then
                     HelperSerial.Speed = PortSpeed.ps9600
                     HelperSerial.Port = SetupComPort
@@ -65,6 +64,7 @@ Module modSerial
                         If ASCOMLX200Format = 3 Then TelescopeCommandBlind("#:U#")
                     End If
                 End If
+                bolConnected(drvDriverType) = True
             Else
                 ' The port is closed only if the other driver is not connected. This driver's flag
                 ' is cleared afterwards in either case.

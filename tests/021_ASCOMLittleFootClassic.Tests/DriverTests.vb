@@ -175,6 +175,18 @@ Public Class DriverTests
     End Sub
 
     <Fact>
+    Public Sub StaysDisconnectedWhenThePortDoesNotOpen()
+        Save("SetupComPort", "21")                            ' no controller there
+        Dim scope As New Telescope()
+        Dim focuser As New Focuser()
+        Assert.ThrowsAny(Of IOException)(Sub() scope.Connected = True)
+        Assert.False(scope.Connected)
+        Fails("413", Function() scope.AtPark)
+        Assert.ThrowsAny(Of IOException)(Sub() focuser.Link = True)
+        Fails("414", Function() focuser.Position)
+    End Sub
+
+    <Fact>
     Public Sub SlewsOnlyUnparkedTrackingAndSynced()
         StartDevice("photo")
         Dim scope As New Telescope()
