@@ -381,14 +381,14 @@ namespace ASCOM.FenmeZo.App
 
         private void SetupButton_Click(object sender, EventArgs e)
         {
-            EnsureDriver();
-            if (driver == null)
-            {
-                return;
-            }
-
             try
             {
+                EnsureDriver();
+                if (driver == null)
+                {
+                    return;
+                }
+
                 driver.SetupDialog();
                 SetOperationStatus("COM setup closed.");
             }

@@ -33,12 +33,15 @@ public class LensControlTests : IDisposable
         Store(Port);
     }
 
+    // No device: the window of a program folder that lacks the driver.
+    LensControlTests(Process device) { this.device = device; }
+
     public void Dispose()
     {
-        if (ui.IsAlive) form.BeginInvoke(new Action(form.Close));
-        ui.Join(5000);
-        device.Kill();
-        device.WaitForExit();
+        if (ui?.IsAlive == true) form.BeginInvoke(new Action(form.Close));
+        ui?.Join(5000);
+        device?.Kill();
+        device?.WaitForExit();
         CultureInfo.CurrentCulture = culture;
     }
 
@@ -102,6 +105,33 @@ public class LensControlTests : IDisposable
         setup.Invoke(new Action(() => Find<Button>(b => b.Text == "CANCEL", setup).PerformClick()));
         for (int i = 0; i < 100 && Text("COM setup") == null; i++) Thread.Sleep(50);
         Assert.Equal("COM setup closed.", Text("COM setup"));
+    }
+
+    [Fact]
+    public void ASetupWithoutTheDriverIsReported()
+    {
+        // The program's folder without the driver, in a domain of its own whose folder holds the rest.
+        string dir = Path.Combine(Path.GetTempPath(), "FenmeZo032.NoDriver." + Process.GetCurrentProcess().Id);
+        Directory.CreateDirectory(dir);
+        foreach (string file in Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory).Where(f => !Path.GetFileName(f).StartsWith("ASCOMFenmeZoFocuser")))
+            File.Copy(file, Path.Combine(dir, Path.GetFileName(file)), true);
+        AppDomain domain = AppDomain.CreateDomain("NoDriver", null, new AppDomainSetup { ApplicationBase = dir });
+        try
+        {
+            domain.DoCallBack(() =>
+            {
+                var noDriver = new LensControlTests(null);
+                noDriver.Open(false, "en-US");
+                AppDomain.CurrentDomain.SetData("box", noDriver.ClickForBox("COM Setup"));
+                noDriver.Dispose();
+            });
+            Assert.StartsWith("An error occurred while opening COM setup.", (string)domain.GetData("box"));
+        }
+        finally
+        {
+            AppDomain.Unload(domain);
+            Directory.Delete(dir, true);
+        }
     }
 
     [Fact]
