@@ -102,11 +102,10 @@ namespace ASCOM.Pulsar2
                                                  System.Text.StringBuilder Buf);
 
         /// <summary>
-        /// Overload with no Index; only the argument list tells the two native calls apart, so keep
-        /// the signatures distinct.
+        /// Fetches the error text; its own entry point, as native exports have no overloads.
         /// </summary>
         [DllImport(CameraDriverDllName, CharSet = CharSet.Ansi, CallingConvention = CallingConvention.Cdecl)]
-        public static extern byte EnumerateSpeed(uint Handle, Int32 ErrorStringHigh,
+        public static extern byte GetErrorString(uint Handle, Int32 ErrorStringHigh,
                                                  System.Text.StringBuilder ErrorString);
 
         [DllImport(CameraDriverDllName, CallingConvention = CallingConvention.Cdecl)]
