@@ -769,8 +769,8 @@ namespace ASCOM.AVT
         {
             get
             {
-                // The fixed 255 assumes 8-bit pixel data.
-                return 255;
+                // Mono12 and Mono16 come as 16-bit words (see CameraAVT.Grab), else 8-bit data.
+                return (Cameras.a_CameraParameters.PixelFormat == "Mono12" || Cameras.a_CameraParameters.PixelFormat == "Mono16") ? 65535 : 255;
             }
         }
 

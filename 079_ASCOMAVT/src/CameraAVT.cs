@@ -1581,22 +1581,20 @@ namespace ASCOM.AVT
                 );
 
                 // The image array is built as int[AOI_X, AOI_Y], width first, so it is indexed by
-                // column and then row. Each value is a single raw byte, not a combined 12- or
-                // 16-bit sample.
+                // column and then row. With two bytes per pixel each value is the little-endian
+                // 16-bit word, the sample aligned left.
                 this.imagearray = Array.CreateInstance(typeof(int), new Int64[] { a_CameraParameters.AOI_X, a_CameraParameters.AOI_Y });
 
 
                 Int64 X = 0;
                 Int64 Y = 0;
-                for (int i = 0; i < rawbuffer.Length; i++)
+                for (int i = 0; i < rawbuffer.Length; i += CamPixelDepth)
                 {
-                    // Row-major walk over rawbuffer: the quotient is the row (Y) and the remainder
-                    // the column (X), so with AOI_X = 640, i = 1300 gives Y = 2 and X = 20.
-                    // imagearray is indexed [X, Y]. When rawbuffer holds two bytes per pixel, i
-                    // runs past AOI_X * AOI_Y and Y goes beyond AOI_Y - 1, which makes SetValue
-                    // throw.
-                    Y = Math.DivRem(i, a_CameraParameters.AOI_X, out X);
-                    imagearray.SetValue((rawbuffer[i]), X,Y);
+                    // Row-major walk over the pixels of rawbuffer: the quotient is the row (Y) and
+                    // the remainder the column (X), so with AOI_X = 640, pixel 1300 gives Y = 2 and
+                    // X = 20. imagearray is indexed [X, Y].
+                    Y = Math.DivRem(i / CamPixelDepth, a_CameraParameters.AOI_X, out X);
+                    imagearray.SetValue((CamPixelDepth == 2 ? rawbuffer[i] | rawbuffer[i + 1] << 8 : rawbuffer[i]), X,Y);
                 }
 
                 CameraDownloadingEvent();

@@ -127,6 +127,27 @@ public class CameraTests : IDisposable
     }
 
     [Fact]
+    public void CameraLeftInMono12GivesSixteenBitSamples()
+    {
+        AlliedVisionTech.UniControlNet.UniControl.Init();
+        var mode = AlliedVisionTech.UniControlNet.UniControl.GetCameras()[0].CurFreeMode;
+        mode.ColorCode = AlliedVisionTech.UniFoundationNet.enUniColorCode.UniColorMONO_12;
+        try
+        {
+            Connect();
+            var image = Expose(0.2);
+            Assert.True(camera.ImageReady);
+            Assert.Equal(new[] { 1280, 960 }, new[] { image.GetLength(0), image.GetLength(1) });
+            Assert.True(image[1279, 959] > image[0, 0] && image[0, 0] > 255);   // whole samples, left aligned
+            Assert.Equal(65535, camera.MaxADU);
+        }
+        finally
+        {
+            mode.ColorCode = AlliedVisionTech.UniFoundationNet.enUniColorCode.UniColorMONO_08;
+        }
+    }
+
+    [Fact]
     public void BinsBothAxesThroughTheDecimatingModes()
     {
         Connect();
