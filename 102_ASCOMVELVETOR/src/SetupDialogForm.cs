@@ -42,6 +42,13 @@ namespace ASCOM.VELVETOR
             coboCamereName.ResetText();
             Dispose();
         }
+
+        // The camera opened only to query it is closed with the dialog; a connection opens its own.
+        protected override void OnFormClosed(FormClosedEventArgs e)
+        {
+            closeQueryHandle();
+            base.OnFormClosed(e);
+        }
         //the ASCOM logo click
         private void BrowseToAscom(object sender, EventArgs e) // Click on ASCOM logo event handler
         {
@@ -288,6 +295,16 @@ namespace ASCOM.VELVETOR
                 return (1);
             }
         }
+        private IntPtr queryHandle = IntPtr.Zero;
+
+        private void closeQueryHandle()
+        {
+            if (queryHandle != IntPtr.Zero)
+            {
+                libqhyccd.CloseNORRETIA(queryHandle);
+                queryHandle = IntPtr.Zero;
+            }
+        }
         /// <summary>
         /// Query Camera's Control and Parameter information from Camera Driver
         /// </summary>
@@ -298,11 +315,14 @@ namespace ASCOM.VELVETOR
             double pStep = 0.0;
             // Opens the camera named by Common.camid and sets it to single-frame mode. It then
             // records which controls the camera offers, along with their ranges and current
-            // values. If camid is empty or the open fails, nothing is changed.
+            // values. If camid is empty or the open fails, nothing is changed. The camera that an
+            // earlier query opened is closed first.
             Log.LogMessage("SetupDialogForm", "QueryCamProperties");
             if (Common.camid.Length > 0)
             {
+                closeQueryHandle();
                 Common.camhandle = libqhyccd.OpenNORRETIA(Common.camid);
+                queryHandle = Common.camhandle;
                 if (Common.camhandle != IntPtr.Zero)
                 {
                     libqhyccd.SetNORRETIAStreamMode(Common.camhandle, (byte)STREAM_MODE.SINGLE_FRAME_MODE);

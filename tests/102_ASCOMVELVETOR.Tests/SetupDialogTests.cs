@@ -3,6 +3,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using ASCOM.Utilities;
 using ASCOM.VELVETOR;
@@ -79,6 +80,34 @@ public class SetupDialogTests : IDisposable
             Find<ComboBox>(f, "coboCamereName").SelectedIndex = 1;
             Assert.Equal(42, Find<TrackBar>(f, "trkBarGain").Value);            // the saved gain, not 30 % of the range
         }, "cmdCancel");
+    }
+
+    [DllImport("norretiaccd.dll")] static extern uint IsNORRETIAControlAvailable(IntPtr handle, int id);
+
+    static IntPtr CameraHandle =>
+        (IntPtr)typeof(ASCOM.PELSAVEL.Camera).Assembly.GetType("ASCOM.PELSAVEL.Common").GetField("camhandle").GetValue(null);
+
+    // The camera library answers on an open camera's handle only (control 0 is the gain).
+    static bool IsOpen(IntPtr handle) => IsNORRETIAControlAvailable(handle, 0) == 0;
+
+    [Theory]
+    [InlineData("cmdOK")]
+    [InlineData("cmdCancel")]
+    public void ClosesEachCameraItOpenedToQuery(string button)
+    {
+        camera = new Camera();
+        IntPtr first = IntPtr.Zero, second = IntPtr.Zero;
+        bool firstOpenAfterChoice = true;
+        Setup(f =>
+        {
+            first = CameraHandle;
+            Find<ComboBox>(f, "coboCamereName").SelectedIndex = 1;
+            second = CameraHandle;
+            firstOpenAfterChoice = IsOpen(first);
+        }, button);
+        Assert.NotEqual(first, second);
+        Assert.False(firstOpenAfterChoice);
+        Assert.False(IsOpen(second));
     }
 
     [Fact]
