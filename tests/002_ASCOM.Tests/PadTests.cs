@@ -159,11 +159,13 @@ public class PadTests
     [Fact]
     public void AnIncompatibleDriveShowsTheErrorWindow() => Pad.Run("Other Drive v2", () =>
     {
-        Connect("Other Drive v2");
+        Driver focuser = Connect("Other Drive v2");
         Pad.WaitFor(() => Application.OpenForms.OfType<ErrorDialog>().Any(f => f.Visible), "error window shown");
-        Assert.Equal("Driver version incompatible,\n please check your driver version", Pad.Boxes.First());
         Pad.WaitFor(() => !Pad.Window.Enabled, "pad disabled");
         Assert.False(CtrlPad.SharedSerial.IsOpen);
+        Thread.Sleep(1000);                                      // the reader stops with the port: no box after the warning
+        Assert.Equal("Driver version incompatible,\n please check your driver version", Pad.Boxes.Single());
+        Pad.Ends(() => focuser.Connected = false);
     });
 
     [Fact]

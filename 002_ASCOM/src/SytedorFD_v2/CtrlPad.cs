@@ -511,7 +511,10 @@ namespace ASCOM.SytedorFD_v2
                 if (MessageBox.Show("Driver version incompatible,\n please check your driver version", "Warning", MessageBoxButtons.OK) == DialogResult.OK)
                 {
                     SharedSerial.Close();
-                    error_dialog.Show();
+                    // Ends the reader thread, which runs this; the error window goes on the form's
+                    // thread, where its timer keeps running.
+                    error_warning = true;
+                    BeginInvoke((Action)error_dialog.Show);
                     System.Threading.Thread.Sleep(100);
                 }
                 numericUpDownLimitPos.Enabled = false;
