@@ -1180,13 +1180,12 @@ RADEC:
 
                 Dim strTemp As String
 
-                ' Only a reply of "1" counts as accepted. Any other reply shows a message and
-                ' returns without throwing, and Finally still stores the unchanged park flag.
+                ' Only a reply of "1" counts as accepted. Any other reply throws, and Finally
+                ' still stores the unchanged park flag.
                 strTemp = CommandString("YH")
 
                 If strTemp <> "1" Then
-                    MessageBox.Show("Park Failed ??", "Pulsar", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                    Exit Sub
+                    Throw New ASCOM.DriverException("Controller rejected the park : " & strTemp, &H80040418)
                 End If
 
                 ' There is a 2 s pause before the first slew poll.

@@ -5,7 +5,8 @@
 // and writes, and a PEC table that a recording fills from the east/west moves made while it runs.
 // Replies: queries end with "#"; target, time and setting commands answer one character, "1" or "0"; moves,
 // stops, the format toggle and the tracking switch answer nothing; a command it does not know gets "#".
-// A goto ("MS") answers "0#", or "1" and the reason when the target is below the horizon.
+// A goto ("MS") answers "0#", or "1" and the reason when the target is below the horizon. A park ("YH") answers
+// "0#" when parked already or while the handset is in the PEC menu (recording, or asking to save).
 // "#:YPD#" answers "1", then each "o" (outside a frame) the next 40 bytes of the PEC table.
 //   socat pty,raw,echo=0,link=/dev/ttyUSB26 EXEC:"mono bin/Devices.exe pulsar"      (COM 27)
 // Argument: the date that the controller's clock starts at, MM/DD/YY (else today's UTC date).
@@ -94,9 +95,10 @@ namespace Devices
         static string Ra => longFormat ? Hms(ra, true) : Hms(ra, true).Substring(0, 5) + "." + (long)(Mod(ra * 60, 1) * 10);
         static string Dec => Dms(dec, 2, true, longFormat);
 
+        // The handset's two lines of 16 characters.
         static string Display =>
-            askSave ? "Save PEC data?" : recording ? "PEC recording " + PecCounter : parking ? "Parking ..." : parked ? "Parked"
-            : "RA  " + Hms(ra, true) + "    DE" + Dms(dec, 2, true, true);
+            (askSave ? "Save PEC data?" : recording ? "PEC recording " + PecCounter : parking ? "Parking ..." : parked ? "Parked"
+            : "RA  " + Hms(ra, true) + "    DE" + Dms(dec, 2, true, true)).PadRight(32);
 
         static string Answer(string cmd)
         {
@@ -126,7 +128,7 @@ namespace Devices
                 case "YGk": return (parked ? "1" : "0") + "#";
                 case "YGh": return "1#";
                 case "YH":
-                    if (parked) return "0#";
+                    if (parked || recording || askSave) return "0#";          // nor while the handset is in the PEC menu
                     goalRa = ra; goalDec = 90; slewing = parking = true;     // the park position: at the pole
                     return "1#";
                 case "YL":

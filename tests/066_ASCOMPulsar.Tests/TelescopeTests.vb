@@ -288,6 +288,19 @@ Public Class TelescopeTests
     End Sub
 
     <Fact>
+    Public Sub ParkFailsWhenTheControllerRefusesIt()
+        m_Scope.Connected = True
+        m_Scope.CommandBlind("YPR")                           ' a PEC recording: the handset is on its menu
+        ' Not showing RA/DEC: Ignore (park anyway), then OK to the notice.
+        Using Script(New DialogResult() {DialogResult.Ignore, DialogResult.OK})
+            Assert.Throws(Of DriverException)(Sub() m_Scope.Park())
+        End Using
+        Assert.False(m_Scope.AtPark)
+        Assert.Equal("False", Setting("IsParked"))
+        Assert.Equal(30.0, m_Scope.Declination)               ' the mount did not move
+    End Sub
+
+    <Fact>
     Public Sub UnparksOnConnectOnlyWhenSetTo()
         m_Scope.Connected = True
         m_Scope.CommandString("YH")
