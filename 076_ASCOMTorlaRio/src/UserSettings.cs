@@ -443,7 +443,7 @@ namespace ASCOM.TorlaRio
                     return "";
                 }
 
-                foreach (XmlElement elem in xmlNode.ChildNodes)
+                foreach (XmlNode elem in xmlNode.ChildNodes)
                 {
                     if (elem.Name == strKey)
                     {
@@ -454,9 +454,7 @@ namespace ASCOM.TorlaRio
             }
             catch
             {
-                // Any load or parse error replaces the whole file with defaults, so one corrupt
-                // read discards every stored setting.
-                WriteDefaultXml();
+                // A file that can't be read now (locked, half written) is left as it is.
                 return "";
             }
         }
@@ -476,7 +474,7 @@ namespace ASCOM.TorlaRio
                 // the value being written is then lost.
                 XmlNodeList xmlList = xmlNode.ChildNodes;
                 bool bFound = false;
-                foreach (XmlElement elem in xmlList)
+                foreach (XmlNode elem in xmlList)
                 {
                     if (elem.Name == strKey)
                     {

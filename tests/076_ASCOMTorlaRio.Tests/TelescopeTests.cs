@@ -100,10 +100,14 @@ public class TelescopeTests : IDisposable
 
     static bool Near(double a, double b) => Math.Abs(a - b) < 0.02;
 
-    [Fact]
-    public void ConnectsOverSerialFirstClientOpensTheLinkLastClosesIt()
+    [Theory]
+    [InlineData("")]
+    [InlineData("<!-- the mount on the desk -->\n")]              // a note the user keeps in the settings file
+    public void ConnectsOverSerialFirstClientOpensTheLinkLastClosesIt(string note)
     {
         Mount(false);
+        string settings = Path.Combine(Work, "config", "TorlaRio", "TorlaRioSettings.xml");
+        File.WriteAllText(settings, File.ReadAllText(settings).Replace("<ComPort>", note + "<ComPort>"));
         Telescope a = Connected(), b = Connected();
         WaitUntil(() => Near(a.RightAscension, 6) && Near(a.Declination, 30));
         Assert.Equal(AlignmentModes.algGermanPolar, a.AlignmentMode);
@@ -113,6 +117,7 @@ public class TelescopeTests : IDisposable
         Assert.True(b.Connected && TelescopeHardware.GetConnectionStatus());
         b.Connected = false;
         Assert.False(b.Connected || TelescopeHardware.GetConnectionStatus());
+        Assert.Contains("<ComPort>COM76</ComPort>", File.ReadAllText(settings));
     }
 
     [Fact]
