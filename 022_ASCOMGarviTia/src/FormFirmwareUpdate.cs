@@ -204,13 +204,18 @@ namespace ASCOM.GarviTia
                 }
                 else
                 {
+                    // Bytes in front of the request (a line end left after the previous message)
+                    // are dropped, so the message begins with "!From ".
+                    if (recv.Contains("!From") == true)
+                    {
+                        recv = recv.Substring(recv.IndexOf("!From"));
+                    }
                     // Extract From and Size from the request message
                     int fromIndex = recv.IndexOf(" size ");
                     int endIndex = recv.IndexOf("#");
-                    // Expects "!From <from> size <size>#". The offset is read from index 6, so the
-                    // message must begin with "!From ". Example: "!From 1024 size 256#" gives from
-                    // 1024, size 256. endIndex > fromIndex + 6 requires at least one size
-                    // character.
+                    // Expects "!From <from> size <size>#". The offset is read from index 6, just
+                    // after "!From ". Example: "!From 1024 size 256#" gives from 1024, size 256.
+                    // endIndex > fromIndex + 6 requires at least one size character.
                     if (recv.Contains("!From") == true && fromIndex >= 0 && endIndex > fromIndex + 6)
                     {
                         int from = Convert.ToInt32(recv.Substring(6, fromIndex - 6));

@@ -1,7 +1,10 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
 using System.Reflection;
+using System.Threading;
 using System.Windows.Forms;
 using ASCOM.Beaver;
 using ASCOM.GarviTia;
@@ -88,6 +91,20 @@ public class FirmwareUpdateTests : IDisposable
     }
 
     [Fact]
+    public void TakesChunkRequestsWithALineEndInFront()
+    {
+        controller = new Controller(Port, 10013);
+        using (new LineEndInFront(10014, 10013))
+        {
+            Controller.Settings(2, Port, "10014");
+            DateTime until = DateTime.Now.AddSeconds(20);
+            var (status, _) = Update(new User(), Firmware("beaver3mp.bin", 700), f => Ended(f) || DateTime.Now > until);
+            Assert.Equal("Firmware updated successfully !!!", status);
+        }
+        Assert.Contains("firmware received: 700 bytes", controller.Log);
+    }
+
+    [Fact]
     public void AsksBeforeAFileOfAnotherProductAndStopsOnNo()
     {
         controller = new Controller(Port);
@@ -131,5 +148,37 @@ public class FirmwareUpdateTests : IDisposable
         Assert.True(reenabled);
         Assert.Equal(new[] { "Can't connect with your device - please check the connection settings" }, user.Messages);
         Assert.False(Application.OpenForms.OfType<FormFirmwareUpdate>().Any());
+    }
+}
+
+// Between the driver and the stand-in on UDP: each message of the device reaches the driver with "\r\n" in front.
+sealed class LineEndInFront : IDisposable
+{
+    readonly UdpClient near, far = new UdpClient();
+
+    public LineEndInFront(int port, int devicePort)
+    {
+        near = new UdpClient(new IPEndPoint(IPAddress.Loopback, port));
+        far.Connect("127.0.0.1", devicePort);
+        IPEndPoint driver = null;
+        Pass(() => { byte[] data = near.Receive(ref driver); far.Send(data, data.Length); });
+        Pass(() =>
+        {
+            IPEndPoint from = null;
+            byte[] data = new byte[] { 13, 10 }.Concat(far.Receive(ref from)).ToArray();
+            near.Send(data, data.Length, driver);
+        });
+    }
+
+    static void Pass(Action one) => new Thread(() =>
+    {
+        try { while (true) one(); }
+        catch (Exception) { }                   // closed
+    }) { IsBackground = true }.Start();
+
+    public void Dispose()
+    {
+        near.Close();
+        far.Close();
     }
 }
