@@ -87,9 +87,11 @@ public class FocuserTests : IDisposable
             Find<CheckBox>(f).Checked = false;
             Find<Button>(f, "CANCEL").PerformClick();
         });
+        var ports = new HashSet<string>(SerialPort.GetPortNames().Select(p => p.ToUpperInvariant()));
         new Focuser().SetupDialog();
         Assert.Equal("COM32", first);
-        Assert.Subset(new HashSet<string>(offered), new HashSet<string>(SerialPort.GetPortNames().Select(p => p.ToUpperInvariant())));
+        ports.IntersectWith(SerialPort.GetPortNames().Select(p => p.ToUpperInvariant()));   // those there all along
+        Assert.Subset(new HashSet<string>(offered), ports);
         Assert.Equal("COM32 True", shown);
         Assert.Equal("COM32", Stored("COM Port"));
         Assert.Equal("True", Stored("Trace Level"));
