@@ -37,7 +37,7 @@ static partial class Alone
             while (true)
             {
                 Thread.Sleep(100);
-                foreach (Form box in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm").ToList())
+                foreach (Form box in Forms().Where(f => f.GetType().Name == "MessageBoxForm"))
                 {
                     string text = (string)box.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(box);
                     lock (Boxes) Boxes.Add(text ?? box.Text);
@@ -79,12 +79,20 @@ static partial class Alone
         }
     }
 
+    // The open windows: a copy that met a window opening or closing on another thread is taken again.
+    static List<Form> Forms()
+    {
+        while (true)
+            try { return Application.OpenForms.Cast<Form>().ToList(); }
+            catch (InvalidOperationException) { }
+    }
+
     // The window of this name, once it is shown (null if none is within the seconds given).
     public static Form Shown(string name, int seconds = 5)
     {
         for (int i = 0; i < seconds * 10; i++, Thread.Sleep(100))
         {
-            Form form = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Name == name);
+            Form form = Forms().FirstOrDefault(f => f.Name == name);
             if (form != null) return form;
         }
         return null;
