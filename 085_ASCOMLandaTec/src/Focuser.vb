@@ -295,7 +295,7 @@ Public Class Focuser
             fillbuffer(dir, msb, lsb, speed)
             ' A failed write is treated as a lost handle. The device is enumerated and opened
             ' again and the write is retried once. If the unit is gone, the link is marked
-            ' down and Move returns without moving.
+            ' down and Move raises an error without moving.
             Try
                 HidDevice.Write(BufferOut)
             Catch ex As Exception
@@ -304,6 +304,7 @@ Public Class Focuser
                 If HidDeviceList.Length = 0 Then
                     consts.LinkStatus = False
                     ascomProfile.WriteValue(s_csDriverID, "IsMoving", "0")
+                    Err.Raise(vbObjectError + myErr_COULD_NOT_MOVE, consts.ERR_SOURCE, "No LandaTec Unit Detected.")
                     Return
                 End If
                 HidDevice = HidDeviceList(0)
@@ -643,8 +644,8 @@ Public Class Focuser
                 HidDeviceList = HidDevices.Enumerate(VendorID, ProductID)
                 If HidDeviceList.Length = 0 Then
                     consts.LinkStatus = False
-                    ' No unit found: the link is marked down and the property returns its
-                    ' default of 0.
+                    ' No unit found: the link is marked down and an error is raised.
+                    Err.Raise(vbObjectError + myErr_NO_TEMP, consts.ERR_SOURCE, "No LandaTec Unit Detected.")
                     Exit Property
                 End If
                 HidDevice = HidDeviceList(0)

@@ -121,10 +121,11 @@ Public Class FocuserTests
         Assert.EndsWith("position 200", Line(1))
         Assert.Equal(-10.125, drv.Temperature)
         StopDevice()
-        drv.Move(6000)
+        Assert.Equal("No LandaTec Unit Detected.", Assert.ThrowsAny(Of Exception)(Sub() drv.Move(6000)).Message)
         Assert.False(drv.Connected)
         Assert.False(drv.IsMoving)
         Assert.Equal(5400, drv.Position)
+        Assert.Equal("No LandaTec Unit Detected.", Assert.ThrowsAny(Of Exception)(Function() drv.Temperature).Message)
         Assert.Equal("No LandaTec Unit Detected.", Assert.ThrowsAny(Of Exception)(Sub() drv.Connected = True).Message)
     End Sub
 
