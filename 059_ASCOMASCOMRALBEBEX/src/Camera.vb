@@ -328,10 +328,11 @@ Public Class Camera
         Set(ByVal Value As Boolean)
             If Not Value Then
                 ' Disconnecting puts the device back to 8 bits, speed 0 and the full 1280x960
-                ' frame before marking it disconnected.
+                ' frame and closes it before marking it disconnected.
                 MELRODOR5IIDLL.SetBit(8)
                 MELRODOR5IIDLL.SetSpeed(0)
                 MELRODOR5IIDLL.SetFrame(1280, 960, 0, 0)
+                MELRODOR5IIDLL.closeUSB()
 
                 MELRODOR5IIDLL.m_frmSetup.Hide()
                 m_bConnected = False
@@ -354,9 +355,12 @@ Public Class Camera
                     ' frame checks and cropping use these sizes.
                     m_iCameraXSize = 640
                     m_iCameraYSize = 480
-                    m_iCameraXSizeBinned = m_iCameraXSize
-                    m_iCameraYSizeBinned = m_iCameraYSize
+                Else
+                    m_iCameraXSize = 1280
+                    m_iCameraYSize = 960
                 End If
+                m_iCameraXSizeBinned = m_iCameraXSize
+                m_iCameraYSizeBinned = m_iCameraYSize
 
                 Dim i As Integer
                 i = MELRODOR5IIDLL.openUSB(0)
@@ -522,8 +526,14 @@ Public Class Camera
                 GenEx("No Data Available", -2147220477)
             End If
             Dim iarr(m_iNumX - 1, m_iNumY - 1) As Object
+            ' A 12-bit frame holds two bytes a pixel and an 8-bit one a byte, binned here as in
+            ' ImageArray.
+            Dim bpp As Integer = If(MELRODOR5IIDLL.m_frmSetup.CheckBox1.Checked, 2, 1)
             Dim bb(2457600) As Byte
-            MELRODOR5IIDLL.getFrameData(bb(0), 2457600)
+            MELRODOR5IIDLL.getFrameData(bb(0), 1228800 * bpp)
+            If bpp = 1 And MELRODOR5IIDLL.m_frmSetup.CheckBox2.Checked Then
+                MELRODOR5IIDLL.Bin2x2(bb(0), 8, 1280, 960)
+            End If
 
 
             Dim i, j, k As Integer
@@ -532,8 +542,8 @@ Public Class Camera
             j = 0
             For i = 0 To m_iNumY - 1
                 Dim start As Integer
-                start = ((i + m_iStartY) * m_iCameraXSizeBinned + m_iStartX) * 2
-                For k = start To start + m_iNumX * 2 - 1
+                start = ((i + m_iStartY) * m_iCameraXSizeBinned + m_iStartX) * bpp
+                For k = start To start + m_iNumX * bpp - 1
                     bb(j) = bb(k)
                     j = j + 1
                 Next
@@ -543,10 +553,10 @@ Public Class Camera
             j = 0
             For i = 0 To m_iNumY - 1
                 For k = 0 To m_iNumX - 1
-                    ' Two bytes make one value with the first byte high: 0x01 then 0x02 gives
-                    ' 258.
-                    iarr(k, i) = bb(j) * 256 + bb(j + 1)
-                    j = j + 2
+                    ' In 12-bit mode two bytes make one value with the first byte high: 0x01
+                    ' then 0x02 gives 258.
+                    iarr(k, i) = If(bpp = 2, bb(j) * 256 + bb(j + 1), CInt(bb(j)))
+                    j = j + bpp
                 Next
             Next
 

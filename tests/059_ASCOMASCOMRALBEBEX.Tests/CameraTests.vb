@@ -69,6 +69,9 @@ Public Class CameraTests
         img = Expose(0.2)
         Assert.Equal(Level(100, 11, 200) \ 16, img(0, 0))
         Assert.Equal(Level(299, 110, 200) \ 16, img(199, 99))
+        Dim pixels = CType(cam.ImageArrayVariant, Object(,))
+        Assert.Equal(img(0, 0), CInt(pixels(0, 0)))
+        Assert.Equal(img(199, 99), CInt(pixels(199, 99)))
     End Sub
 
     <Fact>
@@ -101,6 +104,12 @@ Public Class CameraTests
         cam.NumY = 480
         Dim img = Expose(0.2)
         Assert.Equal((Level(2, 2, 200) \ 16 + Level(3, 2, 200) \ 16 + Level(2, 3, 200) \ 16 + Level(3, 3, 200) \ 16) \ 4, img(1, 1))
+        Assert.Equal(img(1, 1), CInt(CType(cam.ImageArrayVariant, Object(,))(1, 1)))
+        cam.Connected = False
+        profile.WriteValue(Id, "Bin2x2", "false", "")
+        cam.Connected = True
+        Assert.Equal(1280, cam.CameraXSize)
+        Assert.Equal(960, cam.CameraYSize)
     End Sub
 
     <Fact>
@@ -129,6 +138,14 @@ Public Class CameraTests
         cam.AbortExposure()
         Assert.True(cam.ImageReady)
         Assert.InRange(CType(cam.ImageArray, Integer(,))(0, 0), Level(0, 0, 400) \ 16, Level(0, 0, 1000) \ 16)
+    End Sub
+
+    <Fact>
+    Public Sub DisconnectingClosesTheCamera()
+        cam.Connected = True
+        cam.StartExposure(10, True)
+        cam.Connected = False
+        Assert.Equal(CameraStates.cameraIdle, cam.CameraState)
     End Sub
 
     <Fact>
