@@ -921,6 +921,7 @@ namespace ASCOM.AVT
                 UniCamera[] CamInfos = AlliedVisionTech.UniControlNet.UniControl.GetCameras();
                 // open camera
                 Cam = CamInfos[CameraIndex];
+                Cam.Open();
 
                 // get parameters
                 m_GetCameraParameters(CameraIndex);
@@ -1081,14 +1082,14 @@ namespace ASCOM.AVT
         }
 
         /// <summary>
-        /// The closing event clears m_open before the check below, so IsOpen() is always false here
-        /// and Cam.Close() is not reached.
+        /// The closing event clears m_open, so whether the camera was open is read before it.
         /// </summary>
         public override void Close()
         {
+            bool wasOpen = IsOpen();
             OnDeviceClosingEvent();
 
-            if (IsOpen())
+            if (wasOpen)
             {
                
                 Cam.Close();
@@ -1148,9 +1149,8 @@ namespace ASCOM.AVT
         {
 
 
-            // This branch is taken when no worker is flagged as running. Grab never clears
-            // m_grabThreadRun, so after a grab has started the else branch is normally the one
-            // used.
+            // This branch is taken when no worker is flagged as running. Grab clears
+            // m_grabThreadRun when it ends, so the else branch is used only while a worker runs.
             if (m_open && !m_grabThreadRun)
             {
                 // We are not set up for continuous grabbing but a grab is in progress
@@ -1598,6 +1598,8 @@ namespace ASCOM.AVT
                 }
 
                 CameraDownloadingEvent();
+                // The grab is done, so a new one may be started from here on.
+                m_grabThreadRun = false;
                 this.ImageReadyEvent();
                 // ImageReady is set only after the image array is fully filled and the events have
                 // been raised.
@@ -1623,6 +1625,7 @@ namespace ASCOM.AVT
 
                     }
 
+                    m_grabThreadRun = false;
                     OnGrabbingStoppedEvent();
                     return;
                 }

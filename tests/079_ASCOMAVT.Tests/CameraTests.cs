@@ -104,6 +104,11 @@ public class CameraTests : IDisposable
         camera.Connected = false;
         Assert.False(camera.Connected);
         Assert.Throws<ASCOM.NotConnectedException>(() => camera.CommandString("x", false));
+        var unit = AlliedVisionTech.UniControlNet.UniControl.GetCameras()[0];    // closed in the camera's library too
+        Assert.Throws<System.InvalidOperationException>(() => unit.GetFeatureValue(AlliedVisionTech.UniControlNet.enUniFeature.UniFeatureGain));
+        camera.Connected = true;                                            // and opened again
+        camera.Gain = 20;
+        Assert.Equal(20, camera.Gain);
     }
 
     [Fact]
@@ -165,6 +170,18 @@ public class CameraTests : IDisposable
         camera.Connected = false;
         camera.Connected = true;                                            // connecting starts again unbinned
         Assert.Equal(new[] { 1, 1280 }, new[] { camera.BinX, camera.NumX });
+    }
+
+    [Fact]
+    public void ContinuousShotStartsAgainAfterAFinishedGrab()
+    {
+        Connect();
+        var first = Expose(0.2);
+        object cameras = typeof(Camera).GetField("Cameras", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(camera);
+        cameras.GetType().GetMethod("ContinuousShot").Invoke(cameras, null);      // the camera layer's own call
+        for (int i = 0; i < 100 && camera.ImageArray == first; i++) Thread.Sleep(50);
+        Assert.NotSame(first, camera.ImageArray);
+        cameras.GetType().GetMethod("Stop").Invoke(cameras, null);
     }
 
     [Fact]
