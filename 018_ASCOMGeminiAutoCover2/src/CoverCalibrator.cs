@@ -735,8 +735,7 @@ namespace ASCOM.GeminiAutoCover2
             if (configReady == 0)
             {
                 MessageBox.Show("Please configure the postion of cover in GeminiConsole first! \n����GeminiConsole�����ÿ���λ�ã�");
-                coverStatus = 0;
-                return;
+                throw new DriverException("ERROR 05: Cover position not configured");
             }
             else
             {
@@ -780,8 +779,7 @@ namespace ASCOM.GeminiAutoCover2
             if (configReady == 0)
             {
                 MessageBox.Show("Please configure the postion of cover in GeminiConsole first! \n����GeminiConsole�����ÿ���λ�ã�");
-                coverStatus = 1;
-                return;
+                throw new DriverException("ERROR 06: Cover position not configured");
             }
             else
             {

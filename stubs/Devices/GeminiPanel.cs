@@ -2,7 +2,8 @@
 // their ">X#" serial commands (each sent as a line) from a small state: a cover that opens and closes, a light and the
 // brightness that it keeps. A reply is "*" + the command letter + value + "#"; L, D, B, T, Y and X get none.
 // Model: std ("*HGeminiFlatPanel", firmware 402), pro ("*HGeminiFlatPanelPro", 103) or lite ("*HGeminiFlatPanelLite",
-// 203, no cover); a second argument sets another firmware number.
+// 203, no cover); a second argument sets another firmware number, a third, "unset", a cover whose open and closed
+// positions are not set yet (">A#" answers "*A0Ready#").
 //   socat pty,raw,echo=0,link=/tmp/ttyGemini EXEC:"mono bin/Devices.exe geminipanel std"
 using System.Threading;
 
@@ -17,7 +18,7 @@ namespace Devices
         {
             string model = args.Length > 0 ? args[0] : "std";
             string firmware = args.Length > 1 ? args[1] : model == "pro" ? "103" : model == "lite" ? "203" : "402";
-            bool pro = model == "pro", lite = model == "lite";
+            bool pro = model == "pro", lite = model == "lite", unset = args.Length > 2 && args[2] == "unset";
             Text.Serve('#', line =>
             {
                 string command = line.Trim();
@@ -28,7 +29,7 @@ namespace Devices
                 {
                     case 'H': value = "GeminiFlatPanel" + (pro ? "Pro" : lite ? "Lite" : ""); break;
                     case 'V': value = firmware; break;
-                    case 'A' when !lite: value = "1Ready"; break;
+                    case 'A' when !lite: value = (unset ? "0" : "1") + "Ready"; break;
                     case 'S':
                         // lite: light; pro: motor M light L cover C; std: two fields, then motor, light, cover
                         value = lite ? light.ToString() : pro ? "0M" + light + "L" + cover + "C" : "000" + light + cover;

@@ -137,6 +137,21 @@ public class CoverCalibratorTests : IDisposable
     }
 
     [Fact]
+    public void LeavesTheCoverAloneWhileItsPositionIsNotSet()
+    {
+        Start("std 402 unset");
+        panel.Connected = true;
+        WithWindows(f => f.Close(), () => Assert.Throws<DriverException>(() => panel.OpenCover()));
+        Assert.Equal(CoverStatus.Closed, panel.CoverState);   // not Moving for ever
+        panel.GetResponse(">O#", 65000);                      // opened at the panel
+        panel.Connected = false;
+        panel.Connected = true;
+        WithWindows(f => f.Close(), () => Assert.Throws<DriverException>(() => panel.CloseCover()));
+        Assert.Equal(CoverStatus.Open, panel.CoverState);     // not Closed while it is open
+        Assert.DoesNotContain(">C#", Received());
+    }
+
+    [Fact]
     public void CalibratorSetsBrightnessAndTurnsOffOutOfRange()
     {
         Start("std");
