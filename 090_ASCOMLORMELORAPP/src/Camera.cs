@@ -275,7 +275,7 @@ namespace ASCOM.LORMELOR.APP
 
                     tl.LogMessage("Connected Set", "Starting UI thread");
                     // The UI thread is created only if no window exists yet. The loop below blocks
-                    // until UiThread has assigned UI.
+                    // until UiThread has assigned UI, or until that thread has ended without a window.
                     if (UI == null)
                     {
                         tl.LogMessage("Connected Set", "Start waiting for UI form to be created");
@@ -286,11 +286,12 @@ namespace ASCOM.LORMELOR.APP
                         UiTh.SetApartmentState(ApartmentState.STA);
                         UiTh.Start();
                         tl.LogMessage("Connected Set", "UI thread started OK");
-                        while (UI == null)
+                        while (UI == null && UiTh.IsAlive)
                         {
                             tl.LogMessage("Connected Set", "Waiting for UI to be created");
                             System.Threading.Thread.Sleep(100);
                         }
+                        if (UI == null) throw new InvalidOperationException("The main window could not be created");
                         tl.LogMessage("Connected Set", "UI created OK");
                     }
                     tl.LogMessage("Connected Set", "Showing UI - UI is nothing " + (UI == null).ToString());
@@ -1669,9 +1670,8 @@ namespace ASCOM.LORMELOR.APP
                 {
                     System.Windows.MessageBox.Show(ex.ToString());
                     tl.LogMessage("UiThread", "Exception: " + ex.ToString());
-                    // After the error is shown and logged, the exception is rethrown. The finally
-                    // block still clears UI first.
-                    throw;
+                    // After the error is shown and logged, the thread ends with UI null, which
+                    // ends the connect loop.
                 }
                 finally
                 {
