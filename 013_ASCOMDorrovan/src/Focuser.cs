@@ -233,10 +233,10 @@ namespace ASCOM.Dorrovan
                 {
                     bool isConnected;
                     // Each driver instance has one entry in the shared connections map, keyed by
-                    // its own connectionId. Once the entry exists, a later set only forwards an
-                    // actual change to the shared mount connection, and returns before the device
-                    // check and limit read below.
-                    if (DorrovanMount.connections.TryGetValue(this.connectionId, out isConnected))
+                    // its own connectionId. While the entry reads connected, or when disconnecting,
+                    // a set only forwards an actual change to the shared mount connection, and
+                    // returns before the device check and limit read below.
+                    if (DorrovanMount.connections.TryGetValue(this.connectionId, out isConnected) && isConnected || !value)
                     {
                         if (isConnected != value)
                         {
@@ -248,10 +248,9 @@ namespace ASCOM.Dorrovan
                         return;
                     }
 
-                    // From here on runs only the first time this instance sets Connected. The
-                    // device check and limit read happen once per instance, not on every
-                    // reconnect.
-                    DorrovanMount.connections.TryAdd(connectionId, value);
+                    // From here on runs each time this instance connects, so the device check and
+                    // limit read happen on every connect.
+                    DorrovanMount.connections[connectionId] = value;
                     Log.LogMessageFormat("Focuser", "Connect connection {0} added", connectionId);
 
                     DorrovanMount.Connected = value;
@@ -282,7 +281,7 @@ namespace ASCOM.Dorrovan
                     // steps apart. For example, low 500 and high 1400 is a span of 900, so it is
                     // not calibrated and Move will refuse.
                     isCalibrated = high > 0 && low > 0 && high - low > 1000;
-                    // Limits are always taken from the device on first connect. The profile is
+                    // Limits are always taken from the device on connect. The profile is
                     // rewritten only when they differ from the stored values.
                     if (high != maxStep || low != minStep)
                     {

@@ -107,5 +107,17 @@ public class FocuserTests : IDisposable
         var ex = Assert.Throws<DriverException>(() => focuser.Connected = true);
         Assert.Equal("Focuser not found", ex.Message);
         Assert.False(focuser.Connected);                            // the mount's link is dropped too
+        Mount.Stop(device);
+        device = Mount.Start();                                     // the focuser plugged in, then connected again
+        focuser.Connected = true;
+        MoveAndWait(30000);
+    }
+
+    [Fact]
+    public void ConnectsAfterAFirstDisconnect()
+    {
+        focuser.Connected = false;
+        focuser.Connected = true;
+        MoveAndWait(30000);
     }
 }
