@@ -330,24 +330,27 @@ namespace ASCOM.SydeLio
                     tl.LogMessage ("Connected Syncing", "Starting Sync" + comPort);
                     // Each probe sends "> 0" to "> 4" and waits up to ReadTimeout (1000 ms) for
                     // the echo; a TimeoutException here is not caught and leaves the set accessor.
-                    for (int i = 0; i < 5; i++)
+                    lock (_SerialLock)
                     {
-                        _Port.WriteLine ("> " + i);
-                        string s = _Port.ReadLine ();
-                        tl.LogMessage ("Connected Syncing", string.Format ("Syncing {0}, RX:{1} ,Port: {2}", i, s, comPort));
-
-                        // ReadLine strips the "\r" NewLine, so the echo is i alone; if none of the
-                        // five tries match, the loop still ends and the connection stays marked as
-                        // connected.
-                        if (s.Equals (i.ToString ()))
+                        for (int i = 0; i < 5; i++)
                         {
-                            tl.LogMessage ("Connected Syncing", "Sync Successful" + comPort);
-                            break;
-                        }
+                            _Port.WriteLine ("> " + i);
+                            string s = _Port.ReadLine ();
+                            tl.LogMessage ("Connected Syncing", string.Format ("Syncing {0}, RX:{1} ,Port: {2}", i, s, comPort));
 
-                        // Ensure the buffers are clear before we repeat the loop
-                        _Port.DiscardInBuffer ();
-                        _Port.DiscardOutBuffer ();
+                            // ReadLine strips the "\r" NewLine, so the echo is i alone; if none of the
+                            // five tries match, the loop still ends and the connection stays marked as
+                            // connected.
+                            if (s.Equals (i.ToString ()))
+                            {
+                                tl.LogMessage ("Connected Syncing", "Sync Successful" + comPort);
+                                break;
+                            }
+
+                            // Ensure the buffers are clear before we repeat the loop
+                            _Port.DiscardInBuffer ();
+                            _Port.DiscardOutBuffer ();
+                        }
                     }
 
                     // Fills the cached state at once rather than up to a second later when the
@@ -431,7 +434,7 @@ namespace ASCOM.SydeLio
                     string rx = CommandString ("VER", false);
 
                     double version;
-                    if (double.TryParse (rx, out version))
+                    if (double.TryParse (rx, NumberStyles.Float | NumberStyles.AllowThousands, new CultureInfo ("en-US"), out version))
                         _Version = version;
                 }
             }

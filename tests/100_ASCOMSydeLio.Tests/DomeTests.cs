@@ -1,6 +1,9 @@
 using System;
+using System.Collections.Generic;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
+using System.IO.Ports;
 using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
@@ -21,6 +24,7 @@ public class DomeTests : IDisposable
     readonly string port = "/tmp/ttySydeLio100Test" + Process.GetCurrentProcess().Id;
     readonly string profile = Path.Combine(Path.GetTempPath(), "sydelio-" + Guid.NewGuid());
     Process socat;
+    SerialPort device;
     Dome dome;
 
     public DomeTests()
@@ -31,7 +35,8 @@ public class DomeTests : IDisposable
     public void Dispose()
     {
         if (dome != null) { dome.Connected = false; dome.Dispose(); }
-        if (socat != null) { socat.Kill(); socat.WaitForExit(); File.Delete(port); }
+        if (socat != null) { socat.Kill(); socat.WaitForExit(); File.Delete(port); File.Delete(port + "-dome"); }
+        if (device != null) device.Close();
         if (Directory.Exists(profile)) Directory.Delete(profile, true);
     }
 
@@ -45,6 +50,25 @@ public class DomeTests : IDisposable
         new Profile { DeviceType = "Dome" }.WriteValue(Id, "COM Port", port);
         dome = new Dome();
         dome.Connected = true;
+    }
+
+    // A dome that the test plays itself on the other end of a pseudo-terminal pair: it keeps each line the driver
+    // sends, in turn, and answers it with reply(line).
+    List<string> Play(Func<string, string> reply)
+    {
+        File.Delete(port);
+        socat = Process.Start(new ProcessStartInfo("socat", "pty,raw,echo=0,link=" + port + " pty,raw,echo=0,link=" + port + "-dome") { UseShellExecute = false });
+        for (int i = 0; i < 100 && !(File.Exists(port) && File.Exists(port + "-dome")); i++) Thread.Sleep(50);
+        var heard = new List<string>();
+        device = new SerialPort(port + "-dome", 115200) { NewLine = "\r" };
+        device.Open();
+        new Thread(() =>
+        {
+            try { while (true) { string line = device.ReadLine(); lock (heard) heard.Add(line); device.WriteLine(reply(line)); } }
+            catch (Exception) { }                      // the link is closed at the end of the test
+        }) { IsBackground = true }.Start();
+        new Profile { DeviceType = "Dome" }.WriteValue(Id, "COM Port", port);
+        return heard;
     }
 
     static void WaitFor(Func<bool> done, int seconds = 10)
@@ -206,5 +230,31 @@ public class DomeTests : IDisposable
         dome.CommandBlind("GO 10");
         Poll();
         Assert.True(dome.Slewing);
+    }
+
+    [Fact]
+    public void ThePollWaitsForTheConnectHandshake()
+    {
+        // The dome answers each sync probe late and not with its echo, so the five probes outlast a tick of the timer.
+        var heard = Play(line => { if (line.StartsWith(">")) Thread.Sleep(400); return "ERR"; });
+        dome = new Dome();
+        dome.Connected = true;
+        lock (heard) Assert.Equal(new[] { "> 0", "> 1", "> 2", "> 3", "> 4" }, heard.Take(5).ToArray());
+    }
+
+    [Fact]
+    public void OldFirmwareGetsTheShortStatusWhereTheDecimalSeparatorIsAComma()
+    {
+        var heard = Play(line => line == "VER" ? "1.40" : line.StartsWith("> ") ? line.Substring(2) : "0");
+        CultureInfo.DefaultThreadCurrentCulture = new CultureInfo("de-DE");    // the timer's threads read the version
+        try
+        {
+            dome = new Dome();
+            dome.Connected = true;
+            WaitFor(() => { lock (heard) return heard.Contains("VER"); });
+            Poll();
+        }
+        finally { CultureInfo.DefaultThreadCurrentCulture = null; }
+        lock (heard) Assert.Equal("V", heard.Skip(heard.IndexOf("VER") + 1).First(line => line.StartsWith("V")));
     }
 }
