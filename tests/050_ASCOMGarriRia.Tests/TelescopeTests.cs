@@ -10,6 +10,7 @@ using System.Threading;
 using System.Windows.Forms;
 using ASCOM;
 using ASCOM.DeviceInterface;
+using ASCOM.GarriRia.Connection;
 using ASCOM.GarriRia.Telescope;
 using ASCOM.Utilities;
 using Xunit;
@@ -203,6 +204,32 @@ public class TelescopeTests : IDisposable
         Thread.Sleep(500);
         Assert.False(scope.IsPulseGuiding);
         Assert.Throws<InvalidValueException>(() => scope.PulseGuide(GuideDirections.guideEast, 5));
+    }
+
+    [Fact]
+    public void TcpTimedCommandAfterAFailureWaitsItsOwnTimeout()
+    {
+        var listener = new TcpListener(IPAddress.Loopback, 0);
+        listener.Start();
+        var unit = new Thread(() =>
+        {
+            Socket first = listener.AcceptSocket();      // its command gets no reply
+            first.Receive(new byte[64]);
+            Socket second = listener.AcceptSocket();     // the reconnect
+            second.Receive(new byte[64]);
+            Thread.Sleep(1500);                          // past the default 500 ms, within the call's 5 s
+            second.Send(Encoding.ASCII.GetBytes("$WFAPL=Observatory\r\n"));
+            first.Close();
+            second.Close();
+        }) { IsBackground = true };
+        unit.Start();
+        var tcp = new TcpConnection(new ConnectionParam { type = ConnectionType.TCP, ipAddress = "127.0.0.1", port = ((IPEndPoint)listener.LocalEndpoint).Port });
+        Assert.True(tcp.StartConnection());
+        Assert.Null(tcp.SendCommand("$SYVER?\r\n"));    // no reply: the link is marked down
+        Assert.False(tcp.IsConnected());
+        Assert.Equal("$WFAPL=Observatory\r\n", tcp.SendCommand("$WFAPL?\r\n", 5000));
+        tcp.StopConnection();
+        listener.Stop();
     }
 
     [Fact]

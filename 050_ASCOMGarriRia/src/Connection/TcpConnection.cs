@@ -93,11 +93,11 @@ namespace ASCOM.GarriRia.Connection
             {
                 return null;
             }
-            _socket.ReceiveTimeout = timeout;
             TelescopeHardware.LogMessage("DEBUG", "TCPConnection Send:" + query.Replace("\r\n", string.Empty));
             try
             {
                 if (!_isConnedted) if (!StartConnection()) throw new System.TimeoutException();
+                _socket.ReceiveTimeout = timeout;
                 byte[] sendBytes = System.Text.Encoding.ASCII.GetBytes(query);
                 _socket.Send(sendBytes);
                 byte[] recvBytes = new byte[512];
