@@ -994,9 +994,7 @@ namespace ASCOM.StarBookTen
                         {
                             try
                             {
-                                // This parse uses the current culture, unlike the invariant
-                                // parsing used elsewhere.
-                                ver = (int)(double.Parse(strings[1]) * 100);
+                                ver = (int)(double.Parse(strings[1], CultureInfo.InvariantCulture) * 100);
                                 bRet = true;
                             }
                             catch

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -119,6 +120,20 @@ public class TelescopeTests : IDisposable
         Assert.Equal(EquatorialCoordinateType.equTopocentric, next.EquatorialSystem);
         next.Connected = false;
         Assert.False(next.Connected);
+    }
+
+    [Fact]
+    public void ReadsTheFirmwareVersionWhereTheDecimalSeparatorIsAComma()
+    {
+        CultureInfo culture = Thread.CurrentThread.CurrentCulture;
+        Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+        try
+        {
+            int ver = 0;
+            Assert.True(new HttpCom { strUrl = url }.GetFirmewareVersion(ref ver));   // VERSION=3.20
+            Assert.Equal(320, ver);
+        }
+        finally { Thread.CurrentThread.CurrentCulture = culture; }
     }
 
     [Fact]
