@@ -397,6 +397,7 @@ namespace ASCOM.ArcoEsatto
                 {
                     System.Windows.Forms.MessageBox.Show($"JALLETIX ASCOM Focuser error connection: {ex}", "Please check your device", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error);
                     tl.LogMessage("Serial port error", ex.Message);
+                    De_initSerial(isSec);
                     throw new HelperException("ex:" + ex.Message);
                 }
 
@@ -1150,8 +1151,8 @@ namespace ASCOM.ArcoEsatto
 
         /// <summary>
         /// Connecting runs the shared COM connect, then enables ARCO, checks calibration, and if
-        /// the position is out of range asks the user before sending a goto. Disconnecting only
-        /// clears the rotator flag and leaves the port open for the focuser.
+        /// the position is out of range asks the user before sending a goto. Disconnecting clears
+        /// the rotator flag and leaves the port open only while the focuser is connected.
         /// </summary>
         public static void ConnectRotator(bool connect, bool isSec)
         {
@@ -1181,7 +1182,9 @@ namespace ASCOM.ArcoEsatto
             {
                 if (isSec) isSecondaryRotatorConnected = false;
                 else isRotatorConnected = false;
-                tl.LogMessage(rot(isSec) + "/Connected-set", "disconnecting only rotator (not COM)");
+                bool focConn = isSec ? isSecondaryFocuserConnected : isFocuserConnected;
+                tl.LogMessage(rot(isSec) + "/Connected-set", focConn ? "disconnecting only rotator (not COM)" : "disconnecting rotator and COM");
+                if (!focConn) Com_SetConnected(false, isSec);
             }
         }
 

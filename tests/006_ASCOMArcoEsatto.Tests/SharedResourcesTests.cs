@@ -1,3 +1,5 @@
+using System.Diagnostics;
+using System.IO;
 using System.Threading;
 using ASCOM.Astrometry.AstroUtils;
 using ASCOM.ArcoEsatto;
@@ -41,6 +43,10 @@ public class SharedResourcesTests
             SharedResources.ConnectFocuser(false, true);                     // the port goes for both
             Assert.False(SharedResources.Rotator_GetConnected(true));
             Assert.False(SharedResources.SecondarySerial.IsOpen);
+
+            SharedResources.ConnectRotator(true, true);                      // the rotator alone
+            SharedResources.ConnectRotator(false, true);
+            Assert.False(SharedResources.SecondarySerial.IsOpen);
         }
     }
 
@@ -53,6 +59,30 @@ public class SharedResourcesTests
             Assert.Throws<HelperException>(() => SharedResources.ConnectFocuser(true, true));
             Assert.False(SharedResources.isSecondaryFocuserConnected);
             Assert.Single(user.Messages);
+        }
+    }
+
+    [Fact]
+    public void ADeviceThatDoesNotAnswerIsLeftClosed()
+    {
+        File.Delete(Box.Secondary);
+        var silent = Process.Start(new ProcessStartInfo("socat", "pty,raw,echo=0,link=" + Box.Secondary + " SYSTEM:\"cat >/dev/null\"") { UseShellExecute = false });
+        for (int i = 0; i < 100 && !File.Exists(Box.Secondary); i++) Thread.Sleep(50);
+        try
+        {
+            using (new User())
+            {
+                ASCOM.ArcoEsatto.Properties.Settings.Default.COMportSecondary = Box.Secondary;
+                Assert.Throws<HelperException>(() => SharedResources.ConnectFocuser(true, true));   // the model query times out
+                Assert.False(SharedResources.SecondarySerial.IsOpen);
+            }
+        }
+        finally
+        {
+            SharedResources.De_initSerial(true);
+            silent.Kill();
+            silent.WaitForExit();
+            File.Delete(Box.Secondary);
         }
     }
 
