@@ -325,10 +325,10 @@ namespace ASCOM.ArcoEsatto
                 }
                 else
                 {
-                    // The shared serial link stays open because other users of SharedResources may
-                    // still need it. Only this rotator's flag is cleared.
+                    // The shared serial link stays open only while the focuser still needs it.
                     SharedResources.isRotatorConnected = false;
                     SharedResources.tl.LogMessage("Rotator/Connected-set", "disconnecting only rotator (not COM)");
+                    if (!SharedResources.isFocuserConnected) SharedResources.Com_SetConnected(false, false);
                 }
 
             }

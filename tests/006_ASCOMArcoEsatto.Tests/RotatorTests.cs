@@ -53,9 +53,9 @@ public class RotatorTests
             rotator.Reverse = false;
             Assert.False(rotator.Reverse);
 
-            rotator.Connected = false;                         // only the rotator: the port stays open
+            rotator.Connected = false;                         // no focuser: the port closes too
             Assert.False(rotator.Connected);
-            Assert.True(SharedResources.PrimarySerial.IsOpen);
+            Assert.False(SharedResources.PrimarySerial.IsOpen);
             Assert.Throws<NotConnectedException>(() => rotator.Halt());
         }
     }
