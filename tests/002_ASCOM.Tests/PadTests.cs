@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.Linq;
 using System.Text.RegularExpressions;
 using System.Threading;
@@ -35,7 +36,9 @@ public class PadTests
     [Fact]
     public void OpensThePadAndMovesThroughTheDriver() => Pad.Run("", () =>
     {
+        Control.CheckForIllegalCrossThreadCalls = true;         // as under a debugger: a control used off its thread throws
         Driver focuser = Connect();
+        Pad.WaitFor(() => (double)Pad.Window.Invoke((Func<double>)(() => Pad.Window.Opacity)) == 1, "pad shown");
         Pad.WaitFor(() => Pad.Text("lbID") == "Serial No: SY200417", "serial number shown");
         Assert.True(Pad.Get<Control>("btnSetLimitPos").Enabled);
         Assert.Equal(21.5, focuser.Temperature);
@@ -58,6 +61,17 @@ public class PadTests
         Assert.InRange(Settled(), -4000 + 1, 3000 - 1);
         focuser.Connected = false;
     }, device => Assert.Equal(1, Count(device, ":L3000#")));
+
+    [Fact]
+    public void ReadsTheDottedReadingsWhereTheCultureWritesAComma() => Pad.Run("", () =>
+    {
+        CultureInfo.DefaultThreadCurrentCulture = CultureInfo.GetCultureInfo("de-DE");
+        Driver focuser = Connect();
+        Pad.WaitFor(() => Pad.Text("LabelTempNum") == "21,50", "temperature shown");
+        Assert.Equal(21.5, focuser.Temperature);
+        Assert.Equal(45, Driver.humidity);
+        focuser.Connected = false;
+    });
 
     [Fact]
     public void JogsStopsHomesAndSendsFromThePad() => Pad.Run("", () =>

@@ -4,6 +4,7 @@ using ASCOM.LocalServer;
 using System;
 using System.ComponentModel;
 using System.Drawing;
+using System.Globalization;
 using System.IO;
 using System.IO.Ports;
 using System.Threading;
@@ -344,7 +345,7 @@ namespace ASCOM.SytedorFD_v2
         {
             Task.Run(async () =>
             {
-                await FD_Command(":s" + velo.ToString() + "#");
+                await FD_Command(":s" + velo.ToString(CultureInfo.InvariantCulture) + "#");
             }).Wait();
 
             return Task.CompletedTask;
@@ -511,8 +512,8 @@ namespace ASCOM.SytedorFD_v2
                 if (MessageBox.Show("Driver version incompatible,\n please check your driver version", "Warning", MessageBoxButtons.OK) == DialogResult.OK)
                 {
                     SharedSerial.Close();
-                    // Ends the reader thread, which runs this; the error window goes on the form's
-                    // thread, where its timer keeps running.
+                    // Ends the reader thread, which waits for this to return; the error window is
+                    // shown on the form's thread once this returns, and its timer keeps running.
                     error_warning = true;
                     BeginInvoke((Action)error_dialog.Show);
                     System.Threading.Thread.Sleep(100);
@@ -707,8 +708,8 @@ namespace ASCOM.SytedorFD_v2
                                     if (count >= 4)
                                     {
                                         FD_pos = Int64.Parse(tokens[0].Remove(0, 2));
-                                        temperature = double.Parse(tokens[1]);
-                                        humidity = double.Parse(tokens[2]);
+                                        temperature = double.Parse(tokens[1], CultureInfo.InvariantCulture);
+                                        humidity = double.Parse(tokens[2], CultureInfo.InvariantCulture);
                                         if (tokens[3] == "0")
                                         {
                                             IsMoving = false;
@@ -740,14 +741,16 @@ namespace ASCOM.SytedorFD_v2
                                     break;
                                 case ('V'):
                                     version = tokens[0].Remove(0, 2);
-                                    LabelVersion.Text = version;
+                                    // The controls belong to the form's thread: Invoke runs the
+                                    // changes there and waits for them.
+                                    Invoke((Action)(() => LabelVersion.Text = version));
 
                                     // An empty version string leaves the timer asking with :V# on
                                     // each tick.
                                     if (version != "")
                                     {
                                         version_update = true;
-                                        Chk_Version();
+                                        Invoke((Action)Chk_Version);
                                     }
                                     break;
                                 case ('q'):
@@ -755,12 +758,12 @@ namespace ASCOM.SytedorFD_v2
                                     // serial number split over fields 2 and 3; fewer than four
                                     // fields throws and the catch drops the line.
                                     Device_ID = tokens[2] + tokens[3];
-                                    lbID.Text = "Serial No: " + Device_ID;
+                                    Invoke((Action)(() => lbID.Text = "Serial No: " + Device_ID));
 
                                     if (tokens[1] == "FDR51")
                                     {
                                         Product_Type = "FDR51";
-                                        btnHome.Enabled = false;
+                                        Invoke((Action)(() => btnHome.Enabled = false));
                                     }
                                     break;
                             }
