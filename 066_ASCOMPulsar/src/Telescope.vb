@@ -1134,7 +1134,7 @@ GetOut:
                 ' Parking proceeds only when the handset text starts with "R" and has "D" at
                 ' index 16. Otherwise the user chooses Abort (throw), Retry (check again) or
                 ' Ignore (park anyway).
-                If strParkState.Substring(0, 1).ToUpper = "R" And strParkState.Substring(16, 1).ToUpper = "D" Then
+                If strParkState.Length > 16 AndAlso strParkState.Substring(0, 1).ToUpper = "R" AndAlso strParkState.Substring(16, 1).ToUpper = "D" Then
                     GoTo RADEC
                 End If
 

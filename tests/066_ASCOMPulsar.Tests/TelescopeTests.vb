@@ -301,6 +301,56 @@ Public Class TelescopeTests
     End Sub
 
     <Fact>
+    Public Sub ParkOffersTheRetryWhenTheDisplayIsNotRead()
+        ' A controller that can park and is not parked, but gives no answer to the display read: the
+        ' driver's port is one end of a pseudo-terminal pair, and the test answers at the other.
+        File.Delete("/tmp/ttyPulsar066") : File.Delete("/tmp/ttyPulsar066ctl")
+        Dim pair As Process = Process.Start("socat", "pty,raw,echo=0,link=/tmp/ttyPulsar066 pty,raw,echo=0,link=/tmp/ttyPulsar066ctl")
+        Dim controller As New ASCOM.Utilities.Serial With {.PortName = "/tmp/ttyPulsar066ctl"}
+        Dim displayReads As Integer = 0, done As Boolean = False
+        Try
+            For i As Integer = 1 To 100
+                If File.Exists("/tmp/ttyPulsar066") AndAlso File.Exists("/tmp/ttyPulsar066ctl") Then Exit For
+                Thread.Sleep(50)
+            Next
+            controller.Connected = True
+            m_Serial.PortName = "/tmp/ttyPulsar066"
+            m_Serial.Connected = True
+            Dim answering As New Thread(
+                Sub()
+                    Try
+                        Do Until done
+                            Try
+                                Select Case controller.ReceiveTerminated("#")
+                                    Case ":YGh#" : controller.Transmit("1#")
+                                    Case ":YGk#" : controller.Transmit("0#")
+                                    Case ":YGd#" : displayReads += 1
+                                End Select
+                            Catch ex As TimeoutException
+                            End Try
+                        Loop
+                    Catch ex As Exception
+                    End Try
+                End Sub)
+            answering.IsBackground = True
+            answering.Start()
+            ' The display check fails: Retry reads it once more, then Abort.
+            Using Script(New DialogResult() {DialogResult.Retry, DialogResult.Abort})
+                Assert.Throws(Of MethodNotImplementedException)(Sub() m_Scope.Park())
+            End Using
+            Assert.Equal(2, displayReads)
+            Assert.False(m_Scope.AtPark)
+        Finally
+            done = True
+            m_Serial.Connected = False
+            controller.Connected = False
+            pair.Kill()
+            pair.WaitForExit()
+            File.Delete("/tmp/ttyPulsar066") : File.Delete("/tmp/ttyPulsar066ctl")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub UnparksOnConnectOnlyWhenSetTo()
         m_Scope.Connected = True
         m_Scope.CommandString("YH")
