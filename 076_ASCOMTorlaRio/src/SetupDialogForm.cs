@@ -948,9 +948,10 @@ namespace ASCOM.TorlaRio
         private void SaveSettings()
         {
             userSettings.SaveLog = this.chkTrace.Checked;
-            // double.Parse uses the current culture. On systems with a comma decimal separator,
-            // "0.5" does not parse as intended.
-            userSettings.GuidingRate = double.Parse(this.cbGuidingRate.Text);
+            // The box holds one of its "0.1"…"0.9" items, written with a dot whatever the culture,
+            // or nothing while the mount has not given its rate.
+            if (this.cbGuidingRate.Text != "")
+                userSettings.GuidingRate = double.Parse(this.cbGuidingRate.Text, CultureInfo.InvariantCulture);
             userSettings.Size_Default = base.Size;
             // Stored together with the size so ChangeFormSize can convert it to the next session's
             // display scale.
@@ -1661,11 +1662,11 @@ namespace ASCOM.TorlaRio
                             System.Array array = Directory.GetFileSystemEntries(ascomDirectory);
                             foreach (DirectoryInfo fi in di.GetDirectories())
                             {
-                                // Every subfolder of the log directory except today's is deleted.
-                                // Only files directly inside each folder are removed, so a folder
-                                // containing subfolders makes Delete throw, which lands in the
-                                // catch block.
-                                if (fi.Name != lastDirectoryName)
+                                // Every daily log folder except today's is deleted; other folders
+                                // stay. Only files directly inside each folder are removed, so a
+                                // folder containing subfolders makes Delete throw, which lands in
+                                // the catch block.
+                                if (fi.Name.StartsWith("Logs ") && fi.Name != lastDirectoryName)
                                 {
                                     // 删除各文件
                                     foreach (FileInfo fileInfo in fi.GetFiles())

@@ -1,5 +1,6 @@
 using System;
 using System.Drawing;
+using System.Globalization;
 using System.IO;
 using System.Xml;
 
@@ -7,7 +8,7 @@ namespace ASCOM.TorlaRio
 {
     /// <summary>
     /// Each get and set reopens and reparses the whole XML file under the per-user AppData folder,
-    /// so there is no in-memory cache and no locking between threads or processes.
+    /// so there is no in-memory cache and no locking between processes.
     /// </summary>
     public class UserSettings
     {
@@ -17,6 +18,11 @@ namespace ASCOM.TorlaRio
 
         private string strXmlFileName = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\\TorlaRio\\TorlaRioSettings.xml";
         private string strNode = "TorlaRio";
+        /// <summary>
+        /// One thread at a time reads or saves the file: a save that opens it while another thread
+        /// has it open fails and can leave it empty.
+        /// </summary>
+        private static readonly object fileLock = new object();
         /// <summary>
         /// Every read failure returns "" instead of null, so comparing against this empty value is
         /// how getters detect a missing or unreadable key.
@@ -186,9 +192,9 @@ namespace ASCOM.TorlaRio
             get
             {
                 string result = ReadSettings("MoveRate");
-                // Parsing here and below uses the current culture, the same as ToString in the
-                // setters, so a file moved between locales with different decimal separators falls
-                // back to the default.
+                // Parsing here and below, but for GuidingRate, uses the current culture, the same as
+                // ToString in the setters, so a file moved between locales with different decimal
+                // separators falls back to the default.
                 Int32 value = 5;
                 if (result != strDefault)
                 {
@@ -209,17 +215,18 @@ namespace ASCOM.TorlaRio
         {
             set
             {
-                WriteSettings("GuidingRate", value.ToString());
+                WriteSettings("GuidingRate", value.ToString(CultureInfo.InvariantCulture));
             }
             get
             {
+                // Written with a dot, as in the default file, whatever the culture.
                 string result = ReadSettings("GuidingRate");
                 Double value = 0.5;
                 if (result != strDefault)
                 {
                     try
                     {
-                        value = Double.Parse(result);
+                        value = Double.Parse(result, CultureInfo.InvariantCulture);
                     }
                     catch
                     {
@@ -429,6 +436,7 @@ namespace ASCOM.TorlaRio
 
         private string ReadSettings(string strKey)
         {
+            lock (fileLock)
             try
             {
                 if (!File.Exists(strXmlFileName))
@@ -461,6 +469,7 @@ namespace ASCOM.TorlaRio
 
         private void WriteSettings(string strKey, string strValue)
         {
+            lock (fileLock)
             try
             {
                 if (!File.Exists(strXmlFileName))
@@ -470,7 +479,7 @@ namespace ASCOM.TorlaRio
                 XmlDocument xmlDocument = new XmlDocument();
                 xmlDocument.Load(strXmlFileName);
                 XmlNode xmlNode = xmlDocument.SelectSingleNode(strNode);
-                // If the root node is missing, this throws and the catch rewrites the defaults;
+                // If the root node is missing, this throws and the catch leaves the file as it is;
                 // the value being written is then lost.
                 XmlNodeList xmlList = xmlNode.ChildNodes;
                 bool bFound = false;
@@ -491,11 +500,15 @@ namespace ASCOM.TorlaRio
                 }
                 xmlDocument.Save(strXmlFileName);
             }
+            catch (XmlException)
+            {
+                // A file that is not XML at all is written anew with the defaults.
+                WriteDefaultXml();
+            }
             catch
             {
-                // A failed save also resets the file to defaults rather than keeping the old
-                // content.
-                WriteDefaultXml();
+                // A file that can't be saved now (locked by another save) is left as it is; only
+                // this value is not written.
             }
         }
 

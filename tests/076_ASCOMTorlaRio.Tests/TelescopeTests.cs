@@ -1,5 +1,6 @@
 using System;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Net.Sockets;
@@ -206,6 +207,25 @@ public class TelescopeTests : IDisposable
     }
 
     [Fact]
+    public void SettingsSavedWhileAnotherSaveIsUnderWayLeaveTheOthersAsTheyAre()
+    {
+        Mount(false);
+        Telescope t = Connected();
+        string settings = Path.Combine(Work, "config", "TorlaRio", "TorlaRioSettings.xml");
+        // The window saves whether it stays on top as it closes, while a client sets the elevation.
+        Task window = Task.Run(() => { for (int i = 0; i < 100; i++) TelescopeHardware.SaveTopMastState(i % 2 == 0); });
+        for (int i = 1; i <= 100; i++) t.SiteElevation = i;
+        window.Wait();
+        string saved = File.ReadAllText(settings);
+        Assert.Contains("<ComPort>COM76</ComPort>", saved);
+        Assert.Contains("<Site_Elevation>100</Site_Elevation>", saved);
+        Assert.Contains("<IsTopMast>False</IsTopMast>", saved);
+        using (File.Open(settings, FileMode.Open, FileAccess.Read, FileShare.None))   // another save holds the file
+            t.SiteElevation = 120;
+        Assert.Equal(saved, File.ReadAllText(settings));
+    }
+
+    [Fact]
     public void DisconnectsAfterANetworkConnectThatFoundNoMount()
     {
         Mount(true);
@@ -256,6 +276,60 @@ public class TelescopeTests : IDisposable
         string text = (string)box.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(box);
         box.Invoke(new Action(box.Close));
         return text;
+    }
+
+    /// <summary>Waits for the message box that says this text and presses its button of that name.</summary>
+    static void Answer(string text, string button)
+    {
+        Form box = null;
+        WaitUntil(() => (box = (Form)Server.s_MainForm.Invoke(new Func<Form>(() => Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.GetType().Name == "MessageBoxForm"
+            && (string)f.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f) == text)))) != null);
+        box.Invoke(new Action(() => box.Controls.OfType<Button>().First(b => b.Text == button).PerformClick()));
+    }
+
+    [Fact]
+    public void TheAdvancedSettingsDeleteOnlyOldDailyLogsAndKeepTheGuidingRateOnClosing()
+    {
+        Mount(true);
+        new Telescope();
+        OnWindow(() => { Control<RadioButton>("rbSocket").Checked = true; Control<TextBox>("tbIPAddr").Text = "127.0.0.1"; });
+        Click("btnConnect");
+        Click("chbAdvanced");
+        SetupDialogForm advanced = null;
+        WaitUntil(() => (advanced = (SetupDialogForm)Server.s_MainForm.Invoke(new Func<SetupDialogForm>(() => Application.OpenForms.OfType<SetupDialogForm>().FirstOrDefault(f => f.Visible)))) != null);
+        var guidingRate = (ComboBox)typeof(SetupDialogForm).GetField("cbGuidingRate", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(advanced);
+        WaitUntil(() => (string)advanced.Invoke(new Func<string>(() => guidingRate.Text)) == "0.5");
+
+        string logs = Path.Combine(Work, "logs"), oldDay = Path.Combine(logs, "TorlaRio", "Logs 2020-01-01"), notes = Path.Combine(logs, "TorlaRio", "notes"),
+            otherDriver = Path.Combine(logs, "Logs 2020-01-01");
+        foreach (string folder in new[] { oldDay, notes, otherDriver })
+        {
+            Directory.CreateDirectory(folder);
+            File.WriteAllText(Path.Combine(folder, "a.txt"), "a");
+        }
+        Button delete = (Button)typeof(SetupDialogForm).GetField("btnDelLog", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(advanced);
+        advanced.BeginInvoke(new Action(delete.PerformClick));
+        Answer("Are you sure you want to delete the log ?", "Yes");
+        Answer("Succeeded in deleting logs", "OK");
+        Assert.False(Directory.Exists(oldDay));
+        Assert.True(File.Exists(Path.Combine(notes, "a.txt")) && File.Exists(Path.Combine(otherDriver, "a.txt")));
+
+        string settings = Path.Combine(Work, "config", "TorlaRio", "TorlaRioSettings.xml");
+        CultureInfo culture = Thread.CurrentThread.CurrentCulture;
+        Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");   // a comma for decimals, a dot between thousands
+        try
+        {
+            Server.s_MainForm.StopToFreshUI();                            // as the server does when it closes
+            Assert.Contains("<GuidingRate>0.5</GuidingRate>", File.ReadAllText(settings));
+            Assert.Equal(0.5, TelescopeHardware.userSettings_Driver.GuidingRate);
+        }
+        finally { Thread.CurrentThread.CurrentCulture = culture; }
+        OnWindow(() => { using (var beforeTheMountAnswers = new SetupDialogForm()) beforeTheMountAnswers.CloseSetupDialogForm(); });   // no rate in its box
+        Assert.Contains("<GuidingRate>0.5</GuidingRate>", File.ReadAllText(settings));
+
+        Click("chbAdvanced");
+        Click("btnConnect");
+        Assert.False(TelescopeHardware.GetConnectionStatus());
     }
 
     [Fact]
