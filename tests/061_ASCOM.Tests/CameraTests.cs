@@ -195,6 +195,11 @@ public class CameraTests : IDisposable
         Thread.Sleep(300);
         Assert.Equal(CameraStates.cameraIdle, camera.CameraState);
         Assert.False(camera.ImageReady);
+        camera.StartExposure(20, true);
+        Thread.Sleep(300);
+        var watch = Stopwatch.StartNew();
+        camera.Connected = false;                                           // ends the exposure too
+        Assert.InRange(watch.ElapsedMilliseconds, 0, 5000);
     }
 
     [Fact]
@@ -210,6 +215,12 @@ public class CameraTests : IDisposable
         Assert.Equal(dark[10, 10], dark[90, 10]);                           // the offset alone
         Assert.True(dark[10, 10] < light[10, 10]);
         Assert.Equal(light[10, 10], Expose(0.3)[10, 10]);
+        Expose(0.3, false);
+        camera.Connected = false;
+        camera.Connected = true;                                            // the camera opens afresh
+        camera.StartX = camera.StartY = 0;                                  // full frame
+        Assert.Equal(dark[10, 10], Expose(0.3, false)[190, 110]);          // shutter closed, same offset
+        Assert.Equal(light[10, 10], Expose(0.3)[110, 110]);                // same time and gain
     }
 
     [Fact]

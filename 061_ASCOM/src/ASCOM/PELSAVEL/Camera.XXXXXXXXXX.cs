@@ -600,6 +600,7 @@ namespace ASCOM.PELSAVEL
                         // cancelling and closing while not exposing
                         // may be a bug to be fixed in SDK
                         ret = libqhyccd.CancelNORRETIAExposingAndReadout(Common.camhandle);
+                        this.forceStop = true; //cancel read down trigger
                         if (ret == 0)
                             Log.LogMessage("Connected Set", "CancelNORRETIAExposingAndReadout");
                         else
@@ -626,6 +627,11 @@ namespace ASCOM.PELSAVEL
                         else
                             Log.LogMessage("Connected Set", "CloseNORRETIA failure");
 
+                        // The camera opens again with its own defaults, so the next frame sends every setting.
+                        cameraLastExposureDuration = -1;
+                        cameraLastGain = cameraLastOffset = cameraLastSpeed = cameraLastUSBTraffic = 0xFFFFFFFF;
+                        lastroistartx = lastroistarty = lastroisizex = lastroisizey = 0;
+                        cameraLightOrDarkMode = true;
                     }
 
                     cfw.close_filter();
@@ -1897,7 +1903,7 @@ namespace ASCOM.PELSAVEL
             uint cameraIsExpMode = 8192;
             // Settings are pushed only when they differ from the last value the camera accepted.
             // The "last" fields start at -1 or 0xFFFFFFFF so the first frame after construction
-            // always sends them. A failed call leaves the cache unchanged, so the next frame tries
+            // or a disconnect always sends them. A failed call leaves the cache unchanged, so the next frame tries
             // again.
             if (curDuration != cameraLastExposureDuration)
             {
