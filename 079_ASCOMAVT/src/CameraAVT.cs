@@ -1478,6 +1478,7 @@ namespace ASCOM.AVT
             {
 
                 ShowException(e, GetLastErrorMessage());
+                throw;
             }
 
           
@@ -1553,6 +1554,7 @@ namespace ASCOM.AVT
                 {
 
                     ShowException(e, GetLastErrorMessage());
+                    throw;
                 }
 
 

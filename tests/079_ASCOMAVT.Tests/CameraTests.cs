@@ -132,6 +132,25 @@ public class CameraTests : IDisposable
     }
 
     [Fact]
+    public void RegionOffTheSensorFailsTheExposureWithNoImage()
+    {
+        Connect();
+        void Fails()
+        {
+            camera.StartX = 1200;                                           // 200 wide from 1200: off the 1280-wide sensor
+            camera.StartExposure(0.2, true);
+            Thread.Sleep(500);
+            Assert.False(camera.ImageReady);
+            Assert.Equal(CameraStates.cameraError, camera.CameraState);
+        }
+        camera.NumX = 200;
+        Fails();                                                            // no grab prepared yet
+        camera.StartX = 1000;
+        Assert.Equal(200, Expose(0.2).GetLength(0));
+        Fails();                                                            // the last grab's setup is not reused
+    }
+
+    [Fact]
     public void CameraLeftInMono12GivesSixteenBitSamples()
     {
         AlliedVisionTech.UniControlNet.UniControl.Init();
