@@ -45,6 +45,8 @@ public class DomeTests : IDisposable
         Assert.False(dome.CommandBool("isConnected", false));
         Assert.Equal("", dome.CommandString("dome getaz", false));      // no link: no answer
         Assert.Throws<NotConnectedException>(() => dome.Slewing);
+        Assert.Throws<NotConnectedException>(() => dome.SlewToAzimuth(100));
+        Assert.Throws<NotConnectedException>(() => dome.AbortSlew());
     }
 
     [Fact]
@@ -168,5 +170,10 @@ public class DomeTests : IDisposable
         Assert.False(dome.Connected);
         Assert.False(dome.ShutterEnabled);
         Assert.Equal(0, dome.Azimuth);
+        Assert.Throws<NotConnectedException>(() => dome.Slewing);                  // no reply: not "stopped"
+        Assert.Throws<NotConnectedException>(() => dome.SlewToAzimuth(100));
+        Assert.Throws<NotConnectedException>(() => dome.AbortSlew());
+        Assert.Throws<NotConnectedException>(() => dome.CloseShutter());
+        Assert.Throws<InvalidValueException>(() => dome.Park());
     }
 }

@@ -667,14 +667,16 @@ namespace ASCOM.Beaver
         public void AbortSlew()
         {
             try {
-                // The abort command is sent with a fixed three-field argument. Failures are only
-                // logged, so AbortSlew never throws.
-                BeaverHelper.SendDomeCommand(DomeConfiguration.abort, "0 0 0");
+                // The abort command is sent with a fixed three-field argument. A send failure, or no
+                // reply, reaches the caller as not connected, since the dome may still be moving.
+                if (BeaverHelper.SendDomeCommand(DomeConfiguration.abort, "0 0 0") == null)
+                    throw new ASCOM.NotConnectedException("AbortSlew");
                 LogMessage("AbortSlew", "Completed");
             }
             catch (Exception ex)
             {
                 LogMessage("[ASCOM.Beaver.Dome] AbortSlew(). Error: ", ex.Message);
+                throw new ASCOM.NotConnectedException("AbortSlew");
             }
         }
         #endregion
@@ -879,14 +881,15 @@ namespace ASCOM.Beaver
         {
             try
             {
-                BeaverHelper.SendDomeCommand(DomeConfiguration.closeshutter);
-                // Failures to close are only logged. Clients must read ShutterStatus to learn
-                // whether the shutter moved.
+                // A send failure, or no reply, reaches the caller as not connected.
+                if (BeaverHelper.SendDomeCommand(DomeConfiguration.closeshutter) == null)
+                    throw new ASCOM.NotConnectedException("CloseShutter");
                 LogMessage("CloseShutter", "Shutter is closing");
             }
             catch (Exception ex)
             {
                 LogMessage("[ASCOM.Beaver.Dome] CloseShutter(). Error: ", ex.Message);
+                throw new ASCOM.NotConnectedException("CloseShutter");
             }
         }
         #endregion
@@ -901,10 +904,13 @@ namespace ASCOM.Beaver
             {
                 // The 2.2M board has its own home command. Every other board is homed through a
                 // rotation calibration sent as a generic command.
+                string reply;
                 if (version.IsBeaver2_2M)
-                    BeaverHelper.SendDomeCommand(DomeConfiguration.gohome);
+                    reply = BeaverHelper.SendDomeCommand(DomeConfiguration.gohome);
                 else
-                    BeaverHelper.SendGenericCommand("domerot calibrate", false);
+                    reply = BeaverHelper.SendGenericCommand("domerot calibrate", false);
+                if (reply == null)
+                    throw new ASCOM.NotConnectedException("FindHome");
             }
             catch (Exception ex)
             {
@@ -922,13 +928,15 @@ namespace ASCOM.Beaver
         {
             try
             {
-                BeaverHelper.SendDomeCommand(DomeConfiguration.openshutter);
-                // As with closing, a failed open is only logged and never thrown.
+                // As with closing, a failed open reaches the caller as not connected.
+                if (BeaverHelper.SendDomeCommand(DomeConfiguration.openshutter) == null)
+                    throw new ASCOM.NotConnectedException("OpenShutter");
                 LogMessage("OpenShutter", "Shutter is opening");
             }
             catch (Exception ex)
             {
                 LogMessage("[ASCOM.Beaver.Dome] OpenShutter(). Error: ", ex.Message);
+                throw new ASCOM.NotConnectedException("OpenShutter");
             }
         }
         #endregion
@@ -941,7 +949,8 @@ namespace ASCOM.Beaver
             LogMessage("Park", "");
             try
             {
-                BeaverHelper.SendDomeCommand(DomeConfiguration.gopark);
+                if (BeaverHelper.SendDomeCommand(DomeConfiguration.gopark) == null)
+                    throw new ASCOM.NotConnectedException("Park");
 
             }
             catch (Exception ex)
@@ -962,7 +971,8 @@ namespace ASCOM.Beaver
             LogMessage("SetPark", "");
             try
             {
-                BeaverHelper.SendDomeCommand(DomeConfiguration.setpark);
+                if (BeaverHelper.SendDomeCommand(DomeConfiguration.setpark) == null)
+                    throw new ASCOM.NotConnectedException("SetPark");
 
             }
             catch (Exception ex)
@@ -1077,13 +1087,15 @@ namespace ASCOM.Beaver
             {
                 try
                 {
-                        BeaverHelper.SendDomeCommand(DomeConfiguration.gotoaz, Azimuth.ToString(CultureInfo.InvariantCulture));
+                    if (BeaverHelper.SendDomeCommand(DomeConfiguration.gotoaz, Azimuth.ToString(CultureInfo.InvariantCulture)) == null)
+                        throw new ASCOM.NotConnectedException("SlewToAzimuth");
                 }
                 catch (Exception ex)
                 {
-                    // A send failure on a slew is only logged, and the caller is not told that the
-                    // slew did not start.
+                    // A send failure on a slew, or no reply, is reported to the caller as not
+                    // connected, so it knows that the slew did not start.
                     LogMessage("[ASCOM.Beaver.Dome] SlewToAzimuth(" + Azimuth + "). Error: ", ex.Message);
+                    throw new ASCOM.NotConnectedException("SlewToAzimuth");
                 }
             }
         }
@@ -1101,7 +1113,7 @@ namespace ASCOM.Beaver
                 try
                 {
                     int st;
-                    Convert.ToInt32(st = Convert.ToInt32(BeaverHelper.SendDomeCommand(DomeConfiguration.status)));
+                    Convert.ToInt32(st = int.Parse(BeaverHelper.SendDomeCommand(DomeConfiguration.status)));
                     // Only the two lowest bits of the status word mark motion. For example, a
                     // reply of 2 (binary 10) or 3 counts as slewing, while 4 (binary 100) or 0
                     // does not.
@@ -1133,7 +1145,8 @@ namespace ASCOM.Beaver
             else
             {
                 try {
-                    BeaverHelper.SendDomeCommand(DomeConfiguration.setaz, Azimuth.ToString(CultureInfo.InvariantCulture));
+                    if (BeaverHelper.SendDomeCommand(DomeConfiguration.setaz, Azimuth.ToString(CultureInfo.InvariantCulture)) == null)
+                        throw new ASCOM.NotConnectedException("SyncToAzimuth");
                 }
                 catch (Exception ex)
                 {
