@@ -24,9 +24,9 @@ namespace ASCOM.LORMELOR.APP.Classes
         [DllImport("MG3lib\\MG3lib.dll", EntryPoint = "?Open@CMG3lib@@QAEHXZ", CallingConvention = CallingConvention.StdCall)]
         public static extern int Open();
         [DllImport("MG3lib\\MG3lib.dll", EntryPoint = "?FormatResult@CMG3lib@@SAPBDH@Z", CallingConvention = CallingConvention.Cdecl)]
-        public static extern string FormatResult(ref int code);
+        public static extern IntPtr FormatResult(int code);
         [DllImport("MG3lib\\MG3lib.dll", EntryPoint = "?GetDeviceMode@CMG3lib@@QAEHPAHPAG1@Z", CallingConvention = CallingConvention.StdCall)]
-        public static extern int GetDeviceMode(out byte pboot, out ushort pver, out ushort pextra);
+        public static extern int GetDeviceMode(out int pboot, out ushort pver, out ushort pextra);
         [DllImport("MG3lib\\MG3lib.dll", EntryPoint = "?UpdateDisplay@CMG3lib@@QAEHPAGPAE_N@Z")]
         public static extern int UpdateDisplay(UInt16[] pBuf, byte[] pLeds, bool fullfrm = false);
         [DllImport("MG3lib\\MG3lib.dll", EntryPoint = "?ReadDeviceInfo@CMG3lib@@QAEHPAUmg3_devinfo@@@Z", CallingConvention = CallingConvention.StdCall)]
@@ -226,7 +226,7 @@ namespace ASCOM.LORMELOR.APP.Classes
         public ushort[] Display { get { return _Display; } }
         public byte[] Leds { get { return _Leds; } }
         /// <summary>
-        /// Casts the raw mode byte. Any value other than 0 or 1 yields an unnamed Modes value.
+        /// Casts the raw mode value. Any value other than 0 or 1 yields an unnamed Modes value.
         /// </summary>
         public Modes Mode { get { return (Modes)_Mode; } }
         public ushort FirmwareVersion { get { return _FirmwareVersion; } }
@@ -251,7 +251,7 @@ namespace ASCOM.LORMELOR.APP.Classes
         /// </summary>
         private ushort[] _Display = new ushort[640 * 480];
         private byte[] _Leds = new byte[12];
-        private byte _Mode = 0;
+        private int _Mode = 0;
         private ushort _FirmwareVersion = 0;
         private ushort _Pextra = 0;
         private Mg3DevInfo _Info;
