@@ -154,6 +154,7 @@ namespace ASCOM.MelleLix
         private Util utilities; // Private variable to hold an ASCOM Utilities object
         private AstroUtils astroUtilities; // Private variable to hold an ASCOM AstroUtilities object to provide the Range method
         internal static TraceLogger tl; // Private variable to hold the trace logger object (creates a diagnostic log file with information that you specify)
+        private static int instances; // Instances sharing tl: the first creates it, the last disposes it
         /// <summary>
         /// Starts at 0 and changes only in the Position getter, so it reads 0 until the first poll.
         /// </summary>
@@ -168,7 +169,8 @@ namespace ASCOM.MelleLix
         {
             // The logger must exist before ReadProfile runs, but it can only be enabled afterwards
             // because traceState comes from the profile.
-            tl = new TraceLogger("", "MelleLix");
+            if (instances++ == 0)
+                tl = new TraceLogger("", "MelleLix");
             ReadProfile(); // Read device configuration from the ASCOM Profile store
             tl.Enabled = traceState;
             tl.LogMessage("Focuser", "Starting initialisation");
@@ -268,12 +270,13 @@ namespace ASCOM.MelleLix
 
         public void Dispose()
         {
-            // Clean up the tracelogger and util objects
-            tl.Enabled = false;
-            // tl is static, so this ends logging for every instance until a constructor creates a
-            // new logger.
-            tl.Dispose();
-            tl = null;
+            // Clean up the tracelogger and util objects; tl is static, so only the last instance ends it
+            if (--instances == 0)
+            {
+                tl.Enabled = false;
+                tl.Dispose();
+                tl = null;
+            }
             utilities.Dispose();
             utilities = null;
             astroUtilities.Dispose();
@@ -584,8 +587,14 @@ namespace ASCOM.MelleLix
             // HERE WE MOVE THE FOCUSER!!
 
             Sermutex.WaitOne();
-            CommandString(strcmd, true);
-            Sermutex.ReleaseMutex();
+            try
+            {
+                CommandString(strcmd, true);
+            }
+            finally
+            {
+                Sermutex.ReleaseMutex();
+            }
 
             //
             // Reset the IsMoving cache time stamp so IsMoving polling will start

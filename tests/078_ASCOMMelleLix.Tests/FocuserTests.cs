@@ -56,6 +56,7 @@ public class FocuserTests : IDisposable
     [Fact]
     public void ConnectsMovesAndHalts()
     {
+        new Focuser().Dispose();                        // another client's driver comes and goes
         focuser.Connected = true;
         Assert.True(focuser.Connected);
         Assert.Equal(32000, focuser.Position);
@@ -77,6 +78,7 @@ public class FocuserTests : IDisposable
     [Fact]
     public void AMissedReplyLeavesTheFocuserToOtherThreads()
     {
+        Assert.Throws<NotConnectedException>(() => focuser.Move(100));
         focuser.Connected = true;
         Signal("STOP");                                 // the focuser stops answering for a while
         Assert.ThrowsAny<Exception>(() => focuser.IsMoving);
