@@ -50,9 +50,9 @@ namespace SestoSenso2AscomDriver
         internal static bool traceEnabled;
 
         /// <summary>
-        /// Static so it stays shared across instances; InitSerial in each constructor replaces it.
+        /// One port object per driver instance, made by InitSerial in the constructor.
         /// </summary>
-        public static Serial serial = null; // we need a static version to run the static subs
+        public Serial serial = null;
         private SetupDialogForm setupDialog = null;
 
         /// <summary>
@@ -61,7 +61,7 @@ namespace SestoSenso2AscomDriver
         private bool connectedState;
         private Util utilities;
         private AstroUtils astroUtilities;
-        internal static TraceLogger tl;
+        internal TraceLogger tl;
         private System.Globalization.CultureInfo culture;
         private string[] commandQueue;
         private int commandQueueLen = 0; // FIFO command queue, need to be send serially to the COM port
@@ -92,8 +92,8 @@ namespace SestoSenso2AscomDriver
             InitSerial();
             // "COM5" becomes 5. A name that is not "COM" followed by digits makes int.Parse throw,
             // and construction fails.
-            Focuser.serial.Port = int.Parse(comPort.Replace("COM", ""));
-            Focuser.serial.PortName = comPort;
+            serial.Port = int.Parse(comPort.Replace("COM", ""));
+            serial.PortName = comPort;
             // Built with useUserOverride false so user locale settings cannot change the number
             // format.
             culture = new CultureInfo("en-US", false);
@@ -130,7 +130,7 @@ namespace SestoSenso2AscomDriver
                         gotFirstAnswer = false;
                         // Only the name is updated here; serial.Port still holds the number parsed
                         // at construction.
-                        Focuser.serial.PortName = comPort;
+                        serial.PortName = comPort;
                     }
                 }
             }
@@ -178,6 +178,9 @@ namespace SestoSenso2AscomDriver
 
         public void Dispose()
         {
+            // The serial link is closed first: the reader thread logs until it has stopped.
+            CloseSerial();
+
             // Clean up the tracelogger and util objects
             tl.Enabled = false;
             tl.Dispose();
@@ -186,10 +189,6 @@ namespace SestoSenso2AscomDriver
             utilities = null;
             astroUtilities.Dispose();
             astroUtilities = null;
-
-            // The serial link is closed after the logger is disposed, so CloseSerial itself writes
-            // no log.
-            CloseSerial();
         }
 
         public bool Connected
@@ -215,7 +214,7 @@ namespace SestoSenso2AscomDriver
                         gotFirstAnswer = false;
                         // The port is closed and the reader joined before reopening, so no reader
                         // is still running on the previous connection.
-                        Focuser.serial.Connected = false;
+                        serial.Connected = false;
                         StopSerialTask();
                         LogMessage("Connected Set", "Connecting to port {0}", comPort);
                         try
@@ -223,7 +222,7 @@ namespace SestoSenso2AscomDriver
                             // Must be set before the commands below are queued, because
                             // EnqueueCommand drops anything sent while connectedState is false.
                             connectedState = true;
-                            Focuser.serial.Connected = true;
+                            serial.Connected = true;
                             // if focuser is busy, a direct position request may take a while
                             // and driver connection would be failing, so use EnqueueCommandQueryPosition()
                             EnqueueCommandQueryPosition();
@@ -249,7 +248,7 @@ namespace SestoSenso2AscomDriver
                 }
                 else
                 {
-                    Focuser.serial.Connected = false;
+                    serial.Connected = false;
                     connectedState = false;
                     gotFirstAnswer = false;
                     // Port and state are cleared before the thread is joined, so the reader's next
@@ -556,7 +555,7 @@ namespace SestoSenso2AscomDriver
         /// <param name="identifier"></param>
         /// <param name="message"></param>
         /// <param name="args"></param>
-        internal static void LogMessage(string identifier, string message, params object[] args)
+        internal void LogMessage(string identifier, string message, params object[] args)
         {
             // Formatting uses the current culture, and a message with braces but no matching args
             // throws FormatException.
@@ -580,14 +579,14 @@ namespace SestoSenso2AscomDriver
             commandQueueLen = 0;
             connectedState = false;
             gotFirstAnswer = false;
-            Focuser.serial = new Serial();
-            Focuser.serial.Speed = SerialSpeed.ps115200;
-            Focuser.serial.Parity = SerialParity.None;
-            Focuser.serial.DataBits = 8;
-            Focuser.serial.StopBits = SerialStopBits.One;
-            Focuser.serial.Handshake = SerialHandshake.None;
+            serial = new Serial();
+            serial.Speed = SerialSpeed.ps115200;
+            serial.Parity = SerialParity.None;
+            serial.DataBits = 8;
+            serial.StopBits = SerialStopBits.One;
+            serial.Handshake = SerialHandshake.None;
             // The 500 ms receive timeout keeps the reader loop responsive to stopSerial.
-            Focuser.serial.ReceiveTimeoutMs = 500;
+            serial.ReceiveTimeoutMs = 500;
             // The reader stays stopped until StartSerialTask clears this flag.
             stopSerial = true;
         }
@@ -623,9 +622,9 @@ namespace SestoSenso2AscomDriver
         private void CloseSerial()
         {
             StopSerialTask();
-            Focuser.serial.Connected = false;
-            Focuser.serial.Dispose();
-            Focuser.serial = null;
+            serial.Connected = false;
+            serial.Dispose();
+            serial = null;
         }
 
         // the SestoSenso2 device returns multiple messages each touch,
@@ -638,7 +637,7 @@ namespace SestoSenso2AscomDriver
         private void EnqueueCommand(string cmd)
         {
             // Dispose sets serial to null, and later calls from the reader must not touch it.
-            if (Focuser.serial == null) // this is to avoid Transmit() being called somewhere
+            if (serial == null) // this is to avoid Transmit() being called somewhere
                 return;
             if (connectedState == false)
                 return;
@@ -650,7 +649,7 @@ namespace SestoSenso2AscomDriver
                 tl.LogMessage("Focuser", "Send command to SestoSenso2: " + cmd);
                 try
                 {
-                    Focuser.serial.Transmit(cmd);
+                    serial.Transmit(cmd);
                 }
                 catch (ASCOM.NotConnectedException)
                 {
@@ -787,7 +786,7 @@ namespace SestoSenso2AscomDriver
                 }
 
                 // but if not connected, just wait for connection;
-                if(Focuser.serial.Connected == false)
+                if(serial.Connected == false)
                 {
                     Thread.Sleep(200);
                     continue;
@@ -799,7 +798,7 @@ namespace SestoSenso2AscomDriver
                     // Reads a single character per call so every brace can be counted.
                     // ReceiveTimeoutMs of 500 bounds each wait, so stopSerial is checked at least
                     // about twice a second.
-                    received = Focuser.serial.ReceiveCounted(1);
+                    received = serial.ReceiveCounted(1);
                 }
                 catch (System.Runtime.InteropServices.COMException)
                 {
@@ -854,7 +853,7 @@ namespace SestoSenso2AscomDriver
                             // One complete reply frees the link for the oldest queued command. The
                             // rest then shift down one slot, so index 0 always holds the next
                             // command to send.
-                            Focuser.serial.Transmit(commandQueue[0]);
+                            serial.Transmit(commandQueue[0]);
                             commandQueueLen--;
                             for (int i = 0; i < commandQueueLen; i++)
                             {

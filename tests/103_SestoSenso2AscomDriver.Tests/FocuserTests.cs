@@ -40,8 +40,8 @@ public class FocuserTests : IDisposable
 
     public void Dispose()
     {
-        // Disconnected first: the driver's reader thread would read the next test's port.
-        if (focuser != null) { focuser.Connected = false; focuser.Dispose(); }
+        // Released as a client does, connected or not: Dispose closes the port and stops the reader.
+        if (focuser != null) focuser.Dispose();
         if (device != null) { device.Kill(); device.WaitForExit(); }
         File.Delete(Link);
         Directory.Delete(profile, true);
@@ -74,6 +74,7 @@ public class FocuserTests : IDisposable
         Assert.Equal(60000, focuser.MaxStep);           // the calibrated travel, CAL_MAXPOS - CAL_MINPOS
         Assert.Equal(14.25, focuser.Temperature);
         Assert.Equal(20000, focuser.Position);
+        var second = new Focuser();                     // another client's driver leaves this one its port and log
 
         focuser.Move(30000);
         WaitFor(() => focuser.IsMoving);                // a status polled before the move may still say stopped
@@ -92,6 +93,7 @@ public class FocuserTests : IDisposable
         Thread.Sleep(1500);
         Assert.Equal(halted, focuser.Position);
 
+        second.Dispose();
         focuser.Connected = false;
         Assert.False(focuser.Connected);
     }
