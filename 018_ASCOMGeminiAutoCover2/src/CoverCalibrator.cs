@@ -372,7 +372,7 @@ namespace ASCOM.GeminiAutoCover2
                     if (trySerialPort.IsOpen == false)
                     {
                         connectedState = false;
-                        return;
+                        throw new DriverException("No flat panel answered on " + Settings.Default.MyComPort + ". Check port number or close console APP.");
                     }
 
                     PauseForTime(2, 0);//Wait 2s

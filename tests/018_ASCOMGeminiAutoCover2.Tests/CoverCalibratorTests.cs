@@ -181,7 +181,7 @@ public class CoverCalibratorTests : IDisposable
     public void LeavesAnotherDeviceAloneAndItsPortClosed()
     {
         Start("lite");
-        WithWindows(f => f.Close(), () => panel.Connected = true);
+        WithWindows(f => f.Close(), () => Assert.Throws<DriverException>(() => panel.Connected = true));
         Assert.False(panel.Connected);
         Assert.False(CoverCalibrator.trySerialPort.IsOpen);
         Assert.Equal(">H#  -> *HGeminiFlatPanelLite#", Received());
