@@ -634,7 +634,8 @@ Public Class Camera
 
     Public ReadOnly Property MaxADU() As Integer Implements ASCOM.Interface.ICamera.MaxADU
         Get
-            MaxADU = 255
+            ' In 12-bit mode the device sends 16-bit pixels (see ImageArray), else bytes.
+            MaxADU = If(MELRODOR5IIDLL.m_frmSetup.CheckBox1.Checked, 65535, 255)
         End Get
     End Property
 

@@ -80,6 +80,7 @@ Public Class CameraTests
         profile.WriteValue(Id, "Gain", "20", "")
         cam.Connected = True
         Assert.True(m_frmSetup.CheckBox1.Checked)
+        Assert.Equal(65535, cam.MaxADU)
         cam.StartX = 10
         cam.StartY = 5
         cam.NumX = 100
