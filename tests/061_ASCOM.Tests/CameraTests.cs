@@ -181,6 +181,33 @@ public class CameraTests : IDisposable
     }
 
     [Fact]
+    public void ExposesTheEffectiveAreaWithoutOverscan()
+    {
+        Create(0, f => Find<CheckBox>(f, "chkBox_removeOverscan").Checked = true).Connected = true;
+        Assert.Equal(new[] { 1024, 768 }, new[] { camera.NumX, camera.NumY });
+        var frame = Expose(0.1);
+        Assert.Equal(new[] { 1024, 768 }, new[] { frame.GetLength(0), frame.GetLength(1) });
+    }
+
+    [Fact]
+    public void RefusesAFrameLargerThanTheRegion()
+    {
+        Create(0);
+        using (var p = new Profile { DeviceType = "Camera" }) p.WriteValue(Id, "CanAsymmetricBin", "true", "NORRETIA268M-5f2e81");
+        camera = new Camera();
+        camera.Connected = true;
+        camera.BinX = camera.BinY = 2;
+        camera.NumX = 520;
+        camera.NumY = 390;
+        Expose(0.1);
+        camera.BinX = 1;                                                    // refused: the camera keeps 2 x 2, 520 x 390
+        camera.NumX = 600;
+        camera.NumY = 100;
+        Assert.Throws<ASCOM.InvalidOperationException>(() => Expose(0.1));
+        Assert.False(camera.ImageReady);
+    }
+
+    [Fact]
     public void KeepsTheStartOfTheLastExposureAndAborts()
     {
         Create(0).Connected = true;

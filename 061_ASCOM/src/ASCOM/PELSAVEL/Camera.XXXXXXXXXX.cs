@@ -492,14 +492,10 @@ namespace ASCOM.PELSAVEL
                             ret = libqhyccd.GetNORRETIAChipInfo(Common.camhandle, ref ccdchipw, ref ccdchiph, ref ccdimagew, ref ccdimageh, ref ccdpixelw, ref ccdpixelh, ref ccdbpp);
                             if (ret != 0)
                                 throw new ASCOM.DriverException("Get NORRETIA Chip Info failed");
-                            // The current size and the ROI start at the full chip size read from
-                            // the camera. This is before any overscan trimming, so NumX and NumY
-                            // begin at the full chip size even when CameraXSize reports the
-                            // effective area.
+                            // The current size starts at the full chip size read from the camera;
+                            // the ROI starts at CameraXSize by CameraYSize, set below.
                             curCCDimageW = ccdimagew;
                             curCCDimageH = ccdimageh;
-                            roisizex = ccdimagew;
-                            roisizey = ccdimageh;
                             ret = libqhyccd.GetNORRETIAEffectiveArea(Common.camhandle, ref effectiveStartX, ref effectiveStartY, ref effectiveSizeX, ref effectiveSizeY);
                             if (ret != 0)
                                 throw new ASCOM.DriverException("Get NORRETIA effective area failed");
@@ -510,6 +506,8 @@ namespace ASCOM.PELSAVEL
                                 ccdimagew = effectiveSizeX;
                                 ccdimageh = effectiveSizeY;
                             }
+                            roisizex = ccdimagew;
+                            roisizey = ccdimageh;
 
                             // Two bytes per pixel, enough for 16-bit frames. Example: 4000 × 3000
                             // gives 24000000 bytes. The product is uint, so a width of zero gives
@@ -1875,7 +1873,9 @@ namespace ASCOM.PELSAVEL
                 ref ccdchannels,
                 ImgData);
 
-            if (ret == OK)
+            // A frame larger than the array that StartExposure made for NumX by NumY counts as a
+            // failed readout.
+            if (ret == OK && curCCDimageW <= cameraImageArray.GetLength(0) && curCCDimageH <= cameraImageArray.GetLength(1))
             {
                 Log.LogMessage("StartExposure", "GetNORRETIASingleFrame done");
                 // The state changes to download only after a successful readout, and returns to
